@@ -1,0 +1,6 @@
+Imports System.Windows
+
+Partial Public Class DataManagerWindow
+    Inherits Window
+
+End Class

@@ -1,0 +1,6 @@
+Namespace Data
+Partial Public Class DatabaseContext
+    Implements IDisposable
+
+End Class
+End Namespace
