@@ -39,14 +39,14 @@ Public Class EdgeKmsCurve
     Public Xmax As Double = 0.0          ' max linear travel for this direction
     Public Xedge As Double = 0.0         ' linear travel where surround crests
     ''' <summary>
-    ''' Always NS = 80 entries. Index k corresponds to a travel of k / 79 × Xmax, so K(0) is at rest
+    ''' Always NPTS = 80 entries. Index k corresponds to a travel of k / 79 × Xmax, so K(0) is at rest
     ''' and K(79) is at Xmax.
     ''' </summary>
     Public K() As Double = New Double(79) {}   ' empirical force factor samples
 End Class
 
 Public Class EdgeKmsData
-    Public Const NS As Integer = 80
+    Public Const NPTS As Integer = 80
     ''' <summary>
     ''' Filled only by Load, in file order. Every lookup below scans the whole list linearly.
     ''' </summary>
@@ -109,7 +109,7 @@ Public Class EdgeKmsData
         Next
 
         ' Eighty K-column indices, K000 … K079.
-        Dim idxK(NS - 1) As Integer
+        Dim idxK(NPTS - 1) As Integer
         For k As Integer = 0 To 79
             Dim name = "K" & k.ToString("000")
             ' A missing K column is marked -1, which later causes every row to be rejected.
@@ -415,7 +415,7 @@ Public Class EdgeKmsData
         ' Local bandwidth for the weight below; BlendBandwidth is not consulted here.
         Dim tauBandwidth As Double = 0.36
         ' K_ms
-        Dim kNorm(1, NS - 1) As Double
+        Dim kNorm(1, NPTS - 1) As Double
         ' Xmax
         Dim xmNorm(1) As Double
         ' Xedge
