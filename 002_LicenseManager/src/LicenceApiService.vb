@@ -8,10 +8,11 @@ Public Class LicenceApiService
     ''' <summary>
     ''' One client is shared by every call in the class; the relative paths below resolve against
     ''' BaseAddress, and a request that runs past 15 seconds is cancelled, which reaches the methods
-    ''' as a TaskCanceledException.
+    ''' as a TaskCanceledException. The environment variable LICENCE_SERVER_URL, when set, replaces
+    ''' the default server address (for example http://127.0.0.1:5080 for the stand-in in stubs/).
     ''' </summary>
     Private Shared ReadOnly _client As HttpClient = New HttpClient() With {
-        .BaseAddress = New Uri("https://licence.example"),
+        .BaseAddress = New Uri(If(Environment.GetEnvironmentVariable("LICENCE_SERVER_URL"), "https://licence.example")),
         .Timeout = TimeSpan.FromSeconds(15)
     }
 
