@@ -368,7 +368,7 @@ Namespace Repositories
                     Dim pList = meta.Where(Function(r) Math.Abs(r.FPTH_mm - fpthV) < 0.001 AndAlso Math.Abs(r.GapRatio - gapV) < 0.0001).Select(Function(r) r.PPEX_Ratio).Distinct().OrderBy(Function(v) v).ToList()
                     Dim pLo As Double = BracketLo(pList, ppexRatio)
                     Dim pHi As Double = BracketHi(pList, ppexRatio)
-                    For Each pV In {pLo, pHi}.Distinct()
+                    For Each pV As Double In {pLo, pHi}.Distinct()
                         If Double.IsNaN(pV) Then Continue For
                         ' Each corner is a separate GetProfile query with its own connection.
                         ' Corners whose profile cannot be read are skipped, and the remaining ones
