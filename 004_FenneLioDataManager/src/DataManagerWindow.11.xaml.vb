@@ -392,47 +392,23 @@ Partial Public Class DataManagerWindow
     ''' order, which user reordering does not change, since that only alters DisplayIndex.
     ''' </summary>
     Private Sub ExportToCsv(filePath As String)
-        Using writer As New StreamWriter(filePath)
-            Dim headers As New List(Of String)
-            For Each column In dataGrid.Columns
-                ' Header text is written without CSV escaping, and a column with no header would
-                ' throw here.
-                headers.Add(column.Header.ToString())
-            Next
-            writer.WriteLine(String.Join(",", headers))
+        Dim headers As New List(Of String)
+        Dim bindingPaths As New List(Of String)
+        For Each column In dataGrid.Columns
+            ' Header text is written without CSV escaping, and a column with no header would
+            ' throw here.
+            headers.Add(column.Header.ToString())
+            Dim columnBinding = TryCast(column, DataGridBoundColumn)?.Binding
+            If columnBinding IsNot Nothing Then
+                Dim bindingPath = TryCast(columnBinding, Binding)?.Path.Path
+                If bindingPath IsNot Nothing Then bindingPaths.Add(bindingPath)
+            End If
+        Next
 
-            ' ItemsSource is the underlying collection, so sorting done by clicking grid headers
-            ' does not change the exported row order.
-            For Each item In dataGrid.ItemsSource
-                Dim values As New List(Of String)
-
-                For Each column In dataGrid.Columns
-                    Dim columnBinding = TryCast(column, DataGridBoundColumn)?.Binding
-                    If columnBinding IsNot Nothing Then
-                        Dim bindingPath = TryCast(columnBinding, Binding)?.Path.Path
-                        If bindingPath IsNot Nothing Then
-                            ' Reflection resolves only a top-level property name; a dotted path
-                            ' finds no property and yields an empty value.
-                            Dim prop = item.GetType().GetProperty(bindingPath)
-                            Dim value = prop?.GetValue(item)
-                            values.Add(EscapeCsvValue(If(value?.ToString(), "")))
-                        End If
-                    End If
-                Next
-
-                writer.WriteLine(String.Join(",", values))
-            Next
-        End Using
+        ' ItemsSource is the underlying collection, so sorting done by clicking grid headers
+        ' does not change the exported row order.
+        WriteCsv(filePath, headers, bindingPaths, dataGrid.ItemsSource)
     End Sub
-
-    Private Function EscapeCsvValue(value As String) As String
-        ' Fields with a comma, a quote or CRLF are quoted with inner quotes doubled; for example,
-        ' a "b becomes "a ""b".
-        If value.Contains(",") OrElse value.Contains("""") OrElse value.Contains(vbCrLf) Then
-            Return $"""{value.Replace("""", """""")}"""
-        End If
-        Return value
-    End Function
 
     ''' <summary>
     ''' Yes saves through the Save and Sort handler before closing, No closes without saving, and

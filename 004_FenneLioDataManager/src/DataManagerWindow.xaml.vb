@@ -66,31 +66,6 @@ Partial Public Class DataManagerWindow
     Private _lastCategoryValue As String = ""
 
     ''' <summary>
-    ''' The constructor walks treeCategories and OpenDatabase writes to the labels and buttons,
-    ''' so these fields must refer to live controls before that code runs.
-    ''' </summary>
-    Friend WithEvents mnuUndo As MenuItem
-    Friend WithEvents mnuRedo As MenuItem
-    Friend WithEvents treeCategories As TreeView
-    Friend WithEvents treeFEA As TreeViewItem
-    Friend WithEvents lblTableName As TextBlock
-    Friend WithEvents lblRecordCount As TextBlock
-    Friend WithEvents btnNew As Button
-    Friend WithEvents btnDelete As Button
-    Friend WithEvents btnDeleteAll As Button
-    Friend WithEvents btnSaveSort As Button
-    Friend WithEvents btnImport As Button
-    Friend WithEvents btnExport As Button
-    Friend WithEvents cboSupplier As ComboBox
-    Friend WithEvents cboCategory As ComboBox
-    Friend WithEvents btnNotes As Button
-    Friend WithEvents chkIncludeInProgram As CheckBox
-    Friend WithEvents chkDefault As CheckBox
-    Friend WithEvents dataGrid As System.Windows.Controls.DataGrid
-    Friend WithEvents lblStatus As TextBlock
-    Friend WithEvents lblDatabasePath As TextBlock
-
-    ''' <summary>
     ''' Adds extra category nodes to the tree, then opens a database. A path in the
     ''' "DatabasePath" application property wins; otherwise the path from the settings file is
     ''' used. If the chosen file does not exist, the window starts with no database and its
@@ -222,6 +197,16 @@ Partial Public Class DataManagerWindow
         ' filter by this table.
         If app.Properties.Contains("InitialTable") Then
             _currentTable = CStr(app.Properties("InitialTable"))
+            ' Selecting the tree item that carries this Tag loads the table through
+            ' TreeCategories_SelectedItemChanged; a name no item carries selects nothing.
+            For Each group As TreeViewItem In treeCategories.Items
+                For Each item As TreeViewItem In group.Items
+                    If CStr(item.Tag) = _currentTable Then
+                        group.IsExpanded = True
+                        item.IsSelected = True
+                    End If
+                Next
+            Next
         End If
     End Sub
 

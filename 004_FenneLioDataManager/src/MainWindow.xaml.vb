@@ -295,14 +295,14 @@ Partial Public Class DataManagerWindow
         ' Returns without changes when the button is not available.
         If btnSaveSort Is Nothing Then Return
 
-        ' These three tables enable the button without a category selection; the steel loader
-        ' hides the category box, so it could not be selected anyway.
-        Dim isSteelMagnet = (_currentTable = "MagnetBHMaterials" OrElse _currentTable = "SteelBHMaterials" OrElse _currentTable = "LeadWireMaterials")
+        ' The tables SortReindex_Click saves without a category enable the button without a
+        ' category selection; their loaders hide the category box, so it could not be selected anyway.
+        Dim isSteelMagnet = (_currentTable = "MagnetBHMaterials" OrElse _currentTable = "SteelBHMaterials" OrElse _currentTable = "LeadWireMaterials" OrElse _currentTable = "CollarMaterials" OrElse _currentTable = "WireConductors" OrElse _currentTable = "WireInsulation" OrElse _currentTable = "ShortingMaterials" OrElse _currentTable = "VCIDSizes")
         ' Only the Cons_App_ prefix counts here. For example, Cons_App_X is enabled with just a
         ' context, while any other Cons_ table still needs a selected category.
         Dim isConsolidated = _currentTable IsNot Nothing AndAlso _currentTable.StartsWith("Cons_App_")
 
-        ' Enable button if connected and for Steel/Magnet/LeadWire OR consolidated OR if a category is selected
+        ' Enable button if connected and for a table saved without a category OR consolidated OR if a category is selected
         btnSaveSort.IsEnabled = _context IsNot Nothing AndAlso
                               Not String.IsNullOrEmpty(_currentTable) AndAlso
                               (isSteelMagnet OrElse isConsolidated OrElse cboCategory.SelectedItem IsNot Nothing)
