@@ -250,7 +250,7 @@ Namespace Data
                         ' IF NOT EXISTS turns reruns into no-ops, but it also means an already
                         ' existing FringeProfiles table keeps its old column list. New columns for
                         ' it would need an ALTER step like the ones above. The UNIQUE key covers
-                        ' five columns; IntGapB_T and the three saturation percentages are stored
+                        ' six columns; IntGapB_T and the three saturation percentages are stored
                         ' values outside the key. REAL key columns compare by exact value, so 1.5
                         ' and 1.5000001 count as different profiles.
                         cmd.CommandText =
@@ -261,13 +261,14 @@ Namespace Data
                         "    GapRatio      REAL    NOT NULL," &
                         "    PPEX_Ratio    REAL    NOT NULL," &
                         "    SatLevel_Pct  REAL    NOT NULL," &
+                        "    ShaftOD_Ratio REAL    NOT NULL DEFAULT 1.0," &
                         "    IntGapB_T     REAL    NOT NULL," &
                         "    FP_Sat_Pct    REAL    NOT NULL," &
                         "    Pole_Sat_Pct  REAL    NOT NULL," &
                         "    BP_Sat_Pct    REAL    NOT NULL," &
                         "    ProfileData   BLOB    NOT NULL," &
                         "    CreatedAt     TEXT    NOT NULL," &
-                        "    UNIQUE(Topology, FPTH_mm, GapRatio, PPEX_Ratio, SatLevel_Pct));"
+                        "    UNIQUE(Topology, FPTH_mm, GapRatio, PPEX_Ratio, SatLevel_Pct, ShaftOD_Ratio));"
                         ' Every column except ID has NOT NULL. Only Topology carries a default
                         ' ('Pancake'), so writers must supply all the other values, including
                         ' CreatedAt and the ProfileData BLOB.

@@ -6,9 +6,9 @@ Partial Public Class DatabaseContext
 
     ''' <summary>
     ''' Migration 13: seeds the stiff-cloth cards 'Cloth Light Stiff' (80 MPa) and 'Cloth Heavy
-    ''' Stiff' (200 MPa). Both are bound to the Accordion application (usable, EffectiveE 80/200)
-    ''' and to Surround as 'blocked_conflict' (C6 open), which Migration 14 resolves; Nu_xy is left
-    ''' NULL for Migration 31 to fill. Idempotent: skips when 'Cloth Light Stiff' exists.
+    ''' Stiff' (200 MPa), bound to Surround as 'blocked_conflict' (C6 open), which Migration 14
+    ''' resolves; Nu_xy is left NULL for Migration 31 to fill. Idempotent: skips when 'Cloth Light
+    ''' Stiff' exists.
     ''' </summary>
     Private Sub RunMigration13(conn As SqliteConnection)
         Dim logDir = "C:\Projects\FenneLioSolution\Diagnostic Files"
@@ -31,7 +31,6 @@ Partial Public Class DatabaseContext
                            End Sub
                 For Each card In {("Cloth Light Stiff", 80000000.0), ("Cloth Heavy Stiff", 200000000.0)}
                     exec("INSERT OR IGNORE INTO Materials (Name, Category, IsotropyClass, E_x, E_y, E_z, Notes, IsActive) VALUES (@name, 'Cloth', 'Isotropic', @e, @e, @e, 'C6 OPEN: stiff-cloth surround class vs accordion treated cloth unresolved', 1)", card.Item1, card.Item2)
-                    exec("INSERT OR IGNORE INTO ApplicationBindings (MaterialId, Application, ConstructionForm, StrainRegime, EffectiveE, BindingStatus, Notes) SELECT Id, 'Accordion', '', '', @e, 'usable', 'Treated cloth accordion' FROM Materials WHERE Name = @name", card.Item1, card.Item2)
                     exec("INSERT OR IGNORE INTO ApplicationBindings (MaterialId, Application, ConstructionForm, StrainRegime, BindingStatus, Notes) SELECT Id, 'Surround', '', '', 'blocked_conflict', 'C6: separate stiff-cloth surround class unresolved' FROM Materials WHERE Name = @name", card.Item1, card.Item2)
                 Next
                 tx.Commit()
@@ -39,7 +38,7 @@ Partial Public Class DatabaseContext
 
             Try
                 If Not Directory.Exists(logDir) Then Directory.CreateDirectory(logDir)
-                File.AppendAllText(logPath, $"{DateTime.Now:yyyy-MM-dd HH:mm:ss} Migration 13 applied:{Environment.NewLine}Stiff-cloth cards seeded (2 materials, 4 bindings){Environment.NewLine}")
+                File.AppendAllText(logPath, $"{DateTime.Now:yyyy-MM-dd HH:mm:ss} Migration 13 applied:{Environment.NewLine}Stiff-cloth cards seeded (2 materials, 2 bindings){Environment.NewLine}")
             Catch
             End Try
         Catch ex As Exception

@@ -41,7 +41,7 @@ Namespace Repositories
                                .Name = reader.GetString(0),
                                .E = reader.GetDouble(1) / 1000000.0,
                                .Nu = reader.GetDouble(2),
-                               .Eta = reader.GetDouble(3)
+                               .Eta = If(reader.IsDBNull(3), 0, reader.GetDouble(3))
                            })
                 End While
             End Using
