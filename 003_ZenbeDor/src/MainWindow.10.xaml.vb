@@ -11,7 +11,6 @@ Partial Public Class MainWindow
     Inherits System.Windows.Window
 
     ' ===== DESIGN MANAGEMENT STATE =====
-    Private Const HEADER_FONT_SIZE As Double = 14.0
 
 
     ' -------------------------------------------------------------------------

@@ -24,10 +24,7 @@ Partial Public Class MainWindow
 #Region "8B. PANEL GEOMETRY CONSTANTS"
 
     ' Fixed sizes (WPF DIPs) of the DESIGN worktable columns and rows.
-    Private Const COL_WIDTH As Double = 255
-    Private Const INPUT_PANEL_HEIGHT As Double = 594    ' Browse | VC Input | VC Calc rows: Auto+Auto+command strip (~258) + Auto (~336)
     Private Const CALC_PANEL_HEIGHT As Double = 116     ' VC Calc + Motor Calc rows: label, grid of outputs, footer
-    Private Const COMBO_HEIGHT As Double = 22
 #End Region
 
 #Region "8B. PANEL COLORS (Dark Theme)"
@@ -37,11 +34,6 @@ Partial Public Class MainWindow
 
 #Region "8C. DESIGN PAGE INPUT SIZING GROUP"
 
-    ''' <summary>
-    ''' Also used as the top padding of the Voice Coil border, so the first input row starts below
-    ''' the header tab that overlaps the border's top edge.
-    ''' </summary>
-    Private Const HEADER_FONT_SIZE As Double = 14.0
 
 #End Region
 

@@ -9,7 +9,6 @@ Partial Public Class MainWindow
     Inherits Window
 
     ' Drawing-related constants
-    Private Const COMBO_WIDTH As Double = 120.0
     ' Repository
 
 #Region "Voice Coil Design Tab Helpers"

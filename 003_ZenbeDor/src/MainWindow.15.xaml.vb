@@ -16,11 +16,6 @@ Partial Public Class MainWindow
 
     ' --- Non-Linear Magnet Model page (V5.0 BH) ---
 
-    ''' <summary>
-    ''' Used in DrawNLCurve only as the distance up from the canvas bottom to the x-axis title. With
-    ''' a 280 px canvas, the title's top sits at 266.
-    ''' </summary>
-    Private Const HEADER_FONT_SIZE As Double = 14.0
 
     ''' <summary>
     ''' Builds the non-linear motor page as a two-row grid, with a fixed header bar over scrolling

@@ -10,12 +10,6 @@ Imports ZenbeDor.Calculations.FEMM
 Partial Public Class MainWindow
     Inherits Window
 
-    ''' <summary>
-    ''' Pixel step between the base line and the first diameter row below it, and between the stack
-    ''' top and the first diameter row above it; dHW, dHWTop and the inline MGID row all add it
-    ''' before their 24-pixel row offsets.
-    ''' </summary>
-    Private Const HEADER_FONT_SIZE As Double = 14.0
 #Region "ProtoCode"
 
 #End Region

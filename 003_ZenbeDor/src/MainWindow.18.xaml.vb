@@ -13,13 +13,6 @@ Imports ZenbeDor.MainWindow
 Partial Public Class MainWindow
     Inherits Window
 
-    ''' <summary>
-    ''' Within this code, PARAMS_HEIGHT is used as the 720-unit width of the symmetry-range canvas,
-    ''' and COMBO_HEIGHT is used as the 22-unit right margin after a legend label, so changing
-    ''' either constant also changes those layouts.
-    ''' </summary>
-    Private Const PARAMS_HEIGHT As Double = 720
-    Private Const COMBO_HEIGHT As Double = 22
 
 
 

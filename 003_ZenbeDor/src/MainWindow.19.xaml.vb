@@ -16,11 +16,6 @@ Imports ZenbeDor.Calculations
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
-    ''' <summary>
-    ''' Besides sizing the header text in the Le(x) windows, this constant is the top margin of the
-    ''' symmetry chart, so changing it also moves the chart's plot area.
-    ''' </summary>
-    Private Const HEADER_FONT_SIZE As Double = 14.0
 
     ' ------------------------------------------------
     '  BL SYMMETRY RANGE CHART

@@ -13,11 +13,6 @@ Imports ZenbeDor.Physics
 Partial Public Class MainWindow
     Inherits Window
 
-    ''' <summary>
-    ''' Point size for the headers of the enlarged chart windows. ShowNLCSystemWindow applies it to
-    ''' the bold title line above the chart, so changing it here resizes every header built from it.
-    ''' </summary>
-    Private Const HEADER_FONT_SIZE As Double = 14
 
     '=======================================================================================================================
     '> UI REFRESH

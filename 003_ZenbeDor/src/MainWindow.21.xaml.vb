@@ -18,7 +18,6 @@ Partial Public Class MainWindow
     '  Saturation bar widths
     ' ============================================================
 
-    Private Const COMBO_WIDTH_WIDE As Double = 125
 
     ' -----------------------------------------------------------------------
     '  Conflict markers

@@ -6,7 +6,6 @@ Partial Public Class MainWindow
     Inherits Window
 
 #Region "##### Theme Colors #####"
-    Private Const HEADER_FONT_SIZE As Double = 14.0
 #End Region
 
     ' Repository instances for part dropdown queries

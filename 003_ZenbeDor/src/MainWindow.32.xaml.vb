@@ -13,11 +13,6 @@ Imports ZenbeDor.Calculations.MotorCalculatorBH_CYoke
 Partial Public Class MainWindow
     Inherits Window
 
-    ''' <summary>
-    ''' Fixed height of the Soft Parts group grid in WPF device-independent units, so the panel
-    ''' keeps one size whatever rows it holds.
-    ''' </summary>
-    Private Const SOFT_PARTS_HEIGHT As Double = 449
 
 #Region "Motor (cYoke)  - B/H Calculation Integration"
     ''' <summary>

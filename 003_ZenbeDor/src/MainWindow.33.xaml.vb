@@ -11,19 +11,8 @@ Partial Public Class MainWindow
 
 #Region "Helper Function Improvements for Designs Tab"
 
-    ''' <summary>
-    ''' Width of the inner grid's first label column, which holds the sub1 label (such as "Thk" or
-    ''' "Mat") between the two inputs of an inductance structure row.
-    ''' </summary>
-    Private Const NLC_TileChrome As Double = 26
-    ''' <summary>
-    ''' Fixed height of the Misc. tile; the Inductance Control tile sets no height and grows with
-    ''' its rows.
-    ''' </summary>
-    Private Const MISC_HEIGHT As Double = 124
 
     ' Combo and textbox height
-    Private Const COMBO_HEIGHT As Double = 22
 
 #End Region
 

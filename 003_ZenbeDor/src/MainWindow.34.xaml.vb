@@ -102,11 +102,6 @@ Partial Public Class MainWindow
     End Sub
 
 
-    ''' <summary>
-    ''' Used as the height of the inductance inputs and also as the width of the small header
-    ''' button, so changing it resizes both.
-    ''' </summary>
-    Private Const COMBO_HEIGHT As Double = 22
     '===============================================================================================================================
 
 

@@ -7,8 +7,6 @@ Imports System.Windows.Shapes
 Partial Public Class MainWindow
     Inherits Window
 
-    Private Const COMBO_WIDTH As Double = 120.0
-    Private Const COMBO_WIDTH_NARROW As Double = 95.0
 
     ' Text colours used by the row builders
 

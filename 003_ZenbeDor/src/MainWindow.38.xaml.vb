@@ -13,11 +13,6 @@ Imports ZenbeDor.Controls
 Partial Public Class MainWindow
     Inherits Window
 
-    ''' <summary>
-    ''' Scales the section captions: SL uses 26 × 0.42 ≈ 10.9 as font size and 26 × 0.2 = 5.2 as top
-    ''' margin. The thermal scale-bar labels also sit 26 px left of the bar.
-    ''' </summary>
-    Private Const NLC_TileChrome As Double = 26
 
     ' ══════════════════════════════════════════════════════════════════════
     '  Pure-WPF FenneLio UI

@@ -6,17 +6,6 @@ Imports System.Windows.Controls
 Partial Public Class MainWindow
     Inherits Window
 
-    ''' <summary>
-    ''' Used as the top margin and also to place the drawing origin this many pixels above the
-    ''' canvas bottom, so the motor's base line sits at Height - 116 rather than at the bottom
-    ''' margin.
-    ''' </summary>
-    Private Const CALC_PANEL_HEIGHT As Double = 116.0
-    ''' <summary>
-    ''' Despite the name, this value is never set as a font size; it serves as a 14-pixel offset for
-    ''' the winding label, the CL label and the VHID dimension line.
-    ''' </summary>
-    Private Const HEADER_FONT_SIZE As Double = 14.0
 
 #Region "In-Tab E-Shape Motor Drawing"
     ''' <summary>

@@ -18,7 +18,6 @@ Partial Public Class MainWindow
     ''' only through those delegates, so it lives as long as the buttons do. Results go to
     ''' ResultRows and CommentLines, which start empty.
     ''' </summary>
-    Private Const COMBO_WIDTH As Double = 120.0
 
     ' ============================================================================
     '  L(x, F, I) sweep page.

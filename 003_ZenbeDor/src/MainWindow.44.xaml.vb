@@ -7,11 +7,6 @@ Imports System.Windows.Media
 Partial Public Class MainWindow
     Inherits Window
 
-    ''' <summary>
-    ''' Used as both the width and the height of the Le(f) plot window, so that window always opens
-    ''' square.
-    ''' </summary>
-    Private Const PARAMS_HEIGHT As Double = 720
 
     ''' <summary>
     ''' Opens at most one plot window per design tab, or brings back the one already open. The

@@ -8,11 +8,6 @@ Imports FenneLio.Data.Models
 Partial Public Class MainWindow
     Inherits Window
 
-    ''' <summary>
-    ''' Despite the name, the two comparison-tab buttons also use this value as their left and right
-    ''' padding, so changing it widens or narrows both buttons.
-    ''' </summary>
-    Private Const HEADER_FONT_SIZE As Double = 14.0
     ' ── Comparison tab: accent colour for section headers ─────────────────────
 
     ''' <summary>

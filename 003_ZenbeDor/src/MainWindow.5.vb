@@ -7,8 +7,6 @@ Imports System.Windows.Input
 Partial Public Class MainWindow
   Inherits Window
 
-  Private Const COMBO_WIDTH As Double = 120
-  Private Const COMBO_WIDTH_NARROW As Double = 95
 
   ' ════════════════════════════════════════════════════════════
   ' Thermal Runaway calculator — wires the Thermal tab controls

@@ -7,11 +7,6 @@ Partial Public Class MainWindow
 
     ' ── Specifications tab ───────────────────
 
-    ''' <summary>
-    ''' Used below as the sheet border's MinWidth, so the white sheet is at least 720 units wide
-    ''' however little the table holds.
-    ''' </summary>
-    Private Const PARAMS_HEIGHT As Double = 720
 
     ' CreateSpecificationsPage builds (once per design) the left selection
     ' rail + the right "paper" sheet shell.

@@ -182,11 +182,6 @@ Partial Public Class MainWindow
 
 #Region "Constants & Colors"
 
-    ''' <summary>
-    ''' Scales a 0–1 channel to a byte in HLSToRGB: 1.0 becomes 255 and 0.5 becomes 127.5, which
-    ''' CByte rounds to 128.
-    ''' </summary>
-    Private Const COL_WIDTH As Double = 255
 
     ' Dark mode colors (slate theme)
     Private ReadOnly DarkBackground As Color = Color.FromRgb(30, 41, 59)

@@ -21,44 +21,16 @@ Partial Public Class MainWindow
     ' re-focuses it rather than opening another window.
 
     ' Shared Specification-tab group-band colour (pale green).
-    Private ReadOnly SpecGroupBand As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(198, 239, 206) ' #C6EFCE
 
     ' Specification-tab template state. True only while the specification template
     ' is being populated programmatically - used to suppress repaint and
     ' dirty-marking that would otherwise fire during the fill.
 
     ' ── Cyber palette (dark futuristic) ──
-    Private ReadOnly DarkBackground As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(30, 41, 59)   '#1e293b
-    Private ReadOnly DarkPanel As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(71, 85, 105)       '#475569
-    Private ReadOnly DarkBorder As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(100, 116, 139)    '#64748b
-    ''' <summary>
-    ''' Used as the label colour when the database loaded, so a successful status line stays faint
-    ''' while a failure shows in red.
-    ''' </summary>
-    Private ReadOnly DarkTextMuted As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(203, 213, 225) '#cbd5e1
-    Private ReadOnly DarkTextLight As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(255, 255, 255) '#ffffff
-    Private ReadOnly DarkInputBg As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(100, 116, 139)   '#64748b
 
     ' ── Per-group design-tab accents ──
-    Private ReadOnly VoiceCoilAccent As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(56, 189, 248)  '#38bdf8
-    Private ReadOnly MotorPartsAccent As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(251, 191, 36)  '#fbbf24
-    Private ReadOnly SoftPartsAccent As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(52, 211, 153)  '#34d399
-    Private ReadOnly ParametersAccent As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(167, 139, 250) '#a78bfa
-    Private ReadOnly MiscAccent As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(248, 113, 113)       '#f87171
-    Private ReadOnly OverviewAccent As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(249, 124, 22)   '#f97c16
-    Private ReadOnly InductanceAccent As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(244, 114, 182) '#f472b6
 
     ' Unselected design-group tab fill = the unified Package colour (#475569).
-    Private ReadOnly VoiceCoilColor As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(71, 85, 105)
-    ''' <summary>
-    ''' Every group's unselected fill is the same value as DarkPanel, so unselected groups look
-    ''' alike and only the per-group accents above tell them apart.
-    ''' </summary>
-    Private ReadOnly MotorPartsColor As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(71, 85, 105)
-    Private ReadOnly SoftPartsColor As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(71, 85, 105)
-    Private ReadOnly MiscColor As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(71, 85, 105)
-    Private ReadOnly ParametersColor As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(71, 85, 105)
-    Private ReadOnly InductanceColor As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(71, 85, 105)
 
     ' Database Context — loaded at startup.
 
@@ -75,24 +47,7 @@ Partial Public Class MainWindow
     ' non-technical user can see exactly where FenneLio looked.
 
     ' Guards the one-time wiring of the database-status label's click handler.
-    ''' <summary>
-    ''' These lists start empty and stay empty when no database loads; InitializeDatabase replaces
-    ''' each one with the list returned by its repository rather than filling it in place.
-    ''' </summary>
-    Private _wireTypeNames As List(Of String) = New List(Of String)
-    Private _vcidSizes As List(Of String) = New List(Of String)
-    Private _formerMaterials As List(Of String) = New List(Of String)
-    Private _collarMaterials As List(Of String) = New List(Of String)
-    ''' <summary>
-    ''' Assigned inside the nested Try in InitializeDatabase, so it keeps its earlier contents if
-    ''' the conductor tables cannot be read.
-    ''' </summary>
-    Private _enamelTypes As List(Of String) = New List(Of String)  ' insulation names from the wire build grades
-    Private _shortingMaterials As List(Of String) = New List(Of String)
     ' Full BH material lists (magnet + steel) for the Gap 1 pole picker.
-    Private _magnetMaterials As List(Of String) = New List(Of String)
-    Private _steelMaterials As List(Of String) = New List(Of String)
-    Private _coneSizes As List(Of String) = New List(Of String)  ' included cone sizes
 
     ' True while design tabs are being populated from a file load - suppresses
     ' plus-tab re-creation while the plus tab is still in the TabItems.
@@ -104,23 +59,15 @@ Partial Public Class MainWindow
 
     ' ── Le Sweep results grid constants ──
     ' Traffic-light cell shading for the Le Sweep results grid (swept Le column).
-    Private ReadOnly SweepGreen As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(22, 163, 74)    '#16a34a
-    Private ReadOnly SweepAmber As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(217, 119, 6)    '#d97706
-    Private ReadOnly SweepRed As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(185, 28, 28)      '#b91c1c
     ' Matching soft cell backgrounds (pale tints of the accents) so the filled
     ' design rows stay legible.
-    Private ReadOnly SweepBgGrn As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(234, 243, 222)   ' #eaf3de
-    Private ReadOnly SweepBgAmb As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(250, 238, 218)   ' #faeeda
-    Private ReadOnly SweepBgRed As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(252, 235, 235)   ' #fcebeb
     ' ── Tab configuration ──
 
 
     ' ── Comparison tab accent ──
     ' Cyan/teal accent used for the Comparison tab header and selected state.
-    Private ReadOnly ComparisonAccent As System.Windows.Media.Color = System.Windows.Media.Color.FromRgb(45, 212, 170)  '#2dd4aa
 
     ' SPD data per design-tab (read-only). Keyed by the design-tab data object.
-    Private _loadedSpdDesigns As New Dictionary(Of MainWindow.DesignTabData, ZenbeDor.Comparison.SpdDesign)
 
 
 

@@ -18,8 +18,6 @@ Partial Public Class MainWindow
 
     ' Canvas tile dimensions shared by BuildLiTileBody, BuildCanvasTile, and the
     ' chart drawing helpers (matches the Results Dashboard tiles).
-    Private Const NLC_TileW As Double = 292
-    Private Const NLC_TileH As Double = 185
 
     Private _liCoefs As LiCoefficientSet
     Private _dbContext As FenneLio.Data.Data.DatabaseContext
