@@ -38,3 +38,46 @@ Public Class DatabaseTests
         End Using
     End Sub
 End Class
+
+Public Class ProgramLoadTests
+    ''' <summary>
+    ''' The lists the main program fills from a new database when it loads (MainWindow.9, the
+    ''' diaphragm and spider pages) all have entries.
+    ''' </summary>
+    <Fact>
+    Public Sub NewDatabaseFillsEveryListTheProgramsRead()
+        Using db As New TempDatabase()
+            Dim ctx = db.Context
+            Assert.NotEmpty(New WireTypeRepository(ctx).GetIncludedCategoryNames())
+            Assert.NotEmpty(New VCIDSizeRepository(ctx).GetForGui())
+            Assert.NotEmpty(New FormerMaterialRepository(ctx).GetDefaultCategoryItems())
+            Assert.NotEmpty(New CollarMaterialRepository(ctx).GetForGui())
+            Assert.NotEmpty(New ShortingMaterialRepository(ctx).GetNamesForGui())
+            Dim bh As New MaterialBHRepository(ctx)
+            Assert.Contains("C8", bh.GetMagnetMaterialNames())
+            Assert.Contains("1006 Steel", bh.GetSteelMaterialNames())
+            Assert.NotEmpty(bh.GetSteelMaterialByName("1006 Steel").BHPoints)
+            Assert.NotEmpty(New ConeSizeRepository(ctx).GetIncludedSizeNames())
+            Assert.Equal(0.39, New MagnetMaterialRepository(ctx).GetByName("C8").Br)
+            Assert.NotEmpty(New FrontPlateRepository(ctx).GetUniqueOuterDiameters())
+            Assert.NotEmpty(New BackPlateRepository(ctx).GetUniqueOuterDiameters())
+            Assert.NotEmpty(New MagnetPartRepository(ctx).GetUniqueOuterDiameters())
+            Assert.NotEmpty(New LeadWireMaterialRepository(ctx).GetNames())
+            Dim wires As New WireConductorRepository(ctx)
+            Assert.NotEmpty(wires.GetConductors())
+            Assert.NotEmpty(wires.GetBuildGrades())
+            Assert.NotEmpty(wires.GetInsulationNames())
+            Assert.NotEmpty(New LiCoefficientsRepository(ctx).GetAllCoefficients())
+            Assert.Equal("Generic", New SupplierRepository(ctx).GetDefault().Name)
+
+            Dim spiderMats = New SpiderMaterialRepository(ctx).GetSpiderMaterials()
+            Dim cloth = Assert.Single(spiderMats, Function(m) m.Name = "Poly-Cotton Cloth A")
+            Assert.True(cloth.E > 0)
+            Dim diaphragm As New DiaphragmMaterialRepository(ctx)
+            Assert.Contains(diaphragm.GetSurroundMaterials(), Function(m) m.Name = "Cloth Heavy Stiff" AndAlso m.E = 200)
+            Assert.Empty(diaphragm.Unroutable)
+            Assert.NotEmpty(diaphragm.GetConeMaterials())
+            Assert.NotEmpty(diaphragm.GetDustCapMaterials())
+        End Using
+    End Sub
+End Class

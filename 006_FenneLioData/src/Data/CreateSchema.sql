@@ -304,6 +304,12 @@ CREATE TABLE IF NOT EXISTS CYokeFringeProfiles (
     Shape     TEXT NOT NULL,
     CreatedAt TEXT DEFAULT (datetime('now')));
 
+-- Materials and ApplicationBindings as Migration 11 creates them, here so that a cone material can
+-- be seeded before Migration 23 copies Cone bindings to DustCap.
+CREATE TABLE IF NOT EXISTS Materials ( Id INTEGER PRIMARY KEY AUTOINCREMENT, Name TEXT NOT NULL UNIQUE, LegacyIds TEXT, Category TEXT, Subtype TEXT, IsotropyClass TEXT, E_x REAL, E_y REAL, E_z REAL, G_xy REAL, G_yz REAL, G_xz REAL, Nu_xy REAL, Nu_yz REAL, Nu_xz REAL, Density REAL, Grammage REAL, LossFactor_Eta REAL, TensileStrength REAL, YieldStrength REAL, ThermalConductivity REAL, SpecificHeat REAL, CTE REAL, Tg REAL, TmaxOperating REAL, ElecConductivity REAL, EmRefTable TEXT, EmRefId INTEGER, TestMethodRef TEXT, Revision INTEGER DEFAULT 1, RevisionDate TEXT, Notes TEXT, IsActive INTEGER DEFAULT 1, CreatedDate TEXT DEFAULT (datetime('now')), ModifiedDate TEXT DEFAULT (datetime('now')));
+
+CREATE TABLE IF NOT EXISTS ApplicationBindings ( Id INTEGER PRIMARY KEY AUTOINCREMENT, MaterialId INTEGER NOT NULL, Application TEXT NOT NULL, OrientationFrame TEXT, ConstructionForm TEXT, StrainRegime TEXT, EffectiveE REAL, ActiveModelBlockId INTEGER, ActivePropertyFlags TEXT, BindingStatus TEXT NOT NULL DEFAULT 'usable', Notes TEXT, IsActive INTEGER DEFAULT 1, CreatedDate TEXT DEFAULT (datetime('now')), ModifiedDate TEXT DEFAULT (datetime('now')), FOREIGN KEY (MaterialId) REFERENCES Materials(Id) ON DELETE CASCADE, UNIQUE(MaterialId, Application, ConstructionForm, StrainRegime));
+
 -- Seed rows -------------------------------------------------------------------------------
 
 INSERT OR IGNORE INTO SchemaVersion (Version, AppliedDate, Description)
@@ -320,7 +326,7 @@ INSERT OR IGNORE INTO Categories (SupplierId, TableName, CategoryName, MaterialT
     (1, 'WireTypes', 'Round Copper', 'Copper', 1, 1),
     (1, 'VCIDSizes', 'Standard', NULL, 1, 1),
     (1, 'FormerMaterials', 'FenneLio', NULL, 1, 1),
-    (1, 'CollarMaterials', 'Standard', NULL, 1, 1),
+    (1, 'CollarMaterials', 'FenneLio', NULL, 1, 1),
     (1, 'MagnetMaterials', 'Ferrite', NULL, 1, 1);
 
 -- Round copper wire 0.20 mm: R = 1.72e-8 / (pi * 0.1e-3^2) ohm/m, mass 8.96 g/cm3 * 0.0314 mm2.
@@ -333,7 +339,7 @@ INSERT INTO VCIDSizes (SupplierId, CategoryName, SortOrder, SizeIndex, Diameter,
     WHERE NOT EXISTS (SELECT 1 FROM VCIDSizes);
 
 INSERT INTO CollarMaterials (SupplierId, CategoryName, SortOrder, SizeIndex, PartNumber, Thickness, Density, MaterialType, Notes)
-    SELECT 1, 'Standard', 1, 1, 'Paper 0.10', 0.10, 70.0, 'Paper', 'Seed row'
+    SELECT 1, 'FenneLio', 1, 1, 'Paper 0.10', 0.10, 70.0, 'Paper', 'Seed row'
     WHERE NOT EXISTS (SELECT 1 FROM CollarMaterials);
 
 INSERT INTO MagnetMaterials (CategoryName, SortOrder, MaterialName, MaterialFamily, MaxTemp, Br, BHmax, Notes)
@@ -366,3 +372,9 @@ INSERT INTO BackPlates (SupplierId, CategoryName, SortOrder, PartNumber, OuterDi
 INSERT INTO MagnetParts (SupplierId, CategoryName, SortOrder, PartNumber, OuterDiameter, Thickness, InnerDiameter, Notes)
     SELECT 1, 'Standard', 1, 'MG-100-50-20', 100, 20, 50, 'Seed row'
     WHERE NOT EXISTS (SELECT 1 FROM MagnetParts);
+
+INSERT OR IGNORE INTO Materials (Name, Category, IsotropyClass, Density, Notes, IsActive)
+    VALUES ('Paper Pulp', 'Paper', 'Isotropic', 550, 'Seed row', 1);
+
+INSERT OR IGNORE INTO ApplicationBindings (MaterialId, Application, ConstructionForm, StrainRegime, BindingStatus)
+    SELECT Id, 'Cone', '', '', 'usable' FROM Materials WHERE Name = 'Paper Pulp';
