@@ -14,11 +14,11 @@ Public Class BigGraphCurve
     Public Frq As Double()
     Public Spl As Double()
     Public Imp As Double()
-    Public Third As Double()   ' signed 1/3-octave [%]; null = not current
+    Public Third As Double()   ' third graph, as ThirdMode tells; null = not current
     ''' <summary>
     ''' Tells which of the three quantities the values in Third hold.
     ''' </summary>
-    Public ThirdMode As Integer = 0  ' 0=SPL50, 1=SPL50C, 2=ΔLp
+    Public ThirdMode As Integer = 0  ' 0=Power(1K W), 1=Excursion (mm), 2=Res.vel. (m/s)
     ''' <summary>
     ''' Clearing this drops the curve from the overlay while keeping its arrays cached.
     ''' </summary>

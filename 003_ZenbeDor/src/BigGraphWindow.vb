@@ -143,7 +143,7 @@ Public Class BigGraphWindow
         ' Every coordinate is computed from the canvas's ActualWidth and ActualHeight, so a resize
         ' needs a full redraw.
         AddHandler SizeChanged, Sub() Redraw()
-        AddHandler Loaded, Sub() refreshCurves.Invoke()
+        AddHandler Loaded, Sub() RefreshCurves()
     End Sub
 
     ''' <summary>

@@ -43,22 +43,6 @@ Partial Public Class ReverseFenneLioControl
     ''' </summary>
     Private _bigGraphWin As BigGraphWindow
 
-    Friend WithEvents lblDesignName As TextBlock
-    Friend WithEvents cboConeSize As ComboBox
-    Friend WithEvents txtTargetSd As TextBox
-    Friend WithEvents txtEginput As TextBox
-    Friend WithEvents lblVasUnit As TextBlock
-    Friend WithEvents btnGraphToggle As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents btnFreqGraphdB As Button
-    Friend WithEvents btnFreqLow0 As Button
-    Friend WithEvents btnFreqHigh0 As Button
-    Friend WithEvents btnOhmsPerDiv As Button
-    Friend WithEvents btnFreqLow1 As Button
-    Friend WithEvents btnFreqHigh1 As Button
-    Friend WithEvents btnFreqLow2 As Button
-    Friend WithEvents btnFreqHigh2 As Button
-    Friend WithEvents lblStatus As TextBlock
-    Friend WithEvents lblFilePath As TextBlock
 
     ' -----------------------------------------------------------------------
     '  Design set save/load  (VB6 RSveso/RSapri equivalent)

@@ -31,61 +31,11 @@ Partial Public Class ReverseFenneLioControl
 
     ' ─── Controls ─────────────────────────────────────────────────────────────
 
-    Friend WithEvents cboEnclosureType As System.Windows.Controls.ComboBox
-    Friend WithEvents txtTargetRe As System.Windows.Controls.TextBox
-    Friend WithEvents txtTargetQms As System.Windows.Controls.TextBox
-    Friend WithEvents txtTargetTotalVol As System.Windows.Controls.TextBox
-    ''' <summary>
-    ''' Serves two purposes. The bandpass path parses it as Qrip and requires it. The
-    ''' sealed-style reader parses it as Qtc and falls back to 0.707 when it is blank.
-    ''' </summary>
-    Friend WithEvents txtTargetQrip As System.Windows.Controls.TextBox
-    Friend WithEvents cboVentedAlignment As System.Windows.Controls.ComboBox
-    Friend WithEvents txtTargetMmd As System.Windows.Controls.TextBox
-    Friend WithEvents txtTargetXmax As System.Windows.Controls.TextBox
-    Friend WithEvents txtTargetF3Low As System.Windows.Controls.TextBox
-    Friend WithEvents txtTargetF3High As System.Windows.Controls.TextBox
-    Friend WithEvents txtPR_SdPR As System.Windows.Controls.TextBox
-    ''' <summary>
-    ''' Port diameter for the vented path, or front vent diameter for bandpass. txtVentDia2 is
-    ''' read only for two-vent bandpass. A blank, unparseable or non-positive value leaves the
-    ''' input field unset.
-    ''' </summary>
-    Friend WithEvents txtVentDia As System.Windows.Controls.TextBox
-    Friend WithEvents txtVentDia2 As System.Windows.Controls.TextBox
-    Friend WithEvents txtMaxEQBoost As System.Windows.Controls.TextBox
-    Friend WithEvents txtAmpMinZ As System.Windows.Controls.TextBox
-    Friend WithEvents lblDCRdisp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblFoDisp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblQtsDisp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblQesDisp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblQmsDisp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblVasDisp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblBLTMDisp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblXmaxDisp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblBLReDisp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblMmsDisp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblCmsNMDisp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblSPLo283Disp As System.Windows.Controls.TextBlock
-    ''' <summary>
-    ''' General-purpose result slots. Their meaning depends on the calculation that last filled
-    ''' them; for example, Enc3 is the port-free Pemax for vented, the PR mass for passive
-    ''' radiator and Fc for single-vent bandpass.
-    ''' </summary>
-    Friend WithEvents lblEnc1Disp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblEnc2Disp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblEnc3Disp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblEnc4Disp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblEnc5Disp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblEnc6Disp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblEnc7Disp As System.Windows.Controls.TextBlock
-    Friend WithEvents ellipCalcStatus As System.Windows.Shapes.Ellipse
-    Friend WithEvents lblCalcStatus As System.Windows.Controls.TextBlock
 
     ' ─── Enclosure type ───────────────────────────────────────────────────────
 
     Private Function GetSelectedEnclosureType() As EnclosureType
-        ' Combo positions 0–5 map directly to enclosure kinds. No selection (-1) or any other
+        ' Combo positions 0–11 map directly to enclosure kinds. No selection (-1) or any other
         ' index falls back to Sealed, so callers always receive a usable value.
         Select Case cboEnclosureType.SelectedIndex
             Case 0 : Return EnclosureType.InfiniteBaffle
@@ -94,13 +44,19 @@ Partial Public Class ReverseFenneLioControl
             Case 3 : Return EnclosureType.PassiveRadiator
             Case 4 : Return EnclosureType.Bandpass1Vent
             Case 5 : Return EnclosureType.Bandpass2Vents
+            Case 6 : Return EnclosureType.SealedActiveEQ
+            Case 7 : Return EnclosureType.HighBL
+            Case 8 : Return EnclosureType.CurrentOptBW
+            Case 9 : Return EnclosureType.TransmissionLine
+            Case 10 : Return EnclosureType.TappedHorn
+            Case 11 : Return EnclosureType.AugmentedPR
             Case Else : Return EnclosureType.Sealed
         End Select
     End Function
 
     ''' <summary>
     ''' Writes the enum's integer value straight into SelectedIndex. This round-trips through
-    ''' GetSelectedEnclosureType only while the enum values 0–5 keep the combo order. The UI is
+    ''' GetSelectedEnclosureType only while the enum values 0–11 keep the combo order. The UI is
     ''' refreshed afterwards so the visible fields match the new kind.
     ''' </summary>
     Private Sub SetEnclosureType(et As EnclosureType)

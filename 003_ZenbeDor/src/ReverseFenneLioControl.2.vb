@@ -558,14 +558,7 @@ Partial Public Class ReverseFenneLioControl
         ' The graph is drawn on a later dispatcher pass so the figures update first. The lambda
         ' captures this run's inp, so the graph matches the labels just written.
         If _graphOn Then
-            Dispatcher.BeginInvoke(New Action(Sub()
-                                                  ' The graph object may not exist yet, so drawing is
-                                                  ' skipped rather than failing.
-                                                  If _infBaffleGraph IsNot Nothing Then
-                                                      _infBaffleGraph.InfiniteCalcInp = inp
-                                                      _infBaffleGraph.Draw_InfBaffle()
-                                                  End If
-                                              End Sub))
+            Dispatcher.BeginInvoke(New Action(Sub() DrawGraph(inp, res)))
         End If
     End Sub
 
@@ -649,15 +642,7 @@ Partial Public Class ReverseFenneLioControl
         _lastBPInp = Nothing : _lastBPRes = Nothing
 
         If _graphOn Then
-            Dispatcher.BeginInvoke(New Action(Sub()
-                                                  If _sealedGraph IsNot Nothing Then
-                                                      ' The sealed graph is also fed through its
-                                                      ' InfiniteCalcInp property, with the same
-                                                      ' SealedInputs type the infinite baffle uses.
-                                                      _sealedGraph.InfiniteCalcInp = inp
-                                                      _sealedGraph.Draw_Sealed()
-                                                  End If
-                                              End Sub))
+            Dispatcher.BeginInvoke(New Action(Sub() DrawGraph(inp, res)))
         End If
     End Sub
 

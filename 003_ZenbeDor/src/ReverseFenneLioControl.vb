@@ -100,6 +100,7 @@ Partial Public Class ReverseFenneLioControl
     ''' One-based like _slots; at load only element 1 is set True, so a single tab is open.
     ''' </summary>
     Private _slotOpen(MAX_DESIGN_SLOTS) As Boolean
+    Private _setUpDone As Boolean = False
 
     ' ── Computation engine instances & stored results ────────────────────────
     ' _db holds the ReverseDB instance. Initialise() is called in
@@ -118,63 +119,6 @@ Partial Public Class ReverseFenneLioControl
     Private _powerMode As Integer = 0
 
     ' ── Controls ────────────────────────────────────────────────────────────
-    Friend WithEvents pnlTabs As StackPanel
-    Friend WithEvents tabChip1 As Border
-    Friend WithEvents btnTab1 As Button
-    Friend WithEvents btnTabClose1 As Button
-    Friend WithEvents tabChip2 As Border
-    Friend WithEvents btnTab2 As Button
-    Friend WithEvents btnTabClose2 As Button
-    Friend WithEvents tabChip3 As Border
-    Friend WithEvents btnTab3 As Button
-    Friend WithEvents btnTabClose3 As Button
-    Friend WithEvents tabChip4 As Border
-    Friend WithEvents btnTab4 As Button
-    Friend WithEvents btnTabClose4 As Button
-    Friend WithEvents tabChip5 As Border
-    Friend WithEvents btnTab5 As Button
-    Friend WithEvents btnTabClose5 As Button
-    Friend WithEvents tabChip6 As Border
-    Friend WithEvents btnTab6 As Button
-    Friend WithEvents btnTabClose6 As Button
-    Friend WithEvents btnTabAdd As Button
-    Friend WithEvents pnlInputFields As StackPanel
-    Friend WithEvents lblSdUnit As TextBlock
-    Friend WithEvents lblTotalVol As TextBlock
-    Friend WithEvents pnlVentedAlignment As StackPanel
-    Friend WithEvents lblF3Low As TextBlock
-    Friend WithEvents pnlF3High As StackPanel
-    Friend WithEvents pnlPR_SdPR As StackPanel
-    Friend WithEvents pnlVentDia As StackPanel
-    Friend WithEvents tbVentDiaLabel As TextBlock
-    Friend WithEvents pnlVentDia2 As StackPanel
-    Friend WithEvents pnlEQBoost As StackPanel
-    Friend WithEvents pnlAmpZ As StackPanel
-    Friend WithEvents btnTargets As Button
-    Friend WithEvents btnParameters As Button
-    Friend WithEvents btnVasToggle As Button
-    Friend WithEvents btnSPLScreen As Button
-    Friend WithEvents btnEnclosureResults As Button
-    Friend WithEvents lblEnc1Label As TextBlock
-    Friend WithEvents lblEnc2Label As TextBlock
-    Friend WithEvents lblEnc3Label As TextBlock
-    Friend WithEvents lblEnc4Label As TextBlock
-    Friend WithEvents lblEnc5Label As TextBlock
-    Friend WithEvents lblEnc6Label As TextBlock
-    Friend WithEvents lblEnc7Label As TextBlock
-    Friend WithEvents pnlGraphArea As Grid
-    Friend WithEvents cvFreqYL As Canvas
-    Friend WithEvents cvFreqYR As Canvas
-    Friend WithEvents lblSPLzero As TextBlock
-    Friend WithEvents canvasFrequency As Canvas
-    Friend WithEvents btnFreqResponseType As Button
-    Friend WithEvents cvImpYL As Canvas
-    Friend WithEvents canvasImpedance As Canvas
-    Friend WithEvents btnImpedResponseType As Button
-    Friend WithEvents cvPowYL As Canvas
-    Friend WithEvents canvasPower As Canvas
-    Friend WithEvents btnPowerScale As Button
-    Friend WithEvents btnPowerResponseType As Button
 
     ' Nominal cone size (inches) to Sd (m2).
     Private Shared ReadOnly ConeSizeSdMap As New Dictionary(Of Double, Double) From {
@@ -199,6 +143,10 @@ Partial Public Class ReverseFenneLioControl
     ''' Declares corresponding chips and tab labels for ReverseFenneLio sheets
     ''' </summary>
     Private Sub Control_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
+        ' Loaded fires again each time the page is shown after a switch between design tabs; the
+        ' set-up runs once, so the slots and the active design are kept.
+        If _setUpDone Then Return
+        _setUpDone = True
         ' The chip and button arrays are built here, after the controls exist, so that a tab
         ' number n maps to element n - 1 in both arrays.
         _tabChips = {tabChip1, tabChip2, tabChip3, tabChip4, tabChip5, tabChip6}

@@ -272,10 +272,10 @@ Partial Public Class ReverseFenneLioControl
     Private Function TypeHasVents() As Boolean
         ' Returns True if the current enclosure type has a port or vent
         Select Case GetSelectedEnclosureType()
-            Case EnclosureType.Vented_Hole,
-                 EnclosureType.Vented_Slot,
-                 EnclosureType.PRRear,
-                 EnclosureType.PRFront,
+            Case EnclosureType.Vented,
+                 EnclosureType.PassiveRadiator,
+                 EnclosureType.Bandpass1Vent,
+                 EnclosureType.Bandpass2Vents,
                  EnclosureType.AugmentedPR
                 Return True
             ' Every enclosure type not listed above, including any added later, is treated as

@@ -401,6 +401,34 @@ Partial Public Class ReverseFenneLioControl
         End Select
     End Sub
 
+    ' Draw one run's curves and axis labels; the same route GraphCanvas_SizeChanged takes for a
+    ' redraw, but with the run's own inputs and results.
+    Private Sub DrawGraph(inp As ReverseCalcs.VentedInputs, res As ReverseCalcs.VentedResults)
+        ReverseCalcs.VentedFreqResponse(inp, res, canvasFrequency, canvasImpedance, canvasPower,
+                                        _freqShowPhase, _impedShowPhase, PowerIsLog(), True, _powerMode = 2)
+        UpdateGraphLabels(res.SPLGraphZero, res.OhmsPerDiv, DB_DIV_VALUES(_dbDivIndex), res.MaxXd, res.MaxVentVel)
+    End Sub
+
+    Private Sub DrawGraph(inp As ReverseCalcs.BandpassInputs, res As ReverseCalcs.BandpassResults)
+        ReverseCalcs.BandpassFreqResponse(inp, res, canvasFrequency, canvasImpedance, canvasPower,
+                                          _freqShowPhase, _impedShowPhase, PowerIsLog(), inp.TwoVents, _powerMode = 2)
+        UpdateGraphLabels(res.SPLGraphZero, res.OhmsPerDiv, DB_DIV_VALUES(_dbDivIndex), res.MaxXd, res.MaxVentVel)
+    End Sub
+
+    ' Infinite baffle and every sealed-family type; only the infinite baffle has its own sweep.
+    Private Sub DrawGraph(inp As ReverseCalcs.SealedInputs, res As ReverseCalcs.SealedResults,
+                          Optional shapeGain As Func(Of Double, Double) = Nothing,
+                          Optional driveGain As Func(Of Double, Double) = Nothing)
+        If GetSelectedEnclosureType() = EnclosureType.InfiniteBaffle Then
+            ReverseCalcs.InfiniteBaffleFreqResponse(inp, res, canvasFrequency, canvasImpedance, canvasPower,
+                                                    _freqShowPhase, _impedShowPhase, PowerIsLog())
+        Else
+            ReverseCalcs.SealedFreqResponse(inp, res, canvasFrequency, canvasImpedance, canvasPower,
+                                            _freqShowPhase, _impedShowPhase, PowerIsLog(), shapeGain, driveGain)
+        End If
+        UpdateGraphLabels(res.SPLGraphZero, res.OhmsPerDiv, DB_DIV_VALUES(_dbDivIndex), res.MaxXd)
+    End Sub
+
 #End Region
 
     ' ================================================================
@@ -647,6 +675,13 @@ Partial Public Class ReverseFenneLioControl
     End Sub
 
     Private Sub btnLoadSet_Click(sender As Object, e As RoutedEventArgs)
+        If HasUnsavedChanges() Then
+            Select Case MessageBox.Show("Some open designs have unsaved changes. Save them as a set before loading another?",
+                                        "Reverse FenneLio", MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
+                Case MessageBoxResult.Cancel : Return
+                Case MessageBoxResult.Yes : btnSaveSet_Click(sender, e)
+            End Select
+        End If
         Dim dlg As New OpenFolderDialog With {
             .Title = "Load Reverse FenneLio Design Set — choose its folder"
         }
