@@ -23,6 +23,12 @@ Public Class FeedbackWindow
     ''' "bug"/"request" strings in the request and the bundle name.
     ''' </summary>
     Private ReadOnly _isBug As Boolean
+
+    Public ReadOnly Property IsBug As Boolean
+        Get
+            Return _isBug
+        End Get
+    End Property
     ''' <summary>
     ''' True only between SetBusy(True) and SetBusy(False) around the awaited send, so the form
     ''' cannot change or be sent twice while the request is in flight.

@@ -664,10 +664,9 @@ Partial Public Class MainWindow
         Try
             ' If the feedback window is already open, restore and activate it
             '  with its contents so the user can continue editing it.
-            If _feedbackWindow IsNot Nothing Then
-                ' An existing window is reused as it stands, and isBug is ignored. Choosing Report
-                ' a Bug while a Feature Request window is open brings back that Feature Request
-                ' window, restored from minimized if needed.
+            If _feedbackWindow IsNot Nothing AndAlso _feedbackWindow.IsBug = isBug Then
+                ' An open window of the asked kind is reused as it stands, restored from minimized
+                ' if needed. Asking for the other kind opens a new window beside it.
                 If _feedbackWindow.WindowState = WindowState.Minimized Then
                     _feedbackWindow.WindowState = WindowState.Normal
                 End If
@@ -684,7 +683,9 @@ Partial Public Class MainWindow
             ' Clearing the field on Closed is what lets the next menu choice create a new window.
             ' Without it, the field would keep pointing at a closed window, and later calls would
             ' try to reuse it.
-            AddHandler feedback.Closed, Sub() _feedbackWindow = Nothing
+            AddHandler feedback.Closed, Sub()
+                                            If _feedbackWindow Is feedback Then _feedbackWindow = Nothing
+                                        End Sub
             feedback.Show()
         Catch ex As Exception
             ' On failure the field is cleared so the next attempt starts from scratch, and the
