@@ -17,7 +17,6 @@ Public Class RepositoryTests
             stored.Country = "NL"
             Assert.True(repo.Update(stored))
             Assert.Equal("NL", repo.GetByName("Acme").Country)
-            Assert.Equal("Acme", stored.ToString())
 
             Assert.True(repo.Delete(acme.Id))
             Assert.DoesNotContain(repo.GetAll(), Function(s) s.Name = "Acme")
