@@ -22,6 +22,7 @@ Public Class AppSettings
     Public Property DatabasePath As String = "Data\FenneLio.db"
     Public Property PartsDirectory As String = "PartsDB"
     Public Property DesignsDirectory As String = "Designs"
+    Public Property FemmExePath As String = "C:\femm42\bin\femm.exe"
 
     ''' <summary>
     ''' The path is private and shared, so System.Text.Json, which writes only public instance

@@ -70,7 +70,7 @@ Private Sub OnCalSuiteValidate(sender As Object, e As RoutedEventArgs)
         Next
 
         ' 3. FEMM accessible
-        Dim femmPath = "C:\femm42\bin\femm.exe"
+        Dim femmPath = Calculations.FEMM.FemmInterface.FemmExePath
         ' File.Exists also returns False when the path cannot be accessed, so that case is
         ' reported as not found.
         If File.Exists(femmPath) Then

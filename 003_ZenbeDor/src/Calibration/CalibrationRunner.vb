@@ -356,12 +356,12 @@ Namespace Calibration
 
         Private Function RunBH(preset As GeometryPreset, steelName As String) As MotorCalculatorBH.MotorResultBH
             ' Both engines are built from the same preset fields so their outputs stay comparable.
-            ' Any Topology other than "TPole" becomes UnderHung, with the shaft diameter forced to
+            ' Any Topology other than "TPole" becomes Standard, with the shaft diameter forced to
             ' 0.
             Dim inp As New MotorCalculatorBH.MotorInputBH With {
                 .Geometry = If(preset.Topology = "TPole",
                     MotorCalculatorBH.MotorGeometry.TPole,
-                    MotorCalculatorBH.MotorGeometry.UnderHung),
+                    MotorCalculatorBH.MotorGeometry.Standard),
                 .TPoleShaftID = If(preset.Topology = "TPole", preset.TPSD, 0),
                 .FrontplateOD = preset.FPOD,
                 .FrontplateID = preset.FPID,

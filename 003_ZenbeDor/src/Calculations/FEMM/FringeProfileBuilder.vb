@@ -29,11 +29,8 @@ Public Class FringeProfileBuilder
         Public Property EstimatedRemainingSeconds As Double
     End Class
 
-    ''' <summary>
-    ''' Fixed install location. RunFemm starts it without checking that it exists, while the two
-    ''' geometry-check methods test for it first.
-    ''' </summary>
-    Private Const FemmExePath As String = "C:\femm42\bin\femm.exe"
+    ' FemmExePath is FemmInterface.FemmExePath, the FE-program path setting. RunFemm starts it
+    ' without checking that it exists, while the two geometry-check methods test for it first.
     ''' <summary>
     ''' Per-solve limit of 120 s. RunFemm kills FEMM after this and reports failure.
     ''' </summary>
