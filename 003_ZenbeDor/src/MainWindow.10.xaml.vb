@@ -397,8 +397,25 @@ Partial Public Class MainWindow
                 $"'{designData.DesignName}' has unsaved changes. Do you want to save before closing?",
                 "Save Changes?",
                 MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
-            ' Only Cancel stops the close; Yes and No both carry on to the steps below.
+            ' Cancel stops the close; Yes saves first (a cancelled dialog or a failed save keeps the
+            ' tab open); No closes without saving.
             If review = MessageBoxResult.Cancel Then Return
+            If review = MessageBoxResult.Yes Then
+                Dim savePath As String = designData.FilePath
+                If String.IsNullOrEmpty(savePath) Then
+                    Dim dlg As New Microsoft.Win32.SaveFileDialog With {
+                        .Title = "Save Design As",
+                        .FileName = DesignFileNaming.SafeFileStem(designData.DesignName) & ".FenneLioDesign",
+                        .Filter = "FenneLio Design (*.FenneLioDesign)|*.FenneLioDesign|All Files (*.*)|*.*",
+                        .DefaultExt = ".FenneLioDesign",
+                        .AddExtension = True
+                    }
+                    If dlg.ShowDialog() <> True Then Return
+                    savePath = dlg.FileName
+                End If
+                If Not SaveDesignToPath(designData, savePath, "Save Changes?") Then Return
+                designData.FilePath = savePath
+            End If
         End If
         ' Popup windows owned by the spider and diaphragm pages are closed before the tab goes
         ' away.

@@ -61,7 +61,7 @@ Private Sub OnCalSuiteValidate(sender As Object, e As RoutedEventArgs)
                 Next
             Else
                 sb.AppendLine($"❌ {p.Name}: INVALID —")
-                For Each err In result.Errors
+                For Each err As String In result.Errors
                     sb.AppendLine($"    {err}")
                 Next
                 ' Only errors clear allOk. Warnings alone leave the Start button eligible.
@@ -446,6 +446,7 @@ Private Sub FileSaveDesign(sender As Object, e As RoutedEventArgs)
                 End Try
             End If
 
+            designData.MarkClean()
             ' Shows the file name only, not the full folder path.
             If lblStatus IsNot Nothing Then lblStatus.Text = $"Saved design: {IO.Path.GetFileName(path)}"
             Return True

@@ -20,7 +20,7 @@ Partial Public Class MainWindow
 
         Dim txt1 As New System.Windows.Controls.TextBlock()
         txt1.Text = val1
-        txt1.FontFamily = New Windows.Media.FontFamily("Segoe UI")
+        txt1.FontFamily = New System.Windows.Media.FontFamily("Segoe UI")
         txt1.FontSize = 12
         txt1.FontWeight = FontWeights.Bold
         txt1.Foreground = New SolidColorBrush(DarkTextLight)
@@ -36,7 +36,7 @@ Partial Public Class MainWindow
 
         Dim txt2 As New System.Windows.Controls.TextBlock()
         txt2.Text = val2
-        txt2.FontFamily = New Windows.Media.FontFamily("Segoe UI")
+        txt2.FontFamily = New System.Windows.Media.FontFamily("Segoe UI")
         txt2.FontSize = 12
         txt2.FontWeight = FontWeights.Bold
         txt2.Foreground = New SolidColorBrush(DarkTextLight)
@@ -48,7 +48,7 @@ Partial Public Class MainWindow
 
         dualPanel.Children.Add(New System.Windows.Controls.TextBlock With {
             .Text = labelText,
-            .FontFamily = New Windows.Media.FontFamily("Segoe UI"),
+            .FontFamily = New System.Windows.Media.FontFamily("Segoe UI"),
             .FontSize = 12,
             .Foreground = New SolidColorBrush(DarkTextMuted),
             .Margin = New Thickness(4, 0, 0, 0)
@@ -67,7 +67,7 @@ Partial Public Class MainWindow
         targetGrid.RowDefinitions.Add(New RowDefinition() With {.Height = GridLength.Auto})
         Dim h1 As New System.Windows.Controls.TextBlock()
         h1.Text = col1Header
-        h1.FontFamily = New Windows.Media.FontFamily("Segoe UI")
+        h1.FontFamily = New System.Windows.Media.FontFamily("Segoe UI")
         h1.FontSize = 12
         h1.FontWeight = FontWeights.Bold
         h1.Foreground = New SolidColorBrush(DarkTextMuted)
@@ -77,7 +77,7 @@ Partial Public Class MainWindow
         targetGrid.Children.Add(h1)
         Dim h2 As New System.Windows.Controls.TextBlock()
         h2.Text = col2Header
-        h2.FontFamily = New Windows.Media.FontFamily("Segoe UI")
+        h2.FontFamily = New System.Windows.Media.FontFamily("Segoe UI")
         h2.FontSize = 12
         h2.Foreground = New SolidColorBrush(DarkTextMuted)
         h2.FontWeight = FontWeights.Bold
@@ -309,6 +309,7 @@ Partial Public Class MainWindow
             Dim designFilePath As String = Path.Combine(driversFolder, designFileName)
             Dim designFile As FenneLioDesignFile = BuildFenneLioDesignFile(i)
             designFile.SaveToFile(designFilePath)
+            i.MarkClean()
             ' Stores full file names, not stems. Exactly one entry is added per design, so this
             ' list stays parallel to _designs.
             actual_stems_design.Add(designFileName)
@@ -563,9 +564,9 @@ Partial Public Class MainWindow
 
         ' Row stretching is queued on the dispatcher to run after this call returns, once the new
         ' values are in the controls.
-        Dispatcher.BeginInvoke(DispatcherPriority.Render, Sub()
+        Dispatcher.BeginInvoke(DispatcherPriority.Render, New Action(Sub()
                                                               AutoStretchOutputRows(designData)
-                                                          End Sub)
+                                                          End Sub))
     End Sub
 
     ''' <summary>

@@ -99,7 +99,7 @@ Partial Public Class MainWindow
         '   3. RecalcAll_TabSet_Forms          (set _doingCalcs = False)
         '   4. RunAllCalculationsFor           (_doingCalcs-gated calc pipeline)
         ' Dispatcher priority: Loaded (after rendering)
-        Dispatcher.BeginInvoke(Windows.Threading.DispatcherPriority.Loaded,
+        Dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Loaded,
             New Action(Sub()
                 ' Set before anything runs so that change events fired while forms initialise do
                 ' not start partial calculations.

@@ -432,7 +432,7 @@ Partial Public Class MainWindow
     ''' blocks the caller until it has finished, so progress appears in order.
     ''' </summary>
     Private Sub ReportProgress(currentTest As Integer, totalTests As Integer, label As String)
-        Dim updater As New CalibrationProgressUpdater() With {
+        Dim updater As New CalibrationProgressUpdater(Nothing) With {
             .Owner = Me,
             .CurrentIndex = currentTest,
             .TotalTests = totalTests,
@@ -445,7 +445,7 @@ Partial Public Class MainWindow
     ''' Marshals a status message to the UI thread in the same blocking way as ReportProgress.
     ''' </summary>
     Private Sub ReportStatus(msg As String)
-        Dim updater As New CalibrationStatusUpdater() With {
+        Dim updater As New CalibrationStatusUpdater(Nothing) With {
             .Owner = Me,
             .StatusText = msg
         }
@@ -457,7 +457,7 @@ Partial Public Class MainWindow
     ''' Dispatcher.Invoke.
     ''' </summary>
     Private Sub SaveCalibrationResults(results As List(Of CalibrationResult), csvPath As String, logPath As String)
-        Dim completion As New CalibrationCompletion() With {
+        Dim completion As New CalibrationCompletion(Nothing) With {
             .Owner = Me,
             .Results = results,
             .CsvPath = csvPath,

@@ -1,5 +1,6 @@
-' Delegate types named by the MainWindow pieces (their callers fix the shapes), and the
-' per-button closure of the Motor Test Series sweep-variable buttons.
+' Delegate types named by the MainWindow pieces (their callers fix the shapes), the
+' per-button closure of the Motor Test Series sweep-variable buttons, and the type of
+' CYokeCampaignContext.Parameters (MainWindow.FemmLxFi.vb), which nothing reads yet.
 
 Public Delegate Sub VoidAction()
 Public Delegate Function ValueProvider(Of T)() As T
@@ -32,6 +33,9 @@ Partial Public Class MainWindow
         Friend Sub InvokeCase(s As Object, e As RoutedEventArgs)
             Owner.SetModeName.Invoke(CaseName)
         End Sub
+    End Class
+
+    Friend NotInheritable Class ProbeParams
     End Class
 
 End Class
