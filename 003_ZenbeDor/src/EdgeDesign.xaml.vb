@@ -45,25 +45,6 @@ Partial Public Class EdgeDesignControl
     Private Const OverlayAlpha As Integer = 80
     Private Const CardRubberNuGate As Double = 0.45
 
-    Friend WithEvents cbEdgeType As ComboBox
-    Friend WithEvents tbID As TextBox
-    Friend WithEvents tbOD As TextBox
-    Friend WithEvents cbNPleats As ComboBox
-    Friend WithEvents cbNRolls As ComboBox
-    Friend WithEvents tbSafetyPct As TextBox
-    Friend WithEvents slSafetyPct As Slider
-    Friend WithEvents tbTriHpp As TextBox
-    Friend WithEvents slTriHpp As Slider
-    Friend WithEvents tbR2Rad As TextBox
-    Friend WithEvents slR2Rad As Slider
-    Friend WithEvents tbR2Ctr As TextBox
-    Friend WithEvents slR2Ctr As Slider
-    Friend WithEvents cbMaterial As ComboBox
-    Friend WithEvents tbE As TextBox
-    Friend WithEvents tbEta As TextBox
-    Friend WithEvents tbNu As TextBox
-    Friend WithEvents tbRho As TextBox
-    Friend WithEvents slDisplacement As Slider
 
     ' ─────────────────────────────────────────────────────────────────────────
     '  DISPLACEMENT LIMIT HELPERS

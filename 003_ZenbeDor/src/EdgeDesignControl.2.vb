@@ -52,6 +52,7 @@ Partial Public Class EdgeDesignControl
             tbK2Scale.Text = p.K2_scale.ToString("F2")
 
             SetNRollCountCombo(p.N_rolls)
+            tbCenterFlat.Text = p.CenterFlat.ToString()
             ' Any PleatProfile or NRollProfile other than 1 falls back to index 0.
             If cbPleatProfile IsNot Nothing Then cbPleatProfile.SelectedIndex = If(p.PleatProfile = 1, 1, 0)
             If cbNRollProfile IsNot Nothing Then cbNRollProfile.SelectedIndex = If(p.NRollProfile = 1, 1, 0)

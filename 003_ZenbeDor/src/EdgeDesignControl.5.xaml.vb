@@ -120,13 +120,15 @@ Partial Public Class EdgeDesignControl
         ' With rowH = 29: afterY = 66 + 58 + 14 = 138. The diagram is 800 − 138 − 28 − 56 = 578
         ' tall, ending at 716 and leaving room for the caption at 800 − 28 − 40 = 732.
         Dim afterY = gridY + 2 * rowH + 14
-        ' The diagram canvas is left empty here. The clipboard, print and PDF handlers receive
-        ' this canvas rather than the whole sheet cv.
+        ' The clipboard, print and PDF handlers receive this canvas rather than the whole sheet
+        ' cv.
         Dim diagram = New Canvas With {.Background = Brushes.White,
                          .Width = 1060 - 2 * ML - 24, .Height = 800 - afterY - ML - 56,
                          .ClipToBounds = True}
         Canvas.SetLeft(diagram, ML + 12) : Canvas.SetTop(diagram, afterY)
         cv.Children.Add(diagram)
+        ' The section is drawn into the diagram once it has its laid-out size.
+        AddHandler diagram.Loaded, Sub() If asAssembly Then DrawAssembly(diagram, 0, False) Else DrawEdge(diagram, 0, True)
         Dim secLbl As String
         If Not asAssembly Then
             secLbl = "RADIAL SECTION — neutral geometry, dimensions in mm"
@@ -176,82 +178,20 @@ Partial Public Class EdgeDesignControl
         MessageBox.Show("Surround Designer v1.0 — April 2026", "About")
     End Sub
     ''' <summary>
-    ''' Writes one Key=Value line per parameter after a "#" header line, using the same keys
-    ''' LoadFromFile recognises. FirstRollUp is stored as 1 or 0. If BuildParams returns Nothing,
+    ''' Writes the current parameters as an .edg file (EdgeFile). If BuildParams returns Nothing,
     ''' nothing is written and no status is raised.
     ''' </summary>
     Private Sub SaveToFile(path As String)
         Dim ep = BuildParams() : If ep Is Nothing Then Return
-        Dim lines As New List(Of String) : lines.Add("# EdgeDesigner parameters v1.0")
-        lines.Add($"Type={ep.Type}") : lines.Add($"ID={ep.ID}") : lines.Add($"OD={ep.OD}")
-        lines.Add($"InnerLip={ep.InnerLip}") : lines.Add($"OuterLip={ep.OuterLip}")
-        lines.Add($"SafetyPct={ep.SafetyPct}")
-        lines.Add($"FirstRollUp={If(ep.FirstRollUp, 1, 0)}")
-        lines.Add($"N_pleats={ep.N_pleats}")
-        lines.Add($"PleatProfile={ep.PleatProfile}")
-        lines.Add($"R2Rad={ep.R2Rad}") : lines.Add($"R2Ctr={ep.R2Ctr}")
-        lines.Add($"T={ep.T}") : lines.Add($"E={ep.E}") : lines.Add($"Eta={ep.Eta}")
-        lines.Add($"Nu={ep.Nu}") : lines.Add($"Rho={ep.Rho}")
-        lines.Add($"C_break_pos={ep.C_break_pos}") : lines.Add($"C_break_neg={ep.C_break_neg}")
-        lines.Add($"K2_scale={ep.K2_scale}")
-        IO.File.WriteAllLines(path, lines)
+        IO.File.WriteAllLines(path, EdgeFile.ToLines(ep))
         RaiseEvent StatusChanged($"Saved: {path}")
     End Sub
     ''' <summary>
-    ''' Starts from a new EdgeParams, so keys missing from the file keep that object's defaults.
-    ''' Lines starting with "#", blank lines and unknown keys are ignored. A value that fails to
-    ''' parse leaves the field unchanged instead of stopping the load.
+    ''' Reads an .edg file (EdgeFile) and applies it through LoadEdgeExample.
     ''' </summary>
     Private Sub LoadFromFile(path As String)
-        Dim ep As New EdgeParams
         _asmDirty = False
-        ' _suppress stays True only while the lines are parsed, and is cleared before
-        ' LoadEdgeExample runs.
-        _suppress = True
-        For Each ln In IO.File.ReadAllLines(path)
-            If ln.StartsWith("#") OrElse String.IsNullOrWhiteSpace(ln) Then Continue For
-            ' Lines without "=" are skipped; the value is the text between the first and second
-            ' "=".
-            Dim parts = ln.Split("="c) : If parts.Length < 2 Then Continue For
-            Dim k = parts(0).Trim() : Dim v = parts(1).Trim()
-            Dim dblV As Double
-            Dim intV As Integer
-            Select Case k
-                Case "Type" : If Integer.TryParse(v, intV) Then ep.Type = intV
-                Case "ID" : If Double.TryParse(v, dblV) Then ep.ID = dblV
-                Case "OD" : If Double.TryParse(v, dblV) Then ep.OD = dblV
-                Case "InnerLip" : If Double.TryParse(v, dblV) Then ep.InnerLip = dblV
-                Case "OuterLip" : If Double.TryParse(v, dblV) Then ep.OuterLip = dblV
-                Case "SafetyPct" : If Double.TryParse(v, dblV) Then ep.SafetyPct = dblV
-                ' "1" or "true" in any letter case sets True; any other text, including a typo,
-                ' sets False.
-                Case "FirstRollUp" : ep.FirstRollUp = (v = "1" OrElse v.ToLower() = "true")
-                Case "N_pleats" : If Integer.TryParse(v, intV) Then ep.N_pleats = intV
-                Case "PleatProfile" : If Integer.TryParse(v, intV) Then ep.PleatProfile = intV
-                Case "R2Rad" : If Double.TryParse(v, dblV) Then ep.R2Rad = dblV
-                Case "R2Ctr" : If Double.TryParse(v, dblV) Then ep.R2Ctr = dblV
-                Case "T" : If Double.TryParse(v, dblV) Then ep.T = dblV
-                Case "E" : If Double.TryParse(v, dblV) Then ep.E = dblV
-                Case "Eta" : If Double.TryParse(v, dblV) Then ep.Eta = dblV
-                Case "Nu" : If Double.TryParse(v, dblV) Then ep.Nu = dblV
-                Case "Rho" : If Double.TryParse(v, dblV) Then ep.Rho = dblV
-                Case "C_break_pos" : If Double.TryParse(v, dblV) Then ep.C_break_pos = dblV
-                Case "C_break_neg" : If Double.TryParse(v, dblV) Then ep.C_break_neg = dblV
-                Case "K2_scale" : If Double.TryParse(v, dblV) Then ep.K2_scale = dblV
-            End Select
-        Next
-        _suppress = False
-
-        ' For Type 4, an R2Ctr larger than the annulus half-width (OD − ID) / 2 and at least ID /
-        ' 2 is treated as measured from the centre and shifted by ID / 2. For example, ID = 100
-        ' and OD = 160 give maxR = 30, and R2Ctr = 65 becomes 15. A value of 15 passes through
-        ' unchanged, so the shift is never applied twice.
-        If ep.Type = 4 Then
-            Dim maxR = (ep.OD - ep.ID) / 2
-            If ep.R2Ctr > maxR + 0.01 AndAlso ep.R2Ctr > ep.ID / 2 - 0.01 Then
-                ep.R2Ctr -= ep.ID / 2
-            End If
-        End If
+        Dim ep As EdgeParams = EdgeFile.Parse(IO.File.ReadAllLines(path))
         ' _currentFile is set before the parameters are applied, and the status is raised only
         ' after LoadEdgeExample returns.
         _currentFile = path : LoadEdgeExample(ep) : RaiseEvent StatusChanged($"Loaded: {path}")

@@ -325,7 +325,7 @@ Partial Public Class EdgeDesignControl
         ' Families appear in this fixed order. A family with no materials gets no header row.
         For Each fam As String In New String() {"Rubber", "Foam", "Cloth"}
             Dim f As String = fam
-            Dim mats = _surroundMaterials.Where(Function(m) CardFamily(m.Nu, m.EModulusMPa) = f).OrderBy(Function(m) m.Name).ToList()
+            Dim mats = _surroundMaterials.Where(Function(m) CardFamily(m.Nu, m.E) = f).OrderBy(Function(m) m.Name).ToList()
             If mats.Count = 0 Then Continue For
             Dim hdr As New ComboBoxItem()
             hdr.Content = f : hdr.IsEnabled = False : hdr.FontWeight = FontWeights.Bold : hdr.Foreground = hdrBrush
