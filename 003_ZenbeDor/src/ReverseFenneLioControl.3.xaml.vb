@@ -5,8 +5,7 @@ Imports System.Windows.Controls.Primitives
 Imports System.Windows.Shapes
 Imports System.Windows.Threading
 
-Partial Public Class ReverseFenneLioControl
-    Inherits UserControl
+' Kept outside the control (a UserControl), so the file formats and calculations reach it without WPF.
 
     ''' <summary>
     ''' Every target is held as a string that starts empty, so an unfilled field stays distinct from
@@ -42,5 +41,3 @@ Partial Public Class ReverseFenneLioControl
         Public FileName As String = ""
         Public DesignName As String = ""
     End Class
-
-End Class

@@ -11,8 +11,7 @@ Imports FenneLio.Data.Filters
 Imports FenneLio.Data.Speaker
 
 
-Partial Public Class ReverseFenneLioControl
-    Inherits UserControl
+' Kept outside the control (a UserControl), so the file formats and calculations reach it without WPF.
 
 #Region " Class Variables "
 
@@ -42,5 +41,3 @@ Partial Public Class ReverseFenneLioControl
     End Enum
 
 #End Region
-
-End Class
