@@ -61,18 +61,19 @@ Public Class ReverseTests
                 Dim plain = ReverseCalcs.CalculateSealed(Sealed())
                 Dim r = ReverseCalcs.CalculateCurrentOptBW(Sealed(), 2.0)
                 Assert.True(r.IsValid, r.ErrorMsg)
-                ' Re is lowered toward the amplifier's minimum load while BL²/Re stays.
+                ' Re becomes 75 % of the amplifier's minimum load while BL²/Re stays.
+                Assert.Equal(1.5, r.ReTarget, 6)
                 Assert.Equal(r.ReTarget, r.Re)
-                Assert.True(r.Re < 6)
                 Assert.Equal(plain.BL ^ 2 / 6, r.BL ^ 2 / r.Re, 6)
             Case EnclosureType.TransmissionLine
                 Dim r = ReverseCalcs.CalculateTransmissionLine(Sealed())
                 Assert.True(r.IsValid, r.ErrorMsg)
-                Assert.True(r.Fq > 0)
+                ' The volume box holds the line length (1.5 m): quarter wave c / 4L.
+                Assert.Equal(345 / (4 * 1.5), r.Fq, 6)
             Case EnclosureType.TappedHorn
                 Dim r = ReverseCalcs.CalculateTappedHorn(Sealed())
                 Assert.True(r.IsValid, r.ErrorMsg)
-                Assert.True(r.Fq > 0)
+                Assert.Equal(345 / (4 * 1.5), r.Fq, 6)
             Case EnclosureType.Vented
                 Dim r = ReverseCalcs.CalculateVented(Vented(False))
                 Assert.True(r.IsValid, r.ErrorMsg)
