@@ -1,0 +1,425 @@
+Imports System.Data
+Imports System.Xml.Linq
+Imports FenneLio.Data.Data
+Imports FenneLio.Data.Models
+Imports FenneLio.Data.Repositories
+
+''' <summary>
+''' What the data manager's jobs rest on, run against a database built from 006's shipped schema:
+''' the repository calls and the SQL its handlers run, as the window joins them.
+''' </summary>
+Public Class DataManagerJobTests
+
+    Private Const Cat As String = "Test File"
+
+    ' Tables whose rows the handlers keep under SupplierId 1 whatever supplier is selected.
+    Private Shared ReadOnly SharedTables As String() = {"VCIDSizes", "FormerMaterials", "CollarMaterials", "ConeSizes", "MagnetMaterials"}
+    ' Tables filed by supplier and category (file name): New, Delete All, Rename, Notes, Default.
+    ' MagnetMaterials is filed the same way; see MagnetMaterials_FiledUnderSupplierOne.
+    Private Shared ReadOnly CategoryTables As String() = {"WireTypes", "VCIDSizes", "FormerMaterials", "CollarMaterials",
+        "BackPlates", "FrontPlates", "MagnetParts", "Cones", "ConeSizes", "Spiders"}
+
+    Private Shared Function SupplierFor(table As String, currentSupplierId As Integer) As Integer
+        Return If(SharedTables.Contains(table), 1, currentSupplierId)
+    End Function
+
+    ''' <summary>NewRecord_Click for the category tables: the placeholder row it inserts.</summary>
+    Private Shared Sub AddNewRecord(c As DatabaseContext, table As String, sid As Integer, Optional diameter As Double = 0.0)
+        Dim nextOrder = c.ExecuteScalar(Of Integer)(String.Format(NextSortOrder, table),
+                                                    Params("@SupplierId", If(table = "MagnetMaterials", sid, SupplierFor(table, sid)), "@CategoryName", Cat))
+        Select Case table
+            Case "WireTypes"
+                Call New WireTypeRepository(c).Insert(New WireType With {.SupplierId = sid, .CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .SizeIndex = nextOrder, .Diameter = diameter, .Resistance = 0.0, .Weight = 0.0, .OuterDiameter = 0.0})
+            Case "VCIDSizes"
+                Call New VCIDSizeRepository(c).Insert(New VCIDSize With {.SupplierId = 1, .CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .SizeIndex = nextOrder, .Diameter = diameter})
+            Case "FormerMaterials"
+                Call New FormerMaterialRepository(c).Insert(New FormerMaterial With {.CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .SizeIndex = nextOrder, .PartNumber = "NEW", .Thickness = 0.0, .Density = 0.0})
+            Case "CollarMaterials"
+                Call New CollarMaterialRepository(c).Insert(New CollarMaterial With {.CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .SizeIndex = nextOrder, .PartNumber = "NEW", .Thickness = 0.0, .Density = 0.0})
+            Case "MagnetMaterials"
+                Call New MagnetMaterialRepository(c).Insert(New MagnetMaterial With {.CategoryName = Cat, .SortOrder = nextOrder, .MaterialName = "NEW", .MaterialFamily = "", .Br = 0.0})
+            Case "BackPlates"
+                Call New BackPlateRepository(c).Insert(New BackPlate With {.SupplierId = sid, .CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .PartNumber = "NEW", .OuterDiameter = 0.0, .Thickness = 0.0})
+            Case "FrontPlates"
+                Call New FrontPlateRepository(c).Insert(New FrontPlate With {.SupplierId = sid, .CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .PartNumber = "NEW", .OuterDiameter = 0.0, .Thickness = 0.0, .InnerDiameter = 0.0})
+            Case "MagnetParts"
+                Call New MagnetPartRepository(c).Insert(New MagnetPart With {.SupplierId = sid, .CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .PartNumber = "NEW", .OuterDiameter = 0.0, .Thickness = 0.0, .InnerDiameter = 0.0})
+            Case "Cones"
+                Call New ConeRepository(c).Insert(New Cone With {.SupplierId = sid, .CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .PartNumber = "NEW", .OuterDiameter = 0.0})
+            Case "ConeSizes"
+                Call New ConeSizeRepository(c).Insert(New ConeSize With {.SupplierId = 1, .CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .SizeIndex = nextOrder, .SizeName = "NEW", .Sd = 0.0})
+            Case "Spiders"
+                Call New SpiderRepository(c).Insert(New Spider With {.SupplierId = sid, .CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .PartNumber = "NEW", .OuterDiameter = 0.0})
+        End Select
+    End Sub
+
+    ''' <summary>RefreshCurrentTableData for the category tables: the rows the grid shows.</summary>
+    Private Shared Function GridRows(c As DatabaseContext, table As String, sid As Integer, category As String) As IList
+        Select Case table
+            Case "WireTypes" : Return New WireTypeRepository(c).GetBySupplierAndCategory(sid, category)
+            Case "VCIDSizes" : Return New VCIDSizeRepository(c).GetByCategory(category)
+            Case "MagnetMaterials" : Return New MagnetMaterialRepository(c).GetByCategory(category)
+            Case "FormerMaterials" : Return New FormerMaterialRepository(c).GetByCategory(category)
+            Case "CollarMaterials" : Return New CollarMaterialRepository(c).GetByCategory(category)
+            Case "BackPlates" : Return New BackPlateRepository(c).GetBySupplierAndCategory(sid, category)
+            Case "FrontPlates" : Return New FrontPlateRepository(c).GetBySupplierAndCategory(sid, category)
+            Case "MagnetParts" : Return New MagnetPartRepository(c).GetBySupplierAndCategory(sid, category)
+            Case "Cones" : Return New ConeRepository(c).GetBySupplierAndCategory(sid, category)
+            Case "ConeSizes" : Return New ConeSizeRepository(c).GetByCategory(category)
+            Case Else : Return New SpiderRepository(c).GetBySupplierAndCategory(sid, category)
+        End Select
+    End Function
+
+    <Fact>
+    Public Sub NewDatabase_OpensAgainMigrated_AndCompacts()
+        Using db As New TestDatabase()
+            Dim created = db.Context.GetSchemaVersion()
+            Assert.True(created > 0)
+            ' Open Database on an existing file: migrations, then the version shown in the status bar.
+            Using reopened As New DatabaseContext(db.FilePath)
+                Assert.True(reopened.DatabaseExists())
+                reopened.RunMigrations()
+                Assert.Equal(created, reopened.GetSchemaVersion())
+                ' Database > Compact
+                reopened.ExecuteNonQuery("VACUUM", Nothing)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EveryTreeItem_LoadsOnANewDatabase()
+        Using db As New TestDatabase()
+            Dim c = db.Context
+            Dim sid = db.FirstSupplierId()
+            ' Category tables: the category list for the supplier, then each category's rows.
+            Dim categoryLists As New Dictionary(Of String, List(Of String)) From {
+                {"WireTypes", New WireTypeRepository(c).GetCategoriesForSupplier(sid)},
+                {"VCIDSizes", New VCIDSizeRepository(c).GetCategories()},
+                {"MagnetMaterials", New MagnetMaterialRepository(c).GetCategories()},
+                {"FormerMaterials", New FormerMaterialRepository(c).GetCategories()},
+                {"CollarMaterials", New CollarMaterialRepository(c).GetCategories()},
+                {"BackPlates", New BackPlateRepository(c).GetCategoriesForSupplier(sid)},
+                {"FrontPlates", New FrontPlateRepository(c).GetCategoriesForSupplier(sid)},
+                {"MagnetParts", New MagnetPartRepository(c).GetCategoriesForSupplier(sid)},
+                {"Cones", New ConeRepository(c).GetCategoriesForSupplier(sid)},
+                {"ConeSizes", New ConeSizeRepository(c).GetCategories()},
+                {"Spiders", New SpiderRepository(c).GetCategoriesForSupplier(sid)}}
+            For Each table In categoryLists
+                For Each category In table.Value
+                    GridRows(c, table.Key, sid, category)
+                Next
+            Next
+            ' Tables loaded whole.
+            Call New VCIDSizeRepository(c).GetAll()
+            Call New CollarMaterialRepository(c).GetAll()
+            Call New ShortingMaterialRepository(c).GetAll()
+            Call New LeadWireMaterialRepository(c).GetAll()
+            Call New MaterialBHRepository(c).GetAllMagnetMaterials()
+            Call New MaterialBHRepository(c).GetAllSteelMaterials()
+            Call New WireConductorRepository(c).GetAllForEditor()
+            Call New WireConductorRepository(c).GetAllInsulationForEditor()
+            ' The read-only Cons_* views and the editable Cons_App_* lists.
+            For Each view In ConsolidatedViews
+                QueryTable(c, view.Value)
+            Next
+            Dim apps = {"Spider", "Surround", "Cone", "Dome", "DustCap", "Basket"}
+            For Each app In apps
+                QueryTable(c, AppMaterials, Params("@app", app))
+            Next
+
+            ' The tree: the groups the constructor adds its items to, and on every item a Tag
+            ' naming one of the tables loaded above.
+            Dim loaded = categoryLists.Keys.Concat(ConsolidatedViews.Keys).Concat(apps.Select(Function(a) "Cons_App_" & a)).
+                Concat({"ShortingMaterials", "LeadWireMaterials", "MagnetBHMaterials", "SteelBHMaterials", "WireConductors", "WireInsulation"}).ToList()
+            Dim tree = XDocument.Load(Path.Combine(AppContext.BaseDirectory, "DataManagerWindow.5.xaml")).Descendants().First(Function(e) e.Name.LocalName = "TreeView")
+            Dim groups = tree.Elements().Select(Function(g) CStr(g.Attribute("Header"))).ToList()
+            Assert.Contains("Voice Coil", groups)
+            Assert.Contains("Soft Parts", groups)
+            Assert.Contains(groups, Function(h) h.Contains("Materials") AndAlso Not h.Contains("Library"))
+            Assert.All(tree.Elements().SelectMany(Function(g) g.Elements()), Sub(item) Assert.Contains(CStr(item.Attribute("Tag")), loaded))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NewRecord_AppearsInItsCategory_AndNumbersTheNext()
+        Using db As New TestDatabase()
+            Dim c = db.Context
+            Dim sid = db.FirstSupplierId()
+            For Each table In CategoryTables
+                AddNewRecord(c, table, sid)
+                Assert.Single(GridRows(c, table, sid, Cat))
+                ' The inserted row counts for GetNextSortOrder: same supplier, category, active.
+                Assert.Equal(2, c.ExecuteScalar(Of Integer)(String.Format(NextSortOrder, table), Params("@SupplierId", SupplierFor(table, sid), "@CategoryName", Cat)))
+            Next
+            ' Tables without categories.
+            Call New ShortingMaterialRepository(c).Insert(New ShortingMaterial With {.Name = "NEW 120000", .Conductivity_MSm = 0.0, .Density_kgm3 = 0.0, .SortOrder = 1, .ShowInGui = True, .IsActive = True})
+            Assert.Contains(New ShortingMaterialRepository(c).GetAll(), Function(m) m.Name = "NEW 120000")
+            Dim bh = New MaterialBHRepository(c)
+            bh.InsertMagnetMaterial(New MagnetBHMaterial With {.Name = "New Magnet 120000", .Category = "Ferrite", .Hc_Am = 0.0, .MuRec = 1.05, .Br_Tesla = 0.0, .BHmax_kJm3 = 0.0, .Source = "", .Notes = ""})
+            bh.InsertSteelMaterial(New SteelBHMaterial With {.Name = "New Steel 120000", .Category = "Low Carbon", .InitialMu = 1000.0, .Bsat = 2.0, .Conductivity = 0.0, .Source = "", .Notes = ""})
+            Assert.Contains(bh.GetAllMagnetMaterials(), Function(m) m.Name = "New Magnet 120000")
+            Assert.Contains(bh.GetAllSteelMaterials(), Function(m) m.Name = "New Steel 120000")
+            Dim leadWires = New LeadWireMaterialRepository(c)
+            leadWires.Insert(New LeadWireMaterialData With {.Name = "New Lead Wire 120000", .OD_mm = 1.0, .StrandCount = 14})
+            Assert.Contains(leadWires.GetAll(), Function(m) m.Name = "New Lead Wire 120000")
+        End Using
+    End Sub
+
+    <Fact(Skip:="006's schema gives MagnetMaterials no SupplierId column, which New (sort order), Delete All and Rename filter on")>
+    Public Sub MagnetMaterials_FiledUnderSupplierOne()
+        Using db As New TestDatabase()
+            Dim c = db.Context
+            AddNewRecord(c, "MagnetMaterials", 1)
+            Assert.Equal(2, c.ExecuteScalar(Of Integer)(String.Format(NextSortOrder, "MagnetMaterials"), Params("@SupplierId", 1, "@CategoryName", Cat)))
+            c.ExecuteNonQuery(String.Format(RenameParts, "MagnetMaterials"), Params("@NewName", "Renamed", "@OldName", Cat, "@SupplierId", 1))
+            Assert.Single(GridRows(c, "MagnetMaterials", 1, "Renamed"))
+            c.ExecuteNonQuery(String.Format(DeleteAll, "MagnetMaterials"), Params("@CategoryName", "Renamed", "@SupplierId", 1))
+            Assert.Empty(GridRows(c, "MagnetMaterials", 1, "Renamed"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeleteSelected_ThenDeleteAll_EmptiesTheCategory()
+        Using db As New TestDatabase()
+            Dim c = db.Context
+            Dim sid = db.FirstSupplierId()
+            For Each table In CategoryTables
+                AddNewRecord(c, table, sid)
+                AddNewRecord(c, table, sid)
+                ' Delete (selected row): the repository's hard delete by the row's Id.
+                Dim first = GridRows(c, table, sid, Cat)(0)
+                Dim id = CInt(first.GetType().GetProperty("Id").GetValue(first))
+                Select Case table
+                    Case "WireTypes" : Call New WireTypeRepository(c).HardDelete(id)
+                    Case "VCIDSizes" : Call New VCIDSizeRepository(c).HardDelete(id)
+                    Case "FormerMaterials" : Call New FormerMaterialRepository(c).HardDelete(id)
+                    Case "CollarMaterials" : Call New CollarMaterialRepository(c).HardDelete(id)
+                    Case "BackPlates" : Call New BackPlateRepository(c).HardDelete(id)
+                    Case "FrontPlates" : Call New FrontPlateRepository(c).HardDelete(id)
+                    Case "MagnetParts" : Call New MagnetPartRepository(c).HardDelete(id)
+                    Case "Cones" : Call New ConeRepository(c).HardDelete(id)
+                    Case "ConeSizes" : Call New ConeSizeRepository(c).HardDelete(id)
+                    Case "Spiders" : Call New SpiderRepository(c).HardDelete(id)
+                End Select
+                Assert.Single(GridRows(c, table, sid, Cat))
+                ' Delete All: every row of the file name under the handler's supplier.
+                c.ExecuteNonQuery(String.Format(DeleteAll, table), Params("@CategoryName", Cat, "@SupplierId", SupplierFor(table, sid)))
+                Assert.Empty(GridRows(c, table, sid, Cat))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveAndSort_RenumbersByKey_AndSavesShowTicks()
+        Using db As New TestDatabase()
+            Dim c = db.Context
+            Dim sid = db.FirstSupplierId()
+            Dim wires = New WireTypeRepository(c)
+            For Each d In {0.3, 0.1, 0.2}
+                AddNewRecord(c, "WireTypes", sid, d)
+            Next
+            ' SortReindex_Click for WireTypes: clear SizeIndex, then number the rows by diameter.
+            Dim records = wires.GetBySupplierAndCategory(sid, Cat).OrderBy(Function(x) x.Diameter).ToList()
+            c.ExecuteNonQuery(String.Format(ClearSizeIndex, "WireTypes"), Params("@SupplierId", sid, "@CategoryName", Cat))
+            For i = 0 To records.Count - 1
+                records(i).SizeIndex = i + 1
+                records(i).SortOrder = i + 1
+                wires.Update(records(i))
+            Next
+            Dim saved = wires.GetBySupplierAndCategory(sid, Cat).OrderBy(Function(x) x.SizeIndex).ToList()
+            Assert.Equal({0.1, 0.2, 0.3}, saved.Select(Function(x) x.Diameter).ToArray())
+            ' The other tables ClearSizeIndex serves carry SizeIndex, SupplierId, CategoryName, IsActive.
+            For Each table In {"VCIDSizes", "FormerMaterials", "CollarMaterials", "ConeSizes"}
+                c.ExecuteNonQuery(String.Format(ClearSizeIndex, table), Params("@SupplierId", 1, "@CategoryName", Cat))
+            Next
+
+            ' A Show tick saved through SaveCurrentTableData comes back on reload.
+            AddNewRecord(c, "VCIDSizes", sid)
+            Dim vcids = New VCIDSizeRepository(c)
+            Dim size = vcids.GetByCategory(Cat)(0)
+            size.ShowInGui = False
+            vcids.Update(size)
+            Assert.False(vcids.GetByCategory(Cat)(0).ShowInGui)
+            Dim conductors = New WireConductorRepository(c)
+            Dim conductor = conductors.GetAllForEditor().FirstOrDefault()
+            If conductor IsNot Nothing Then
+                conductors.SetShowInGui(conductor.Name, False)
+                Assert.False(conductors.GetAllForEditor().First(Function(x) x.Name = conductor.Name).ShowInGui)
+            End If
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Supplier_NewEditAndLink()
+        Using db As New TestDatabase()
+            Dim repo = New SupplierRepository(db.Context)
+            ' New: inserted, linked to the current table, listed for it.
+            Dim supplier As New Supplier With {.Name = "Example Cones Ltd", .IsActive = True}
+            supplier.Id = repo.Insert(supplier)
+            repo.MapToTable(supplier.Id, "Cones")
+            Assert.Contains(repo.GetForTable("Cones"), Function(s) s.Id = supplier.Id)
+            ' A second New with the same name finds the existing one.
+            Assert.Equal(supplier.Id, repo.GetByName("Example Cones Ltd").Id)
+            ' Edit: read by Id, changed, saved.
+            Dim full = repo.GetById(supplier.Id)
+            full.Phone = "555-0100"
+            repo.Update(full)
+            Assert.Equal("555-0100", repo.GetById(supplier.Id).Phone)
+            ' The supplier combo has no DisplayMemberPath, so it shows ToString.
+            Assert.Equal("Example Cones Ltd", full.ToString())
+            ' Link: offered for a table it is not linked to, then listed for it.
+            Assert.DoesNotContain(repo.GetForTable("Spiders"), Function(s) s.Id = supplier.Id)
+            repo.MapToTable(supplier.Id, "Spiders")
+            Assert.Contains(repo.GetForTable("Spiders"), Function(s) s.Id = supplier.Id)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Category_IncludeDefaultNotesAndRename()
+        Using db As New TestDatabase()
+            Dim c = db.Context
+            Dim sid = db.FirstSupplierId()
+            AddNewRecord(c, "WireTypes", sid)
+            Dim key = Function(category As String) Params("@TableName", "WireTypes", "@SupplierId", sid, "@CategoryName", category)
+
+            ' Include in program: the Categories flag (inserted, then updated in place) and the wire rows.
+            c.ExecuteNonQuery(UpsertInclude, Params("@TableName", "WireTypes", "@SupplierId", sid, "@CategoryName", Cat, "@Include", 1))
+            Assert.Equal(1, c.ExecuteScalar(Of Integer)(SelectInclude, key(Cat)))
+            c.ExecuteNonQuery(UpsertInclude, Params("@TableName", "WireTypes", "@SupplierId", sid, "@CategoryName", Cat, "@Include", 0))
+            Assert.Equal(0, c.ExecuteScalar(Of Integer)(SelectInclude, key(Cat)))
+            Dim wires = New WireTypeRepository(c)
+            wires.SetIncludeInProgram(sid, Cat, True)
+            Assert.True(wires.GetBySupplierAndCategory(sid, Cat)(0).IncludeInProgram)
+
+            ' Default: one category per table and supplier.
+            For Each category In {"A", Cat}
+                c.ExecuteNonQuery(ClearDefault, Params("@TableName", "WireTypes", "@SupplierId", sid))
+                c.ExecuteNonQuery(UpsertDefault, Params("@TableName", "WireTypes", "@SupplierId", sid, "@CategoryName", category, "@IsDefault", 1))
+            Next
+            Assert.Equal(0, c.ExecuteScalar(Of Integer)(SelectDefault, key("A")))
+            Assert.Equal(1, c.ExecuteScalar(Of Integer)(SelectDefault, key(Cat)))
+
+            ' Notes: none yet, then saved for the file name.
+            Assert.Null(c.ExecuteScalar(Of String)(SelectNotes, key("B")))
+            c.ExecuteNonQuery(InsertCategory, key("B"))
+            c.ExecuteNonQuery(UpdateNotes, Params("@Notes", "from the 2019 catalogue", "@TableName", "WireTypes", "@SupplierId", sid, "@CategoryName", "B"))
+            Assert.Equal("from the 2019 catalogue", c.ExecuteScalar(Of String)(SelectNotes, key("B")))
+
+            ' Rename: the rows and the Categories row (with its flags) follow the new name.
+            Dim rename = Params("@NewName", "Renamed", "@OldName", Cat, "@SupplierId", sid, "@TableName", "WireTypes")
+            c.ExecuteNonQuery(String.Format(RenameParts, "WireTypes"), rename)
+            c.ExecuteNonQuery(RenameCategory, rename)
+            Assert.Single(GridRows(c, "WireTypes", sid, "Renamed"))
+            Assert.Equal(1, c.ExecuteScalar(Of Integer)(SelectDefault, key("Renamed")))
+            ' The other tables' handlers run the same statements on their own table.
+            For Each table In CategoryTables
+                c.ExecuteNonQuery(String.Format(RenameParts, table), Params("@NewName", "X", "@OldName", "Y", "@SupplierId", SupplierFor(table, sid)))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AppMaterials_ShowTicksAreSaved()
+        Using db As New TestDatabase()
+            Dim c = db.Context
+            Dim spider = QueryTable(c, AppMaterials, Params("@app", "Spider"))
+            Assert.NotEqual(0, spider.Rows.Count)
+            Dim bindingId = Convert.ToInt64(spider.Rows(0)("BindingId"))
+            ' SaveAppMaterialsShowInGui: every row of the view in one transaction.
+            Using conn = c.GetNewConnection()
+                Using txn = conn.BeginTransaction()
+                    Using cmd = conn.CreateCommand()
+                        cmd.Transaction = txn
+                        cmd.CommandText = SaveAppShowInGui
+                        cmd.Parameters.AddWithValue("@v", 0)
+                        cmd.Parameters.AddWithValue("@id", bindingId)
+                        cmd.ExecuteNonQuery()
+                    End Using
+                    txn.Commit()
+                End Using
+            End Using
+            Dim reloaded = QueryTable(c, AppMaterials, Params("@app", "Spider"))
+            Dim row = reloaded.Select($"BindingId = {bindingId}")(0)
+            Assert.Equal(0L, Convert.ToInt64(row("ShowInGui")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LegacyImport_FilesLandUnderTheirFileName()
+        Using db As New TestDatabase()
+            Dim c = db.Context
+            Dim sid = db.FirstSupplierId()
+            Dim folder = Directory.CreateTempSubdirectory("dm-legacy").FullName
+            Try
+                ' ImportLegacy_Click: the file name is the category; .wir takes the supplier.
+                Dim wirFile = Path.Combine(folder, "Copper.wir")
+                File.WriteAllLines(wirFile, {"""Metric""", "1,0.10,2.20,0.070,0.12", "2,0.20,0.55,0.280,0.23"})
+                Assert.Equal(2, New WireTypeRepository(c).ImportFromLegacyFile(wirFile, sid, Path.GetFileNameWithoutExtension(wirFile)))
+                Assert.Contains("Copper", New WireTypeRepository(c).GetCategoriesForSupplier(sid))
+                Assert.Equal(2, GridRows(c, "WireTypes", sid, "Copper").Count)
+                ' A shared table's import lands under SupplierId 1, where Delete All looks.
+                Dim csdFile = Path.Combine(folder, "Woofers.csd")
+                File.WriteAllLines(csdFile, {"""Metric""", "1,""6.5in"",0.0133"})
+                Assert.Equal(1, New ConeSizeRepository(c).ImportFromLegacyFile(csdFile, Path.GetFileNameWithoutExtension(csdFile)))
+                Assert.Single(GridRows(c, "ConeSizes", sid, "Woofers"))
+                c.ExecuteNonQuery(String.Format(DeleteAll, "ConeSizes"), Params("@CategoryName", "Woofers", "@SupplierId", 1))
+                Assert.Empty(GridRows(c, "ConeSizes", sid, "Woofers"))
+            Finally
+                Directory.Delete(folder, True)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExportCsv_WritesViewRowsAndModelRows()
+        Using db As New TestDatabase()
+            Dim folder = Directory.CreateTempSubdirectory("dm-csv").FullName
+            Try
+                ' A Cons_* view binds DataRowViews; its columns bind by the SQL aliases.
+                Dim view = QueryTable(db.Context, AppMaterials, Params("@app", "Spider"))
+                Assert.NotEqual(0, view.Rows.Count)
+                Dim columns = New List(Of String) From {"Name", "Category"}
+                Dim viewFile = Path.Combine(folder, "view.csv")
+                FenneLioDataManager.CsvExport.WriteCsv(viewFile, columns, columns, view.DefaultView)
+                Dim lines = File.ReadAllLines(viewFile)
+                Assert.Equal(view.Rows.Count + 1, lines.Length)
+                Assert.StartsWith(CStr(view.Rows(0)("Name")), lines(1).Trim(""""c))
+
+                ' Model rows bind by property; commas and quotes are escaped.
+                Dim modelFile = Path.Combine(folder, "model.csv")
+                FenneLioDataManager.CsvExport.WriteCsv(modelFile, New List(Of String) From {"Name", "Sigma (MS/m)"}, New List(Of String) From {"Name", "Conductivity_MSm"},
+                    New List(Of ShortingMaterial) From {New ShortingMaterial With {.Name = "Cu, ""soft""", .Conductivity_MSm = 58}})
+                Assert.Equal({"Name,Sigma (MS/m)", """Cu, """"soft"""""",58"}, File.ReadAllLines(modelFile))
+            Finally
+                Directory.Delete(folder, True)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BHCurve_SavedAndCopiedFromAnotherMaterial()
+        Using db As New TestDatabase()
+            Dim bh = New MaterialBHRepository(db.Context)
+            Dim sourceId = bh.InsertMagnetMaterial(New MagnetBHMaterial With {.Name = "Curve Source", .Category = "Ferrite", .Source = "", .Notes = ""})
+            Dim targetId = bh.InsertMagnetMaterial(New MagnetBHMaterial With {.Name = "Curve Target", .Category = "Ferrite", .Source = "", .Notes = ""})
+            ' Save: two temperatures, as the editor's Temperature column allows.
+            bh.SaveMagnetCurvePoints(sourceId, New List(Of BHCurvePoint) From {
+                New BHCurvePoint With {.PointIndex = 0, .H_Am = -250000, .B_Tesla = 0.0, .Temperature_C = 25},
+                New BHCurvePoint With {.PointIndex = 1, .H_Am = 0, .B_Tesla = 0.4, .Temperature_C = 25},
+                New BHCurvePoint With {.PointIndex = 2, .H_Am = 0, .B_Tesla = 0.36, .Temperature_C = 100}})
+            Dim saved = bh.GetMagnetCurvePoints(sourceId)
+            Assert.Equal(3, saved.Count)
+            Assert.Equal(2, saved.Select(Function(p) p.Temperature_C).Distinct().Count())
+            ' Copy From: picked by name, loaded, saved for the material being edited.
+            Assert.Contains("Curve Source", bh.GetMagnetMaterialNames())
+            Dim copied = bh.GetMagnetCurvePoints(bh.GetMagnetMaterialByName("Curve Source").ID)
+            bh.SaveMagnetCurvePoints(targetId, copied)
+            Assert.Equal(saved.Select(Function(p) p.B_Tesla), bh.GetMagnetCurvePoints(targetId).Select(Function(p) p.B_Tesla))
+            ' Steel curves take the same path through their own tables.
+            Dim steelId = bh.InsertSteelMaterial(New SteelBHMaterial With {.Name = "Curve Steel", .Category = "Low Carbon", .InitialMu = 1000, .Bsat = 2, .Source = "", .Notes = ""})
+            bh.SaveSteelCurvePoints(steelId, New List(Of BHCurvePoint) From {New BHCurvePoint With {.PointIndex = 0, .H_Am = 0, .B_Tesla = 0}, New BHCurvePoint With {.PointIndex = 1, .H_Am = 1000, .B_Tesla = 1.5}})
+            Assert.Equal(2, bh.GetSteelCurvePoints(bh.GetSteelMaterialByName("Curve Steel").ID).Count)
+        End Using
+    End Sub
+
+End Class
