@@ -3,91 +3,99 @@ Partial Public Class SpiderGeometry
     ''' <summary>
     ''' Phase 2 measured anchors (AL2 topologies only).
     ''' </summary>
-    Private Shared ReadOnly AL2_KMS As Double()
+    Private Shared ReadOnly AL2_KMS As Double() = {1.0, 1.0}
 
     ''' <summary>
     ''' Companion table to AL2_KMS; AL2_Interp reads this one when useKms is False and indexes it
     ''' through the same angle nodes.
     ''' </summary>
-    Private Shared ReadOnly AL2_NATH As Double()
+    Private Shared ReadOnly AL2_NATH As Double() = {0.0, 0.0}
 
     ''' <summary>
     ''' Connector-angle nodes shared by both AL2 tables. AL2_Interp clamps the angle to the first
     ''' and last node and brackets between neighbours, so the nodes must be ascending with at least
     ''' two entries.
     ''' </summary>
-    Private Shared ReadOnly AL2_ANG_NODES As Double()
+    Private Shared ReadOnly AL2_ANG_NODES As Double() = {30.0, 60.0}
 
     ' ─── Shape-variant lookup tables (round-2) ──────────────────────────────
 #Region "Round-2 shape lookup tables"
     ''' <summary>Normalised displacement stations (|x| / pitch) at which the shape profiles are sampled.</summary>
-    Private Shared ReadOnly SHAPE_UG As Double()
+    Private Shared ReadOnly SHAPE_UG As Double() = {0.0, 1.0, 2.0, 3.0}
     ''' <summary>
     ''' Every blended profile has this many stations. SHAPE_UG is indexed up to SHAPE_NST - 1, so it
     ''' must have at least this many entries.
     ''' </summary>
-    Private Shared ReadOnly SHAPE_NST As Integer
+    Private Shared ReadOnly SHAPE_NST As Integer = 4
     ''' <summary>
     ''' Column in SHAPE_ANCHORS where the profile values begin; station st of anchor k is read at
     ''' column SHAPE_NMETA + st.
     ''' </summary>
-    Private Shared ReadOnly SHAPE_NMETA As Integer
+    Private Shared ReadOnly SHAPE_NMETA As Integer = 8
 
     ''' <summary>
     ''' Sweep anchors. Columns: ProfileType, VarKind (0=base, 1=taper, 2=pitch),
     ''' VarValue, Direction (±1), Coord, T, UMax, Nst,
     ''' then the Nst profile values.
     ''' </summary>
-    Private Shared ReadOnly SHAPE_ANCHORS As Double(,)
+    Private Shared ReadOnly SHAPE_ANCHORS As Double(,) = {
+        {3, 0, 1.0, 1, 30.0, 0.42, 3.0, 4, 1.0, 1.0, 1.0, 1.0},
+        {3, 0, 10.0, 1, 30.0, 0.42, 3.0, 4, 1.0, 1.0, 1.0, 1.0},
+        {3, 0, 1.0, -1, 30.0, 0.42, 3.0, 4, 1.0, 1.0, 1.0, 1.0},
+        {3, 0, 10.0, -1, 30.0, 0.42, 3.0, 4, 1.0, 1.0, 1.0, 1.0},
+        {3, 0, 1.0, 1, 60.0, 0.42, 3.0, 4, 1.0, 1.0, 1.0, 1.0},
+        {3, 0, 10.0, 1, 60.0, 0.42, 3.0, 4, 1.0, 1.0, 1.0, 1.0},
+        {3, 0, 1.0, -1, 60.0, 0.42, 3.0, 4, 1.0, 1.0, 1.0, 1.0},
+        {3, 0, 10.0, -1, 60.0, 0.42, 3.0, 4, 1.0, 1.0, 1.0, 1.0}}
 
     ''' <summary>Pooling scales for the inverse-distance blend.</summary>
-    Private Shared ReadOnly SHAPE_SC_LINE As Double
+    Private Shared ReadOnly SHAPE_SC_LINE As Double = 1.0
     ''' <summary>
     ''' Divisor for the aspect-ratio distance term. The fallback pass over generic base anchors also
     ''' uses it.
     ''' </summary>
-    Private Shared ReadOnly SHAPE_SC_ASP As Double
+    Private Shared ReadOnly SHAPE_SC_ASP As Double = 1.0
     ''' <summary>
     ''' Divisor for the thickness (T) distance term in every inverse-distance blend.
     ''' </summary>
-    Private Shared ReadOnly SHAPE_ST As Double
+    Private Shared ReadOnly SHAPE_ST As Double = 1.0
     ''' <summary>
     ''' Divisor for the variant-magnitude distance, used only when blending taper or pitch anchors.
     ''' </summary>
-    Private Shared ReadOnly SHAPE_SC_MAG As Double
+    Private Shared ReadOnly SHAPE_SC_MAG As Double = 1.0
 
     ''' <summary>Connector-angle knots for the arc-lines blend.</summary>
-    Private Shared ReadOnly AL_SH_ANG As Double()
-    Private Shared ReadOnly AL_EXTRAP_FLOOR As Double ' lower clamp for the connector angle
+    Private Shared ReadOnly AL_SH_ANG As Double() = {30.0, 60.0}
+    Private Shared ReadOnly AL_EXTRAP_FLOOR As Double = 30.0 ' lower clamp for the connector angle
     ''' <summary>Connector-angle knots for the arc taper blend.</summary>
-    Private Shared ReadOnly AL_TAPER_ANG As Double()
+    Private Shared ReadOnly AL_TAPER_ANG As Double() = {30.0, 60.0}
     ''' <summary>Eversion-onset detection thresholds.</summary>
-    Private Shared ReadOnly EVERSION_DROP As Double
+    Private Shared ReadOnly EVERSION_DROP As Double = 0.0
     ''' <summary>
     ''' No eversion onset is reported at stations below this normalised displacement, however
     ''' sharply the profile falls there.
     ''' </summary>
-    Private Shared ReadOnly U_EVERSION_MIN As Double
+    Private Shared ReadOnly U_EVERSION_MIN As Double = 0.0
     ''' <summary>
     ''' Fractional rise the running peak must reach over the first station before a later fall
     ''' counts as eversion.
     ''' </summary>
-    Private Shared ReadOnly EVERSION_RISE As Double
+    Private Shared ReadOnly EVERSION_RISE As Double = 0.0
 
     ''' <summary>
     ''' Fixed coordinate used for the pitch-taper lookups.
     ''' </summary>
-    Private Shared ReadOnly SIN_PITCH_COORD As Double
+    Private Shared ReadOnly SIN_PITCH_COORD As Double = 1.0
 
     ''' <summary>
     ''' Straight-length cap for sine-line profiles by connector angle.
     ''' </summary>
-    Private Shared ReadOnly SL_CAP_ANG As Double()
+    Private Shared ReadOnly SL_CAP_ANG As Double() = {30.0, 60.0}
     ''' <summary>
     ''' Cap values paired index for index with SL_CAP_ANG. SL_CAP_ANG also serves as the knot list
     ''' for the sine-lines blend.
     ''' </summary>
-    Private Shared ReadOnly SL_CAP_VAL As Double()
+    Private Shared ReadOnly SL_CAP_VAL As Double() = {10.0, 10.0}
 #End Region
 
     ''' <summary>

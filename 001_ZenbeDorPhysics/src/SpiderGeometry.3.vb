@@ -8,26 +8,26 @@ Partial Public Class SpiderGeometry
     ''' Divisor that turns the raw profile 2 and profile 3 table values into factors in
     ''' ProfileFactor_V13.
     ''' </summary>
-    Private Shared ReadOnly V13_KMS0_REF As Double
+    Private Shared ReadOnly V13_KMS0_REF As Double = 1.0
     ' Reference thickness for the thickness factor
-    Private Shared ReadOnly V13_T_REF As Double
+    Private Shared ReadOnly V13_T_REF As Double = 0.42
     ''' <summary>
     ''' Inside the valid H_pp window the thickness exponent is A + B / H_pp; outside it the fallback
     ''' exponent is used.
     ''' </summary>
-    Private Shared ReadOnly V13_TEXP_A As Double
-    Private Shared ReadOnly V13_TEXP_B As Double
-    Private Shared ReadOnly V13_TEXP_FALLBACK As Double
+    Private Shared ReadOnly V13_TEXP_A As Double = 3.0
+    Private Shared ReadOnly V13_TEXP_B As Double = 0.0
+    Private Shared ReadOnly V13_TEXP_FALLBACK As Double = 3.0
     ''' <summary>
     ''' Passed together to LerpTable, with the roll count as the lookup key.
     ''' </summary>
-    Private Shared ReadOnly NF_N As Double()
-    Private Shared ReadOnly NF_VAL As Double()
+    Private Shared ReadOnly NF_N As Double() = {1.0, 9.0}
+    Private Shared ReadOnly NF_VAL As Double() = {1.0, 1.0}
     ''' <summary>
     ''' Fixed factors for profiles 0 and 1; PF_SIN is also returned for unknown profile types.
     ''' </summary>
-    Private Shared ReadOnly PF_SIN As Double
-    Private Shared ReadOnly PF_ARC As Double
+    Private Shared ReadOnly PF_SIN As Double = 1.0
+    Private Shared ReadOnly PF_ARC As Double = 1.0
 
 #End Region
 
@@ -36,19 +36,19 @@ Partial Public Class SpiderGeometry
     ' PF_SL:   Profile 3 (angle-sine line) factor table by connector angle.
     ' NATH_SL: Profile 3 H_nat component by connector angle.
     ' AL2:     Profile 2 (arc-line) tables by connector angle and straight length.
-    Private Shared ReadOnly PF_SL_ANG As Double()
+    Private Shared ReadOnly PF_SL_ANG As Double() = {30.0, 60.0}
     ''' <summary>
     ''' PF_SL_KMS and NATH_SL_VAL are both looked up against the PF_SL_ANG angle axis.
     ''' </summary>
-    Private Shared ReadOnly PF_SL_KMS As Double()
-    Private Shared ReadOnly NATH_SL_VAL As Double()
+    Private Shared ReadOnly PF_SL_KMS As Double() = {1.0, 1.0}
+    Private Shared ReadOnly NATH_SL_VAL As Double() = {0.0, 0.0}
     ''' <summary>
     ''' Flat parallel arrays in which each entry pairs an angle node with a straight length;
     ''' AL2_AtAngle collects at most 16 entries per node and needs them in ascending straight-length
     ''' order.
     ''' </summary>
-    Private Shared ReadOnly AL2_ANG As Double()
-    Private Shared ReadOnly AL2_SLEN As Double()
+    Private Shared ReadOnly AL2_ANG As Double() = {30.0, 60.0}
+    Private Shared ReadOnly AL2_SLEN As Double() = {1.0, 1.0}
 
 #End Region
 
@@ -57,46 +57,46 @@ Partial Public Class SpiderGeometry
     ''' <summary>
     ''' Factor returned for profile 4, which ProfileFactor_V13 marks as not calibrated.
     ''' </summary>
-    Private Shared ReadOnly PF_TRIANGLE_ADVISORY As Double
+    Private Shared ReadOnly PF_TRIANGLE_ADVISORY As Double = 1.0
     ' Key: TaperFactor_V13(taperPct, angle) = bilinear lookup.
     '      Varies with TaperPct AND connector angle.
-    Private Shared ReadOnly TPF_TAPER As Double()
+    Private Shared ReadOnly TPF_TAPER As Double() = {0.0, 90.0}
     ''' <summary>
     ''' TPF_FACTOR rows follow TPF_TAPER and columns follow TPF_ANGLE; each axis must be ascending
     ''' with at least two entries.
     ''' </summary>
-    Private Shared ReadOnly TPF_ANGLE As Double()
-    Private Shared ReadOnly TPF_FACTOR As Double(,)
+    Private Shared ReadOnly TPF_ANGLE As Double() = {30.0, 60.0}
+    Private Shared ReadOnly TPF_FACTOR As Double(,) = {{1.0, 1.0}, {1.0, 1.0}}
     ''' <summary>
     ''' Separate slopes for positive and negative pitch taper, applied as 1 + pct * slope.
     ''' </summary>
-    Private Shared ReadOnly VF_PT_POS_SLOPE As Double
-    Private Shared ReadOnly VF_PT_NEG_SLOPE As Double
+    Private Shared ReadOnly VF_PT_POS_SLOPE As Double = 0.0
+    Private Shared ReadOnly VF_PT_NEG_SLOPE As Double = 0.0
     ''' <summary>
     ''' Size table keyed by mean radius.
     ''' </summary>
-    Private Shared ReadOnly SF_R As Double()
-    Private Shared ReadOnly SF_VAL As Double()
+    Private Shared ReadOnly SF_R As Double() = {36.0, 94.0}
+    Private Shared ReadOnly SF_VAL As Double() = {1.0, 1.0}
     ''' <summary>
     ''' Lower edge of the H_pp window for the thickness exponent formula; the upper edge is fixed at
     ''' 9.0 in TExp_V13.
     ''' </summary>
-    Private Shared ReadOnly V13_H_ENV_MIN As Double
+    Private Shared ReadOnly V13_H_ENV_MIN As Double = 1.0
     ''' <summary>
     ''' A natural height below STRONG means strong inversion and one below MOD means moderate, so
     ''' the moderate band exists only when STRONG &lt; MOD.
     ''' </summary>
-    Private Shared ReadOnly V13_NATH_STRONG As Double
-    Private Shared ReadOnly V13_NATH_MOD As Double
+    Private Shared ReadOnly V13_NATH_STRONG As Double = 0.0
+    Private Shared ReadOnly V13_NATH_MOD As Double = 0.0
     ''' <summary>
     ''' Inner ratio is 1 - A * n^B and outer ratio is A * n^B; DECAY_P shapes the blend between
     ''' them.
     ''' </summary>
-    Private Shared ReadOnly V1_1_R_IN_A As Double
-    Private Shared ReadOnly V1_1_R_IN_B As Double
-    Private Shared ReadOnly V1_1_R_OUT_A As Double
-    Private Shared ReadOnly V1_1_R_OUT_B As Double
-    Private Shared ReadOnly V1_1_DECAY_P As Double
+    Private Shared ReadOnly V1_1_R_IN_A As Double = 0.0
+    Private Shared ReadOnly V1_1_R_IN_B As Double = 1.0
+    Private Shared ReadOnly V1_1_R_OUT_A As Double = 0.0
+    Private Shared ReadOnly V1_1_R_OUT_B As Double = 1.0
+    Private Shared ReadOnly V1_1_DECAY_P As Double = 1.0
 
 #End Region
 

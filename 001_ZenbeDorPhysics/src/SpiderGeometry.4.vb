@@ -9,33 +9,33 @@ Partial Public Class SpiderGeometry
     ''' and F_H = (H_pp / V13_H_REF) ^ V13_BETA_H. Doubling E over the reference therefore doubles
     ''' the formula Kms.
     ''' </summary>
-    Private Shared ReadOnly V13_E_REF As Double           ' MPa
-    Private Shared ReadOnly V13_H_REF As Double           ' mm
-    Private Shared ReadOnly V13_BETA_H As Double          ' aspect-ratio exponent
+    Private Shared ReadOnly V13_E_REF As Double = 600.0           ' MPa
+    Private Shared ReadOnly V13_H_REF As Double = 1.0           ' mm
+    Private Shared ReadOnly V13_BETA_H As Double = 0.0          ' aspect-ratio exponent
     ''' <summary>
     ''' Shifts the untapered mean roll radius by (anchor − 57.25) to form R_mean_size. That shifted
     ''' value feeds SizeFactor_V13 and the R-mean envelope check.
     ''' </summary>
-    Private Shared ReadOnly V13_R_ANCHOR_BASE As Double   ' untapered R_mean calibration anchor
+    Private Shared ReadOnly V13_R_ANCHOR_BASE As Double = 57.25   ' untapered R_mean calibration anchor
 
     ' Calibrated envelope (expected-accuracy bounds; advisory only)
-    Private Shared ReadOnly V13_R_ENV_MIN As Double
-    Private Shared ReadOnly V13_R_ENV_MAX As Double
-    Private Shared ReadOnly V13_N_MIN As Integer
-    Private Shared ReadOnly V13_N_MAX As Integer
-    Private Shared ReadOnly V13_PT_ENV As Double          ' variable-pitch envelope
-    Private Shared ReadOnly V13_NU_REF As Double          ' calibrated Poisson ratio
+    Private Shared ReadOnly V13_R_ENV_MIN As Double = 40.0
+    Private Shared ReadOnly V13_R_ENV_MAX As Double = 85.0
+    Private Shared ReadOnly V13_N_MIN As Integer = 4
+    Private Shared ReadOnly V13_N_MAX As Integer = 9
+    Private Shared ReadOnly V13_PT_ENV As Double = 40.0          ' variable-pitch envelope
+    Private Shared ReadOnly V13_NU_REF As Double = 0.3          ' calibrated Poisson ratio
 
     ''' <summary>
     ''' When natH lies strictly between 0 and this value, the Tier 3 crush proxy places R at the
     ''' outer edge instead of 65 % across the roll band.
     ''' </summary>
-    Private Shared ReadOnly V13_NATH_TIER3 As Double     ' natH threshold for Tier 3 soft region
+    Private Shared ReadOnly V13_NATH_TIER3 As Double = 0.0     ' natH threshold for Tier 3 soft region
     ''' <summary>
     ''' natH above this value alone triggers the snap-through warning, even with no taper and no
     ''' pitch taper.
     ''' </summary>
-    Private Shared ReadOnly V13_NATH_SNAP As Double      ' natH above this → snap-through warning
+    Private Shared ReadOnly V13_NATH_SNAP As Double = 0.0      ' natH above this → snap-through warning
 
     ''' <summary>
     ''' Fills a SpiderResult in stages: input checks, radial layout, solved body height, and

@@ -542,6 +542,18 @@ Partial Public Class SpiderGeometry
     End Function
 
 
+    ' ─── Design with lead wires ────────────────────────────────────────
+    Public Shared Function Design(p As SpiderParams) As SpiderResult
+        ' Runs Calculate and adds the lead-wire figures: two leads per coil input, each
+        ' LeadLength_mm long, at LeadResOhm_m and LeadMass_g_m per metre of wire.
+        Dim r As SpiderResult = Calculate(p)
+        r.LeadWireLength_mm = p.LeadLength_mm * p.LeadInputs * 2
+        r.LeadReOhm = p.LeadResOhm_m * r.LeadWireLength_mm / 1000.0
+        r.LeadWireMass_g = p.LeadMass_g_m * r.LeadWireLength_mm / 1000.0
+        Return r
+    End Function
+
+
     ' ─── Export / save ─────────────────────────────────────────────────
     Public Shared Sub ExportCSV(path As String, res As SpiderResult, p As SpiderParams, xRange As Double)
         ' Overwrites the file with three blocks separated by blank lines: inputs and key

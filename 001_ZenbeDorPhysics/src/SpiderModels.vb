@@ -46,14 +46,14 @@ Partial Public Class SpiderGeometry
     ''' PF_NL is the number of displacement rows and PF_NT the number of position columns; every
     ''' PF_DATA record must carry exactly the tokens these sizes imply.
     ''' </summary>
-    Private Shared ReadOnly PF_NT As Integer
-    Private Shared ReadOnly PF_NL As Integer
+    Private Shared ReadOnly PF_NT As Integer = 11
+    Private Shared ReadOnly PF_NL As Integer = 11
 
     ''' <summary>
     ''' Each string is one anchor record of 11 + PF_NL + 2·PF_NL·PF_NT + PF_NL tokens, optionally
     ''' followed by one more for SLen.
     ''' </summary>
-    Private Shared ReadOnly PF_DATA() As String
+    Private Shared ReadOnly PF_DATA() As String = {}
 
     ''' <summary>
     ''' Nothing means the table has not been parsed yet; EnsurePF fills it once and all lookups then

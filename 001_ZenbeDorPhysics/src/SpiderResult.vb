@@ -200,4 +200,9 @@ Public Class SpiderResult
 
     ' --- Metadata ---
     Public Property Meta As ResultMeta
+
+    ' --- Lead wires (filled by SpiderGeometry.Design) ---
+    Public Property LeadWireLength_mm As Double
+    Public Property LeadReOhm As Double
+    Public Property LeadWireMass_g As Double
 End Class
