@@ -61,7 +61,7 @@ Partial Public Class MainWindow
     End Class
 
     'Tab data model
-    Partial Private Class DesignTabData
+    Partial Friend Class DesignTabData
         ''' <summary>
         ''' Links this state record to its WPF tab page, and the members below hold everything that
         ''' tab needs, so each open design keeps its own copy instead of sharing window-level

@@ -11,7 +11,7 @@ Partial Public Class MainWindow
 #Region "Data Collections"
     ' Individual design data
 
-    Partial Private Class DesignTabData
+    Partial Friend Class DesignTabData
         ''' <summary>
         ''' Backing fields for the sweep and μr-mode properties below. They live on the
         ''' per-design tab object, so each open design has its own sweep controls, token source,
@@ -282,7 +282,7 @@ Partial Public Class MainWindow
     ' ============================================================
     ' CALIBRATION SWEEP CASE
     ' ============================================================
-    Private Class SweepCase
+    Friend Class SweepCase
         ''' <summary>
         ''' One row of the calibration sweep. For a single WindH / overhang point it holds the
         ''' analytical BH results and the FEMM results side by side, plus the profiles, the
@@ -372,7 +372,7 @@ Partial Public Class MainWindow
     ' ============================================================
     ' SWEEP RESULT SET  (one entry per completed WindH sweep)
     ' ============================================================
-    Private Class SweepResultSet
+    Friend Class SweepResultSet
         ' --- Identity ---
         Public Topology As String = "Standard"   ' "Standard" or "C-Yoke"
         ''' <summary>
@@ -438,7 +438,7 @@ Partial Public Class MainWindow
     ' ============================================================
     ' One entry per swept input axis on the Le Analytical input panel.
     ' Holds the UI controls and a lambda that returns a single-point baseline.
-    Private Class LeAxisInput
+    Friend Class LeAxisInput
 
         ''' <summary>
         ''' Identifies the axis and labels it in the Le input panel. Min, Max and Levels are
@@ -509,7 +509,7 @@ Partial Public Class MainWindow
     ''' One row of the Le sweep, pairing the geometry snapshot with its analytical and FEMM
     ''' inductance results and the summary figures shown in the Le output matrix.
     ''' </summary>
-    Private Class LeSweepCase
+    Friend Class LeSweepCase
         Public CaseID As String            ' "Case 1", "Case 2", …
 
         Public GeometrySummary As String   ' Human-readable geometry description
@@ -569,7 +569,7 @@ Partial Public Class MainWindow
     ''' One geometry/material combination in the LxFI matrix. The cap, ring and T-pole fields
     ''' are what change from case to case, with dimensions in mm.
     ''' </summary>
-    Private Class LxFIMatrixCase
+    Friend Class LxFIMatrixCase
         Public Property Tag As String = ""
         Public Property CapThk As Double = 0.0    ' mm
         Public Property CapHgt As Double = 0.0    ' mm

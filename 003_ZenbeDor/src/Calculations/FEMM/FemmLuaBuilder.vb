@@ -60,7 +60,7 @@ Namespace Calculations.FEMM
                                                        F(r1), F(z1), F(r2), F(z2), n, comp))
                        End Sub
             line("FemmGap.txt", rg, g.Z2, rg, g.Z3, 60, 1)
-            line("FemmProfile.txt", rg, g.Z1, rg, ProfileTop(g), 300, 1)
+            line("FemmProfile.txt", rg, g.Z1 + 0.5, rg, ProfileTop(g), 300, 1)
             If g.HasCoil Then line("FemmCoil.txt", rc, zc1, rc, zc2, 100, 1)
             line("FemmPole.txt", g.VentR, g.PoleSectionZ, If(g.ShaftR < g.PoleR - 0.001, g.ShaftR, g.PoleR), g.PoleSectionZ, 40, 2)
             line("FemmBP.txt", g.PoleR, 0, g.PoleR, g.Z1, 40, 1)
@@ -91,7 +91,7 @@ Namespace Calculations.FEMM
             res.GapBProfile = gap.Select(Function(p) New FemmProfilePoint(p.Position + offsetGap, p.B)).ToList()
             res.IntGapB = gap.Average(Function(p) p.B)
             res.PeakGapB = gap.Max(Function(p) p.B)
-            Dim offsetTot As Double = g.Z1 - g.CoilCenterZ
+            Dim offsetTot As Double = g.Z1 + 0.5 - g.CoilCenterZ
             res.TotalBProfile = ParseProfile(IO.Path.Combine(workDir, "FemmProfile.txt")).Select(Function(p) New FemmProfilePoint(p.Position + offsetTot, p.B)).ToList()
             Dim coil = ParseProfile(IO.Path.Combine(workDir, "FemmCoil.txt"))
             If coil.Count > 0 Then res.IntCoilB = coil.Average(Function(p) p.B)
