@@ -1138,6 +1138,16 @@ Public Class FringeProfileBuilder
     End Function
 
     ''' <summary>
+    ''' Profiles a sweep over the chosen FPTH values will solve: the gap and PPEX grid per FPTH, times
+    ''' the shaft ratios when T-pole profiles are included, times the base pass plus satCount
+    ''' saturation passes. Grid points RunSingleProfile skips are still counted.
+    ''' </summary>
+    Public Shared Function EstimateProfileCount(fpths As IEnumerable(Of Double), satCount As Integer, includeTPole As Boolean?) As Integer
+        Dim shaftCount As Integer = If(includeTPole = True, ShaftODRatioValues.Length, 1)
+        Return fpths.Count() * GapRatioValues.Length * PpexRatioValues.Length * shaftCount * (1 + satCount)
+    End Function
+
+    ''' <summary>
     ''' Runs every base profile first and then the saturation passes, all on a worker thread. Grid
     ''' points already stored are skipped, so the sweep can be resumed. Returns a summary string
     ''' rather than throwing for per-point failures.
