@@ -165,7 +165,7 @@ Public Class DataManagerJobTests
         End Using
     End Sub
 
-    <Fact(Skip:="006's schema gives MagnetMaterials no SupplierId column, which New (sort order), Delete All and Rename filter on")>
+    <Fact>
     Public Sub MagnetMaterials_FiledUnderSupplierOne()
         Using db As New TestDatabase()
             Dim c = db.Context

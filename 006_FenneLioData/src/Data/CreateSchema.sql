@@ -116,6 +116,7 @@ CREATE TABLE IF NOT EXISTS CollarMaterials (
 
 CREATE TABLE IF NOT EXISTS MagnetMaterials (
     Id             INTEGER PRIMARY KEY AUTOINCREMENT,
+    SupplierId     INTEGER NOT NULL DEFAULT 1,
     CategoryName   TEXT NOT NULL,
     SortOrder      INTEGER NOT NULL DEFAULT 0,
     MaterialName   TEXT NOT NULL,
