@@ -405,7 +405,7 @@ Partial Public Class MainWindow
                 If String.IsNullOrEmpty(savePath) Then
                     Dim dlg As New Microsoft.Win32.SaveFileDialog With {
                         .Title = "Save Design As",
-                        .FileName = DesignFileNaming.SafeFileStem(designData.DesignName) & ".FenneLioDesign",
+                        .FileName = FileIO.DesignFileNaming.SafeFileStem(designData.DesignName) & ".FenneLioDesign",
                         .Filter = "FenneLio Design (*.FenneLioDesign)|*.FenneLioDesign|All Files (*.*)|*.*",
                         .DefaultExt = ".FenneLioDesign",
                         .AddExtension = True

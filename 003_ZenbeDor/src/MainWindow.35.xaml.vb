@@ -46,10 +46,10 @@ Partial Public Class MainWindow
         ' A handler object is created only for numeric text boxes and stays referenced through the
         ' event delegates wired below, so each text box keeps its own handler for as long as those
         ' delegates are attached.
-        Dim handler As NumericTextBoxHandler = Nothing
+        Dim handler As InputBoxFocusHandler = Nothing
         ' Input control
         If isNumericTextBox Then
-            handler = New NumericTextBoxHandler(handler)
+            handler = New InputBoxFocusHandler()
             handler.InputBox = New TextBox() With {
                 .Width = comboWidth,
                 .Height = COMBO_HEIGHT,
@@ -64,7 +64,7 @@ Partial Public Class MainWindow
             ' The counter advances once per created input, so tab order follows the order in which
             ' rows are built across all tabs.
             _tabIndex += 1
-            AddHandler handler.InputBox.GotFocus, AddressOf handler.OnLoadedSelectAll
+            AddHandler handler.InputBox.GotFocus, AddressOf handler.OnGotFocusSelectAll
             AddHandler handler.InputBox.PreviewMouseLeftButtonDown, AddressOf handler.OnPreviewMouseDown
             ' Only the shared NumericOnly filter is wired here, so these boxes accept digits and
             ' one decimal separator but no minus sign.

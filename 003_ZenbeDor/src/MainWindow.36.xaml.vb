@@ -570,6 +570,21 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
+    ''' Output rows hold their value in a fixed first column (AddOutputRow); a column too narrow for
+    ''' the value it now shows is widened to fit it, so loaded values are not clipped.
+    ''' </summary>
+    Private Sub AutoStretchOutputRows(designData As DesignTabData)
+        For Each tb As TextBlock In designData.OutputControls.Values
+            Dim row As Grid = TryCast(tb?.Parent, Grid)
+            If row Is Nothing OrElse row.ColumnDefinitions.Count = 0 OrElse Not row.ColumnDefinitions(0).Width.IsAbsolute Then Continue For
+            tb.Measure(New Size(Double.PositiveInfinity, Double.PositiveInfinity))
+            If tb.DesiredSize.Width > row.ColumnDefinitions(0).Width.Value Then
+                row.ColumnDefinitions(0).Width = New GridLength(Math.Ceiling(tb.DesiredSize.Width))
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Returns Nothing when the design has no "Reverse FenneLio" panel, or when that panel is not a
     ''' ReverseFenneLioControl.
     ''' </summary>
