@@ -573,8 +573,9 @@ Partial Public Class MainWindow
         .FontSize = 12,
         .FontWeight = FontWeights.Bold
     }
-        ' Both toolbar buttons are wired to handlers defined elsewhere in this partial class.
-        AddHandler btnCreateDrawing.Click, AddressOf btnCreateDrawingGOM_Click
+        ' Both toolbar buttons are wired to this page's VoiceCoilTabHandlers.
+        Dim vcHandlers As New VoiceCoilTabHandlers With {.Owner = Me, .Page = designData}
+        AddHandler btnCreateDrawing.Click, AddressOf vcHandlers.OnDrawingClicked
         toolbarPanel.Children.Add(btnCreateDrawing)
 
         Dim btn3DView As New Button With {
@@ -583,7 +584,7 @@ Partial Public Class MainWindow
         .Margin = New Thickness(5, 5, 5, 5),
         .FontSize = 12
     }
-        AddHandler btn3DView.Click, AddressOf Open3DView_Click
+        AddHandler btn3DView.Click, AddressOf vcHandlers.On3DClicked
         toolbarPanel.Children.Add(btn3DView)
 
         ' Add refresh indicator as a separate output control

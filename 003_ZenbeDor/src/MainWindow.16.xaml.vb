@@ -140,17 +140,23 @@ Partial Public Class MainWindow
         designData.MotorDrawingCanvas = drawingCanvas
         Dim canvasBorder As New Border With {.BorderBrush = New SolidColorBrush(Color.FromRgb(180, 180, 180)), .BorderThickness = New Thickness(1), .Margin = New Thickness(0, 5, 0, 0), .Child = drawingCanvas}
         column3.Children.Add(canvasBorder)
+        ' DrawMotorBProfile draws the BH result's gap-field profile here after each calculation.
+        column3.Children.Add(CreateVCTabSectionHeader("B(z) GAP FIELD PROFILE"))
+        Dim bProfileCanvas As New Canvas With {.Width = 500, .Height = 160, .Background = Brushes.White, .ClipToBounds = True}
+        designData.Controls("MotorBProfileCanvas") = bProfileCanvas
+        column3.Children.Add(New Border With {.BorderBrush = New SolidColorBrush(Color.FromRgb(180, 180, 180)), .BorderThickness = New Thickness(1), .Margin = New Thickness(0, 5, 0, 0), .Child = bProfileCanvas})
         Grid.SetColumn(column3, 4)
         contentGrid.Children.Add(column3)
-        ' Each lambda captures designData, so a button acts on the design whose page it belongs
-        ' to, even when several design pages exist.
-        AddHandler cmd3DView.Click, Sub(s, e) Open3DVCView(designData)
-        AddHandler cmdMotorGapFieldProfilePlot.Click, Sub(s, e) Plot_GapFieldProfile(designData)
-        AddHandler cmdMotorBLxTab.Click, Sub(s, e) DisplayMotorBLx(designData)
-        AddHandler cmdMotorInductanceProfile.Click, Sub(s, e) DisplayMotorInductanceProfile(designData)
-        AddHandler cmdMotorInductanceProfile2.Click, Sub(s, e) DisplayMotorInductanceProfile_I(designData)
-        AddHandler cmdMotorBLxNorm.Click, Sub(s, e) DisplayMotorBLxNorm(designData)
-        AddHandler cmdMotorXSymmetryOffset.Click, Sub(s, e) DisplayMotorXSymmetry(designData)
+        ' The page's MotorPageContext holds designData, so a button acts on the design whose page
+        ' it belongs to, even when several design pages exist.
+        Dim motorPage As New MotorPageContext With {.Owner = Me, .Page = designData}
+        AddHandler cmd3DView.Click, AddressOf motorPage.OnMotor3DClicked
+        AddHandler cmdMotorGapFieldProfilePlot.Click, AddressOf motorPage.OnBProfileClicked
+        AddHandler cmdMotorBLxTab.Click, AddressOf motorPage.OnBLCurveClicked
+        AddHandler cmdMotorInductanceProfile.Click, AddressOf motorPage.OnLeCurveClicked
+        AddHandler cmdMotorInductanceProfile2.Click, AddressOf motorPage.OnLiCurveClicked
+        AddHandler cmdMotorBLxNorm.Click, AddressOf motorPage.OnBLSymmetryClicked
+        AddHandler cmdMotorXSymmetryOffset.Click, AddressOf motorPage.OnBLSymRangeClicked
         ' contentScroll already had Grid.Row 1 set, so adding it here puts the scrollable body
         ' below the button strip.
         contentScroll.Content = contentGrid

@@ -521,8 +521,7 @@ Partial Public Class MainWindow
             xs = res.BCurveX : ys = res.BCurveY
             Dim femmRes As FemmResults = designData.LastFemmResult
             If femmRes IsNot Nothing AndAlso femmRes.Success AndAlso femmRes.TotalBProfile.Count > 1 Then
-                ' Positions come from each point's Z here but from Position in the CYoke branch.
-                fxs = femmRes.TotalBProfile.Select(Function(p) p.Z).ToArray()
+                fxs = femmRes.TotalBProfile.Select(Function(p) p.Position).ToArray()
                 fys = femmRes.TotalBProfile.Select(Function(p) p.B).ToArray()
             End If
         End If

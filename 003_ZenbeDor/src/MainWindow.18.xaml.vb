@@ -261,8 +261,8 @@ Partial Public Class MainWindow
         legend.Children.Add(New TextBlock() With {.Text = "Bl(-x) mirror",
                                                   .VerticalAlignment = VerticalAlignment.Center,
                                                   .Margin = New Thickness(0, 0, 18, 0)})
-        ' This label starts empty and is placed in the legend row. It is handed to
-        ' DrawBLSymmetryCurve on every draw, which is the only code given a reference to it.
+        ' This label starts empty and is placed in the legend row. The BlCurveRenderer below
+        ' writes it on every draw, and is the only code given a reference to it.
         Dim asymLabel As New TextBlock() With {.Text = "",
                                                .VerticalAlignment = VerticalAlignment.Center,
                                                .FontWeight = FontWeights.SemiBold,
@@ -273,7 +273,8 @@ Partial Public Class MainWindow
 
         ' Binding the canvas and label into one delegate means the first draw and every refresh go
         ' through the identical call, so the two cannot drift apart.
-        Dim drawAction As Action(Of Double(), Double()) = Sub(xs, bls) DrawBLSymmetryCurve(plotCanvas, xs, bls, asymLabel)
+        Dim renderer As New BlCurveRenderer(Nothing) With {.Window = Me, .Host = designData, .PlotCanvas = plotCanvas, .OffsetText = asymLabel}
+        Dim drawAction As Action(Of Double(), Double()) = AddressOf renderer.RenderCurve
         win.Content = rootGrid
         win.Show()
         ' The first draw happens after Show, using the arrays already fetched for the availability

@@ -279,16 +279,17 @@ Partial Public Class MainWindow
                 MessageBoxButton.OK, MessageBoxImage.Information)
             Exit Sub
         End If
-        ' These five values are passed by position to SolveCYokeBHPermFp, so their order in the
-        ' call must stay as written.
+        ' These five values fill CYokeLeCurveContext's fields of the same names, which
+        ' ComputeLeCYoke hands on by position (top-disk TH, magnet H, floor TH, wall TH, winding H).
         Dim InnerRadius = GetNumericValue(designData, "FPTH")
         Dim WindingHeight = GetNumericValue(designData, "MGTH")
         Dim PoleWidth = GetNumericValue(designData, "BPTH")
         Dim YokeThickness = GetNumericValue(designData, "WallTH")
         Dim Clearance = GetDoubleValue(designData, "Winding_Height", 0.0)
 
-        ' Permeable-FP solve (shared helper) -> good linear Le vs x.
-        Dim ComputeLe = Function() SolveCYokeBHPermFp(designData, designData.LastBHCYokeResult, InnerRadius, WindingHeight, PoleWidth, YokeThickness, Clearance)
+        ' The fringe-profile solve of CYokeLeCurveContext, run again on every refresh.
+        Dim leCtx As New CYokeLeCurveContext(Nothing) With {.Window = Me, .Host = designData, .InnerRadius = InnerRadius, .WindingHeight = WindingHeight, .PoleWidth = PoleWidth, .YokeThickness = YokeThickness, .Clearance = Clearance}
+        Dim ComputeLe = Function() leCtx.ComputeLeCYoke()
         Dim lr = ComputeLe()
         If lr Is Nothing OrElse lr.Le_H Is Nothing OrElse lr.Le_H.Length < 2 Then
             ' When the solver returns a DiagnosticStatus, that message is shown in place of the

@@ -89,6 +89,28 @@ Partial Public Class MainWindow
         Return sys.Fs.Valid OrElse susp.Driver.Valid
     End Function
 
+    Private Const FS_EMPTY_MESSAGE As String = "fs(x) curve requires both designers linked and Mms on Initial Design." & vbLf & "Adjust Initial Design params to identify curve."
+    Private Const QTS_EMPTY_MESSAGE As String = "Qts(x) curve requires both designers linked and Mms, Re, Qms and Bl params on Initial Design." & vbLf & "Adjust Initial Design params to identify curve."
+
+    ''' <summary>Shows the tile either way; an empty tile has its canvas cleared and the message
+    ''' shown in a note line below it, which a populated tile hides.</summary>
+    Private Sub SetWidgetEmptyState(tile As Border, populated As Boolean, message As String)
+        If tile Is Nothing Then Return
+        tile.Visibility = System.Windows.Visibility.Visible
+        Dim body = TryCast(tile.Child, Panel)
+        If body Is Nothing Then Return
+        Dim note = body.Children.OfType(Of TextBlock)().FirstOrDefault(Function(t) "EmptyState".Equals(t.Tag))
+        If note Is Nothing Then
+            note = New TextBlock With {.Tag = "EmptyState", .TextWrapping = TextWrapping.Wrap, .FontSize = 11, .Foreground = Brushes.Gray, .MaxWidth = NLC_TileW}
+            body.Children.Add(note)
+        End If
+        note.Text = message
+        note.Visibility = If(populated, System.Windows.Visibility.Collapsed, System.Windows.Visibility.Visible)
+        If Not populated Then
+            For Each cv In body.Children.OfType(Of Canvas)() : cv.Children.Clear() : Next
+        End If
+    End Sub
+
 
     ''' <summary>Enlargement window for a live Initial Design chart, 760x580.
     ''' The chart is redrawn whenever the design refreshes, until the window closes.

@@ -327,6 +327,10 @@ Partial Public Class MainWindow
         ' Motor Geometry dropdown at the top
         AddInputRow(pnl, designData, "MotorGeometry", "Motor Geometry", "Standard", {"Standard", "TPole", "CYoke"}, True, False, False, False, False)
 
+        ' One CupConfigHandler carries this design for the geometry, cup and washer handlers and
+        ' the deferred setup below.
+        Dim cupHandler As New CupConfigHandler(Nothing) With {.Owner = Me, .Config = designData}
+
         ' Refresh button after MotorGeometry dropdown
         Dim btnRefreshMotor As New Button() With {
             .Content = "⟳ Refresh",
@@ -341,8 +345,8 @@ Partial Public Class MainWindow
             .BorderThickness = New Thickness(1),
             .Cursor = System.Windows.Input.Cursors.Hand
         }
-        ' The panel's refresh button reuses the same RefreshButton_Click handler.
-        AddHandler btnRefreshMotor.Click, Sub(s, e) RefreshButton_Click(s, e)
+        ' The panel's refresh button re-runs the motor calculation, which redraws the schematic.
+        AddHandler btnRefreshMotor.Click, Sub(s, e) cupHandler.CheckMotorEnough()
         FenneLioControls.SetInfoText(btnRefreshMotor, "Refresh Motor Configuration and Update Schematic (Ctrl+R / F5)")
         pnl.Children.Add(btnRefreshMotor)
 
@@ -352,7 +356,8 @@ Partial Public Class MainWindow
             ' under this key.
             Dim _motorGeometryCombo = TryCast(designData.Controls("MotorGeometry"), ComboBox)
             If _motorGeometryCombo IsNot Nothing Then
-                AddHandler _motorGeometryCombo.SelectionChanged, AddressOf OnMotorGeometryChanged
+                Dim geometryBinding As New MotorGeometryBinding(Nothing) With {.MotorGeometryCombo = _motorGeometryCombo, .ParentHandlers = cupHandler}
+                AddHandler _motorGeometryCombo.SelectionChanged, AddressOf geometryBinding.OnMotorGeometryChanged
             End If
         End If
 
@@ -391,7 +396,7 @@ Partial Public Class MainWindow
         If designData.Controls.ContainsKey("CupConfiguration") Then
             Dim _cupCfgCombo = TryCast(designData.Controls("CupConfiguration"), ComboBox)
             If _cupCfgCombo IsNot Nothing Then
-                AddHandler _cupCfgCombo.SelectionChanged, AddressOf OnCupConfigurationChanged
+                AddHandler _cupCfgCombo.SelectionChanged, AddressOf cupHandler.OnCupSelectionChanged
             End If
         End If
 
@@ -475,36 +480,37 @@ Partial Public Class MainWindow
         ' Setup event handlers for motor calculations based on dimension changes
         SetupMotorCalculationTrigger(designData)
 
-        ' Setup event handlers to sync CYokeID ↔ CyokeID after filters update (lost focus only)
+        ' The C-yoke bore and wall set the cup OD, so their edits re-apply the cup configuration:
+        ' at once on focus loss, deferred on a selection change.
         If designData.Controls.ContainsKey("CyokeID") Then
             ' The LostFocus and SelectionChanged sync handlers are attached only if the C-yoke
             ' diameter control is a ComboBox.
             Dim _cyokeCombo = TryCast(designData.Controls("CyokeID"), ComboBox)
             If _cyokeCombo IsNot Nothing Then
-                AddHandler _cyokeCombo.LostFocus, AddressOf CyokeIDComboBox_LostFocus
-                AddHandler _cyokeCombo.SelectionChanged, AddressOf CyokeIDSelectionChanged_HandleEditableText
+                AddHandler _cyokeCombo.LostFocus, AddressOf cupHandler.OnLayoutClick
+                AddHandler _cyokeCombo.SelectionChanged, AddressOf cupHandler.OnCupTypeSelected
             End If
         End If
 
-        ' Setup event handlers to sync WallTH ComboBox (lost focus only)
+        ' Setup event handlers to re-apply the cup configuration on WallTH edits
         If designData.Controls.ContainsKey("WallTH") Then
             ' Same pattern for the wall thickness: no handlers unless it is a ComboBox.
             Dim _wallTHCombo = TryCast(designData.Controls("WallTH"), ComboBox)
             If _wallTHCombo IsNot Nothing Then
-                AddHandler _wallTHCombo.LostFocus, AddressOf WallTHComboBox_LostFocus
-                AddHandler _wallTHCombo.SelectionChanged, AddressOf WallTHSelectionChanged_HandleEditableText
+                AddHandler _wallTHCombo.LostFocus, AddressOf cupHandler.OnApplyClicked
+                AddHandler _wallTHCombo.SelectionChanged, AddressOf cupHandler.OnCupSizeSelected
             End If
         End If
 
         ' Setup event handlers for the washer dimension combo boxes
         Dim _washerDimControls = {"WasherID", "WasherTH", "WasherOD"}
-        ' All three washer fields share one pair of handlers, which can tell them apart by sender.
+        ' All three washer fields share one pair of handlers, which re-check the washer highlights.
         For Each washerCtrlName In _washerDimControls
             If designData.Controls.ContainsKey(washerCtrlName) Then
                 Dim washerCombo = TryCast(designData.Controls(washerCtrlName), ComboBox)
                 If washerCombo IsNot Nothing Then
-                    AddHandler washerCombo.LostFocus, AddressOf WasherDimensionComboBox_LostFocus
-                    AddHandler washerCombo.SelectionChanged, AddressOf WasherDimensionSelectionChanged_HandleEditableText
+                    AddHandler washerCombo.LostFocus, AddressOf cupHandler.OnWasherFieldRouted
+                    AddHandler washerCombo.SelectionChanged, AddressOf cupHandler.OnWasherSelectionChanged
                 End If
             End If
         Next
@@ -516,20 +522,16 @@ Partial Public Class MainWindow
         ' Loaded priority defers the work until the group is in the visual tree. Same-priority
         ' dispatcher items run in queue order: filters and dimension checks first, then cup
         ' configuration setup, then the mass calculation.
-        Dispatcher.BeginInvoke(Sub()
-                                   ApplyMotorPartsFiltersWithDefaults(designData)
-                                   RegisterMotorPartsDimensionChecks(designData)
-                               End Sub, DispatcherPriority.Loaded)
+        Dispatcher.BeginInvoke(New VoidAction(Sub()
+                                                  ApplyMotorPartsFiltersWithDefaults(designData)
+                                                  RegisterMotorPartsDimensionChecks(designData)
+                                              End Sub), DispatcherPriority.Loaded)
 
         ' Ensure CupConfiguration ComboBox is initialized with default value after everything is set up
-        Dispatcher.BeginInvoke(Sub()
-                                   InitializeCupConfigurationComboBox(designData)
-                               End Sub, DispatcherPriority.Loaded)
+        Dispatcher.BeginInvoke(New VoidAction(Sub() InitializeCupConfigurationComboBox(designData)), DispatcherPriority.Loaded)
 
         ' Trigger motor parts calculation after all filters are initialized (SuppressDirty = True so no XML save)
-        Dispatcher.BeginInvoke(Sub()
-                                   CalculateMotorPartsMass(designData)
-                               End Sub, DispatcherPriority.Loaded)
+        Dispatcher.BeginInvoke(New VoidAction(AddressOf cupHandler.CheckMotorEnough), DispatcherPriority.Loaded)
 
         ' The caller places this grid as column 1 of the Motor parts tab.
         Return pnlG
@@ -539,6 +541,7 @@ Partial Public Class MainWindow
     ' Setup event handlers for motor calculations when dimensions are changed
     ' ────────────────────────────────────────────────────────────────────
     Private Sub SetupMotorCalculationTrigger(designData As DesignTabData)
+        Dim trigger As New CalculationTriggerContext(Nothing) With {.Owner = Me, .bof = designData}
         ' Names absent from designData.Controls, such as any key not created by
         ' CreateMotorPartsGroup, are skipped by the ContainsKey check.
         Dim motorTriggerFields = {"FPOD", "FPID", "FPTH", "MGOD", "MGID", "MGTH", "BPOD", "BPTH", "BPBD", "PVDIA", "PVNUM", "PPOD", "PPEX", "VHID", "TPSD", "VCID", "MagnetType", "MetalMaterial", "CupConfiguration", "CyokeID", "WallTH", "WasherID", "WasherTH", "WasherOD"}
@@ -550,8 +553,8 @@ Partial Public Class MainWindow
                 ' recalculate on LostFocus and Enter.
                 If TypeOf ctrl Is ComboBox Then
                     Dim combo = DirectCast(ctrl, ComboBox)
-                    AddHandler combo.SelectionChanged, AddressOf TriggerHandler_SelectionChanged
-                    AddHandler combo.LostFocus, AddressOf TriggerHandler_LostFocus
+                    AddHandler combo.SelectionChanged, AddressOf trigger.OnMotorSelectionChanged
+                    AddHandler combo.LostFocus, AddressOf trigger.OnMotorClick
 
                     ' Add GotFocus handler to select text when dropdown box is clicked
                     AddHandler combo.GotFocus, Sub(s, e)
@@ -569,12 +572,12 @@ Partial Public Class MainWindow
                                                End Sub
 
                     ' Add PreviewKeyDown handler to handle Enter key in combo boxes
-                    AddHandler combo.PreviewKeyDown, AddressOf TriggerHandler_PreviewKeyDown
+                    AddHandler combo.PreviewKeyDown, AddressOf trigger.OnMotorKeyDown
                 ElseIf TypeOf ctrl Is TextBox Then
                     ' TextBox fields get no change-by-change trigger, so typing alone never
                     ' recalculates.
                     Dim textBox = DirectCast(ctrl, TextBox)
-                    AddHandler textBox.LostFocus, AddressOf TriggerHandler_LostFocus
+                    AddHandler textBox.LostFocus, AddressOf trigger.OnMotorClick
 
                     ' Add GotFocus handler to select text when textbox is clicked
                     AddHandler textBox.GotFocus, Sub(s, e)
@@ -584,10 +587,58 @@ Partial Public Class MainWindow
                                                  End Sub
 
                     ' Add PreviewKeyDown handler to handle Enter key in text boxes
-                    AddHandler textBox.PreviewKeyDown, AddressOf TriggerHandler_PreviewKeyDown
+                    AddHandler textBox.PreviewKeyDown, AddressOf trigger.OnMotorKeyDown
                 End If
             End If
         Next
     End Sub
 
+    ''' <summary>
+    ''' Runs each link of SetupMotorPartsCascadingFilters once on the default texts, in chain order,
+    ''' so the dependent lists match the defaults before the first edit.
+    ''' </summary>
+    Private Sub ApplyMotorPartsFiltersWithDefaults(designData As DesignTabData)
+        Dim fv As New FilterValueProviders With {.Owner = Me, .bot = designData}
+        Dim apply = Sub(src As String, target As String, values As Func(Of String, String()))
+                        Dim txt As String = GetComboValue(designData, src)
+                        If txt <> "" Then UpdateFilteredCombo(designData, target, values(txt))
+                    End Sub
+        apply("FPOD", "FPTH", Function(od) GetFilteredValues("FrontPlate", "Thickness", od, Nothing))
+        apply("FPTH", "FPID", AddressOf fv.GetFrontPlateInnerDiameters)
+        apply("MGOD", "MGTH", Function(od) GetFilteredValues("MagnetPart", "Thickness", od, Nothing))
+        apply("MGTH", "MGID", AddressOf fv.GetMagnetInnerDiameters)
+        apply("BPOD", "BPTH", Function(od) GetFilteredValues("BackPlate", "Thickness", od, Nothing))
+        apply("BPTH", "BPBD", AddressOf fv.GetBackPlateBumpDepths)
+        apply("BPBD", "PPOD", AddressOf fv.GetBackPlatePoleValues)
+        apply("PPOD", "VHID", AddressOf fv.GetBackPlateVentValues)
+    End Sub
+
+    ''' <summary>
+    ''' The motor-part conflict markers come from Motor_Check_Enough on every trigger that
+    ''' SetupMotorCalculationTrigger registered; the washer dimensions are checked against the cup
+    ''' here, once the filtered defaults stand.
+    ''' </summary>
+    Private Sub RegisterMotorPartsDimensionChecks(designData As DesignTabData)
+        UpdateWasherFieldHighlights(designData)
+    End Sub
+
+    ''' <summary>
+    ''' Leaves a chosen configuration as it is; an empty one is inferred from the washer fields.
+    ''' Then the configuration is applied to the washer fields.
+    ''' </summary>
+    Private Sub InitializeCupConfigurationComboBox(designData As DesignTabData)
+        If Not designData.Controls.ContainsKey("CupConfiguration") Then Return
+        Dim cb = TryCast(designData.Controls("CupConfiguration"), ComboBox)
+        If cb Is Nothing Then Return
+        If String.IsNullOrEmpty(cb.Text) Then cb.Text = InferCupConfigurationFromFields(designData)
+        ApplyCupConfiguration(designData)
+    End Sub
+
 End Class
+
+Friend Module FenneLioControls
+    ''' <summary>Info text is shown as the element's tooltip.</summary>
+    Friend Sub SetInfoText(element As FrameworkElement, text As String)
+        element.ToolTip = text
+    End Sub
+End Module

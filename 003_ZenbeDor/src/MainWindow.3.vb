@@ -110,6 +110,7 @@ Partial Public Class MainWindow
         Dim calcTriggerControls = New String() {"Coil_Layer", "VCID", "FormerPartNumber", "CollarPartNumber",
                                                 "FormerHgt", "WireType", "Winding_Height", "NestingFactor",
                                                 "Stretch", "Enamel", "WireBuildGrade", "WireStepMode"}
+        Dim coilHandlers As New CoilCheckHandlers(Nothing) With {.Owner = Me, .Page = designData}
 
         ' WireSize is not in this list and DCRdisp is wired separately below, so neither goes
         ' through these handlers. Names missing from the map are skipped without notice.
@@ -118,22 +119,21 @@ Partial Public Class MainWindow
                 Dim ctrl = designData.Controls(ctrlName)
 
                 ' A ComboBox recalculates on a selection change and also on Enter or focus loss
-                ' for typed text. The key and focus handlers are plain methods, so unlike the
-                ' selection lambda they receive no designData from here.
+                ' for typed text. The key and focus handlers reach designData through coilHandlers.
                 If TypeOf ctrl Is ComboBox Then
                     Dim cb = CType(ctrl, ComboBox)
                     AddHandler cb.SelectionChanged, Sub(s, e)
                                                         Coil_Check_for_enough(designData)
                                                     End Sub
                     ' Also trigger for editable combos when Enter is pressed or focus lost
-                    AddHandler cb.PreviewKeyDown, AddressOf Coil_ComboBox_PreviewKeyDown
-                    AddHandler cb.LostFocus, AddressOf Coil_ComboBox_LostFocus
+                    AddHandler cb.PreviewKeyDown, AddressOf coilHandlers.OnKeyDownCheck
+                    AddHandler cb.LostFocus, AddressOf coilHandlers.OnSelectionCheck
                 ElseIf TypeOf ctrl Is TextBox Then
                     ' TextBoxes recalculate only when editing ends, on focus loss or a key press,
                     ' not on every keystroke.
                     Dim tb = CType(ctrl, TextBox)
-                    AddHandler tb.LostFocus, AddressOf Coil_TextBox_LostFocus
-                    AddHandler tb.PreviewKeyDown, AddressOf Coil_TextBox_PreviewKeyDown
+                    AddHandler tb.LostFocus, AddressOf coilHandlers.OnValueChangedCheck
+                    AddHandler tb.PreviewKeyDown, AddressOf coilHandlers.OnKeyDownCheck
                 End If
             End If
         Next
@@ -161,8 +161,8 @@ Partial Public Class MainWindow
             Dim dcrCtrl = designData.Controls("DCRdisp")
             If TypeOf dcrCtrl Is TextBox Then
                 Dim tb = CType(dcrCtrl, TextBox)
-                AddHandler tb.LostFocus, AddressOf DCRdisp_LostFocus
-                AddHandler tb.PreviewKeyDown, AddressOf DCRdisp_PreviewKeyDown
+                AddHandler tb.LostFocus, AddressOf coilHandlers.OnClickCheck
+                AddHandler tb.PreviewKeyDown, AddressOf coilHandlers.OnEnterKeyHandled
             End If
         End If
     End Sub
@@ -643,8 +643,8 @@ Partial Public Class MainWindow
                     wireDCR, wireWeight, layerType,
                     stretch, nestingFactor, True, 1.0, 1.0,
                     collarThickness, collarWeight,
-                    clearanceTolerance:=clearanceTable,
-                    clearanceAlpha:=fmeAlpha)
+                    clearanceSchedule:=clearanceTable,
+                    outerThermalCoeff:=fmeAlpha)
             Else
                 coil = ZenbeDor.Calculations.CoilCalculator.Calculate(
                     vcid, windingHeight, formerHeight,
@@ -653,8 +653,8 @@ Partial Public Class MainWindow
                     stretch, If(ovalFactor > 0, ovalFactor, 1.0),
                     nestingFactor, True, 1.0, 1.0,
                     collarThickness, collarWeight,
-                    clearanceTolerance:=clearanceTable,
-                    clearanceAlpha:=fmeAlpha)
+                    clearanceSchedule:=clearanceTable,
+                    outerThermalCoeff:=fmeAlpha)
             End If
 
             ' Populate outputs

@@ -155,6 +155,15 @@ Partial Public Class MainWindow
         End Try
     End Sub
 
+    ''' <summary>Colours a (Result) box by the deviation of the computed value from the measured
+    ''' one: within 5 % green, within 15 % amber, beyond that red.</summary>
+    Private Shared Sub ApplyCompareColor(tb As TextBox, computed As Double, measured As Double)
+        If measured = 0 Then Return
+        Dim dev As Double = Math.Abs(computed - measured) / Math.Abs(measured)
+        tb.Background = New SolidColorBrush(If(dev <= 0.05, Color.FromRgb(&HC8, &HF0, &HC8),
+                                            If(dev <= 0.15, Color.FromRgb(&HFF, &HE8, &HB0), Color.FromRgb(&HF8, &HC0, &HC0))))
+    End Sub
+
     ' ══════════════════════════════════════════════════════════════════════
     '  Top Menu
     ' ══════════════════════════════════════════════════════════════════════
@@ -239,7 +248,28 @@ Partial Public Class MainWindow
         Dim sectionFg = New SolidColorBrush(Color.FromRgb(&H94, &HA3, &HB8))
 
         ' SL adds a section caption. FR adds an editable input row through specGrid, and FRO a
-        ' result row through resGrid; each takes a label and a key.
+        ' result row through resGrid; each takes a label and a key. specGrid registers its TextBox
+        ' as "Th_" + key and resGrid its value as "ThR_" + key, the names RunThermalCalc reads.
+        Dim specGrid = Function(l As String, k As String, unit As String, value As String, items As String(), tt As String) As Grid
+                           Dim g As New Grid With {.Margin = New Thickness(0, 1, 0, 1), .ToolTip = tt}
+                           g.ColumnDefinitions.Add(New ColumnDefinition With {.Width = New GridLength(140)})
+                           g.ColumnDefinitions.Add(New ColumnDefinition With {.Width = New GridLength(1, GridUnitType.Star)})
+                           g.Children.Add(New TextBlock With {.Text = l, .Foreground = headerFg, .FontSize = 11, .VerticalAlignment = VerticalAlignment.Center})
+                           Dim tb As New TextBox With {.Text = value, .FontSize = 11}
+                           Grid.SetColumn(tb, 1) : g.Children.Add(tb)
+                           designData.Controls("Th_" & k) = tb
+                           Return g
+                       End Function
+        Dim resGrid = Function(l As String, k As String) As Grid
+                          Dim g As New Grid With {.Margin = New Thickness(0, 1, 0, 1)}
+                          g.ColumnDefinitions.Add(New ColumnDefinition With {.Width = New GridLength(140)})
+                          g.ColumnDefinitions.Add(New ColumnDefinition With {.Width = New GridLength(1, GridUnitType.Star)})
+                          g.Children.Add(New TextBlock With {.Text = l, .Foreground = headerFg, .FontSize = 11})
+                          Dim vTb As New TextBlock With {.Text = "", .Foreground = headerFg, .FontSize = 11, .FontWeight = FontWeights.SemiBold}
+                          Grid.SetColumn(vTb, 1) : g.Children.Add(vTb)
+                          designData.Controls("ThR_" & k) = vTb
+                          Return g
+                      End Function
         Dim SL = Sub(t As String) leftPanel.Children.Add(New TextBlock() With {.Text = t, .FontSize = NLC_TileChrome * 0.42, .Foreground = sectionFg, .Margin = New Thickness(0, NLC_TileChrome * 0.2, 0, 2)})
 
         Dim FR = Sub(l As String, k As String, def As String, tt As String)
@@ -698,3 +728,15 @@ Partial Public Class MainWindow
     End Sub
 
 End Class
+
+Friend Module AppDefaults
+    ''' <summary>Four significant digits without exponent: 10234.5 gives "10230", 0.012345 gives
+    ''' "0.01235".</summary>
+    Friend Function FormatSD(v As Double) As String
+        If v = 0 OrElse Double.IsNaN(v) OrElse Double.IsInfinity(v) Then Return v.ToString()
+        Dim mag As Integer = CInt(Math.Floor(Math.Log10(Math.Abs(v))))
+        Dim decimals As Integer = Math.Min(15, Math.Max(0, 3 - mag))
+        Dim scale As Double = 10 ^ (3 - mag)
+        Return (Math.Round(v * scale) / scale).ToString("F" & decimals)
+    End Function
+End Module

@@ -27,18 +27,16 @@ Partial Public Class MainWindow
   ' is rendered; otherwise the row reads "n/a".
   ' ════════════════════════════════════════════════════════════
   Private Sub RunThermalCalc(designData As DesignTabData)
-    ' Numeric input: falls back to the given value when the field is blank.
+    ' Inputs are the page's "Th_" boxes, results its "ThR_" labels.
+    Dim reader As New ThermalInputReader With {.Owner = Me, .Tab = designData}
+    ' Numeric input: falls back to the given value when the field is missing, blank or not a
+    ' number.
     Dim ReadDoubleInput = Function(key As String, fallback As Double) As Double
-                            ' Returns the fallback when the field is missing or blank; any
-                            ' non-blank text goes to GetNumericValue, so the fallback does not
-                            ' cover text that is present but not numeric.
-                            Dim txt As String = GetControlValueForCalc(designData, key)
-                            If String.IsNullOrEmpty(txt) Then Return fallback
-                            Return GetNumericValue(designData, key)
+                            Return reader.ReadDoubleInput(key, fallback)
                           End Function
     ' Raw text of an input field.
     Dim ReadTextInput = Function(key As String) As String
-                          Return GetControlValueForCalc(designData, key)
+                          Return reader.ReadTextInput(key)
                         End Function
 
     ' Converts every millimetre dimension below to metres before it goes into ThermalInputs; for
@@ -234,7 +232,7 @@ Partial Public Class MainWindow
     ' Gets the complete input set, including every default chosen above.
     Dim THOut As Calculations.ThermalResults = Calc.Calculate(THIn)
 
-    Dim UT = Sub(name As String, value As String) UpdateTextBox(designData, name, value)
+    Dim UT = Sub(name As String, value As String) reader.SetResultLabel(name, value)
 
     ' Returning here leaves every output box except Status showing the results of the previous
     ' run.

@@ -242,7 +242,7 @@ Partial Public Class MainWindow
         ' modelled XC50.
         If r.UsingData Then
             Dim c As Physics.KmsCurve = If(positive, r.PushKms, r.PullKms)
-            If c IsNot Nothing Then Return Physics.SpiderGeometry.XCfromCurve(c, 0.5)
+            If c IsNot Nothing Then Return Physics.SpiderGeometry.XCfromCurve(c, 0.5, False)
         End If
         Return r.XC50
     End Function
@@ -296,7 +296,7 @@ Partial Public Class MainWindow
         End If
 
         ' === Surround — kms(x) ===
-        Dim eD As EdgeDesignControl = Nothing, eR As Physics.SurroundResult = Nothing
+        Dim eD As EdgeDesignControl = Nothing, eR As Physics.EdgeResult = Nothing
         ' The surround needs only a linked diaphragm designer. Unlike the spider, it has no
         ' checkbox gate.
         eD = TryGetDiaphragmDesignControl(designData)
@@ -314,7 +314,7 @@ Partial Public Class MainWindow
                         If eR.PushKms IsNot Nothing AndAlso eR.PushKms.Xmax > 0.0 Then xHi = eR.PushKms.Xmax
                         If eR.PullKms IsNot Nothing AndAlso eR.PullKms.Xmax > 0.0 Then xLo = -eR.PullKms.Xmax
                     End If
-                    s.Edge = SampleNLC(xLo, xHi, Function(x As Double) (Physics.EdgeGeometry.Kms_at(x, eR)))
+                    s.Edge = SampleNLC(xLo, xHi, Function(x As Double) (Physics.EdgeGeometry.Kms_At(eR, x)))
                     If s.Edge.Valid Then
                         ' The min/max scan starts YHi at 1e-6, so an all-zero curve still gets a
                         ' positive top.
@@ -343,7 +343,7 @@ Partial Public Class MainWindow
                     ' Both models are evaluated directly at each new x rather than interpolated
                     ' from the two sampled curves, so the different grids do not matter.
                     s.Driver = SampleNLC(xLo, xHi, Function(x As Double) (Physics.SpiderGeometry.Kms_at(x, spR, spP) + _
-                                                                          Physics.EdgeGeometry.Kms_at(x, eR)))
+                                                                          Physics.EdgeGeometry.Kms_At(eR, x)))
                     If s.Driver.Valid Then
                         Dim xYHi As Double = 0.000001, xYLo As Double = Double.MaxValue
                         For Each v As Double In s.Driver.Ys : xYHi = Math.Max(xYHi, v) : xYLo = Math.Min(xYLo, v) : Next
@@ -388,6 +388,8 @@ Partial Public Class MainWindow
         Dim updateTile = Sub(tileName As String, canvasName As String, curve As NLCCurve, unit As String, clr As Color)
                              Dim tileCanvas As Canvas = TryCast(designData.Controls(canvasName), Canvas)
                              If tileCanvas Is Nothing Then Return
+                             Dim tile = TryCast(designData.Controls(tileName), UIElement)
+                             If tile IsNot Nothing Then tile.Visibility = If(curve.Valid, System.Windows.Visibility.Visible, System.Windows.Visibility.Collapsed)
                              If curve.Valid Then
                                  DrawNLCurve(tileCanvas, curve.Xs, curve.Ys, unit, clr, Nothing, Nothing, Nothing, False, Nothing, Nothing, "Coil position x / mm", Nothing, Nothing, Nothing, Nothing)
                              Else

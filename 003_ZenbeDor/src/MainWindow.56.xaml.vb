@@ -60,6 +60,17 @@ Partial Public Class MainWindow
         Public Owner As MainWindow
         Public TextChangedHandler As TextChangedEventHandler
         Public SelectionChangedHandler As SelectionChangedEventHandler
+        Public DesignTab As DesignTabData
+
+        Public Sub New(other As DesignTabBinder)
+            If other IsNot Nothing Then
+                DesignTab = other.DesignTab
+            End If
+        End Sub
+
+        Friend Function FindSpiderLinkCheckBox() As CheckBox
+            Return Owner.TryGetSpiderLinkBarCheck(DesignTab)
+        End Function
 
         ''' <summary>
         ''' Enables or disables the two deflection fields together. Names missing from
@@ -282,6 +293,7 @@ Partial Public Class MainWindow
 
     Partial Friend NotInheritable Class CloseTabHandler
         Public Owner As MainWindow
+        Public DesignTab As DesignTabData
 
         ''' <summary>
         ''' Copies only DesignTab; Owner must be assigned separately before OnCloseTabClicked is
@@ -321,6 +333,7 @@ Partial Public Class MainWindow
 
     Partial Friend NotInheritable Class DesignOverviewContext
         Public Owner As MainWindow
+        Public DesignTab As DesignTabData
 
         ''' <summary>
         ''' Dirty tracking is switched back on before MarkClean, so edits made while it was
@@ -336,6 +349,7 @@ Partial Public Class MainWindow
 
     Partial Friend NotInheritable Class MinimumSizeApplier
         Public Owner As MainWindow
+        Public DesignTab As DesignTabData
 
         Friend Sub ApplyMinimumSize()
             Owner.ApplyMeasuredMinimumWindowSize(DesignTab)
@@ -420,6 +434,7 @@ Partial Public Class MainWindow
 
     Partial Friend NotInheritable Class CoilCheckHandlers
         Public Owner As MainWindow
+        Public Page As DesignTabData
         Public KeyDownHandler As KeyEventHandler
         Public ClickHandler As RoutedEventHandler
         Public ValueChangedHandler As RoutedEventHandler
@@ -646,6 +661,7 @@ Partial Public Class MainWindow
     Partial Friend NotInheritable Class CoilDcrTrialFunction
         Public FixedValue As Double
         Public Owner As MainWindow
+        Public Page As DesignTabData
 
         ''' <summary>
         ''' Gives CoilDcrForTrialDiameter a single-argument form: the diameter varies and FixedValue
@@ -675,6 +691,7 @@ Partial Public Class MainWindow
 
     Partial Friend NotInheritable Class VoiceCoilTabHandlers
         Public Owner As MainWindow
+        Public Page As DesignTabData
 
         Friend Sub OnDrawingClicked(s As Object, e As RoutedEventArgs)
             Owner.CreateVoiceCoilDrawingWindow(Page)
@@ -687,6 +704,7 @@ Partial Public Class MainWindow
 
     Partial Friend NotInheritable Class DcrRangeUpdater
         Public Owner As MainWindow
+        Public Page As DesignTabData
 
         Friend Sub OnDcrRangeChanged(s As Object, e As TextChangedEventArgs)
             Owner.UpdateDCRRange(Page)
@@ -699,6 +717,7 @@ Partial Public Class MainWindow
         Public AxisCanvas As Canvas
         Public BottomLabel As TextBlock
         Public Owner As MainWindow
+        Public Page As DesignTabData
 
         Friend Sub OnPageLoaded(s As Object, e As RoutedEventArgs)
             Owner.RefreshNonLinearPage(Page, TopLabel, PlotCanvas, AxisCanvas, BottomLabel)
@@ -756,6 +775,7 @@ Partial Public Class MainWindow
 
     Partial Friend NotInheritable Class MotorPageContext
         Public Owner As MainWindow
+        Public Page As DesignTabData
 
         Friend Sub OnMotor3DClicked(s As Object, e As RoutedEventArgs)
             Owner.CreateMotor3DWindow(Page)

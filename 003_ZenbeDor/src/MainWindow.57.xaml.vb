@@ -250,6 +250,7 @@ Partial Public Class MainWindow
         Public PlotCanvas As Canvas
         Public RefreshAction As Action
         Public Window As MainWindow
+        Public Host As DesignTabData
 
         ''' <summary>
         ''' Redraws the flux-density profile for the active design. When TryGetActiveBProfile
@@ -281,6 +282,7 @@ Partial Public Class MainWindow
         Public PlotCanvas As Canvas
         Public RefreshAction As Action
         Public Window As MainWindow
+        Public Host As DesignTabData
 
         ''' <summary>
         ''' Plots the force-factor curve together with its symmetry offset, marked and labelled
@@ -321,6 +323,7 @@ Partial Public Class MainWindow
         Public Callback As PointsAction(Of Double(), Double())
         Public RefreshAction As Action
         Public Window As MainWindow
+        Public Host As DesignTabData
 
         ''' <summary>
         ''' Copies the display targets, Host, Callback and RefreshAction from the other
@@ -383,6 +386,7 @@ Partial Public Class MainWindow
         Public PlotCanvas As Canvas
         Public RefreshAction As Action
         Public Window As MainWindow
+        Public Host As DesignTabData
 
         ''' <summary>
         ''' Draws the symmetry-range chart for the active force-factor curve.
@@ -451,6 +455,7 @@ Partial Public Class MainWindow
         Public PlotCanvas As Canvas
         Public RefreshAction As Action
         Public Window As MainWindow
+        Public Host As DesignTabData
 
         Public Sub New(other As LeCurveWindowContext)
             If other IsNot Nothing Then
@@ -497,6 +502,7 @@ Partial Public Class MainWindow
         Public PlotCanvas As Canvas
         Public RefreshAction As Action
         Public Window As MainWindow
+        Public Host As DesignTabData
 
         Public Sub New(other As CYokeLeCurveContext)
             If other IsNot Nothing Then
@@ -600,6 +606,7 @@ Partial Public Class MainWindow
         ''' does the work.
         ''' </summary>
         Public Owner As MainWindow
+        Public Config As DesignTabData
         ''' <summary>
         ''' Cached so that repeated selection changes reuse one delegate instead of allocating a
         ''' new one each time.

@@ -21,13 +21,13 @@ Partial Public Class MainWindow
         End Sub
 
         Friend Sub ApplyCupConfigDeferred()
-            Owner.ApplyCupConfiguration(bng)
+            Owner.ApplyCupConfiguration(Config)
         End Sub
 
         Friend Sub OnWasherFieldRouted(s As Object, e As RoutedEventArgs)
             ' The routed path updates the highlights immediately, while the selection path below
             ' queues the same update.
-            Owner.UpdateWasherFieldHighlights(bng)
+            Owner.UpdateWasherFieldHighlights(Config)
         End Sub
 
         Friend Sub OnWasherSelectionChanged(s As Object, e As SelectionChangedEventArgs)
@@ -38,20 +38,20 @@ Partial Public Class MainWindow
         End Sub
 
         Friend Sub UpdateWasherHighlightsDeferred()
-            Owner.UpdateWasherFieldHighlights(bng)
+            Owner.UpdateWasherFieldHighlights(Config)
         End Sub
 
         Friend Sub ApplyCupConfigNow()
             ' This runs synchronously, unlike the queued path through OnCupSelectionChanged.
-            Owner.ApplyCupConfiguration(bng)
+            Owner.ApplyCupConfiguration(Config)
         End Sub
 
         Friend Sub CheckMotorEnough()
-            Owner.Motor_Check_Enough(bng)
+            Owner.Motor_Check_Enough(Config)
         End Sub
 
         Friend Sub CheckCoilEnough()
-            Owner.Coil_Check_for_enough(bng)
+            Owner.Coil_Check_for_enough(Config)
         End Sub
 
     End Class
@@ -77,7 +77,7 @@ Partial Public Class MainWindow
         Friend Sub OnMotorGeometryChanged(s As Object, e As SelectionChangedEventArgs)
             ' The flag is raised only while this handler restores a cancelled choice. Returning
             ' here stops that restore from re-entering the handler and prompting again.
-            If ParentHandlers.bng.SuppressGeomChange Then Return
+            If ParentHandlers.Config.SuppressGeomChange Then Return
 
             ' When no item is selected, the geometry is treated as Standard.
             Dim sGeom As String = If(MotorGeometryCombo.SelectedItem?.ToString(), "Standard")
@@ -99,13 +99,13 @@ Partial Public Class MainWindow
                         $"{sGeom} defaults. Current values will be lost." & vbCrLf &
                         vbCrLf & "Continue?",
                         "Change Motor Type", MessageBoxButton.OKCancel, MessageBoxImage.Warning) <> MessageBoxResult.OK Then
-                    ParentHandlers.bng.SuppressGeomChange = True
+                    ParentHandlers.Config.SuppressGeomChange = True
                     ' Reselecting raises SelectionChanged again, which the raised flag turns into
                     ' an early return. Text is set as well, so the displayed text matches the
                     ' restored item.
                     MotorGeometryCombo.SelectedItem = previousGeom
                     MotorGeometryCombo.Text = previousGeom
-                    ParentHandlers.bng.SuppressGeomChange = False
+                    ParentHandlers.Config.SuppressGeomChange = False
                     Return
                 End If
             End If
@@ -113,11 +113,11 @@ Partial Public Class MainWindow
             MotorGeometryCombo.Text = sGeom
             ' Defaults for the new topology are loaded first, then the labels and the shaft
             ' visibility, and the two checks run last, so they see the newly loaded values.
-            ParentHandlers.Owner.LoadCanonForTopology(ParentHandlers.bng, sGeom)
-            ParentHandlers.Owner.UpdateMotorLabelsForGeometry(ParentHandlers.bng, sGeom)
-            ParentHandlers.Owner.UpdateTPoleShaftVisibility(ParentHandlers.bng, sGeom)
-            ParentHandlers.Owner.Motor_Check_Enough(ParentHandlers.bng)
-            ParentHandlers.Owner.Coil_Check_for_enough(ParentHandlers.bng)
+            ParentHandlers.Owner.LoadCanonForTopology(ParentHandlers.Config, sGeom)
+            ParentHandlers.Owner.UpdateMotorLabelsForGeometry(ParentHandlers.Config, sGeom)
+            ParentHandlers.Owner.UpdateTPoleShaftVisibility(ParentHandlers.Config, sGeom)
+            ParentHandlers.Owner.Motor_Check_Enough(ParentHandlers.Config)
+            ParentHandlers.Owner.Coil_Check_for_enough(ParentHandlers.Config)
         End Sub
 
     End Class
@@ -128,6 +128,7 @@ Partial Public Class MainWindow
         ''' click) to Motor_Check_Enough on bof.
         ''' </summary>
         Public Owner As MainWindow
+        Public bof As DesignTabData
 
         ''' <summary>
         ''' Only bof is copied; Owner has to be set separately before any handler fires.
@@ -190,6 +191,7 @@ Partial Public Class MainWindow
         ''' methods.
         ''' </summary>
         Public Owner As MainWindow
+        Public bot As DesignTabData
 
         Public Sub New()
         End Sub
@@ -243,6 +245,7 @@ Partial Public Class MainWindow
         Public ValueSource As Func(Of String, String())
         Public SourceCombo As ComboBox
         Public Owner As MainWindow
+        Public bpa As DesignTabData
 
         Public Sub New()
         End Sub
@@ -283,6 +286,7 @@ Partial Public Class MainWindow
         ''' preview.
         ''' </summary>
         Public RefreshPreview As Action
+        Public DesignData As DesignTabData
 
         ''' <summary>
         ''' Copies references, so the new instance drives the same controls. Owner and the handler
@@ -298,7 +302,7 @@ Partial Public Class MainWindow
                 ParamStepBoxes = other.ParamStepBoxes
                 TotalCasesLabel = other.TotalCasesLabel
                 RefreshPreview = other.RefreshPreview
-                bpr = other.bpr
+                DesignData = other.DesignData
                 SaveProfilesCheckBox = other.SaveProfilesCheckBox
                 RunButton = other.RunButton
                 ResultsText = other.ResultsText
@@ -395,7 +399,7 @@ Partial Public Class MainWindow
                 ctx.Panel = Me
                 ' Only the CYoke geometry is accepted here, so any other value stops before the
                 ' sweep is built.
-                If Owner.GetComboValue(bpr, "MotorGeometry") <> "CYoke" Then
+                If Owner.GetComboValue(DesignData, "MotorGeometry") <> "CYoke" Then
                     MessageBox.Show("Set Motor Geometry = CYoke on Initial Design before running this sweep.",
                         "CYoke Sweep", MessageBoxButton.OK, MessageBoxImage.Warning)
                     Return
@@ -430,24 +434,24 @@ Partial Public Class MainWindow
                 ' the cup configuration, and PVNUM goes through CInt, which rounds half to even
                 ' (2.5 becomes 2).
                 Dim baseInput As New FemmLuaBuilder_CYoke.CYokeGeometryInput With {
-                    .TopDiskOD = Owner.GetNumericValue(bpr, "FPOD"),
-                    .TopDiskTH = Owner.GetNumericValue(bpr, "FPTH"),
-                    .MagnetOD = Owner.GetNumericValue(bpr, "MGOD"),
-                    .MagnetID = Owner.GetNumericValue(bpr, "MGID"),
-                    .MagnetHeight = Owner.GetNumericValue(bpr, "MGTH"),
-                    .CupID = Owner.GetNumericValue(bpr, "CyokeID"),
-                    .WallTH = Owner.GetNumericValue(bpr, "WallTH"),
-                    .WasherID = Owner.GetNumericValue(bpr, "WasherID"),
-                    .FloorTH = Owner.GetNumericValue(bpr, "BPTH"),
-                    .WasherTH = Owner.GetNumericValue(bpr, "WasherTH"),
-                    .WasherOD = Owner.GetNumericValue(bpr, "WasherOD"),
-                    .HasExtensionFeature = Owner.CupConfigHasExtension(bpr),
-                    .HasIncutFeature = Owner.CupConfigHasIncut(bpr),
-                    .HasFlangeFeature = Owner.CupConfigHasFlange(bpr),
-                    .PerimeterVentDiameter = Owner.GetNumericValue(bpr, "PVDIA"),
-                    .PerimeterVentCount = CInt(Owner.GetNumericValue(bpr, "PVNUM"))}
-                Dim steelName As String = Owner.GetComboValue(bpr, "MetalMaterial")
-                Dim magnetName As String = Owner.GetComboValue(bpr, "MagnetType")
+                    .TopDiskOD = Owner.GetNumericValue(DesignData, "FPOD"),
+                    .TopDiskTH = Owner.GetNumericValue(DesignData, "FPTH"),
+                    .MagnetOD = Owner.GetNumericValue(DesignData, "MGOD"),
+                    .MagnetID = Owner.GetNumericValue(DesignData, "MGID"),
+                    .MagnetHeight = Owner.GetNumericValue(DesignData, "MGTH"),
+                    .CupID = Owner.GetNumericValue(DesignData, "CyokeID"),
+                    .WallTH = Owner.GetNumericValue(DesignData, "WallTH"),
+                    .WasherID = Owner.GetNumericValue(DesignData, "WasherID"),
+                    .FloorTH = Owner.GetNumericValue(DesignData, "BPTH"),
+                    .WasherTH = Owner.GetNumericValue(DesignData, "WasherTH"),
+                    .WasherOD = Owner.GetNumericValue(DesignData, "WasherOD"),
+                    .HasExtensionFeature = Owner.CupConfigHasExtension(DesignData),
+                    .HasIncutFeature = Owner.CupConfigHasIncut(DesignData),
+                    .HasFlangeFeature = Owner.CupConfigHasFlange(DesignData),
+                    .PerimeterVentDiameter = Owner.GetNumericValue(DesignData, "PVDIA"),
+                    .PerimeterVentCount = CInt(Owner.GetNumericValue(DesignData, "PVNUM"))}
+                Dim steelName As String = Owner.GetComboValue(DesignData, "MetalMaterial")
+                Dim magnetName As String = Owner.GetComboValue(DesignData, "MagnetType")
                 ' Temperature is fixed at 20 for every sweep.
                 Dim temperature As Double = 20
                 ctx.Config = New CYokeFemmSweepEngine.SweepConfig With {
@@ -630,6 +634,7 @@ Partial Public Class MainWindow
         Public ResetButton As System.Windows.Controls.Button
         Public ExportButton As System.Windows.Controls.Button
         Public Owner As MainWindow
+        Public DesignSheet As DesignTabData
     End Class
 
 

@@ -55,8 +55,8 @@ Partial Public Class MainWindow
         designData.Controls("SPEC_Template") = specTemplate
         PopulateTemplateCombo(designData, "Klippel LPM")
         ' Attached after populating, so selecting the initial "Klippel LPM" entry during
-        ' PopulateTemplateCombo does not reach OnSpecTemplateChanged.
-        AddHandler specTemplate.SelectionChanged, AddressOf OnSpecTemplateChanged
+        ' PopulateTemplateCombo does not reach SpecTemplateChanged.
+        AddHandler specTemplate.SelectionChanged, Sub(s, e) SpecTemplateChanged(designData)
         specSelPanel.Children.Add(specTemplate)
 
         ' ── Template row: Save As / Save / Delete ──
@@ -71,9 +71,9 @@ Partial Public Class MainWindow
         ' UpdateTemplateButtons, can reach them; Save As is kept only as a local here.
         designData.Controls("SPEC_TemplateSave") = btnTemplateSave
         designData.Controls("SPEC_TemplateDelete") = btnTemplateDelete
-        AddHandler btnTemplateSaveAs.Click, AddressOf OnSpecTemplateSaveAs
-        AddHandler btnTemplateSave.Click, AddressOf OnSpecTemplateSave
-        AddHandler btnTemplateDelete.Click, AddressOf OnSpecTemplateDelete
+        AddHandler btnTemplateSaveAs.Click, Sub(s, e) SpecTemplateSaveAs(designData)
+        AddHandler btnTemplateSave.Click, Sub(s, e) SpecTemplateSave(designData)
+        AddHandler btnTemplateDelete.Click, Sub(s, e) SpecTemplateDelete(designData)
         specTemplateBtns.Children.Add(btnTemplateSaveAs)
         specTemplateBtns.Children.Add(btnTemplateSave)
         specTemplateBtns.Children.Add(btnTemplateDelete)
@@ -111,7 +111,7 @@ Partial Public Class MainWindow
             Dim group1 As SpecGroup = previewGroup
             ' ToList runs the query at once, so each pass gets its own list filtered on that
             ' pass's group1.
-            Dim groupRows As List(Of SpecRowDef) = (From r As SpecRowDef In allSpecRows Where r.Grp = group1).ToList
+            Dim groupRows As List(Of SpecRowDef) = (From r As SpecRowDef In allSpecRows Where r.Group = group1).ToList
             ' A group with no rows gets no Expander at all, so it never appears on the rail.
             If groupRows.Count = 0 Then Continue For
 
@@ -138,8 +138,8 @@ Partial Public Class MainWindow
                 designData.Controls("SPEC_Row_" & rowDef.Key) = rowCheck
                 ' Both directions go to the same handler, so unticking a row counts as an edit
                 ' just like ticking one.
-                AddHandler rowCheck.Checked, AddressOf OnSpecRowToggled
-                AddHandler rowCheck.Unchecked, AddressOf OnSpecRowToggled
+                AddHandler rowCheck.Checked, Sub(s, e) SpecRowToggled(designData)
+                AddHandler rowCheck.Unchecked, Sub(s, e) SpecRowToggled(designData)
                 groupStack.Children.Add(rowCheck)
             Next
 
@@ -530,7 +530,7 @@ Partial Public Class MainWindow
         Dim tpl As String = TryCast(cbo.SelectedItem, String)
         ' Hand-editing a built-in Klippel template switches the combo to "Custom". Setting
         ' SelectedItem raises SelectionChanged synchronously, so the guard is already True while
-        ' OnSpecTemplateChanged runs for this switch.
+        ' SpecTemplateChanged runs for this switch.
         If tpl = "Klippel LPM" OrElse tpl = "Klippel LSI" Then
             _specApplyingTemplate = True
             cbo.SelectedItem = "Custom"

@@ -188,6 +188,26 @@ Partial Public Class MainWindow
         End If
     End Sub
 
+    ''' <summary>
+    ''' A built-in or user template ticks exactly its rows; Custom keeps the ticks as they are.
+    ''' Changes made by code while the guard flag is set are ignored.
+    ''' </summary>
+    Private Sub SpecTemplateChanged(designData As DesignTabData)
+        If _specApplyingTemplate Then Return
+        Dim cmb = TryCast(designData.Controls("SPEC_Template"), ComboBox)
+        If cmb Is Nothing Then Return
+        Dim sel As String = TryCast(cmb.SelectedItem, String)
+        If sel = "Klippel LPM" Then
+            ApplySpecTemplate(designData, LpmTemplateKeys())
+        ElseIf sel = "Klippel LSI" Then
+            ApplySpecTemplate(designData, LsiTemplateKeys())
+        ElseIf sel IsNot Nothing AndAlso sel <> "Custom" Then
+            ApplySpecTemplate(designData, LoadTemplateKeys(sel))
+        End If
+        _specTemplateDirty = False
+        UpdateTemplateButtons(designData)
+    End Sub
+
     Private Sub SpecTemplateSaveAs(designData As DesignTabData)
         ' Cancelling the input box yields an empty string, which the trimmed check treats the same
         ' as a blank name.
@@ -261,7 +281,7 @@ Partial Public Class MainWindow
     Private Function CreateSpiderTabPage(designData As DesignTabData) As UIElement
         Dim binder As New DesignTabBinder(Nothing)
         binder.Owner = Me
-        binder.DesignData = designData
+        binder.DesignTab = designData
 
         ' The shared Kms data is read from SpiderKmsStore.csv beside the executable only when
         ' absent or empty, so later pages reuse what the first one loaded.

@@ -68,6 +68,7 @@ Partial Public Class MainWindow
         ''' Needed by ReadPositiveNumber for GetNumericValue.
         ''' </summary>
         Public Owner As MainWindow
+        Public Tab As DesignTabData
 
         ''' <summary>
         ''' Copies every field from other except Owner, which must be assigned before
@@ -259,6 +260,7 @@ Partial Public Class MainWindow
         ''' Needed by ReadPositiveNumber for GetNumericValue.
         ''' </summary>
         Public Owner As MainWindow
+        Public Tab As DesignTabData
 
         Public Sub New()
         End Sub
@@ -334,6 +336,7 @@ Partial Public Class MainWindow
         Public StartButtonHandler As RoutedEventHandler
         Public CancelButtonHandler As RoutedEventHandler
         Public BudgetTextHandler As TextChangedEventHandler
+        Public Tab As DesignTabData
 
         ''' <summary>
         ''' Only Tab is copied from other; Owner and the three handler fields keep their defaults
@@ -481,6 +484,7 @@ Partial Public Class MainWindow
         Public MaterialMuBox As TextBox
         Public SaveResultsCheck As CheckBox
         Public Owner As MainWindow
+        Public DesignData As DesignTabData
 
         ''' <summary>
         ''' Copies everything except Owner, which OnGeometryCheckClicked needs; CommentLines and
@@ -489,7 +493,7 @@ Partial Public Class MainWindow
         Public Sub New(other As ClickHandlers)
             If other IsNot Nothing Then
                 StatusLabel = other.StatusLabel
-                Tab = other.Tab
+                DesignData = other.DesignData
                 MaterialCombo = other.MaterialCombo
                 CircuitCombo = other.CircuitCombo
                 ShowDetailsCheck = other.ShowDetailsCheck
@@ -525,7 +529,7 @@ Partial Public Class MainWindow
             Try
                 StatusLabel.Text = "Opening FEMM for geometry check…"
                 Dim win As MainWindow = Owner
-                Dim ds As DesignTabData = Tab
+                Dim ds As DesignTabData = DesignData
                 ' With no selection the defaults "1006 Steel" and "C1" are passed.
                 Dim coreMat As String = If(MaterialCombo.SelectedItem?.ToString(), "1006 Steel")
                 Dim coilMatD As String = If(CircuitCombo.SelectedItem?.ToString(), "C1")
