@@ -241,13 +241,43 @@ Public Class Model
         Next
         If mags.Count > 1 Then _rMag /= mags.Count
         If Gaps.Count > 0 Then rRef = Gaps(0).RIn
+        Dim parts As New List(Of (Reg As Region, A As Double, L As Double))
         For Each s In Regions.Where(Function(g) g.Kind = Kind.Steel)
             If s.Radial Then
                 Dim rs = Math.Max(s.R1, Math.Min(s.R2, Math.Max(rRef, 0.5 * (s.R1 + s.R2))))
-                _steel.Add((s, 2 * Math.PI * rs * (s.Z2 - s.Z1) * 0.000001, (s.R2 - s.R1) / 2 * 0.001))
+                parts.Add((s, 2 * Math.PI * rs * (s.Z2 - s.Z1) * 0.000001, (s.R2 - s.R1) / 2 * 0.001))
             Else
-                _steel.Add((s, Math.PI * (s.R2 * s.R2 - s.R1 * s.R1) * 0.000001, (s.Z2 - s.Z1) * 0.001))
+                parts.Add((s, Math.PI * (s.R2 * s.R2 - s.R1 * s.R1) * 0.000001, (s.Z2 - s.Z1) * 0.001))
             End If
+        Next
+        ' Pieces side by side along the flux (axial pieces touching radially over a common
+        ' height, radial pieces stacked over a common radius) carry it in parallel: their
+        ' sections add up.
+        Dim grp(parts.Count - 1) As Integer
+        For i = 0 To parts.Count - 1 : grp(i) = i : Next
+        For i = 0 To parts.Count - 1
+            For j = i + 1 To parts.Count - 1
+                Dim a = parts(i).Reg, b = parts(j).Reg
+                If a.Radial <> b.Radial Then Continue For
+                Dim side As Boolean
+                If a.Radial Then
+                    side = (Math.Abs(a.Z2 - b.Z1) < 0.000001 OrElse Math.Abs(b.Z2 - a.Z1) < 0.000001) AndAlso Math.Min(a.R2, b.R2) > Math.Max(a.R1, b.R1)
+                Else
+                    side = (Math.Abs(a.R2 - b.R1) < 0.000001 OrElse Math.Abs(b.R2 - a.R1) < 0.000001) AndAlso Math.Min(a.Z2, b.Z2) > Math.Max(a.Z1, b.Z1)
+                End If
+                If side Then
+                    Dim gOld = grp(j), gNew = grp(i)
+                    For k = 0 To parts.Count - 1
+                        If grp(k) = gOld Then grp(k) = gNew
+                    Next
+                End If
+            Next
+        Next
+        For i = 0 To parts.Count - 1
+            Dim members = Enumerable.Range(0, parts.Count).Where(Function(k) grp(k) = grp(i)).ToList()
+            Dim area = members.Sum(Function(k) parts(k).A)
+            Dim len = If(members(0) = i, members.Max(Function(k) parts(k).L), 0.0)
+            _steel.Add((parts(i).Reg, area, len))
         Next
     End Sub
 
@@ -327,8 +357,7 @@ Public Class Model
         If g IsNot Nothing AndAlso g.Kind = Kind.Steel Then
             Dim st = _steel.First(Function(s) s.Reg Is g)
             If g.Radial Then
-                Dim rs = Math.Max(r, st.A / (2 * Math.PI * (g.Z2 - g.Z1) * 0.000001))
-                Dim b = sol.Phi / (2 * Math.PI * rs * (g.Z2 - g.Z1) * 0.000001)
+                Dim b = sol.Phi / st.A
                 Return (b, 0, MuAt(g.Mat, b))
             End If
             Dim bz = sol.Phi / st.A

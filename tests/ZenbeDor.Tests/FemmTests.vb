@@ -55,7 +55,9 @@ End Class
 
 ''' <summary>
 ''' The FEMM jobs through FemmInterface and the Lua builders, run by the FE-program stand-in.
+''' FemmInterface is shared state: other tests that drive it join the collection "FEMM".
 ''' </summary>
+<Collection("FEMM")>
 Public Class FemmTests
     Implements IClassFixture(Of FemmFixture)
 

@@ -120,6 +120,8 @@ Namespace Calculations.FEMM
             FemmLuaBuilder_Pancake.EmitRect(sb, 0, g.Z0, g.CupOuterR, g.Z1, steelName)
             FemmLuaBuilder_Pancake.EmitRect(sb, g.CupInnerR, g.Z1, g.CupOuterR, g.WallTop, steelName)
             FemmLuaBuilder_Pancake.EmitRect(sb, g.MagInR, g.Z1, g.MagOutR, g.Z2, magnetName, magDir:=90)
+            ' A ring magnet's bore is closed by the floor, the top disk and the axis: it gets its own air label.
+            If g.MagInR > 0.001 Then FemmLuaBuilder_Pancake.EmitLabel(sb, g.MagInR / 2.0, (g.Z1 + g.Z2) / 2.0, "Air", "", 0, 0)
             FemmLuaBuilder_Pancake.EmitRect(sb, 0, g.Z2, g.TopDiskR, g.Z3, steelName)
             If g.HasIncut Then FemmLuaBuilder_Pancake.EmitRect(sb, g.GapOuterR, g.Z2, g.CupInnerR, g.WallTop, steelName)
             If g.HasFlange Then FemmLuaBuilder_Pancake.EmitRect(sb, g.CupOuterR, g.Z_FlangeBot, g.WasherOR, g.Z_FlangeTop, steelName)
