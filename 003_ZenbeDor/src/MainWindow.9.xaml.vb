@@ -222,6 +222,7 @@ Partial Public Class MainWindow
             ' Both fringe readers receive the same context; this happens after the lists load, so
             ' a failure in a list query leaves them uninitialised.
             Calculations.CYokeFringeProfileReader.Initialise(_dbContext)
+            Calculations.FEMM.FemmInterface.Initialise(_dbContext)
 
             ' Reached only when every step above has succeeded. Passing dbPath makes the status
             ' label show the file name, with the full path as its tooltip.
