@@ -233,6 +233,7 @@ Partial Public Class MainWindow
             _currentProject.EnsureFolders()
             SaveAllDriversToProject()
             _currentProject.WriteManifest()
+            _currentProject.IsDirty = False
             UpdateProjectTitle()
         Catch ex As Exception
             MessageBox.Show(
@@ -279,6 +280,7 @@ Partial Public Class MainWindow
             _currentProject.EnsureFolders()
             SaveAllDriversToProject()
             _currentProject.WriteManifest()
+            _currentProject.IsDirty = False
             UpdateProjectTitle()
         Catch ex As Exception
             MessageBox.Show(

@@ -463,8 +463,9 @@ Partial Public Class MainWindow
             If exePath Is Nothing Then exePath = Path.Combine(appDir, "FenneLioDataManager.exe")
 
             If File.Exists(exePath) Then
-                ' Use the same database path as ZenbeDor to avoid lock conflicts
-                Dim dbPath = Path.Combine(appDir, "Data", "FenneLio.db")
+                ' Use the same database path as ZenbeDor to avoid lock conflicts: the loaded one, else
+                ' the preferred location.
+                Dim dbPath = If(_dbContext?.DatabasePath, Path.Combine(appDir, "Data", "FenneLio.db"))
                 Dim psi As New ProcessStartInfo()
                 psi.FileName = exePath
                 If File.Exists(dbPath) Then
