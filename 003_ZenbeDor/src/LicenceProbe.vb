@@ -39,6 +39,14 @@ Public NotInheritable Class LicenceProbe
         ' return the cached Nothing values.
         _loaded = True
         Try
+            ' The licence the program started under, read as GalneLia reads it (the DPAPI-protected
+            ' file and its "lic"/"cust" claims); the scan below is the fallback.
+            Dim lic = GalneLia.LicenceClient.CheckLicence("FENNELIO")
+            If lic.IsLicensed Then
+                _key = lic.LicenceKey
+                _name = lic.CustomerName
+                Return
+            End If
             Dim dir = Path.Combine(
                 Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
                 "GalneLia", "Licences")
