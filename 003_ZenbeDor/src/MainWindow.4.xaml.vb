@@ -96,6 +96,61 @@ Partial Public Class MainWindow
     ' been create, we have to create and "Open" the DIAPHRAGM tab page now, or
     ' the file data area will be disconnected from the control.
 
+    ' ---------- DIAPHRAGM DESIGNER EVENTS ----------
+    ' The designer's events act on the active design, as the spider page's link strip and
+    ' DesignTabBinder do for the spider: the last valid feed is kept, and while "Link to Initial
+    ' Design" is on, the Initial Design moving-mass fields take the designer's masses and are
+    ' locked against typing.
+    Private _diaphragmFeed As EdgeDesignControl.EdgeFeedData
+
+    Private Function ActiveDiaphragmDesign() As DesignTabData
+        If _designs Is Nothing OrElse _activeDesignIndex < 0 OrElse _activeDesignIndex >= _designs.Count Then Return Nothing
+        Return _designs(_activeDesignIndex)
+    End Function
+
+    Private Sub OnDiaphragmDesignComputed(feed As EdgeDesignControl.EdgeFeedData)
+        If feed IsNot Nothing AndAlso feed.Valid Then _diaphragmFeed = feed
+        Dim d As DesignTabData = ActiveDiaphragmDesign()
+        If d Is Nothing Then Return
+        ' The Initial Design link box is enabled once the designer has produced a valid design.
+        If _diaphragmFeed IsNot Nothing AndAlso d.Controls.ContainsKey("DiaphragmLinkDesign") Then
+            Dim box = TryCast(d.Controls("DiaphragmLinkDesign"), CheckBox)
+            If box IsNot Nothing Then box.IsEnabled = True
+        End If
+        ApplyDiaphragmFeed(d)
+    End Sub
+
+    Private Sub OnDiaphragmLinkDesignChanged(linked As Boolean)
+        Dim d As DesignTabData = ActiveDiaphragmDesign()
+        If d Is Nothing Then Return
+        If d.Controls.ContainsKey("DiaphragmLinkDesign") Then
+            Dim box = TryCast(d.Controls("DiaphragmLinkDesign"), CheckBox)
+            If box IsNot Nothing Then box.IsChecked = linked
+        End If
+        For Each name As String In New String() {"ConeEdgeMass", "DustCapMass"}
+            If d.Controls.ContainsKey(name) Then
+                Dim ctl = TryCast(d.Controls(name), Control)
+                If ctl IsNot Nothing Then ctl.IsEnabled = Not linked
+            End If
+        Next
+        If linked Then ApplyDiaphragmFeed(d)
+    End Sub
+
+    ' Linking the diaphragm to the spider switches the spider page's link strip the same way.
+    Private Sub OnDiaphragmLinkSpiderChanged(linked As Boolean)
+        Dim box As CheckBox = TryGetSpiderLinkBarCheck(ActiveDiaphragmDesign())
+        If box IsNot Nothing Then box.IsChecked = linked
+    End Sub
+
+    Private Sub ApplyDiaphragmFeed(d As DesignTabData)
+        If _diaphragmFeed Is Nothing Then Return
+        Dim ctrl As EdgeDesignControl = TryGetDiaphragmDesignControl(d)
+        If ctrl Is Nothing OrElse Not ctrl.IsLinkDesign Then Return
+        SetControlValue(d, "ConeEdgeMass", _diaphragmFeed.DiaphragmMassG.ToString("F2"))
+        SetControlValue(d, "DustCapMass", _diaphragmFeed.DustCapMassG.ToString("F2"))
+        Final_Check_Enough(d)
+    End Sub
+
     ' ---------------------------------------------------------------------------
     '                       ***** Helper Routines *****
     ' ---------------------------------------------------------------------------

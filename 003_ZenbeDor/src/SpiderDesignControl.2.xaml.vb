@@ -402,11 +402,13 @@ Partial Public Class SpiderDesignControl
     Private Function XC50Pos(r As SpiderResult) As Double
         ' With the data engine and a push-side curve, the 50 % point comes from that curve.
         ' Otherwise the symmetric model XC50 is used for both directions.
-        If r.UsingData AndAlso r.PushKms IsNot Nothing Then Return SpiderGeometry.XCfromCurve(r.PushKms, 0.5)
+        Dim bounded As Boolean
+        If r.UsingData AndAlso r.PushKms IsNot Nothing Then Return SpiderGeometry.XCfromCurve(r.PushKms, 0.5, bounded)
         Return r.XC50
     End Function
     Private Function XC50Neg(r As SpiderResult) As Double
-        If r.UsingData AndAlso r.PullKms IsNot Nothing Then Return SpiderGeometry.XCfromCurve(r.PullKms, 0.5)
+        Dim bounded As Boolean
+        If r.UsingData AndAlso r.PullKms IsNot Nothing Then Return SpiderGeometry.XCfromCurve(r.PullKms, 0.5, bounded)
         Return r.XC50
     End Function
 

@@ -11,15 +11,8 @@ Partial Public Class SpiderDesignControl
     ' ── Contrôles ─────────────────────────────────────────────────────────────
 
     ' ── Animation de dimension X ─────────────────────────────────────────────
-    ''' <summary>
-    ''' OnAnimTick sets _animDir to -1 at the top end and to +1 at the bottom end, and _animX holds
-    ''' the running displacement that each tick pushes into slDisplacement.
-    ''' </summary>
-    Private _animDir As Integer
-    Private _animX As Double
 
     ' ── Champs partagés ──────────────────────────────────────────────────────
-    Private _suppress As Boolean
 
     ' ─── CONSTANTES LOCALES ───────────────────────────────────────────────────
 
@@ -40,7 +33,7 @@ Partial Public Class SpiderDesignControl
         Dim r As Physics.SpiderResult = _result
         ' Both values are used as positive magnitudes, and the negative-side boundary is always
         ' placed at -xC50neg.
-        Dim xC50pos = XC50Pos(r), xC50neg = XC50Neg(r)
+        Dim xC50pos = Me.XC50Pos(r), xC50neg = Me.XC50Neg(r)
 
         ' These are the pixel margins around the plot area; the 52 px on the left leaves room for
         ' the force labels.
@@ -104,41 +97,41 @@ Partial Public Class SpiderDesignControl
         ' The result's two point lists hold (x, F) pairs; only horizontal clipping is applied to
         ' them, and both are drawn as faint dashed lines.
         Dim loop3d = Physics.SpiderGeometry.Build_Hysteresis(xC50pos, 300, r, _params)
-        Dim ptsPos = New Windows.Media.PointCollection()
-        Dim ptsNeg = New Windows.Media.PointCollection()
+        Dim ptsPos = New System.Windows.Media.PointCollection()
+        Dim ptsNeg = New System.Windows.Media.PointCollection()
 
         For Each hp In loop3d.Item1
             Dim px = sX(hp.Item1)
-            If px >= PL AndAlso px <= W - PR Then ptsPos.Add(New Windows.Point(px, sY(hp.Item2)))
+            If px >= PL AndAlso px <= W - PR Then ptsPos.Add(New System.Windows.Point(px, sY(hp.Item2)))
         Next
         For Each hp In loop3d.Item2
             Dim px = sX(hp.Item1)
-            If px >= PL AndAlso px <= W - PR Then ptsNeg.Add(New Windows.Point(px, sY(hp.Item2)))
+            If px >= PL AndAlso px <= W - PR Then ptsNeg.Add(New System.Windows.Point(px, sY(hp.Item2)))
         Next
-        cv.Children.Add(MkPolyline(ptsPos, Color.FromArgb(100, 200, 140, 0), 1.5, New Windows.Media.DoubleCollection({3, 2})))
-        cv.Children.Add(MkPolyline(ptsNeg, Color.FromArgb(100, 200, 140, 0), 1.5, New Windows.Media.DoubleCollection({3, 2})))
+        cv.Children.Add(MkPolyline(ptsPos, Color.FromArgb(100, 200, 140, 0), 1.5, New System.Windows.Media.DoubleCollection({3, 2})))
+        cv.Children.Add(MkPolyline(ptsNeg, Color.FromArgb(100, 200, 140, 0), 1.5, New System.Windows.Media.DoubleCollection({3, 2})))
 
         ' ── Pente tangente Kms0 ──────────────────────────────────────────────
-        cv.Children.Add(MkPolyline(New Windows.Media.PointCollection From {
-    New Windows.Point(sX(-xC50neg), sY(-r.Kms * xC50neg)),
-    New Windows.Point(sX(xC50pos), sY(r.Kms * xC50pos))
-}, Color.FromArgb(AngularSegmentCount, 140, 140, 220), 1.5, New Windows.Media.DoubleCollection({5, 3})))
+        cv.Children.Add(MkPolyline(New System.Windows.Media.PointCollection From {
+    New System.Windows.Point(sX(-xC50neg), sY(-r.Kms * xC50neg)),
+    New System.Windows.Point(sX(xC50pos), sY(r.Kms * xC50pos))
+}, Color.FromArgb(AngularSegmentCount, 140, 140, 220), 1.5, New System.Windows.Media.DoubleCollection({5, 3})))
 
         ' ── Verticales xC50± ─────────────────────────────────────────────────
         For Each xv In {xC50pos, -xC50neg}
             ' The boundary verticals are skipped when they fall on or beyond the plot edges.
             Dim px = sX(xv)
             If px > PL AndAlso px < W - PR Then
-                cv.Children.Add(MkLine(px, PT, px, H - PB, New Windows.Media.SolidColorBrush(Color.FromArgb(120, 0, 160, 0)), 1.5, New Windows.Media.DoubleCollection({6, 3})))
+                cv.Children.Add(MkLine(px, PT, px, H - PB, New System.Windows.Media.SolidColorBrush(Color.FromArgb(120, 0, 160, 0)), 1.5, New System.Windows.Media.DoubleCollection({6, 3})))
             End If
         Next
 
         ' ── Courbe F(X) ──────────────────────────────────────────────────────
-        Dim ptsCurveRive = New Windows.Media.PointCollection()
+        Dim ptsCurveRive = New System.Windows.Media.PointCollection()
         ' 600 samples across the whole axis are split by the boundaries into three series;
         ' ptsCurveNeg takes the middle section, drawn green, and the two outer ones are drawn red.
-        Dim ptsCurvePos = New Windows.Media.PointCollection()
-        Dim ptsCurveNeg = New Windows.Media.PointCollection()
+        Dim ptsCurvePos = New System.Windows.Media.PointCollection()
+        Dim ptsCurveNeg = New System.Windows.Media.PointCollection()
         Const cN = 599
         For i As Integer = 0 To cN
             Dim xs = X_lo_x + (X_hi_x - X_lo_x) * i / cN
@@ -146,7 +139,7 @@ Partial Public Class SpiderDesignControl
             ' py is clamped into the plot so that forces outside the range flatten along the edge
             ' instead of spilling past it.
             Dim px = sX(xs), py = Math.Max(PT, Math.Min(PT + cxh, sY(fs)))
-            Dim cpt = New Windows.Point(px, py)
+            Dim cpt = New System.Windows.Point(px, py)
             If xs < -xC50neg Then
                 ptsCurveRive.Add(cpt)
             ElseIf xs <= xC50pos Then
@@ -176,7 +169,7 @@ Partial Public Class SpiderDesignControl
         If W < 40 Or H < 40 Then Return
 
         Dim r As Physics.SpiderResult = _result
-        Dim xC50pos = XC50Pos(r), xC50neg = XC50Neg(r)
+        Dim xC50pos = Me.XC50Pos(r), xC50neg = Me.XC50Neg(r)
 
         ' The wider 56 px left margin fits the three-decimal stiffness labels.
         Dim PL = 56.0, PT = 16.0, PR = 14.0, PB = 30.0
@@ -219,7 +212,7 @@ Partial Public Class SpiderDesignControl
         ZoneBand(cv, xC50pos_px, PT, Math.Max(0, xDZmax - xC50pos_px), chH, Color.FromArgb(18, 200, 40, 40))
 
         ' ── Kms0 ─────────────────────────────────────────────────────────────
-        cv.Children.Add(MkLine(PL, sY(r.Kms), W - PR, sY(r.Kms), New SolidColorBrush(Color.FromArgb(60, 0, 0, 0)), 1, New Windows.Media.DoubleCollection({6, 3})))
+        cv.Children.Add(MkLine(PL, sY(r.Kms), W - PR, sY(r.Kms), New SolidColorBrush(Color.FromArgb(60, 0, 0, 0)), 1, New System.Windows.Media.DoubleCollection({6, 3})))
         ' Centre line (vertical) — rendered on top of Kms0 horizontal line
         cv.Children.Add(MkLine(sX(0), PT, sX(0), H - PB, Brushes.DarkGray, 1, Nothing))
 
@@ -254,7 +247,7 @@ Partial Public Class SpiderDesignControl
         For Each xv In {xC50pos, -xC50neg}
             Dim px = sX(xv)
             If px > PL AndAlso px < W - PR Then
-                cv.Children.Add(MkLine(px, PT, px, H - PB, New Windows.Media.SolidColorBrush(Color.FromArgb(120, 0, 160, 0)), 1.5, New Windows.Media.DoubleCollection({6, 3})))
+                cv.Children.Add(MkLine(px, PT, px, H - PB, New System.Windows.Media.SolidColorBrush(Color.FromArgb(120, 0, 160, 0)), 1.5, New System.Windows.Media.DoubleCollection({6, 3})))
             End If
         Next
 
@@ -262,12 +255,12 @@ Partial Public Class SpiderDesignControl
         If _feaEnabled AndAlso _feaKmsCurve IsNot Nothing AndAlso _feaKmsCurve.Valid Then
             ' FEA points are filtered horizontally only, and the "— FEA" label appears whenever
             ' the curve is valid, even if fewer than two points survive.
-            Dim ptsFea = New Windows.Media.PointCollection()
+            Dim ptsFea = New System.Windows.Media.PointCollection()
             For fi As Integer = 0 To _feaKmsCurve.Count - 1
                 Dim fpx = sX(_feaKmsCurve.X(fi))
                 Dim fpy = sY(_feaKmsCurve.Kms(fi))
                 If fpx >= PL AndAlso fpx <= W - PR Then
-                    ptsFea.Add(New Windows.Point(fpx, fpy))
+                    ptsFea.Add(New System.Windows.Point(fpx, fpy))
                 End If
             Next
             If ptsFea.Count > 1 Then cv.Children.Add(MkPolyline(ptsFea, Color.FromRgb(180, 60, 200), 2, Nothing))
@@ -279,15 +272,15 @@ Partial Public Class SpiderDesignControl
             ' The model curve and the break dots appear only when showBothSigns is True, which is
             ' always the case while FEA is off; with FEA on and the box unchecked, only the FEA
             ' curve is left.
-            Dim ptsCurveRive = New Windows.Media.PointCollection()
-            Dim ptsCurvePos = New Windows.Media.PointCollection()
-            Dim ptsCurveNeg = New Windows.Media.PointCollection()
+            Dim ptsCurveRive = New System.Windows.Media.PointCollection()
+            Dim ptsCurvePos = New System.Windows.Media.PointCollection()
+            Dim ptsCurveNeg = New System.Windows.Media.PointCollection()
             Const cN = 599
             For i As Integer = 0 To cN
                 Dim xs = X_lo_k + (X_hi_k - X_lo_k) * i / cN
                 Dim ks = Physics.SpiderGeometry.Kms_at(xs, r, _params)
                 Dim px = sX(xs), py = Math.Max(PT, Math.Min(PT + chH, sY(ks)))
-                Dim cpt = New Windows.Point(px, py)
+                Dim cpt = New System.Windows.Point(px, py)
                 If xs < -xC50neg Then
                     ptsCurveRive.Add(cpt)
                 ElseIf xs <= xC50pos Then
@@ -400,6 +393,9 @@ Partial Public Class SpiderDesignControl
                 Return
             End If
         End If
+        ' No cached frame near here: solve this displacement alone; FeaCompletion applies it.
+        _feaBusy = True
+        FEARunner.SolveFrame(New DesignContext(Me, _params, _result, xFEA))
     End Sub
 
     ' ── Connector-angle slider mode ──────────────────────────────────────────

@@ -10,7 +10,6 @@ Imports System.Windows.Input
 Partial Public Class SpiderDesignControl
     Inherits UserControl
 
-    Private Const RadialRingCount As Integer = 48
     ' FEA application state — lives on the Spider control (UI owner)
 
     ' ── Geometry constraints ──────────────────────────────────────────────────

@@ -7,19 +7,6 @@ Partial Public Class SpiderDesignControl
     Inherits UserControl
 
     ' 3D window state
-    ''' <summary>
-    ''' Number of radial intervals from R_inner to R_rolls_outer. With 48 intervals there are 49
-    ''' rings (ir 0 to 48), the last one exactly at R_rolls_outer.
-    ''' </summary>
-    Private Const RadialRingCount As Integer = 48
-    ''' <summary>
-    ''' Built lazily by Toggle3DStress and cleared before each rebuild that has stress mode on.
-    ''' </summary>
-    Private _3dStressMat As Media3D.MaterialGroup
-    ''' <summary>
-    ''' The model whose front and back materials Toggle3DStress swaps without rebuilding the mesh.
-    ''' </summary>
-    Private _surfaceModel As Media3D.GeometryModel3D
 
     ' Lead wire type names
 
@@ -29,12 +16,12 @@ Partial Public Class SpiderDesignControl
     ''' match the current inputs.
     ''' </summary>
     Private Sub LeadWires_Click(s As Object, e As RoutedEventArgs)
-        Dim DialogWindow As New Windows.Window With {
+        Dim DialogWindow As New System.Windows.Window With {
             .Title = "Lead Wire Configuration", .Width = 340, .Height = 530,
             .WindowStartupLocation = WindowStartupLocation.CenterOwner, .ResizeMode = ResizeMode.NoResize,
             .Background = New SolidColorBrush(Color.FromRgb(242, 244, 248))}
         ' If getting or setting the owner throws, the dialog still opens, just without an owner.
-        Try : DialogWindow.Owner = Windows.Window.GetWindow(Me) : Catch : End Try
+        Try : DialogWindow.Owner = System.Windows.Window.GetWindow(Me) : Catch : End Try
 
         Dim sp As New StackPanel With {.Margin = New Thickness(16, 12, 16, 12)}
         ' Small factories keep the styling consistent for labels, combos, editable boxes and the
@@ -377,7 +364,7 @@ Partial Public Class SpiderDesignControl
     ''' </summary>
     Private Function CreateClothTexture() As BitmapSource
         Dim size = 256, halfCell = 2, totalCells = 4
-        Dim bmp As New WriteableBitmap(size, size, 96, 96, Windows.Media.PixelFormats.Bgra32, Nothing)
+        Dim bmp As New WriteableBitmap(size, size, 96, 96, System.Windows.Media.PixelFormats.Bgra32, Nothing)
         Dim pixels(size * size * 4 - 1) As Byte
         Dim warpHiR As Byte = 168, warpHiG As Byte = 142, warpHiB As Byte = 92 ' highlight
         ' Background (golden flax)

@@ -20,7 +20,6 @@ Partial Public Class SpiderDesignControl
     ' Working quaternion accumulated from mouse drags
 
     '   Dimensions of the refined spider mesh (shared by 3-D view and stress map)
-    Private Const RadialRingCount As Integer = 48   ' radial divisions inside arc zone  (outer rows = RadialRingCount+6)
 
     ' ══════════════════════════════════════════════════════
     '   FILE MENU

@@ -8,17 +8,6 @@ Partial Public Class SpiderDesignControl
     Inherits UserControl
     Implements IComponentConnector
 
-    ''' <summary>
-    ''' Set by DrawStaticCrossSection to the same pixels-per-mm factor it uses for every vertical
-    ''' offset, so another view can draw heights at a matching scale.
-    ''' </summary>
-    Private _sharedScaleZ As Double       ' mm→canvas_px for height in static view
-    ''' <summary>
-    ''' Selects how DrawStaticCrossSection caps the vertical scale: equal to the radial scale when
-    ''' True, up to four times it when False.
-    ''' </summary>
-    Private _actualScale As Boolean       ' plot Z at 1:1 scale (no vertical exaggeration)
-    Private Const AngularSegmentCount As Integer = 80
     '------------------- Static Profile -------------------
     ''' <summary>Builds a WPF PointCollection for the half cross-section profile.
     ''' Y increases upward in profile space but downward in WPF pixels, so Z is negated.</summary>

@@ -559,7 +559,7 @@ Public Class SpiderDrawingWindow
         f.Segments.Add(New LineSegment(New Point(x1 - arrowLen * Math.Cos(angle + 0.4), y1 - arrowLen * Math.Sin(angle + 0.4)), True))
         f.IsClosed = True
         g.Figures.Add(f)
-        _drawingCanvas.Children.Add(New Path() With {.Data = g, .Fill = New SolidColorBrush(Color.FromArgb(160, 80, 80, 80))})
+        _drawingCanvas.Children.Add(New Shapes.Path() With {.Data = g, .Fill = New SolidColorBrush(Color.FromArgb(160, 80, 80, 80))})
     End Sub
 
     ''' <summary>
@@ -944,7 +944,7 @@ Public Class SpiderDrawingWindow
             f.Segments.Add(New LineSegment(New Point(x + arrowSize / 2, y + dy * arrowSize), True))
         End If
         f.IsClosed = True : g.Figures.Add(f)
-        _drawingCanvas.Children.Add(New Path() With {.Data = g, .Fill = New SolidColorBrush(Color.FromArgb(255, 30, 30, 30)), .StrokeThickness = 0.5})
+        _drawingCanvas.Children.Add(New Shapes.Path() With {.Data = g, .Fill = New SolidColorBrush(Color.FromArgb(255, 30, 30, 30)), .StrokeThickness = 0.5})
     End Sub
 #End Region
 

@@ -36,4 +36,51 @@ Public Class ControlsTests
         Assert.Equal(15.0, EdgeFile.Parse(EdgeFile.ToLines(ep)).R2Ctr, 6)
     End Sub
 
+    <Fact>
+    Public Sub SpdFileKeepsTheSpiderPageSetAndItsLeadWires()
+        ' The set the spider page starts with (its XAML values, angle mode) and a dual-coil lead
+        ' choice from the lead-wire dialog.
+        Dim p As New SpiderParams With {.ID = 67, .OD = 172, .N = 7, .ProfileType = 2, .T = 0.42, .E = 600,
+                                        .Eta = 0.05, .Nu = 0.3, .SafetyPct = 84, .LeadInputs = 2, .LeadWireIndex = 3,
+                                        .LeadResOhm_m = 0.024, .LeadMass_g_m = 14.7, .LeadLength_mm = 75}
+        Dim path = IO.Path.GetTempFileName()
+        Try
+            SpiderGeometry.SaveParams(path, p)
+            Dim back = SpiderGeometry.LoadParams(path)
+            Dim r0 = SpiderGeometry.Design(p), r1 = SpiderGeometry.Design(back)
+            Assert.True(r0.Valid)
+            Assert.Equal(r0.Kms, r1.Kms)
+            Assert.Equal(SpiderGeometry.F_at(1.0, r0, p), SpiderGeometry.F_at(1.0, r1, back))
+            ' Two coils give four leads of 75 mm at 0.024 ohm/m and 14.7 g/m.
+            Assert.Equal(300.0, r1.LeadWireLength_mm, 9)
+            Assert.Equal(0.0072, r1.LeadReOhm, 9)
+            Assert.Equal(4.41, r1.LeadWireMass_g, 9)
+        Finally
+            IO.File.Delete(path)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FeaRunnerSweepsSymmetricallyAndReportsUnsolvedFrames()
+        Dim p As New SpiderParams()
+        Dim r As New SpiderResult()
+        Dim d = FEARunner.SweepDisp(p, r, 6.0, 30)
+        Assert.Equal(61, d.Length)
+        Assert.Equal(-6.0, d(0), 9)
+        Assert.Equal(0.0, d(30), 9)
+        Assert.Equal(6.0, d(60), 9)
+
+        Dim cache As FEAAnimCache = Nothing
+        Dim valid As Boolean = True
+        Dim curve = FEARunner.RunFEACurveWithAnim(p, r, d, cache, valid)
+        ' The project's solver returns no solved frame, so neither the curve nor the animation
+        ' cache may be offered as valid, and the cache yields no frame.
+        Assert.False(valid)
+        Assert.False(curve.Valid)
+        Assert.NotEqual("", curve.ErrorMessage)
+        Assert.Equal(61, curve.Count)
+        Assert.Same(cache, curve.AnimCache)
+        Assert.Null(cache.NearestFrame(0.0))
+    End Sub
+
 End Class
