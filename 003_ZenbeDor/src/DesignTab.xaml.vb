@@ -83,7 +83,7 @@ Partial Public Class MainWindow
                 probeRun = Await Task.Run(Function() FemmInterface.GetLiOfI_CYoke(cyInput, coilParam1, coilParam2, coilParam3, coilTurns, biasNiList, probeFList, probeI, steelSig, magnetSig, shortingConfig))
             Else
                 ' Standard probe on the case design.
-                Dim d As DesignData = BuildLxFICaseDesign(designData, geomType = "TPole")
+                Dim d As Models.SpeakerDesign = BuildLxFICaseDesign(designData, geomType = "TPole")
                 If d.Turns <= 0 Then statusLbl.Text = "Coil turns unavailable — calculate the voice coil first" : Exit Function
 
                 statusLbl.Text = $"Running L(i) probe ({geomType}, PM ON): {liPoints} solves…"

@@ -169,6 +169,7 @@ Partial Public Class MainWindow
         Grid.SetColumn(femmHeader, 0)
         Grid.SetColumnSpan(femmHeader, 5)
         leftPanel.Children.Add(femmHeader)
+        Dim femmButtons As New ButtonHandlers(Nothing) With {.Owner = Me, .DesignSheet = designData}
 
         ' The label and the "Temp °C:" caption sit in the same wrap flow as the buttons, so they
         ' move onto another line along with them when space runs out.
@@ -219,7 +220,7 @@ Partial Public Class MainWindow
             .BorderThickness = New Thickness(0),
             .Cursor = Cursors.Hand
         }
-        AddHandler runFemmButton.Click, AddressOf OnRunFemm
+        AddHandler runFemmButton.Click, AddressOf femmButtons.OnSimulateClick
         femmHeader.Children.Add(runFemmButton)
         ' The run, geometry-check, coil-check, baseline and import buttons are stored under their
         ' own keys. The test, Le, sweep and fringe buttons are not stored, so nothing can reach
@@ -238,7 +239,7 @@ Partial Public Class MainWindow
             .BorderThickness = New Thickness(0),
             .Cursor = Cursors.Hand
         }
-        AddHandler checkGeomButton.Click, AddressOf OnCheckGeometry
+        AddHandler checkGeomButton.Click, AddressOf femmButtons.OnSimulateAltClick
         femmHeader.Children.Add(checkGeomButton)
         designData.Controls("CheckGeomButton") = checkGeomButton
 
@@ -254,7 +255,7 @@ Partial Public Class MainWindow
             .BorderThickness = New Thickness(0),
             .Cursor = Cursors.Hand
         }
-        AddHandler checkCoilGeomButton.Click, AddressOf OnCheckFEMMCoilGeom
+        AddHandler checkCoilGeomButton.Click, AddressOf femmButtons.SimulateInFemmClick
         femmHeader.Children.Add(checkCoilGeomButton)
         designData.Controls("CheckCoilGeomButton") = checkCoilGeomButton
 
@@ -272,7 +273,7 @@ Partial Public Class MainWindow
         }
         ' The handler name differs from the button text, so the wiring here, not the caption,
         ' decides which action runs.
-        AddHandler testFemmButton.Click, AddressOf OnCheckFEMMProbe
+        AddHandler testFemmButton.Click, AddressOf femmButtons.TestFemmClick
         femmHeader.Children.Add(testFemmButton)
 
         Dim leAcButton As New Button With {
@@ -287,7 +288,7 @@ Partial Public Class MainWindow
             .BorderThickness = New Thickness(0),
             .Cursor = Cursors.Hand
         }
-        AddHandler leAcButton.Click, AddressOf OnCheckFEMMACInductance
+        AddHandler leAcButton.Click, AddressOf femmButtons.LeAcTestClick
         femmHeader.Children.Add(leAcButton)
 
         Dim leXfButton As New Button With {
@@ -302,7 +303,7 @@ Partial Public Class MainWindow
             .BorderThickness = New Thickness(0),
             .Cursor = Cursors.Hand
         }
-        AddHandler leXfButton.Click, AddressOf OnCheckFEMMIncrementalL
+        AddHandler leXfButton.Click, AddressOf femmButtons.OnLeXfSweepClick
         femmHeader.Children.Add(leXfButton)
 
         ' The Le(I) button reuses the Test FEMM background and carries a tooltip. Its click goes
@@ -320,7 +321,7 @@ Partial Public Class MainWindow
             .Cursor = Cursors.Hand,
             .ToolTip = "Incremental Le(I,f) at x=0: one magnetostatic solve per SIGNED bias current, then incremental-permeability AC solves at each frequency about that operating point. Requires FEMM 4.2 build 01Nov2015 or later. CSV to Diagnostic Files."
         }
-        AddHandler leIBiasButton.Click, AddressOf OnCheckFEMMSignedBias
+        AddHandler leIBiasButton.Click, AddressOf femmButtons.OnLeISweepClick
         femmHeader.Children.Add(leIBiasButton)
 
         Dim leXfSweepButton As New Button With {
@@ -335,7 +336,7 @@ Partial Public Class MainWindow
             .BorderThickness = New Thickness(0),
             .Cursor = Cursors.Hand
         }
-        AddHandler leXfSweepButton.Click, AddressOf OnLeXfSweep
+        AddHandler leXfSweepButton.Click, AddressOf femmButtons.OnLeXfSweepClick2
         femmHeader.Children.Add(leXfSweepButton)
 
         Dim baselineConfigSweepButton As New Button With {
@@ -351,7 +352,7 @@ Partial Public Class MainWindow
             .Cursor = Cursors.Hand,
             .ToolTip = "Iterates the Cup Configuration dropdown through all 8 values at current canonical CYoke geometry, runs FEMM for each, and writes one CSV row per config to Diagnostic Files. Captures both derived geometry flags and FEMM leakage/saturation results. ~1–2 min per config × 8 configs = ~10–15 min unattended. CYoke-only."
         }
-        AddHandler baselineConfigSweepButton.Click, AddressOf OnBaselineConfigSweep
+        AddHandler baselineConfigSweepButton.Click, AddressOf femmButtons.Run8ConfigClick
         femmHeader.Children.Add(baselineConfigSweepButton)
         ' Of the two sweep buttons, only the baseline one is kept in Controls, under
         ' BaselineButton.
@@ -369,7 +370,7 @@ Partial Public Class MainWindow
             .BorderThickness = New Thickness(0),
             .Cursor = Cursors.Hand
         }
-        AddHandler validateFringeButton.Click, AddressOf OnValidateFringeProfiles
+        AddHandler validateFringeButton.Click, AddressOf femmButtons.ValidateFringeClick
         femmHeader.Children.Add(validateFringeButton)
 
         Dim importExcelButton As New Button With {
@@ -384,11 +385,13 @@ Partial Public Class MainWindow
             .BorderThickness = New Thickness(0),
             .Cursor = Cursors.Hand
         }
-        AddHandler importExcelButton.Click, AddressOf OnImportExcelData
+        AddHandler importExcelButton.Click, AddressOf femmButtons.ImportExcelClick
         femmHeader.Children.Add(importExcelButton)
         ' The import button is stored under ImportExcelButton, the last key this method adds for
         ' the table side.
         designData.Controls("ImportExcelButton") = importExcelButton
+        femmButtons.LeXfSweepButton = testFemmButton : femmButtons.SimulateButton = leAcButton : femmButtons.SimulateAltButton = leXfButton
+        femmButtons.LeISweepButton = leIBiasButton : femmButtons.ResetButton = baselineConfigSweepButton : femmButtons.ExportButton = validateFringeButton
 
         row += 1
 
@@ -528,6 +531,51 @@ Partial Public Class MainWindow
         ' the canvas size, is only computed once the caller attaches it.
         Return container
     End Function
+
+    ''' <summary>
+    ''' Comparison-table helpers. Each puts its cells in the given row, adding Auto rows to the grid as
+    ''' needed. A data row registers its B-H, FEMM, Measured and Diff cells in MotorTabOutputs under
+    ''' key & "_BH" / "_FEMM" / "_Meas" / "_Diff", and its B-H cell in OutputLabels as "MotorBH_" & key,
+    ''' where UpdateMotorTabValues finds it by the "_" & key suffix.
+    ''' </summary>
+    Private Shared Function AddMotorCompCell(grid As Grid, row As Integer, col As Integer, text As String, background As Brush) As TextBlock
+        While grid.RowDefinitions.Count <= row
+            grid.RowDefinitions.Add(New RowDefinition With {.Height = GridLength.Auto})
+        End While
+        Dim tb As New TextBlock With {.Text = text, .FontSize = 11, .Padding = New Thickness(5, 2, 5, 2),
+            .HorizontalAlignment = If(col = 0, HorizontalAlignment.Left, HorizontalAlignment.Right)}
+        Dim cell As New Border With {.Background = background, .Child = tb}
+        Grid.SetRow(cell, row) : Grid.SetColumn(cell, col)
+        grid.Children.Add(cell)
+        Return tb
+    End Function
+
+    Private Sub AddMotorCompHeader(grid As Grid, row As Integer, text As String, col As Integer)
+        AddMotorCompCell(grid, row, col, text, New SolidColorBrush(Color.FromRgb(&HE2, &HE8, &HF0))).FontWeight = FontWeights.Bold
+    End Sub
+
+    Private Sub AddMotorCompSectionHeader(grid As Grid, row As Integer, text As String)
+        Dim tb = AddMotorCompCell(grid, row, 0, text, Brushes.Transparent)
+        tb.FontWeight = FontWeights.SemiBold
+        Grid.SetColumnSpan(CType(tb.Parent, Border), 5)
+    End Sub
+
+    Private Sub AddMotorTabSeparator(grid As Grid, row As Integer)
+        Dim sep = CType(AddMotorCompCell(grid, row, 0, "", Brushes.Transparent).Parent, Border)
+        sep.Child = Nothing
+        sep.Height = 1 : sep.Margin = New Thickness(0, 3, 0, 3) : sep.Background = Brushes.LightGray
+        Grid.SetColumnSpan(sep, 5)
+    End Sub
+
+    Private Sub AddMotorCompRow(grid As Grid, designData As DesignTabData, row As Integer, key As String, label As String)
+        Dim shade As Brush = If(row Mod 2 = 0, Brushes.White, New SolidColorBrush(Color.FromRgb(&HF5, &HF7, &HFA)))
+        AddMotorCompCell(grid, row, 0, label, shade)
+        Dim suffixes = {"_BH", "_FEMM", "_Meas", "_Diff"}
+        For i = 0 To 3
+            designData.MotorTabOutputs(key & suffixes(i)) = AddMotorCompCell(grid, row, i + 1, "-", shade)
+        Next
+        designData.OutputLabels("MotorBH_" & key) = designData.MotorTabOutputs(key & "_BH")
+    End Sub
 
 
 End Class

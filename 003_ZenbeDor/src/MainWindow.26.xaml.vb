@@ -299,14 +299,20 @@ Partial Public Class MainWindow
         panel.Children.Add(progressBorder)
 
         ' Binds RefreshProfileCount as an Action and calls it once while the page is built.
-        Dim ClearAction As Action = AddressOf RefreshProfileCount
+        Dim fringe As New FringeControlHandlers(Nothing) With {.Owner = Me, .ProfileCheckBoxes = ProfileCheckBoxes,
+            .FlagACheckBox = FlagACheckBox, .FlagBCheckBox = sat100, .FlagCCheckBox = FlagCCheckBox, .TPoleCheckBox = TPoleCheckBox,
+            .ProfileCountText = ProfileCountText, .RefreshAction = RefreshAction, .DbStatusText = DbStatusText,
+            .ProfileProgressBar = ProfileProgressBar, .ModeComboBox = ModeComboBox, .CalculateButton = CalculateButton,
+            .CancelSweepButton = CancelSweepButton, .BrowseButton = BrowseButton, .InfoText = InfoText, .HintText = HintText}
+        Dim ClearAction As Action = AddressOf fringe.RefreshProfileCount
+        fringe.ClearAction = ClearAction
         ClearAction()
 
         ' ── Button click handlers ──
-        AddHandler CalculateButton.Click, AddressOf StartSweep
-        AddHandler CancelSweepButton.Click, AddressOf CancelSweep
-        AddHandler BrowseButton.Click, AddressOf DeleteAllProfilesClick
-        AddHandler checkGeoBtn.Click, AddressOf CheckFringeGeometry
+        AddHandler CalculateButton.Click, AddressOf fringe.StartSweep
+        AddHandler CancelSweepButton.Click, AddressOf fringe.CancelSweep
+        AddHandler BrowseButton.Click, AddressOf fringe.DeleteAllProfilesClick
+        AddHandler checkGeoBtn.Click, AddressOf fringe.CheckFringeGeometry
 
         ' The page returned is the ScrollViewer wrapping everything, so callers place one element
         ' that scrolls on its own.

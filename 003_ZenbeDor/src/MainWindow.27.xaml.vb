@@ -62,7 +62,7 @@ Partial Public Class MainWindow
         Dim sweepHandlers As RunSweepHandlers = Nothing
         sweepHandlers = New RunSweepHandlers(sweepHandlers)
         sweepHandlers.Owner = Me
-        sweepHandlers.DesignData = designData
+        sweepHandlers.SweepState = designData
 
         '  Scrollable container
         Dim content As New ScrollViewer() With {.VerticalScrollBarVisibility = ScrollBarVisibility.Auto, .HorizontalScrollBarVisibility = ScrollBarVisibility.Auto}
@@ -147,7 +147,7 @@ Partial Public Class MainWindow
             btn.BorderBrush = New SolidColorBrush(Color.FromRgb(&HCC, &HCC, &HCC))
             ' The button is registered by its stripped name before its click is wired, so it can
             ' be found through designData.SweepModeButtons.
-            caseAction.Owner.DesignData.SweepModeButtons(caseAction.CaseName) = btn
+            caseAction.Owner.SweepState.SweepModeButtons(caseAction.CaseName) = btn
             AddHandler btn.Click, AddressOf caseAction.InvokeCase
             sweepModePanel.Children.Add(btn)
         Next

@@ -71,19 +71,8 @@ Partial Public Class MainWindow
             .Foreground = Brushes.White, .BorderThickness = New Thickness(0), .Cursor = Cursors.Hand,
             .IsEnabled = False, .VerticalAlignment = VerticalAlignment.Center}
         rs.ExportBtn = csvBtn
-        ' Per-step FEMM results come from the active session's entry for this design. With no
-        ' session, or no entry for designData, trs stays Nothing and ExportSweepCsv receives
-        ' Nothing for them.
-        AddHandler csvBtn.Click, Sub(s, ev)
-                                     Dim trs As NLSolver.NLResult() = Nothing
-                                     If activeNLSession IsNot Nothing AndAlso activeNLSession.tabData.ContainsKey(designData) Then
-                                         trs = activeNLSession.tabData(designData).sweepTabResults
-                                     End If
-                                     ExportSweepCsv(designData, rs, trs)
-                                     ' The null-conditional call means an export with no active
-                                     ' session still runs and simply marks nothing dirty.
-                                     activeNLSession?.MarkDirty()
-                                 End Sub
+        ' Exports this result card's cases (BH and FEMM columns) to a CSV the user picks.
+        AddHandler csvBtn.Click, Sub(s, ev) ExportSweepCsv(designData, rs)
         Dim btnsPnl As New StackPanel() With {.Orientation = Orientation.Horizontal}
         btnsPnl.Children.Add(sumTxt) : btnsPnl.Children.Add(csvBtn)
         Grid.SetColumn(btnsPnl, 2)
@@ -221,19 +210,19 @@ Partial Public Class MainWindow
                 .Background = New SolidColorBrush(Color.FromRgb(245, 245, 245)),
                 .Foreground = New SolidColorBrush(Color.FromRgb(51, 51, 51)),
                 .BorderBrush = New SolidColorBrush(Color.FromRgb(204, 204, 204))}
-        ' Flips ShowNormalized, shows the new state through the button colours (blue when on, grey
+        ' Flips IsNormalized, shows the new state through the button colours (blue when on, grey
         ' when off), then redraws. rs.ChartCanvas is only set further down, but the handler runs
         ' on a click after this method has returned, so the canvas already exists by then.
         AddHandler rs.NormalizeBtn.Click, Sub(s, ev)
-                                              rs.ShowNormalized = Not rs.ShowNormalized
-                                              If rs.ShowNormalized Then
+                                              rs.IsNormalized = Not rs.IsNormalized
+                                              If rs.IsNormalized Then
                                                   rs.NormalizeBtn.Background = New SolidColorBrush(Color.FromRgb(24, 95, 165))
                                                   rs.NormalizeBtn.Foreground = Brushes.White
                                               Else
                                                   rs.NormalizeBtn.Background = New SolidColorBrush(Color.FromRgb(245, 245, 245))
                                                   rs.NormalizeBtn.Foreground = New SolidColorBrush(Color.FromRgb(51, 51, 51))
                                               End If
-                                              DrawSweepTraces(rs, rs.ChartCanvas)
+                                              DrawSweepBProfileChart(rs)
                                           End Sub
         caseToolbar.Children.Add(rs.NormalizeBtn)
         chartPanel.Children.Add(caseToolbar)
@@ -255,7 +244,7 @@ Partial Public Class MainWindow
                                      ' wash of its border colour at alpha 15 out of 255. The casts
                                      ' require every CaseBtns value to be a Button whose
                                      ' BorderBrush and Foreground are SolidColorBrushes.
-                                     For Each cs2 In rs.Cases : rs.CaseVisible(cs2) = True : Next
+                                     rs.CurrentCaseIdx = -1
                                      For Each kvp In rs.CaseBtns
                                          If kvp.Key = "All" Then
                                              CType(kvp.Value, Button).Background = New SolidColorBrush(SweepAmber)
@@ -268,9 +257,9 @@ Partial Public Class MainWindow
                                              CType(kvp.Value, Button).Foreground = New SolidColorBrush(cc)
                                          End If
                                      Next
-                                     ' The redraw comes after CaseVisible is updated, so the chart
+                                     ' The redraw comes after CurrentCaseIdx is reset, so the chart
                                      ' reflects the reset.
-                                     DrawSweepTraces(rs, rs.ChartCanvas)
+                                     DrawSweepBProfileChart(rs)
                                  End Sub
         caseBtnPanel.Children.Add(allBtn)
         ' Kept on rs so per-case toggles can be added to this panel after the All button.
@@ -282,7 +271,7 @@ Partial Public Class MainWindow
         rs.ChartCanvas = chartCanvas
         ' Drawing runs on SizeChanged, so the first trace is drawn once layout gives the canvas a
         ' real size, and redrawn whenever the width changes.
-        AddHandler chartCanvas.SizeChanged, Sub(s, ev) DrawSweepTraces(rs, chartCanvas)
+        AddHandler chartCanvas.SizeChanged, Sub(s, ev) DrawSweepBProfileChart(rs)
         chartPanel.Children.Add(chartCanvas)
         chartBorder.Child = chartPanel
         bodyPanel.Children.Add(chartBorder)
@@ -299,6 +288,37 @@ Partial Public Class MainWindow
         ' The header always stays visible above the body; only bodyPanel collapses.
         Return root
     End Function
+    ''' <summary>
+    ''' Asks for a file name and writes the result card's cases as CSV (invariant culture): the swept
+    ''' value, Z, status, the B-H and FEMM figures side by side, their ratios, CWPE and the fitted
+    ''' multiplier with its residual. Reports the outcome on the card's summary line.
+    ''' </summary>
+    Private Sub ExportSweepCsv(designData As DesignTabData, rs As SweepResultSet)
+        Dim dlg As New Microsoft.Win32.SaveFileDialog With {
+            .Filter = "CSV files (*.csv)|*.csv", .DefaultExt = ".csv",
+            .FileName = $"MotorTestSeries_{rs.SweepMode}_{rs.RunTimestamp:yyyyMMdd_HHmmss}.csv"}
+        If dlg.ShowDialog() <> True Then Return
+        Dim inv = Globalization.CultureInfo.InvariantCulture
+        Dim sb As New System.Text.StringBuilder()
+        sb.AppendLine($"# {rs.Topology} sweep of {rs.SweepMode}, {rs.RunTimestamp:yyyy-MM-dd HH:mm:ss}, PPEX={rs.PPEX.ToString(inv)}, FPTH={rs.FPTH.ToString(inv)}, MGTH={rs.MGTH.ToString(inv)}")
+        sb.AppendLine($"Case,{rs.Col1Header},{rs.Col2Header},Status,BH_IntCoilB,FM_IntCoilB,IntCoilB_Ratio,BH_BL,FM_BL,BL_Ratio,BH_Bg,FM_Bg,Bg_Ratio," &
+                      "BH_FPSat,FM_FPSat,BH_BPSat,FM_BPSat,BH_PoleSat,FM_PoleSat,FM_FPPeakB,FM_BPPeakB,FM_PolePeakB,CWPE,NegMultK,NegMultRes")
+        For Each c In rs.Cases
+            Dim vals = {c.CaseNumber, c.WindH, c.OverhangZ}.Select(Function(v) CDbl(v).ToString(inv)).ToList()
+            vals.Add(c.Status)
+            vals.AddRange({c.BH_IntCoilB, c.FM_IntCoilB, c.IntCoilB_Ratio, c.BH_BL, c.FM_BL, c.BL_Ratio, c.BH_Bg, c.FM_Bg, c.Bg_Ratio,
+                           c.BH_FPSat, c.FM_FPSat, c.BH_BPSat, c.FM_BPSat, c.BH_PoleSat, c.FM_PoleSat, c.FM_FPPeakB, c.FM_BPPeakB,
+                           c.FM_PolePeakB, c.CWPE, c.NegMultK, c.NegMultRes}.Select(Function(v) v.ToString("G6", inv)))
+            sb.AppendLine(String.Join(",", vals))
+        Next
+        Try
+            IO.File.WriteAllText(dlg.FileName, sb.ToString())
+            lblStatus.Text = $"Test series exported: {dlg.FileName}"
+        Catch ex As Exception
+            MessageBox.Show($"CSV export failed:{vbCrLf}{ex.Message}", "Export CSV", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Fills one case's table row from its current values and is safe to call repeatedly as a case
     ''' progresses. Each call overwrites text and colours from scratch. It returns quietly when the

@@ -41,11 +41,11 @@ Partial Public Class MainWindow
     Private Sub UpdateCaseSelectorHighlight(rs As SweepResultSet)
         For Each kvp In rs.CaseBtns
             Dim parsed As Integer = 0
-            ' The "All" key is current when CurrentCaseIdx is -1; any other key is current only if
-            ' it parses as the same integer, so a non-numeric key never lights up.
+            ' The "All" key is current when CurrentCaseIdx is -1; any other key is a case number,
+            ' current when it is CurrentCaseIdx + 1, so a non-numeric key never lights up.
             Dim isCurrent As Boolean = (kvp.Key = "All" AndAlso rs.CurrentCaseIdx = -1) OrElse
                                        (kvp.Key <> "All" AndAlso Integer.TryParse(kvp.Key, parsed) AndAlso
-                                        Integer.Parse(kvp.Key) = rs.CurrentCaseIdx)
+                                        parsed = rs.CurrentCaseIdx + 1)
             ' Every button is repainted on each call, so the previously current button reverts to
             ' the default colours without being tracked.
             kvp.Value.Background = If(isCurrent, New SolidColorBrush(SweepAmber), New SolidColorBrush(Color.FromRgb(245, 245, 245)))
@@ -77,28 +77,12 @@ Partial Public Class MainWindow
         ' compare with CurrentCaseIdx.
         rs.CaseBtns(caseKey) = btn
 
+        ' A click selects this case alone (CurrentCaseIdx is its place in rs.Cases, CaseNumber − 1),
+        ' re-highlights the buttons and redraws the chart.
         AddHandler btn.Click, Sub()
-                                  Try
-                                      Dim newIf = targetIdx & ".TR3."
-
-                                      ' 1) 표시 토글 먼저
-                                      OnOutputChanged(rs, newIf)
-
-                                      ' 2) 폴더 토글 마무리
-                                      If rs.UsePDF AndAlso rs.ShowPdf Then
-                                          ' When UsePDF and ShowPdf are both set, the pending PDF
-                                          ' debounce is cancelled before the toggle, and when both
-                                          ' are clear only the folder debounce is cancelled.
-                                          CancelPdfToggleDebounce()
-                                          TogglePDF()
-                                      ElseIf Not rs.UsePDF AndAlso Not rs.ShowPdf Then
-                                          CancelFolderToggleDebounce()
-                                      End If
-                                  Catch ex As Exception
-                                      ' Exceptions are logged and not rethrown, so a failing click
-                                      ' does not propagate out of the handler.
-                                      CNode.WriteExceptionLog(ex)
-                                  End Try
+                                  rs.CurrentCaseIdx = targetIdx - 1
+                                  UpdateCaseSelectorHighlight(rs)
+                                  DrawSweepBProfileChart(rs)
                               End Sub
 
         ' Buttons are appended in call order, so the panel lists cases in the order they were

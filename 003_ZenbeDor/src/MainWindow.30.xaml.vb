@@ -344,7 +344,7 @@ Partial Public Class MainWindow
     '  Least-squares multiplier of BH vs FEMM below the front plate,
     '  returned with the weighted RMS residual in percent
     ' =====================================================================
-    Private Shared Function ComputeNegMultiplier(sc As SweepCase, fpth As Double, bpth As Double) As (Double, Double)
+    Private Shared Function ComputeNegMultiplier(sc As SweepCase, fpth As Double, bpth As Double) As (K As Double, R As Double)
         If sc.BH_ProfileX Is Nothing OrElse sc.BH_ProfileY Is Nothing Then Return (0.0, 0.0)
         If sc.FM_ProfilePos Is Nothing OrElse sc.FM_ProfileB Is Nothing Then Return (0.0, 0.0)
         If sc.BH_ProfileX.Length < 2 OrElse sc.FM_ProfilePos.Length < 2 Then Return (0.0, 0.0)

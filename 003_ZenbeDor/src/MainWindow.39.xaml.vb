@@ -28,6 +28,7 @@ Partial Public Class MainWindow
         ' handlers wired below reach this page's state only through that object, never through
         ' locals of this method.
         Dim root = New ScrollViewer() With {.VerticalScrollBarVisibility = ScrollBarVisibility.Auto, .HorizontalScrollBarVisibility = ScrollBarVisibility.Disabled}
+        Dim sweepEvents As New SweepEventHandlers(Nothing) With {.Owner = Me, .Tab = designData}
         ' Horizontal scrolling is disabled, so the content is measured at the viewer's width
         ' and the wrapping description text wraps instead of stretching; only vertical
         ' scrolling is offered.
@@ -279,14 +280,14 @@ Function(d) GetNumericValue(d, "TPSD")))
             designData.LeSweepAxisInputs(a.AxisName) = axInput
 
             ' Wire checkbox → case-count recompute
-            AddHandler chk.Checked, AddressOf LeSweepUpdateCaseCount
+            AddHandler chk.Checked, AddressOf sweepEvents.OnTimeBudgetInputChanged
             ' Handlers are attached only after IsChecked and the box text were set at
             ' creation. Building the page therefore raises no Checked or TextChanged event,
             ' and the count and estimate labels keep their placeholders.
-            AddHandler chk.Unchecked, AddressOf LeSweepUpdateCaseCount
+            AddHandler chk.Unchecked, AddressOf sweepEvents.OnTimeBudgetInputChanged
             ' Only Levels is wired, not Min or Max, so editing a range never triggers a
             ' recompute; only toggling an axis or changing its level count does.
-            AddHandler lvlBox.TextChanged, AddressOf LeSweepUpdateCaseCount
+            AddHandler lvlBox.TextChanged, AddressOf sweepEvents.OnTimeBudgetTextChanged
 
             axisRow += 1
         Next
@@ -317,10 +318,10 @@ Function(d) GetNumericValue(d, "TPSD")))
         ' Both Checked and Unchecked are wired on each box because either transition changes
         ' the topology set; with only Checked wired, the count would go stale after an
         ' uncheck.
-        AddHandler designData.LeSweepTopologyStd.Checked, AddressOf LeSweepUpdateCaseCount
-        AddHandler designData.LeSweepTopologyStd.Unchecked, AddressOf LeSweepUpdateCaseCount
-        AddHandler designData.LeSweepTopologyTPole.Checked, AddressOf LeSweepUpdateCaseCount
-        AddHandler designData.LeSweepTopologyTPole.Unchecked, AddressOf LeSweepUpdateCaseCount
+        AddHandler designData.LeSweepTopologyStd.Checked, AddressOf sweepEvents.OnTimeBudgetInputChanged
+        AddHandler designData.LeSweepTopologyStd.Unchecked, AddressOf sweepEvents.OnTimeBudgetInputChanged
+        AddHandler designData.LeSweepTopologyTPole.Checked, AddressOf sweepEvents.OnTimeBudgetInputChanged
+        AddHandler designData.LeSweepTopologyTPole.Unchecked, AddressOf sweepEvents.OnTimeBudgetInputChanged
         topoRow.Children.Add(designData.LeSweepTopologyStd)
         topoRow.Children.Add(designData.LeSweepTopologyTPole)
         xSweepPanel.Children.Add(topoRow)
@@ -384,7 +385,7 @@ Function(d) GetNumericValue(d, "TPSD")))
         ' such as "4." or an empty box reaches LeSweepUpdateCaseCount while the user is still
         ' typing.
         designData.LeSweepSecPerSolveBx = CreateLeNumBox("4.0", 44)
-        AddHandler designData.LeSweepSecPerSolveBx.TextChanged, AddressOf LeSweepUpdateCaseCount
+        AddHandler designData.LeSweepSecPerSolveBx.TextChanged, AddressOf sweepEvents.OnTimeBudgetTextChanged
         estRow.Children.Add(designData.LeSweepSecPerSolveBx)
         estRow.Children.Add(New TextBlock() With {.Text = "  →  ", .FontSize = 11, .VerticalAlignment = VerticalAlignment.Center})
         ' Both labels start with "—" placeholders. No wired control fires during construction,
@@ -579,19 +580,18 @@ Function(d) GetNumericValue(d, "TPSD")))
 .Foreground = New SolidColorBrush(Color.FromRgb(217, 119, 6))
 }
 
-        ' All handlers are shared window methods, and nothing tab-specific is passed to them
-        ' here. Each one has to find the right tab's designData by its own means.
-        AddHandler designData.LeSweepRunButton.Click, AddressOf LeSweep_Run_Click
-        AddHandler designData.LeSweepCancelButton.Click, AddressOf LeSweep_Cancel_Click
-        AddHandler designData.LeSweepClearButton.Click, AddressOf LeSweep_Clear_Click
-        AddHandler btnExport.Click, AddressOf LeSweep_Export_Click
-        AddHandler btnAcLeTest.Click, AddressOf LeSweep_AcLeTest_Click
-        AddHandler btnAcFreqSweep.Click, AddressOf LeSweep_AcFreqSweep_Click
-        AddHandler btnAnalyticalLeFreq.Click, AddressOf LeSweep_AnalyticalLeFreq_Click
-        AddHandler btnLoadFreqCsv.Click, AddressOf LeSweep_LoadFreqSweepCsv_Click
-        AddHandler btnShowPlot.Click, AddressOf LeSweep_ShowPlotWindow_Click
-        AddHandler btnMatrixFreqSweep.Click, AddressOf LeSweep_MatrixFreqSweep_Click
-        AddHandler btnPhase3BatchBH.Click, AddressOf LeSweep_Phase3BatchBH_Click
+        ' All handlers go through this page's SweepEventHandlers, which passes its designData on.
+        AddHandler designData.LeSweepRunButton.Click, AddressOf sweepEvents.OnFemmSweepClicked
+        AddHandler designData.LeSweepCancelButton.Click, AddressOf sweepEvents.OnCancelSweepClicked
+        AddHandler designData.LeSweepClearButton.Click, AddressOf sweepEvents.OnClearResultsClicked
+        AddHandler btnExport.Click, AddressOf sweepEvents.OnExportCsvClicked
+        AddHandler btnAcLeTest.Click, AddressOf sweepEvents.OnAcAtX0TestClicked
+        AddHandler btnAcFreqSweep.Click, AddressOf sweepEvents.OnFreqSweepClicked
+        AddHandler btnAnalyticalLeFreq.Click, AddressOf sweepEvents.OnAnalyticalFreqClicked
+        AddHandler btnLoadFreqCsv.Click, AddressOf sweepEvents.OnLoadFemmCsvClicked
+        AddHandler btnShowPlot.Click, AddressOf sweepEvents.OnShowFreqPlotClicked
+        AddHandler btnMatrixFreqSweep.Click, AddressOf sweepEvents.OnMatrixFreqSweepClicked
+        AddHandler btnPhase3BatchBH.Click, AddressOf sweepEvents.OnBatchBhAnalysisClicked
 
         ' Adding order sets the left-to-right order, with status and progress last. In a
         ' horizontal StackPanel inside a viewer with horizontal scrolling disabled, controls

@@ -319,8 +319,8 @@ Partial Public Class MainWindow
                 If Double.TryParse(parts(0).Trim(), numberStyle, invariant, frequency) AndAlso
                    Double.TryParse(parts(1).Trim(), numberStyle, invariant, inductance) Then
                     If parts.Length >= 3 Then Double.TryParse(parts(2).Trim(), numberStyle, invariant, resistance)
-                    ' Values above 0.1 are taken as mH and converted to H
-                    Dim inductanceH As Double = If(Math.Abs(inductance) > 0.1, inductance / 1000.0, inductance)
+                    ' L_eff is written in mH (column L_eff_mH) and converted to H
+                    Dim inductanceH As Double = inductance / 1000.0
                     Dim point As New Calculations.FEMM.FemmInterface.LeFreqSweepPoint() With {
                         .Frequency_Hz = frequency,
                         .L_eff_H = inductanceH,

@@ -391,10 +391,9 @@ Partial Public Class MainWindow
 
         scroll.Content = root
 
-        ' Async Sub lambdas let the click handlers await the load and push work. Exceptions not
-        ' caught inside those methods are not seen by this builder.
-        AddHandler loadBtn.Click, Async Sub() Await HandleSpdConverterLoad(designData)
-        AddHandler pushBtn.Click, Async Sub() Await HandleSpdConverterPush(designData)
+        ' Exceptions not caught inside the load and push methods are not seen by this builder.
+        AddHandler loadBtn.Click, Sub() OnSpdLoadClick(designData)
+        AddHandler pushBtn.Click, Sub() OnSpdPushClick(designData)
 
         Return scroll
     End Function

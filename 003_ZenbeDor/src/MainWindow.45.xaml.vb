@@ -86,9 +86,9 @@ Partial Public Class MainWindow
                             ' The design's WireAWGOrSize is not compared; the entry with the
                             ' lowest Gauge or AWG_Number is taken.
                             If wires(0).UnitSystem = "Metric" Then
-                                selectedWire = wires.OrderBy(Function(w) w.Gauge).First()
+                                selectedWire = wires.OrderBy(Function(w) w.Diameter).First()
                             Else
-                                selectedWire = wires.OrderBy(Function(w) w.AWG_Number).First()
+                                selectedWire = wires.OrderBy(Function(w) w.SizeIndex).First()
                             End If
                             ' A database entry with no outer diameter gives 0 here, which later
                             ' makes the wire grid show the unresolved row even though resistance
@@ -392,10 +392,10 @@ Partial Public Class MainWindow
         scrollViewer.Content = mainPanel
 
         ' ── Wire button actions ──────────────────────────────────────────────────
-        AddHandler loadBtn.Click, Sub() OnExcelCompLoadClick(designData)
+        AddHandler loadBtn.Click, Sub() OnExcelLoadClick(designData)
         ' Each lambda closes over this tab's designData, so one tab's buttons never touch another
         ' tab's grid or outputs.
-        AddHandler runBtn.Click, Sub() OnExcelCompRunClick(designData)
+        AddHandler runBtn.Click, Sub() OnExcelRunClick(designData)
 
         Return scrollViewer
     End Function

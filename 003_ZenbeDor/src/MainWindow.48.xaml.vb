@@ -623,7 +623,8 @@ Partial Public Class MainWindow
         AddHandler runner.ProgressChanged, AddressOf ReportProgress
         ' RunComplete is routed to SaveCalibrationResults, so saving happens through the
         ' runner's completion event rather than after the Await below.
-        AddHandler runner.TestCompleted, AddressOf OnCalSuiteTestComplete
+        Dim runContext As New CalSuiteRunContext(Nothing) With {.Owner = Me, .GeometryPresets = presets, .TestNames = selectedMats}
+        AddHandler runner.TestCompleted, AddressOf runContext.OnResultReported
         AddHandler runner.LogMessage, AddressOf ReportStatus
         AddHandler runner.RunComplete, AddressOf SaveCalibrationResults
 

@@ -36,7 +36,7 @@ Partial Public Class MainWindow
         lblStatus.Text = "Importing Excel…"
 
         ' ── Load Excel on background thread ──────────────────────────────────
-        Dim ex As ExcelDesign = Await Task.Run(Function() New ExcelDesign(dlg.FileName))
+        Dim ex As ExcelDesign = Await Task.Run(Function() ExcelImporter.Load(dlg.FileName))
 
         ' An invalid load returns before any control is set, so a bad file leaves the current
         ' design unchanged.

@@ -195,7 +195,7 @@ Partial Public Class MainWindow
 
                     ' ——— ANALYTICAL: Geometry-aware Le(x) ———
                     sc.AnalyticalLe = Await System.Threading.Tasks.Task.Run(
-                            Function() LeAnalysis.ComputeLeX(geom, effectiveXMin, effectiveXMax, nX, testCurr, If(useAC, acFreq, 0)))
+                            Function() MotorCalculations_Le.ComputeLe(geom, effectiveXMin, effectiveXMax, nX))
 
                     ' FEMM: full design setup + geometry-specific X-sweep
                     ' Use effective range so FEMM coil positions match the analytical profile
@@ -394,4 +394,23 @@ Partial Public Class MainWindow
             designData.LeSweepCancelButton.IsEnabled = False
         End Try
     End Function
+    ''' <summary>
+    ''' FEMM Le(x) of a pancake design: one L(x,F,I) run over nX positions from xMin to xMax at the one
+    ''' frequency (0 = magnetostatic) and test current, PM on, no shorting rings. Cancelling the token
+    ''' stops the FEMM run.
+    ''' </summary>
+    Private Function ComputeDesignLeX(design As SpeakerDesign, steelName As String, magnetName As String, temperature As Double,
+                                      xMin As Double, xMax As Double, nX As Integer, current_A As Double, freq_Hz As Double,
+                                      token As System.Threading.CancellationToken) As Calculations.LeResult
+        Dim xs = Enumerable.Range(0, nX).Select(Function(k) If(nX > 1, xMin + k * (xMax - xMin) / (nX - 1), xMin)).ToList()
+        Using token.Register(AddressOf Calculations.FEMM.FemmInterface.CancelLxFISweep)
+            Dim r = Calculations.FEMM.FemmInterface.RunLxFISweep_Pancake(design, steelName, magnetName, temperature, _bhRepo, xs,
+                                                       New List(Of Double) From {freq_Hz}, New List(Of Double) From {current_A},
+                                                       True, Nothing, 0, 0)
+            Dim pts = r.Points.OrderBy(Function(p) p.X_mm).ToList()
+            Return New Calculations.LeResult With {.X_mm = pts.Select(Function(p) p.X_mm).ToArray(),
+                .Le_H = pts.Select(Function(p) p.L_H).ToArray(), .DiagnosticStatus = r.DiagnosticStatus}
+        End Using
+    End Function
+
 End Class

@@ -337,7 +337,7 @@ Partial Public Class MainWindow
                 For Each pt In result.Points
                     ' Only L_eff is converted from H to mH, to match its header; the other columns
                     ' stay in the units they are returned in.
-                    csv.AppendLine(String.Format("{0:F3},{1:F6},{2:F6},{3:E6},{4:E6},{5:E6},{6:E6},{7:E6},{8:E6}",
+                    csv.AppendLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0:F3},{1:F6},{2:F6},{3:E6},{4:E6},{5:E6},{6:E6},{7:E6},{8:E6}",
                         pt.Frequency_Hz, pt.L_eff_H * 1000.0, pt.R_L_ohm,
                         pt.Re_Lambda, pt.Im_Lambda, pt.Re_Current, pt.Im_Current,
                         pt.Re_Voltage, pt.Im_Voltage))

@@ -18,7 +18,7 @@ Partial Public Class MainWindow
 
         ''' <summary>
         ''' Wires the motor page's buttons to simulation and import work, reaching the window's
-        ''' state and helpers through Owner and always taking inputs from MotorTabPanel. The
+        ''' state and helpers through Owner and always taking inputs from DesignSheet. The
         ''' simulate, baseline and import handlers just await the Owner method that does the work.
         ''' The validation, process-test and Le AC handlers first disable and relabel a button and
         ''' read every UI value they need on the UI thread. They then run the slow work inside
@@ -27,13 +27,13 @@ Partial Public Class MainWindow
         ''' caught inside goes to the dispatcher.
         ''' </summary>
         Friend Async Sub SimulateInFemmClick(sender As Object, e As RoutedEventArgs)
-            Await Owner.SimulateInFemm(MotorTabPanel, True, True)
+            Await Owner.SimulateInFemm(DesignSheet, True, True)
         End Sub
 
         Friend Async Sub Run8ConfigClick(sender As Object, e As RoutedEventArgs)
             ' Unlike the other delegating handlers, this one hands ResetButton to the Owner method
             ' as well as the panel.
-            Await Owner.Run8ConfigBaseline(MotorTabPanel, ResetButton)
+            Await Owner.Run8ConfigBaseline(DesignSheet, ResetButton)
         End Sub
 
 #Region "Validate Fringe Profiles — CCrossSection solid-band fringe probes"
@@ -53,7 +53,7 @@ Partial Public Class MainWindow
             ' Capture the active steel material name on the UI thread — the
             ' background Task cannot safely poke at Dispatcher / combo box state.
             Dim activeSteelName As String = Nothing
-            activeSteelName = Owner.GetComboValue(MotorTabPanel, "MetalMaterial")
+            activeSteelName = Owner.GetComboValue(DesignSheet, "MetalMaterial")
             ' An empty selection stops before any simulation starts; the button was already
             ' disabled above, so it has to be restored here before returning.
             If String.IsNullOrEmpty(activeSteelName) Then
@@ -65,11 +65,11 @@ Partial Public Class MainWindow
             End If
             ' The material record is looked up on the UI thread, and the finished object is
             ' captured by the background lambda so that the task never reads the combo box.
-            Dim material As SteelMaterial = Owner._bhRepo.GetSteelMaterialByName(activeSteelName)
+            Dim validation As New FringeValidationContext(Nothing) With {.Material = Owner._bhRepo.GetSteelMaterialByName(activeSteelName)}
 
             ' The four-case validation runs off the UI thread; the summary string it returns
             ' appears both in the dialog and in the status text.
-            Dim report As String = Await Task.Run(Function() ValidateCCrossSectionAtFullCupBand(material))
+            Dim report As String = Await Task.Run(AddressOf validation.RunValidation)
 
             MessageBox.Show(
                 $"Validation complete: {report}{vbCrLf}{vbCrLf}" &
@@ -84,7 +84,7 @@ Partial Public Class MainWindow
 #End Region
 
         Friend Async Sub ImportExcelClick(sender As Object, e As RoutedEventArgs)
-            Await Owner.ImportExcelAndPopulate(MotorTabPanel)
+            Await Owner.ImportExcelAndPopulate(DesignSheet)
         End Sub
 
 #Region "Test FEMM Process Management"
@@ -126,7 +126,7 @@ Partial Public Class MainWindow
             Try
                 ' Only CYoke designs go on, because the geometry below is built from the CYoke Lua
                 ' builder's input type.
-                If Owner.GetComboValue(MotorTabPanel, "MotorGeometry") <> "CYoke" Then
+                If Owner.GetComboValue(DesignSheet, "MotorGeometry") <> "CYoke" Then
                     MessageBox.Show("Le AC test is for CYoke designs (single-point at x = 0).",
                                     "Le AC Test", MessageBoxButton.OK, MessageBoxImage.Information)
                     Return
@@ -145,14 +145,14 @@ Partial Public Class MainWindow
 
                 ' The frequency is fixed, and it appears in both the dialog and the status text.
                 Dim frequencyHz = 1000.0     ' Fixed test frequency (Hz)
-                Dim metalMaterial = Owner.GetComboValue(MotorTabPanel, "MagnetType")
-                Dim magnetType = Owner.GetComboValue(MotorTabPanel, "MetalMaterial")
+                Dim metalMaterial = Owner.GetComboValue(DesignSheet, "MetalMaterial")
+                Dim magnetType = Owner.GetComboValue(DesignSheet, "MagnetType")
                 ' Temperature stays at 20 when the box is missing or is not a TextBox. When the
                 ' box holds text that fails to parse, TryParse assigns its out argument anyway and
                 ' leaves 0.
                 Dim temperature As Double = 20.0
-                If MotorTabPanel.Controls.ContainsKey("FemmTemperature") Then
-                    Dim temperatureBox As TextBox = TryCast(MotorTabPanel.Controls("FemmTemperature"), TextBox)
+                If DesignSheet.Controls.ContainsKey("FemmTemperature") Then
+                    Dim temperatureBox As TextBox = TryCast(DesignSheet.Controls("FemmTemperature"), TextBox)
                     If temperatureBox IsNot Nothing Then
                         ' This parse uses the current culture, whereas the coil OD and turns below
                         ' use the invariant culture.
@@ -160,52 +160,51 @@ Partial Public Class MainWindow
                     End If
                 End If
 
-                Dim coilId = Owner.GetNumericValue(MotorTabPanel, "VCID")
+                Dim coilId = Owner.GetNumericValue(DesignSheet, "VCID")
 
                 ' Coil OD and turns are read from computed output labels rather than inputs. Each
                 ' stays 0 when its label is absent or null, and becomes 0 when the text does not
                 ' parse. Because the parse is invariant, "12.5" reads as 12.5 in any locale.
                 Dim coilOd As Double = 0
-                If MotorTabPanel.OutputLabels.ContainsKey("VoiceCoilOD") AndAlso MotorTabPanel.OutputLabels("VoiceCoilOD") IsNot Nothing Then
-                    Double.TryParse(MotorTabPanel.OutputLabels("VoiceCoilOD").Text, NumberStyles.Float, CultureInfo.InvariantCulture, coilOd)
+                If DesignSheet.OutputLabels.ContainsKey("VoiceCoilOD") AndAlso DesignSheet.OutputLabels("VoiceCoilOD") IsNot Nothing Then
+                    Double.TryParse(DesignSheet.OutputLabels("VoiceCoilOD").Text, NumberStyles.Float, CultureInfo.InvariantCulture, coilOd)
                 End If
 
                 Dim coilTurns As Double = 0
-                If MotorTabPanel.OutputLabels.ContainsKey("CoilTurns") AndAlso MotorTabPanel.OutputLabels("CoilTurns") IsNot Nothing Then
-                    Double.TryParse(MotorTabPanel.OutputLabels("CoilTurns").Text, NumberStyles.Float, CultureInfo.InvariantCulture, coilTurns)
+                If DesignSheet.OutputLabels.ContainsKey("CoilTurns") AndAlso DesignSheet.OutputLabels("CoilTurns") IsNot Nothing Then
+                    Double.TryParse(DesignSheet.OutputLabels("CoilTurns").Text, NumberStyles.Float, CultureInfo.InvariantCulture, coilTurns)
                 End If
 
-                Dim windingHeight = Owner.GetNumericValue(MotorTabPanel, "Winding_Height")
+                Dim windingHeight = Owner.GetNumericValue(DesignSheet, "Winding_Height")
 
                 ' Each field is read by its panel key. PVNUM passes through CInt, which rounds
                 ' halves to even, so 2.5 becomes 2 and 3.5 becomes 4.
                 Dim geometry = New FemmLuaBuilder_CYoke.CYokeGeometryInput() With {
-                    .TopDiskOD = Owner.GetNumericValue(MotorTabPanel, "FPOD"),
-                    .TopDiskTH = Owner.GetNumericValue(MotorTabPanel, "FPTH"),
-                    .MagnetOD = Owner.GetNumericValue(MotorTabPanel, "MGOD"),
-                    .MagnetID = Owner.GetNumericValue(MotorTabPanel, "MGID"),
-                    .MagnetHeight = Owner.GetNumericValue(MotorTabPanel, "MGTH"),
-                    .CupID = Owner.GetNumericValue(MotorTabPanel, "CyokeID"),
-                    .WallTH = Owner.GetNumericValue(MotorTabPanel, "WallTH"),
-                    .WasherID = Owner.GetNumericValue(MotorTabPanel, "WasherID"),
-                    .FloorTH = Owner.GetNumericValue(MotorTabPanel, "BPTH"),
-                    .WasherTH = Owner.GetNumericValue(MotorTabPanel, "WasherTH"),
-                    .WasherOD = Owner.GetNumericValue(MotorTabPanel, "WasherOD"),
-                    .HasExtensionFeature = Owner.CupConfigHasExtension(MotorTabPanel),
-                    .HasIncutFeature = Owner.CupConfigHasIncut(MotorTabPanel),
-                    .HasFlangeFeature = Owner.CupConfigHasFlange(MotorTabPanel),
-                    .PerimeterVentDiameter = Owner.GetNumericValue(MotorTabPanel, "PVDIA"),
-                    .PerimeterVentCount = CInt(Owner.GetNumericValue(MotorTabPanel, "PVNUM"))
+                    .TopDiskOD = Owner.GetNumericValue(DesignSheet, "FPOD"),
+                    .TopDiskTH = Owner.GetNumericValue(DesignSheet, "FPTH"),
+                    .MagnetOD = Owner.GetNumericValue(DesignSheet, "MGOD"),
+                    .MagnetID = Owner.GetNumericValue(DesignSheet, "MGID"),
+                    .MagnetHeight = Owner.GetNumericValue(DesignSheet, "MGTH"),
+                    .CupID = Owner.GetNumericValue(DesignSheet, "CyokeID"),
+                    .WallTH = Owner.GetNumericValue(DesignSheet, "WallTH"),
+                    .WasherID = Owner.GetNumericValue(DesignSheet, "WasherID"),
+                    .FloorTH = Owner.GetNumericValue(DesignSheet, "BPTH"),
+                    .WasherTH = Owner.GetNumericValue(DesignSheet, "WasherTH"),
+                    .WasherOD = Owner.GetNumericValue(DesignSheet, "WasherOD"),
+                    .HasExtensionFeature = Owner.CupConfigHasExtension(DesignSheet),
+                    .HasIncutFeature = Owner.CupConfigHasIncut(DesignSheet),
+                    .HasFlangeFeature = Owner.CupConfigHasFlange(DesignSheet),
+                    .PerimeterVentDiameter = Owner.GetNumericValue(DesignSheet, "PVDIA"),
+                    .PerimeterVentCount = CInt(Owner.GetNumericValue(DesignSheet, "PVNUM"))
                 }
 
                 ' Every input is already a local, so the background call touches no controls; only
                 ' the simulation itself runs off the UI thread.
-                Dim result As LeAcResult = Await Task.Run(Function()
-                                                              Return Owner.RunCYokeLeAcKeepFiles(
-                                                                  geometry, magnetType, metalMaterial, temperature,
-                                                                  coilId, coilOd, coilTurns, windingHeight,
-                                                                  frequencyHz)
-                                                          End Function)
+                Dim leAc As New LeAcAtX0Context(Nothing) With {
+                    .Geometry = geometry, .MagnetType = magnetType, .MetalMaterial = metalMaterial, .Temperature = temperature,
+                    .CoilId = coilId, .CoilOd = coilOd, .CoilTurns = coilTurns, .WindingHeight = windingHeight,
+                    .FrequencyHz = frequencyHz, .Owner = Me}
+                Dim result As LeAcResult = Await Task.Run(AddressOf leAc.RunLeAcAtX0)
 
                 ' Le_H is in henries, and multiplying by 1000 gives millihenries. For example,
                 ' 0.0015 H shows as 1.5000 mH in the dialog and 1.500 mH in the status text.

@@ -27,7 +27,7 @@ Partial Public Class MainWindow
                 sweep.Owner = Me
                 ' Both guards return inside the Try, so the Finally block still runs and resets
                 ' the button caption even though it was never changed.
-                If Owner.GetComboValue(DesignPage, "MotorGeometry") <> "CYoke" Then
+                If Owner.GetComboValue(DesignSheet, "MotorGeometry") <> "CYoke" Then
                     MessageBox.Show("Le(x,f) sweep is for CYoke designs.", "Le(x,f)",
                                     MessageBoxButton.OK, MessageBoxImage.Information)
                     Return
@@ -44,47 +44,47 @@ Partial Public Class MainWindow
                 SimulateAltButton.Content = "⏳ x,f..."
                 Owner.lblStatus.Text = "FEMM: CYoke Le(x,f) sweep..."
 
-                sweep.MagnetType = Owner.GetComboValue(DesignPage, "MagnetType")
-                sweep.MetalMaterial = Owner.GetComboValue(DesignPage, "MetalMaterial")
+                sweep.MagnetType = Owner.GetComboValue(DesignSheet, "MagnetType")
+                sweep.MetalMaterial = Owner.GetComboValue(DesignSheet, "MetalMaterial")
                 ' 20.0 is kept only when the FemmTemperature control is absent or is not a
                 ' TextBox; otherwise TryParse writes into the field using the current culture.
                 sweep.Temperature = 20.0
-                If DesignPage.Controls.ContainsKey("FemmTemperature") Then
-                    Dim tb = TryCast(DesignPage.Controls("FemmTemperature"), TextBox)
+                If DesignSheet.Controls.ContainsKey("FemmTemperature") Then
+                    Dim tb = TryCast(DesignSheet.Controls("FemmTemperature"), TextBox)
                     If tb IsNot Nothing Then Double.TryParse(tb.Text, sweep.Temperature)
                 End If
-                sweep.VoiceCoilId = Owner.GetNumericValue(DesignPage, "VCID")
+                sweep.VoiceCoilId = Owner.GetNumericValue(DesignSheet, "VCID")
                 sweep.VoiceCoilOd = 0
                 ' Coil OD and turns come from calculated output labels and are parsed with the
                 ' invariant culture. They stay 0 when a label is missing.
-                If DesignPage.OutputLabels.ContainsKey("VoiceCoilOD") AndAlso DesignPage.OutputLabels("VoiceCoilOD") IsNot Nothing Then
-                    Double.TryParse(DesignPage.OutputLabels("VoiceCoilOD").Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, sweep.VoiceCoilOd)
+                If DesignSheet.OutputLabels.ContainsKey("VoiceCoilOD") AndAlso DesignSheet.OutputLabels("VoiceCoilOD") IsNot Nothing Then
+                    Double.TryParse(DesignSheet.OutputLabels("VoiceCoilOD").Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, sweep.VoiceCoilOd)
                 End If
                 sweep.CoilTurns = 0
-                If DesignPage.OutputLabels.ContainsKey("CoilTurns") AndAlso DesignPage.OutputLabels("CoilTurns") IsNot Nothing Then
-                    Double.TryParse(DesignPage.OutputLabels("CoilTurns").Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, sweep.CoilTurns)
+                If DesignSheet.OutputLabels.ContainsKey("CoilTurns") AndAlso DesignSheet.OutputLabels("CoilTurns") IsNot Nothing Then
+                    Double.TryParse(DesignSheet.OutputLabels("CoilTurns").Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, sweep.CoilTurns)
                 End If
-                sweep.WindingHeight = Owner.GetNumericValue(DesignPage, "Winding_Height")
+                sweep.WindingHeight = Owner.GetNumericValue(DesignSheet, "Winding_Height")
                 ' FPTH is read once because it feeds both the geometry's top disk thickness and
                 ' the x-range calculation below.
-                Dim fpth As Double = Owner.GetNumericValue(DesignPage, "FPTH")
+                Dim fpth As Double = Owner.GetNumericValue(DesignSheet, "FPTH")
                 sweep.CupGeometry = New FemmLuaBuilder_CYoke.CYokeGeometryInput With {
-                    .TopDiskOD = Owner.GetNumericValue(DesignPage, "FPOD"),
+                    .TopDiskOD = Owner.GetNumericValue(DesignSheet, "FPOD"),
                     .TopDiskTH = fpth,
-                    .MagnetOD = Owner.GetNumericValue(DesignPage, "MGOD"),
-                    .MagnetID = Owner.GetNumericValue(DesignPage, "MGID"),
-                    .MagnetHeight = Owner.GetNumericValue(DesignPage, "MGTH"),
-                    .CupID = Owner.GetNumericValue(DesignPage, "CyokeID"),
-                    .WallTH = Owner.GetNumericValue(DesignPage, "WallTH"),
-                    .WasherID = Owner.GetNumericValue(DesignPage, "WasherID"),
-                    .FloorTH = Owner.GetNumericValue(DesignPage, "BPTH"),
-                    .WasherTH = Owner.GetNumericValue(DesignPage, "WasherTH"),
-                    .WasherOD = Owner.GetNumericValue(DesignPage, "WasherOD"),
-                    .HasExtensionFeature = Owner.CupConfigHasExtension(DesignPage),
-                    .HasIncutFeature = Owner.CupConfigHasIncut(DesignPage),
-                    .HasFlangeFeature = Owner.CupConfigHasFlange(DesignPage),
-                    .PerimeterVentDiameter = Owner.GetNumericValue(DesignPage, "PVDIA"),
-                    .PerimeterVentCount = CInt(Owner.GetNumericValue(DesignPage, "PVNUM"))
+                    .MagnetOD = Owner.GetNumericValue(DesignSheet, "MGOD"),
+                    .MagnetID = Owner.GetNumericValue(DesignSheet, "MGID"),
+                    .MagnetHeight = Owner.GetNumericValue(DesignSheet, "MGTH"),
+                    .CupID = Owner.GetNumericValue(DesignSheet, "CyokeID"),
+                    .WallTH = Owner.GetNumericValue(DesignSheet, "WallTH"),
+                    .WasherID = Owner.GetNumericValue(DesignSheet, "WasherID"),
+                    .FloorTH = Owner.GetNumericValue(DesignSheet, "BPTH"),
+                    .WasherTH = Owner.GetNumericValue(DesignSheet, "WasherTH"),
+                    .WasherOD = Owner.GetNumericValue(DesignSheet, "WasherOD"),
+                    .HasExtensionFeature = Owner.CupConfigHasExtension(DesignSheet),
+                    .HasIncutFeature = Owner.CupConfigHasIncut(DesignSheet),
+                    .HasFlangeFeature = Owner.CupConfigHasFlange(DesignSheet),
+                    .PerimeterVentDiameter = Owner.GetNumericValue(DesignSheet, "PVDIA"),
+                    .PerimeterVentCount = CInt(Owner.GetNumericValue(DesignSheet, "PVNUM"))
                 }
 
                 ' The range is half the difference between winding height and top plate thickness,

@@ -245,14 +245,15 @@ Partial Public Class MainWindow
         Public ParamMinBox As TextBox
         Public ParamMaxBox As TextBox
         Public ParamStepBox As TextBox
-        Public SetModeName As Action(Of String)
+        Public SetModeName As ModeNameAction(Of String)
         Public StandardModeButton As Button
         Public AlternateModeButton As Button
-        Public ModeSelected As Action(Of Boolean)
+        Public ModeSelected As StdFlagAction(Of Boolean)
         Public CancelButton As Button
         Public CancelStatusText As TextBlock
         Public ResultsProgressBar As ProgressBar
         Public Owner As MainWindow
+        Public SweepState As DesignTabData
 
         ''' <summary>
         ''' Copies the listed fields from other by assignment; passing Nothing leaves every
@@ -397,6 +398,10 @@ Partial Public Class MainWindow
             ' The Tag must hold an IterativeMuMode value; any other Tag type makes CType
             ' throw.
             SweepState.IterativeMode = CType(selectedItem.Tag, MotorCalculatorBH.IterativeMuMode)
+        End Sub
+
+        Friend Async Sub OnRunSweepClicked(sender As Object, e As RoutedEventArgs)
+            Await Owner.RunSweepAsync(SweepState)
         End Sub
 
         Friend Sub CancelSweepClick(sender As Object, e As RoutedEventArgs)

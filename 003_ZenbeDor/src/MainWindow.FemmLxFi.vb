@@ -35,7 +35,7 @@ Partial Public Class MainWindow
             Try
                 ' When a combo has no selection, "1006 Steel" and "C1" are sent as defaults, so
                 ' the owner never receives Nothing for material or circuit.
-                Await Owner.RunLiCampaignAsync(DesignTab,
+                Await Owner.RunLiCampaignAsync(DesignData,
                     If(MaterialCombo.SelectedItem?.ToString(), "1006 Steel"),
                     If(CircuitCombo.SelectedItem?.ToString(), "C1"),
                     StatusLabel, ResultGrid, CommentLines, ResultRows)
@@ -72,7 +72,7 @@ Partial Public Class MainWindow
             Try
                 ' ShowDetailsCheck.IsChecked is a nullable Boolean, and .Value throws if the box
                 ' is in the indeterminate state. The checkbox must therefore hold True or False.
-                Await Owner.RunLiProbeVerifyAsync(DesignTab,
+                Await Owner.RunLiProbeVerifyAsync(DesignData,
                     If(MaterialCombo.SelectedItem?.ToString(), "1006 Steel"),
                     If(CircuitCombo.SelectedItem?.ToString(), "C1"),
                     ShowDetailsCheck.IsChecked.Value,
@@ -115,7 +115,7 @@ Partial Public Class MainWindow
                 If selectedFenneLio = "Single case" Then
                     ' The single-case path passes ShowDetailsCheck and the coil and size boxes as
                     ' text. The matrix path below omits ShowDetailsCheck.
-                    Await Owner.RunLxFISweepAsync(DesignTab,
+                    Await Owner.RunLxFISweepAsync(DesignData,
                         If(MaterialCombo.SelectedItem?.ToString(), "1006 Steel"),
                         If(CircuitCombo.SelectedItem?.ToString(), "C1"),
                         AutoRangeCheck.IsChecked.Value,
@@ -144,7 +144,7 @@ Partial Public Class MainWindow
                     End If
                     ' The built case list goes to RunLxFIMatrixAsync together with the same
                     ' material, circuit and coil inputs as the single-case path.
-                    Await Owner.RunLxFIMatrixAsync(DesignTab, cases,
+                    Await Owner.RunLxFIMatrixAsync(DesignData, cases,
                         If(MaterialCombo.SelectedItem?.ToString(), "1006 Steel"),
                         If(CircuitCombo.SelectedItem?.ToString(), "C1"),
                         AutoRangeCheck.IsChecked.Value,

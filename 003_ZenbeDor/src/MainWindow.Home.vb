@@ -379,6 +379,20 @@ GetNumericValue(designData, "MGTH"))
         End If
     End Sub
 
+    ''' <summary>Writes a FEMM value into the FEMM cell of the motor comparison row <paramref name="key"/>.</summary>
+    Private Sub outputLabels(designData As DesignTabData, key As String, val As String)
+        Dim tb As TextBlock = Nothing
+        If designData.MotorTabOutputs.TryGetValue(key & "_FEMM", tb) AndAlso tb IsNot Nothing Then tb.Text = val
+    End Sub
+
+    ''' <summary>Writes the FEMM-vs-B-H difference, (femm − bh) / bh in percent, into the row's Diff cell.</summary>
+    Private Sub outputLabelsDouble(designData As DesignTabData, key As String, femmValue As Double, bhValue As Double)
+        Dim tb As TextBlock = Nothing
+        If designData.MotorTabOutputs.TryGetValue(key & "_Diff", tb) AndAlso tb IsNot Nothing Then
+            tb.Text = If(bhValue = 0, "-", ((femmValue - bhValue) / bhValue * 100.0).ToString("+0.0;-0.0;0.0"))
+        End If
+    End Sub
+
     ''' <summary>
     ''' Writes FEMM values into the design's output fields and then pairs them with the last
     ''' analytical result through setDiff. Finally it redraws the B chart with both curves.

@@ -272,7 +272,7 @@ Partial Public Class MainWindow
                     ' The simulation runs on a thread-pool thread with the inputs already
                     ' captured; nothing in the lambda touches UI controls.
                     femmResults = Await Task.Run(
-                        Function() RunSimulationCYoke(geometryInput, magnetType, steelName, runTemp, 32))
+                        Function() FemmInterface.RunSimulationCYoke(geometryInput, steelName, magnetType, runTemp, _bhRepo))
                 Catch ex As Exception
                     runErrMsg = ex.Message
                     log($"  RunSimulationCYoke exception: {ex.Message}")

@@ -297,7 +297,7 @@ Partial Public Class MainWindow
         designData.SweepProgressBar.Maximum = nCases
 
         ' ── CancellationToken ──
-        Dim cts = New Threading.CancellationTokenSource()
+        Dim cts = New System.Threading.CancellationTokenSource()
         ' The token source is stored on designData so code outside this method can request
         ' cancellation. The loop polls the token at the start of each case and again after FEMM.
         designData.SweepCancelSource = cts
@@ -461,7 +461,7 @@ Partial Public Class MainWindow
 
                 ' Task.Run keeps the BH calculation off the UI thread. The Await resumes on the
                 ' WPF dispatcher, so the control updates after it run on the UI thread.
-                Dim bhOut = Await Task.Run(Function() MotorCalculatorBH.CalculateMotorBH(bhInput))
+                Dim bhOut = Await Task.Run(Function() MotorCalculatorBH.Calculate(bhInput, _dbContext))
 
                 ' A BH error does not stop the case. The message is kept, and the case is later
                 ' marked "ot conv" instead of "Done" if FEMM succeeds.
@@ -501,7 +501,7 @@ Partial Public Class MainWindow
 
                 ' FEMM gets the same case geometry as the BH step, plus the coil VCOD and turns
                 ' from step 1.
-                Dim dxf = Await Task.Run(Function() RunFEMM(sweepDesign))
+                Dim dxf = Await Task.Run(Function() FemmInterface.RunSimulation(sweepDesign, steelName, magTypeName, femmTemp, _bhRepo))
 
                 ' If cancellation arrives while FEMM runs, the loop exits before storing its
                 ' output, so that case's row is never updated.
@@ -608,6 +608,31 @@ Partial Public Class MainWindow
             DrawSweepBProfileChart(result)
         End Try
     End Function
+
+    ''' <summary>
+    ''' Writes one finished case's B profile, the B-H curve with the FEMM curve interpolated at the same
+    ''' offsets, to Diagnostic Files\SweepProfiles (invariant culture). A write failure is ignored: the
+    ''' file is diagnostic only.
+    ''' </summary>
+    Private Sub WriteProfileDiagnostic(sc As SweepCase, rs As SweepResultSet, windingHeight As Double)
+        If sc.BH_ProfileX Is Nothing OrElse sc.BH_ProfileY Is Nothing Then Return
+        Try
+            Dim dir = IO.Path.Combine("C:\Projects\FenneLioSolution\Diagnostic Files", "SweepProfiles")
+            IO.Directory.CreateDirectory(dir)
+            Dim inv = CultureInfo.InvariantCulture
+            Dim sb As New System.Text.StringBuilder()
+            sb.AppendLine(String.Format(inv, "# {0} case {1}: {2}={3}, WindH={4}, GapCenterZ={5}, K={6}, Res%={7}",
+                                        rs.SweepMode, sc.CaseNumber, rs.Col1Header, sc.WindH, windingHeight, sc.GapCenterZ, sc.NegMultK, sc.NegMultRes))
+            sb.AppendLine("z_mm,B_BH_T,B_FEMM_T")
+            For k = 0 To Math.Min(sc.BH_ProfileX.Length, sc.BH_ProfileY.Length) - 1
+                Dim femmB = If(sc.FM_ProfilePos IsNot Nothing AndAlso sc.FM_ProfileB IsNot Nothing,
+                               InterpolateProfile(sc.FM_ProfilePos, sc.FM_ProfileB, sc.BH_ProfileX(k)), Double.NaN)
+                sb.AppendLine(String.Format(inv, "{0},{1},{2}", sc.BH_ProfileX(k), sc.BH_ProfileY(k), femmB))
+            Next
+            IO.File.WriteAllText(IO.Path.Combine(dir, $"SweepProfile_{rs.SweepMode}_{rs.RunTimestamp:yyyyMMdd_HHmmss}_case{sc.CaseNumber}.csv"), sb.ToString())
+        Catch
+        End Try
+    End Sub
 
 #End Region
 
