@@ -407,28 +407,32 @@ Public Class Model
     ''' </summary>
     Private Function Coupling(coil As Region) As Double
         If Gaps.Count = 0 Then Return 0
-        Dim gp = Gaps.OrderByDescending(Function(x) x.Permeance).First()
-        If coil.R1 < gp.RIn - 0.001 Then Return 0
+        If coil.R1 < MainGap().RIn - 0.001 Then Return 0
+        Dim sum As Double = 0, m = 100
+        For j = 0 To m - 1
+            sum += ShareAbove(coil.Z1 + (j + 0.5) * (coil.Z2 - coil.Z1) / m)
+        Next
+        Return sum / m
+    End Function
+
+    Private Function MainGap() As Gap
+        Return Gaps.OrderByDescending(Function(x) x.Permeance).First()
+    End Function
+
+    ''' <summary>Share of the main gap's fringing window that lies above height z.</summary>
+    Private Function ShareAbove(z As Double) As Double
+        Dim gp = MainGap()
         Dim s = gp.Width / 2
         Dim top = Math.Max(gp.TopIn, gp.TopOut) + 10 * s, bot = gp.ZLo - 10 * s
         Dim n = 200, dzz = (top - bot) / n
-        Dim w(n - 1) As Double, total As Double = 0
+        Dim total As Double = 0, above As Double = 0
         For i = 0 To n - 1
-            Dim z = bot + (i + 0.5) * dzz
-            w(i) = 0.5 * (Window(z, gp.ZLo, gp.TopIn, s) + Window(z, gp.ZLo, gp.TopOut, s))
-            total += w(i)
+            Dim zi = bot + (i + 0.5) * dzz
+            Dim w = 0.5 * (Window(zi, gp.ZLo, gp.TopIn, s) + Window(zi, gp.ZLo, gp.TopOut, s))
+            total += w
+            If zi > z Then above += w
         Next
-        If total <= 0 Then Return 0
-        Dim sum As Double = 0, m = 100
-        For j = 0 To m - 1
-            Dim z = coil.Z1 + (j + 0.5) * (coil.Z2 - coil.Z1) / m
-            Dim above As Double = 0
-            For i = 0 To n - 1
-                If bot + (i + 0.5) * dzz > z Then above += w(i)
-            Next
-            sum += above / total
-        Next
-        Return sum / m
+        Return If(total > 0, above / total, 0)
     End Function
 
     ''' <summary>
@@ -486,10 +490,17 @@ Public Class Model
             If rs <= 0 OrElse areaS <= 0 Then Continue For
             Dim rRing = 2 * Math.PI * rs / (ring.Mat.Sigma * 1000000.0 * areaS)
             Dim lRing = Mu0 * rs * Math.Max(Math.Log(8 * rs / Math.Sqrt(areaS / Math.PI)) - 1.75, 0.1)
+            ' A ring around the core at a height where the coil's core flux still runs axially
+            ' links that share of it (a transformer through the core); any ring also couples
+            ' through air by its overlap with the coil.
+            Dim mCore As Double = 0
+            If Gaps.Count > 0 AndAlso ring.R1 >= MainGap().RIn - 0.01 Then mCore = ShareAbove((ring.Z1 + ring.Z2) / 2)
+            Dim pc As Complex = k * eta * pCore * fEddy
             Dim overlap = Math.Max(0, Math.Min(ring.Z2, c.Z2) - Math.Max(ring.Z1, c.Z1)) / Math.Max(c.Z2 - c.Z1, 0.000001)
-            Dim mFrac = overlap * Math.Min(rs, rc) / Math.Max(rs, rc)
-            Dim m2 = mFrac * mFrac * lRing * lCoil.Magnitude
-            z += omega * omega * m2 / New Complex(rRing, omega * lRing)
+            Dim mAir = overlap * Math.Min(rs, rc) / Math.Max(rs, rc) * Math.Sqrt(lRing * n * n * pSol)
+            Dim mutual As Complex = n * mCore * pc + mAir
+            Dim lTot As Complex = lRing + mCore * mCore * eta * pCore * fEddy
+            z += omega * omega * mutual * mutual / (rRing + Complex.ImaginaryOne * omega * lTot)
         Next
         Dim v = z * i0
         Dim lamAc = (z - rDc) * i0 / (Complex.ImaginaryOne * omega)
