@@ -97,4 +97,82 @@ Public Class ComparisonSweepTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub SpdImportReadsTokensConvertsInchesAndMatchesMagnet()
+        Dim dir = TempDir()
+        Try
+            Dim tok(57) As String
+            For i = 0 To 57 : tok(i) = "0" : Next
+            tok(1) = """Demo 8in""" : tok(4) = "T-Pole" : tok(7) = "1.0" : tok(12) = "AWG Round.wir" : tok(14) = "30"
+            tok(17) = "0.5"
+            tok(20) = "(in)" : tok(21) = "4" : tok(22) = "0.3" : tok(23) = "1.5"
+            tok(26) = "(mm)" : tok(27) = "120" : tok(28) = "15" : tok(29) = "60"
+            tok(32) = "(mm)" : tok(33) = "118" : tok(34) = "6" : tok(35) = "4" : tok(36) = "8"
+            tok(53) = "y30" : tok(54) = "1010" : tok(56) = "1.1" : tok(57) = "10.5"
+            Dim p = Path.Combine(dir, "demo.spd")
+            File.WriteAllLines(p, tok)
+
+            Dim d = Comparison.SpdImporter.Load(p, Nothing, {"C8", "Y30"})
+            Assert.True(d.IsValid, d.LoadError)
+            Assert.Equal("Demo 8in", d.DesignName)
+            Assert.Equal("TPole", d.Geometry)
+            Assert.Equal("AWG_Round", d.WireFileName)
+            Assert.Equal(101.6, d.FPOD, 6)
+            Assert.Equal(38.1, d.FPID, 6)
+            Assert.Equal(25.4, d.VCID, 6)      ' converted Tk7 below FPID: taken in mm
+            Assert.Equal(d.VCID, d.PPOD)
+            Assert.Equal(12.7, d.WindingHeight, 6)
+            Assert.Equal(120.0, d.MGOD)
+            Assert.Equal(4.0, d.PPEX)
+            Assert.Equal("Y30", d.MagnetMaterial)
+            Assert.Equal("1010", d.SteelMaterial)
+            Assert.Equal(10.5, d.VB6_BL)
+
+            tok(7) = "50" ' converted value above FPID: the raw value is the VCID
+            File.WriteAllLines(p, tok)
+            Assert.Equal(50.0, Comparison.SpdImporter.Load(p).VCID)
+            Assert.StartsWith("File not found", Comparison.SpdImporter.Load(Path.Combine(dir, "none.spd")).LoadError)
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+End Class
+
+''' <summary>The calibration suite on one preset, B-H engine and FE-program stand-in (FemmFixture).</summary>
+<Collection("FEMM")>
+Public Class CalibrationSuiteTests
+    Implements IClassFixture(Of FemmFixture)
+
+    Private ReadOnly _f As FemmFixture
+
+    Public Sub New(f As FemmFixture)
+        _f = f
+    End Sub
+
+    <Fact>
+    Public Async Function CalibrationRunnerRunsOnePresetThroughBhAndFemm() As Task
+        Dim preset = Calibration.PresetLibrary.CreateSmall()
+        preset.MagnetMaterial = FemmFixture.Magnet
+        Dim runner As New Calibration.CalibrationRunner(_f.Context, _f.Repo) With {
+            .OutputDirectory = Path.Combine(_f.Folder, "cal"), .OutputBaseFilename = "one"}
+        Dim reported As New List(Of Calibration.CalibrationResult)
+        AddHandler runner.TestCompleted, Sub(r) reported.Add(r)
+
+        Dim results = Await runner.RunAsync({preset}.ToList(), {FemmFixture.Steel}.ToList(), Threading.CancellationToken.None)
+
+        Dim r0 = Assert.Single(results)
+        Assert.Same(r0, Assert.Single(reported))
+        Assert.True(r0.Status = Calibration.CalibrationStatus.Success, r0.ErrorMessage)
+        Assert.True(r0.BH_Bg > 0 AndAlso r0.FEMM_Bg > 0 AndAlso r0.FEMM_IntCoilB > 0)
+        Dim csv = File.ReadAllLines(Path.Combine(_f.Folder, "cal", "one.csv"))
+        Assert.Equal(2, csv.Length)
+        Assert.StartsWith(preset.Name, csv(1).Trim(""""c))
+
+        ' A steel the database lacks makes the B-H engine fall back, and the test is failed for it.
+        runner.OutputBaseFilename = "missing"
+        Dim bad = Assert.Single(Await runner.RunAsync({preset}.ToList(), {"No Such Steel"}.ToList(), Threading.CancellationToken.None))
+        Assert.NotEqual(Calibration.CalibrationStatus.Success, bad.Status)
+    End Function
+
 End Class
