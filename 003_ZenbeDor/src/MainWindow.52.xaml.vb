@@ -108,11 +108,9 @@ Partial Public Class MainWindow
                 ' The solve runs off the UI thread, and the Await resumes on the UI context, so
                 ' the label, lists and grid below can be touched directly.
                 Dim res As FemmInterface.LiProbeResult =
-                    Await Task.Run(Function() Me.RunFemmLxFIProbe(d2, steelName, magnetName, freqs, ni,
-                                                                  LiCampaignProbeI, shorting,
-                                                                  False, habitatDir:="",
-                                                                  ppexOverride:=d2.PoleExtension,
-                                                                  buildPmOff:=False))
+                    Await Task.Run(Function() FemmInterface.RunLiProbe_Pancake(d2, steelName, magnetName, 20.0, Me._bhRepo,
+                                                                                ni, freqs, LiCampaignProbeI, shorting,
+                                                                                steelSigma, magSigma))
                 Dim elapsedS As Double = (DateTime.Now - t0).TotalSeconds
                 ' Stopped as soon as the solve returns, so the timer cannot overwrite the status
                 ' text during file writing.

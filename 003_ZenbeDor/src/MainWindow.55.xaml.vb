@@ -24,7 +24,7 @@ Partial Public Class MainWindow
         ' The token from this source is checked only at the top of each case, so cancelling never
         ' interrupts a running FEMM solve. The case in progress finishes and writes its files, and
         ' the remaining cases are skipped.
-        Dim sweepCts As New Threading.CancellationTokenSource()
+        Dim sweepCts As New System.Threading.CancellationTokenSource()
         designData.LeSweepCancelSource = sweepCts
 
         Try
@@ -298,7 +298,7 @@ Partial Public Class MainWindow
                     Next
 
                     ' Run the FEMM freq sweep
-                    Dim sweepResult As FemmInterface.LeFreqSweepResult = Await Task.Run(Function() RunLeFreqSweepFemm(leDesign, freqListHz, currentSteel, currentMagnet, currentTemp, currentI_A))
+                    Dim sweepResult As FemmInterface.LeFreqSweepResult = Await Task.Run(Function() FemmInterface.SolveLeFrequencySweepAtXZero(New LeSweepSetup With {.Design = leDesign, .SteelGrade = currentSteel, .MagnetGrade = currentMagnet, .TemperatureC = currentTemp}, freqListHz, currentI_A))
 
                     ' Elapsed time covers the solve only, because it is measured before the CSV
                     ' writes.
