@@ -234,7 +234,7 @@ Partial Public Class MainWindow
             ' The superposition report is written only for non-rectangular coil profiles. It uses
             ' the same B curve, winding height, outer fraction and offset as the BH input. A
             ' failure while writing it does not stop the update.
-            If ReadCoilProfile(designData) <> CoilProfileType.Rectangular Then
+            If ReadCoilProfile(designData) <> Calculations.CoilProfile.Uniform Then
                 Try
                     CoilBLSelfTest.WriteSuperpositionReport(
                         bhResult.BCurveX, bhResult.BCurveY,

@@ -380,18 +380,48 @@ GetNumericValue(designData, "MGTH"))
     End Sub
 
     ''' <summary>Writes a FEMM value into the FEMM cell of the motor comparison row <paramref name="key"/>.</summary>
-    Private Sub outputLabels(designData As DesignTabData, key As String, val As String)
+    Private Shared Sub outputLabels(designData As DesignTabData, key As String, val As String)
         Dim tb As TextBlock = Nothing
         If designData.MotorTabOutputs.TryGetValue(key & "_FEMM", tb) AndAlso tb IsNot Nothing Then tb.Text = val
     End Sub
 
     ''' <summary>Writes the FEMM-vs-B-H difference, (femm − bh) / bh in percent, into the row's Diff cell.</summary>
-    Private Sub outputLabelsDouble(designData As DesignTabData, key As String, femmValue As Double, bhValue As Double)
+    Private Shared Sub outputLabelsDouble(designData As DesignTabData, key As String, femmValue As Double, bhValue As Double)
         Dim tb As TextBlock = Nothing
         If designData.MotorTabOutputs.TryGetValue(key & "_Diff", tb) AndAlso tb IsNot Nothing Then
             tb.Text = If(bhValue = 0, "-", ((femmValue - bhValue) / bhValue * 100.0).ToString("+0.0;-0.0;0.0"))
         End If
     End Sub
+
+    ''' <summary>The C-yoke path's writers into the same comparison cells (UpdateMotorTabValues_CYoke,
+    ''' UpdateMotorTabFEMM_CYoke, UpdateCYokeDiffColumn).</summary>
+    Friend NotInheritable Class BhTabWriter
+        Public DesignData As DesignTabData
+        Public Sub New(other As BhTabWriter)
+            If other IsNot Nothing Then DesignData = other.DesignData
+        End Sub
+        Friend Sub SetBhValue(key As String, val As String)
+            Dim tb As TextBlock = Nothing
+            If DesignData.MotorTabOutputs.TryGetValue(key & "_BH", tb) AndAlso tb IsNot Nothing Then tb.Text = val
+        End Sub
+    End Class
+
+    Friend NotInheritable Class FemmValueWriter
+        Public DesignData As DesignTabData
+        Public Sub New(other As FemmValueWriter)
+            If other IsNot Nothing Then DesignData = other.DesignData
+        End Sub
+        Friend Sub SetFemmValue(key As String, val As String)
+            outputLabels(DesignData, key, val)
+        End Sub
+    End Class
+
+    Friend NotInheritable Class DiffColumnClosure
+        Public DesignData As DesignTabData
+        Friend Sub SetDiffValue(key As String, bhValue As Double, femmValue As Double)
+            outputLabelsDouble(DesignData, key, femmValue, bhValue)
+        End Sub
+    End Class
 
     ''' <summary>
     ''' Writes FEMM values into the design's output fields and then pairs them with the last
