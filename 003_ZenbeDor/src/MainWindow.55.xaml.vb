@@ -320,7 +320,7 @@ Partial Public Class MainWindow
                                     ' L_eff is stored in henries and written in millihenries, so
                                     ' 0.00123 H is written as 1.230000. The complex flux linkage,
                                     ' current and voltage are written in scientific notation.
-                                    fw.WriteLine($"{pt.Frequency_Hz:F3},{pt.L_eff_H * 1000.0:F6},{pt.R_L_ohm:F6},{pt.Re_Lambda:E6},{pt.Im_Lambda:E6},{pt.Re_Current:E6},{pt.Im_Current:E6},{pt.Re_Voltage:E6},{pt.Im_Voltage:E6}")
+                                    fw.WriteLine(FormattableString.Invariant($"{pt.Frequency_Hz:F3},{pt.L_eff_H * 1000.0:F6},{pt.R_L_ohm:F6},{pt.Re_Lambda:E6},{pt.Im_Lambda:E6},{pt.Re_Current:E6},{pt.Im_Current:E6},{pt.Re_Voltage:E6},{pt.Im_Voltage:E6}"))
                                 Next
                             End If
                         End Using
