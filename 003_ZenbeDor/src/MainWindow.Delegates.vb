@@ -38,4 +38,59 @@ Partial Public Class MainWindow
     Friend NotInheritable Class ProbeParams
     End Class
 
+    ''' <summary>
+    ''' The Soft Parts trigger (SetupSoftPartsCalculationTrigger): a selection change, leaving a box
+    ''' or Enter runs Final_Check_Enough on its design. A selection is checked once the change has
+    ''' settled, as the motor page's trigger does.
+    ''' </summary>
+    Friend NotInheritable Class CalcTriggerClosure
+        Public Owner As MainWindow
+        Public DesignData As DesignTabData
+
+        Public Sub New(other As CalcTriggerClosure)
+            If other IsNot Nothing Then
+                Owner = other.Owner
+                DesignData = other.DesignData
+            End If
+        End Sub
+
+        Friend Sub OnDeviceSelectionChanged(s As Object, e As SelectionChangedEventArgs)
+            Owner.Dispatcher.BeginInvoke(New Action(Sub() Owner.Final_Check_Enough(DesignData)),
+                                         System.Windows.Threading.DispatcherPriority.Input)
+        End Sub
+
+        Friend Sub OnButtonClicked(s As Object, e As RoutedEventArgs)
+            Owner.Final_Check_Enough(DesignData)
+        End Sub
+
+        Friend Sub OnMenuClicked(s As Object, e As RoutedEventArgs)
+            Owner.Final_Check_Enough(DesignData)
+        End Sub
+
+        Friend Sub OnKeyPressed(s As Object, e As Input.KeyEventArgs)
+            If e.Key = Input.Key.Enter Then Owner.Final_Check_Enough(DesignData)
+        End Sub
+
+        Friend Sub OnFinalCheckKey(s As Object, e As Input.KeyEventArgs)
+            If e.Key = Input.Key.Enter Then Owner.Final_Check_Enough(DesignData)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' The Misc. tile's Offset moves the coil in the gap: the motor calculation, which reads it,
+    ''' runs again (and the final check after it).
+    ''' </summary>
+    Private Sub UpdateCoilHeightDueToOffset(designData As DesignTabData)
+        Motor_Check_Enough(designData)
+    End Sub
+
+    ''' <summary>
+    ''' The whole design again, as BgAdjust asks: the coil check (which solves the coil and runs the
+    ''' motor and final checks when its inputs are complete), then the motor check.
+    ''' </summary>
+    Private Sub RunCalculations(designData As DesignTabData)
+        Coil_Check_for_enough(designData)
+        Motor_Check_Enough(designData)
+    End Sub
+
 End Class
