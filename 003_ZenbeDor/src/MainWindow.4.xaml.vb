@@ -598,7 +598,7 @@ Partial Public Class MainWindow
         sb.AppendLine("  Diaphragm designer:  " & RealizedFlag(designData, "DiaphragmDesignerControl"))
         ' The Reverse FenneLio status comes from its own helper. SafeValue wraps it, so an exception
         ' or blank result there prints "(unavailable)".
-        sb.AppendLine("  Reverse FenneLio:       " & SafeValue(Function() ReverseFenneLioRealizedFlag(designData)))
+        sb.AppendLine("  Reverse FenneLio:       " & SafeValue(Function() (New ManifestContext With {.Window = Me, .Design = designData}).ReverseControlLabel()))
         sb.AppendLine()
 
         ' Link Flags
