@@ -92,41 +92,13 @@ Partial Public Class MainWindow
         ' Populate design fields from SPD data
         PopulateDesignFromSPD(design, designData)
 
-        ' Let the UI settle (combos committed, bindings applied), then
-        ' enable calculations with a clean import pipeline:
-        '   1. _doingCalcs = True  (block CalculateSelected during init)
-        '   2. PerformAutoIn for ALL forms   (set _doingCalcs = False)
-        '   3. RecalcAll_TabSet_Forms          (set _doingCalcs = False)
-        '   4. RunAllCalculationsFor           (_doingCalcs-gated calc pipeline)
+        ' Let the UI settle (combos committed, bindings applied), then rebuild the coil and run
+        ' the motor check on the imported values, as the Excel import does.
         ' Dispatcher priority: Loaded (after rendering)
         Dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Loaded,
             New Action(Sub()
-                ' Set before anything runs so that change events fired while forms initialise do
-                ' not start partial calculations.
-                designData._doingCalcs = True  ' Block CalculateSelected during init
-
-                ' Step 1: PerformAutoIn for ALL forms (sets _doingCalcs = False)
-                For Each form In designData.AllFormsArray
-                    Try
-                        ' Each form is initialised on its own. One that throws is skipped and the
-                        ' others still run.
-                        form.PerformAutoIn(0.0)
-                    Catch ex As System.Exception
-                        ' Non-fatal: continue with other forms
-                    End Try
-                Next
-
-                ' Step 2: RecalcAll_TabSet_Forms (sets _doingCalcs = False)
-                Try
-                    ' If this throws, the flag is cleared by hand. Otherwise RunAllCalculationsFor
-                    ' would find calculations still blocked.
-                    CalculationOrchestrator.RecalcAll_TabSet_Forms(designData)
-                Catch
-                    designData._doingCalcs = False  ' Safety: ensure unblocked
-                End Try
-
-                ' Step 3: Run full calculation pipeline
-                designData.RunAllCalculationsFor()
+                CalculateCoil(designData, False)
+                Motor_Check_Enough(designData)
             End Sub))
 
         ' Shown right away. The queued work above runs only at Loaded priority, so calculations
