@@ -72,22 +72,9 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub ImportDesignFromSPD(design As SPDDesign)
-        ' Create a new tab for the imported design
-        AddNewDesignTab()
-        ' Assumes AddNewDesignTab appends its tab last and adds its DesignTabData to the end of
-        ' _designs, so the same index addresses both.
-        Dim newTabIndex = DesignTabs.Items.Count - 1
-        DesignTabs.SelectedIndex = newTabIndex
-
-        ' Set tab header to print title or filename
-        Dim newTab = TryCast(DesignTabs.Items(newTabIndex), TabItem)
-        If newTab IsNot Nothing Then
-            ' An empty or missing print title gives the header "Imported".
-            newTab.Header = If(String.IsNullOrEmpty(design.PrintTitle), "Imported", design.PrintTitle)
-        End If
-
-        ' Get the new design tab data
-        Dim designData = _designs(newTabIndex)
+        ' Create a new tab for the imported design (selected, placed before the "+" tab), named
+        ' by the print title; an empty or missing print title gives "Imported".
+        Dim designData = AddNewDesignTabForLoad(If(String.IsNullOrEmpty(design.PrintTitle), "Imported", design.PrintTitle))
 
         ' Populate design fields from SPD data
         PopulateDesignFromSPD(design, designData)
