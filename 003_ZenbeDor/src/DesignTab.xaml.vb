@@ -80,7 +80,7 @@ Partial Public Class MainWindow
                 progressTimer = StartFemmProgressTimer(statusLbl, "LiProbeStatus.txt", liPoints, New String() {" LAMBDA=", " L="}, "L(i) probe")
                 ' Task.Run keeps the FEMM solves off the UI thread, and Await resumes on the UI
                 ' context, so the later label and grid updates run on the UI thread.
-                probeRun = Await Task.Run(Function() FemmInterface.GetLiOfI_CYoke(cyInput, coilParam1, coilParam2, coilParam3, coilTurns, biasNiList, probeFList, probeI, steelSig, magnetSig, shortingConfig))
+                probeRun = Await Task.Run(Function() FemmInterface.GetLiOfI_CYoke(cyInput, coilParam1, coilParam2, coilParam3, coilTurns, biasNiList, probeFList, probeI, steelSig, magnetSig, shortingConfig, steelName:=steelName, magnetName:=magnetName))
             Else
                 ' Standard probe on the case design.
                 Dim d As Models.SpeakerDesign = BuildLxFICaseDesign(designData, geomType = "TPole")
@@ -88,7 +88,7 @@ Partial Public Class MainWindow
 
                 statusLbl.Text = $"Running L(i) probe ({geomType}, PM ON): {liPoints} solves…"
                 progressTimer = StartFemmProgressTimer(statusLbl, "LiProbeStatus.txt", liPoints, New String() {" LAMBDA=", " L="}, "L(i) probe")
-                probeRun = Await Task.Run(Function() FemmInterface.GetLiOfI_SS_Core_NonAx(d, biasNiList, probeFList, probeI, steelSig, magnetSig, shortingConfig))
+                probeRun = Await Task.Run(Function() FemmInterface.GetLiOfI_SS_Core_NonAx(d, biasNiList, probeFList, probeI, steelSig, magnetSig, shortingConfig, steelName:=steelName, magnetName:=magnetName))
             End If
 
             ' Stops the timer before the final status is written and clears the variable so

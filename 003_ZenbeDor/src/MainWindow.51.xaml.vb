@@ -86,14 +86,14 @@ Partial Public Class MainWindow
                     statusLbl.Text = $"Case {n}/{cases.Count}: {cCase.Tag} — {xList.Count * fValues.Count * iValues.Count} solves…{note}"
                     ' The solve runs off the UI thread. After Await the code resumes on the
                     ' dispatcher, so the label and grid updates below are on the UI thread.
-                    res = Await Task.Run(Function() FemmInterface.ComputeLxFIMatrixCYoke(inp, xList, fValues, iValues, matConfig, steelConductivity, magnetConductivity, gateLen, gateWid, openings:=opens, setProgress:=Nothing, isCancelled:=Nothing))
+                    res = Await Task.Run(Function() FemmInterface.ComputeLxFIMatrixCYoke(inp, xList, fValues, iValues, matConfig, steelConductivity, magnetConductivity, gateLen, gateWid, openings:=opens, setProgress:=Nothing, isCancelled:=Nothing, turns:=gateDepth, steelName:=steelName, magnetName:=magnetName, pmOn:=pmOn))
                 Else
                     ' Non-C-Yoke cases get no safe-range clamp. The cap change is applied to
                     ' PoleOD by the same formula.
                     Dim inp = BuildLxFICaseDesign(designData, topology = "TPole") : inp.PoleOD = inp.PoleOD + appliedCapReduction - 2.0 * cCase.CapThk
                     Dim xList = BuildLinearList(xMin, xMax, xPts)
                     statusLbl.Text = $"Case {n}/{cases.Count}: {cCase.Tag} — {xList.Count * fValues.Count * iValues.Count} solves…"
-                    res = Await Task.Run(Function() FemmInterface.ComputeLxFIMatrix(inp, xList, fValues, iValues, matConfig, steelConductivity, magnetConductivity, setProgress:=Nothing, isCancelled:=Nothing))
+                    res = Await Task.Run(Function() FemmInterface.ComputeLxFIMatrix(inp, xList, fValues, iValues, matConfig, steelConductivity, magnetConductivity, setProgress:=Nothing, isCancelled:=Nothing, steelName:=steelName, magnetName:=magnetName, pmOn:=pmOn))
                 End If
                 ' A Nothing result drops the case without any status line or CSV rows.
                 If res Is Nothing Then Continue For
@@ -170,8 +170,8 @@ Partial Public Class MainWindow
                 ' marker to report progress while the background solve runs.
                 lxfiTimer = StartFemmProgressTimer(statusLbl, "LxFIStatus.txt", total, {" L="}, $"C-Yoke L(x,F,I){clampNote}")
                 ' The background lambda captures these locals instead of the originals.
-                Dim snapGateLen = gateLen, snapGateWid = gateWid, snapOpens = opens, snapMat = matConfig, snapSteel = steelConductivity, snapMagnet = magnetConductivity
-                result = Await Task.Run(Function() FemmInterface.ComputeLxFIMatrixCYoke(inp, xList, fValues, iValues, snapMat, snapSteel, snapMagnet, snapGateLen, snapGateWid, openings:=snapOpens, setProgress:=Nothing, isCancelled:=Nothing))
+                Dim snapGateLen = gateLen, snapGateWid = gateWid, snapOpens = opens, snapTurns = gateDepth, snapMat = matConfig, snapSteel = steelConductivity, snapMagnet = magnetConductivity
+                result = Await Task.Run(Function() FemmInterface.ComputeLxFIMatrixCYoke(inp, xList, fValues, iValues, snapMat, snapSteel, snapMagnet, snapGateLen, snapGateWid, openings:=snapOpens, setProgress:=Nothing, isCancelled:=Nothing, turns:=snapTurns, steelName:=steelName, magnetName:=magnetName, pmOn:=pmOn))
             Else
                 Dim inp = BuildLxFICaseDesign(designData, topology = "TPole")
                 xList = BuildLinearList(xMin, xMax, xPts)
@@ -179,7 +179,7 @@ Partial Public Class MainWindow
                 statusLbl.Text = $"Running {topology} L(x,F,I): {total} solves…"
                 lxfiTimer = StartFemmProgressTimer(statusLbl, "LxFIStatus.txt", total, {" L="}, $"{topology} L(x,F,I)")
                 Dim snapMat = matConfig, snapSteel = steelConductivity, snapMagnet = magnetConductivity
-                result = Await Task.Run(Function() FemmInterface.ComputeLxFIMatrix(inp, xList, fValues, iValues, snapMat, snapSteel, snapMagnet, setProgress:=Nothing, isCancelled:=Nothing))
+                result = Await Task.Run(Function() FemmInterface.ComputeLxFIMatrix(inp, xList, fValues, iValues, snapMat, snapSteel, snapMagnet, setProgress:=Nothing, isCancelled:=Nothing, steelName:=steelName, magnetName:=magnetName, pmOn:=pmOn))
             End If
             ' Stopping the timer first keeps a late tick from overwriting the final status.
             If lxfiTimer IsNot Nothing Then lxfiTimer.Stop() : lxfiTimer = Nothing
