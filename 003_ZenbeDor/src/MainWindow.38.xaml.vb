@@ -70,9 +70,11 @@ Partial Public Class MainWindow
         ' The whole update sits in one Try with an empty Catch. An exception ends it where it
         ' occurs: earlier fields are already written and later ones stay as they were.
         Try
-            ' Writes plain text into a named TextBox; missing names or non-TextBox controls are
-            ' skipped.
+            ' Writes plain text into the Measured cell of the motor comparison row of that name and
+            ' into a named TextBox; missing names or non-TextBox controls are skipped.
             Dim setText = Sub(name As String, value As String)
+                              Dim measCell As TextBlock = Nothing
+                              If designData.MotorTabOutputs.TryGetValue(name & "_Meas", measCell) AndAlso measCell IsNot Nothing Then measCell.Text = value
                               If designData.Controls.ContainsKey(name) Then
                                   Dim tb As TextBox = TryCast(designData.Controls(name), TextBox)
                                   If tb IsNot Nothing Then tb.Text = value

@@ -238,7 +238,7 @@ Partial Public Class MainWindow
         End If
 
         ' ── Measured Bg / BL ──────────────────────────────────────────────────
-        designData.MeasuredBg = ex.MeasuredBg * 1000.0 ' T → G
+        designData.MeasuredBg = ex.MeasuredBg * 10000.0 ' T → G
         ' BL is stored without conversion; the status line later shows it in T·m.
         designData.MeasuredBL = ex.MeasuredBL
         ' Called after both measured values are stored, so it sees the new Bg and BL together.

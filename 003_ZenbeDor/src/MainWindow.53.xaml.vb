@@ -273,9 +273,9 @@ Partial Public Class MainWindow
                             ' ─── Header: case identity and geometry ───
                             sw.WriteLine($"# Le(x) validation case: {sc.CaseID}, {sc.Topology}")
                             sw.WriteLine($"# Geometry: {sc.GeometrySummary}")
-                            sw.WriteLine($"# FPTH={g.FPTH:F2} MGTH={g.MGTH:F2} PPEX={g.PPEX:F2} BPTH={g.BPTH:F2}")
-                            sw.WriteLine($"# WindH={g.CoilHeight:F2} VCID={g.VCID:F2} VCThick={g.VCThick:F3} NTurns={g.NTurns}")
-                            sw.WriteLine($"# PPOD={g.PPOD:F2} FPID={g.FPID:F2}")
+                            sw.WriteLine(FormattableString.Invariant($"# FPTH={g.FPTH:F2} MGTH={g.MGTH:F2} PPEX={g.PPEX:F2} BPTH={g.BPTH:F2}"))
+                            sw.WriteLine(FormattableString.Invariant($"# WindH={g.CoilHeight:F2} VCID={g.VCID:F2} VCThick={g.VCThick:F3} NTurns={g.NTurns}"))
+                            sw.WriteLine(FormattableString.Invariant($"# PPOD={g.PPOD:F2} FPID={g.FPID:F2}"))
                             sw.WriteLine($"# FemmStatus: {If(sc.FemmStatus, "")}")
                             sw.WriteLine($"# FemmDataValid: {sc.FemmDataValid}  RunTimeSec: {sc.RunTimeSec:F1}")
                             ' The range is recomputed from the same geometry so the header shows
@@ -308,10 +308,10 @@ Partial Public Class MainWindow
                                         Dim diffPct As Double = If(lFemm > 0.0, (lAna - lFemm) / lFemm * 100.0, 0.0)
                                         ' The format +0.00;-0.00 always prints an explicit sign,
                                         ' so a positive difference shows as +5.00.
-                                        sw.WriteLine($"{x:F2},{lFemm:F4},{lAna:F4},{ratio:F4},{diffPct:+0.00;-0.00}")
+                                        sw.WriteLine(FormattableString.Invariant($"{x:F2},{lFemm:F4},{lAna:F4},{ratio:F4},{diffPct:+0.00;-0.00}"))
                                     Else
                                         ' No FEMM data — write analytical only with empty FEMM columns
-                                        sw.WriteLine($"{x:F2},,{lAna:F4},,")
+                                        sw.WriteLine(FormattableString.Invariant($"{x:F2},,{lAna:F4},,"))
                                     End If
                                 Next
                             End If

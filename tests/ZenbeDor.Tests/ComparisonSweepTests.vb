@@ -137,6 +137,62 @@ Public Class ComparisonSweepTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The Le calibration batch over LeDiag files as the Le(x) sweep writes them, on a database from
+    ''' 006's schema (seed "1006 Steel") plus the batch's canon magnet "C1".
+    ''' </summary>
+    <Fact>
+    Public Sub LeCalibrationBatchJoinsFemmLeWithAnalyticalLeAndBh()
+        Dim dir = TempDir()
+        Dim ctx As New FenneLio.Data.Data.DatabaseContext(Path.Combine(dir, "le.db"))
+        Try
+            ctx.InitializeDatabase()
+            Dim repo As New FenneLio.Data.Repositories.MaterialBHRepository(ctx)
+            repo.InsertMagnetMaterial(New FenneLio.Data.Repositories.MagnetBHMaterial With {
+                .Name = "C1", .Category = "Ferrite", .Br_Tesla = 0.39, .Hc_Am = 240000, .MuRec = 1.05, .Source = "", .Notes = ""})
+            Dim inDir = Path.Combine(dir, "Le_Validation")
+            Directory.CreateDirectory(inDir)
+            File.WriteAllLines(Path.Combine(inDir, "LeDiag_20260101_120000_C3_Standard_F8.0_M15.0_P1.0_W12.0_B6.0_T0.0.csv"), {
+                "# Le(x) validation case: C3, Standard",
+                "# FPTH=8.00 MGTH=15.00 PPEX=1.00 BPTH=6.00",
+                "# WindH=12.00 VCID=25.60 VCThick=0.400 NTurns=80",
+                "# PPOD=25.00 FPID=27.00",
+                "# FemmDataValid: True  RunTimeSec: 1.0",
+                "",
+                "--- Le(x) comparison ---",
+                "x_mm,Le_FEMM_mH,Le_Analytical_mH,FEMM_over_Analytical,Diff_pct",
+                "-2.00,0.5000,0.4800,0.9600,-4.00",
+                "2.00,0.4000,0.4100,1.0250,+2.50",
+                "",
+                "--- Analytical slice permeance profile ---",
+                "1.00,2.00,0,0,0,2.00,Local"})
+            ' A file without the essential geometry gives an error row and is not counted.
+            File.WriteAllLines(Path.Combine(inDir, "LeDiag_20260101_120001_C4_Standard.csv"), {"# Le(x) validation case: C4, Standard", "# FPTH=8.00"})
+            Dim outCsv = Path.Combine(dir, "out", "joint.csv")
+
+            Assert.Equal(1, Calculations.LeCalibrationBatch.ProcessLeDiagDirectory(inDir, outCsv, ctx))
+
+            Dim rows = File.ReadAllLines(outCsv).Where(Function(l) l.StartsWith("""LeDiag_")).ToList()
+            Assert.Equal(2, rows.Count)
+            Dim c = rows(0).Split(","c)
+            Dim inv = Globalization.CultureInfo.InvariantCulture
+            Assert.Equal("C3", c(1))
+            Assert.Equal("Standard", c(3))
+            Assert.Equal(80, Integer.Parse(c(16), inv))
+            Assert.Equal(0.45, Double.Parse(c(17), inv), 4)          ' FEMM Le at x = 0, between -2 and +2 mm
+            Dim anal = Double.Parse(c(18), inv)
+            Assert.True(anal > 0)
+            Assert.Equal((anal - 0.45) / 0.45 * 100.0, Double.Parse(c(19), inv), 1)
+            Assert.InRange(Double.Parse(c(20), inv), 1000.0, 20000.0) ' Bg in gauss from the B-H engine
+            Assert.EndsWith("""Missing essential geometry (FPTH=8, MGTH=0, BPTH=0, PPOD=0)""", rows(1))
+            Assert.Throws(Of DirectoryNotFoundException)(Sub() Calculations.LeCalibrationBatch.ProcessLeDiagDirectory(Path.Combine(dir, "none"), outCsv, ctx))
+        Finally
+            ctx.Dispose()
+            Microsoft.Data.Sqlite.SqliteConnection.ClearAllPools()
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>The calibration suite on one preset, B-H engine and FE-program stand-in (FemmFixture).</summary>

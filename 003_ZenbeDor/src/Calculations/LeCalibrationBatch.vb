@@ -204,8 +204,8 @@ Public Module LeCalibrationBatch
                     ' A null error message becomes an empty string so CsvQ writes "" rather than
                     ' failing.
                     result.BH_Error = If(bhRes.ErrorMessage, "")
-                    ' Multiplying by 10000, the tesla-to-gauss factor, fills the Bg_G column.
-                    result.Bg_G = bhRes.GapFluxDensity * 10000.0
+                    ' GapFluxDensity is already in gauss, the unit of the Bg_G column.
+                    result.Bg_G = bhRes.GapFluxDensity
                     result.PoleFlux_T = bhRes.PoleFlux
                     result.Pole_sat_pct = bhRes.PoleSaturation
                     result.PoleSat_Curve_pct = bhRes.PoleSat_Curve
