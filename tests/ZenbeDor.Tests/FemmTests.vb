@@ -21,7 +21,7 @@ Public Class FemmFixture
         Context = New DatabaseContext(Path.Combine(Folder, "femm.db"))
         Context.InitializeDatabase()
         Repo = New MaterialBHRepository(Context)
-        Dim sid = Repo.InsertSteelMaterial(New SteelBHMaterial With {.Name = Steel, .Category = "Low Carbon", .InitialMu = 1000, .Bsat = 2.0, .Conductivity = 6000000.0, .Source = "", .Notes = ""})
+        Dim sid = Repo.InsertSteelMaterial(New SteelBHMaterial With {.Name = Steel, .Category = "Low Carbon", .InitialMu = 1000, .Bsat = 2.0, .Conductivity = 6.0, .Source = "", .Notes = ""})
         Dim curve As New List(Of BHCurvePoint)
         Dim bh = {(0.0, 0.0), (0.8, 300.0), (1.2, 700.0), (1.5, 2000.0), (1.7, 8000.0), (1.9, 30000.0), (2.0, 80000.0)}
         For i = 0 To bh.Length - 1
@@ -142,6 +142,15 @@ Public Class FemmTests
         Assert.True(res.Success, res.DiagnosticStatus)
         Assert.True(res.Le_H > 0)
         Assert.Equal(1.0, res.Re_Current, 6)
+    End Sub
+
+    <Fact>
+    Public Sub LeXFSweep_SpansTheXRange_WithTheMaterialsConductivitiesInMSm()
+        Dim res = FemmInterface.RunLeXFSweep_CYoke(FemmFixture.CYoke(), 17.3, 17.8, 4, 60, FemmFixture.Steel, FemmFixture.Magnet, 20, _f.Repo,
+                                                   -1, 1, 3, New List(Of Double) From {1000}, 1.0)
+        Assert.True(res.Success, res.DiagnosticStatus)
+        Assert.Equal({-1.0, 0.0, 1.0}, res.Points.Select(Function(p) p.X_mm).ToArray())
+        Assert.Contains("STEEL=" & FemmFixture.Steel & " SIGMA_MSM=6", res.StatusLines)
     End Sub
 
     <Fact>

@@ -61,8 +61,11 @@ Namespace Calculations.FEMM
         Private _current As Process
         Private _cancelled As Boolean
 
+        Private _shortingRepo As ShortingMaterialRepository
+
         Public Sub Initialise(dbContext As FenneLio.Data.Data.DatabaseContext)
             MaterialRepository = New MaterialBHRepository(dbContext)
+            _shortingRepo = New ShortingMaterialRepository(dbContext)
         End Sub
 
 #Region "Result types"
@@ -184,8 +187,9 @@ Namespace Calculations.FEMM
             magnetPoints = New List(Of BHPoint)()
             LastSteelName = steelName
             LastMagnetName = magnetName
-            LastSteelSigma_MSm = If(steel.Conductivity > 0, steel.Conductivity / 1000000.0, 6.0)
-            LastMagnetSigma_MSm = Math.Max(mag.Conductivity / 1000000.0, 0.0)
+            ' The tables hold conductivity in MS/m, as ShortingMaterialRepository reads it.
+            LastSteelSigma_MSm = If(steel.Conductivity > 0, steel.Conductivity, 6.0)
+            LastMagnetSigma_MSm = Math.Max(mag.Conductivity, 0.0)
             Return ""
         End Function
 
@@ -707,12 +711,28 @@ Namespace Calculations.FEMM
             Return Tuple.Create(6.0, 0.0)
         End Function
 
-        ''' <summary>The copper cap and rings the design carries, copper conductivity.</summary>
+        ''' <summary>The copper cap and the rings the design carries, each with its material's conductivity.</summary>
         Private Function ShortingFromDesign(d As SpeakerDesign) As FemmLuaBuilder_LxFI.ShortingConfig
             Return New FemmLuaBuilder_LxFI.ShortingConfig With {
                 .CapPresent = d.CopperCapPresent, .CapThickness_mm = d.CopperCapThickness, .CapHeight_mm = d.CopperCapHeight,
+                .CapSigma_MSm = ShortingSigma("Copper"),
                 .IDRingPresent = d.IDRingPresent, .IDRingThickness_mm = d.IDRingThickness, .IDRingMaterialName = d.IDRingMaterial,
-                .TPoleRingPresent = d.TPoleRingPresent, .TPoleRingThickness_mm = d.TPoleRingThickness, .TPoleRingMaterialName = d.TPoleRingMaterial}
+                .IDRingSigma_MSm = ShortingSigma(d.IDRingMaterial),
+                .TPoleRingPresent = d.TPoleRingPresent, .TPoleRingThickness_mm = d.TPoleRingThickness, .TPoleRingMaterialName = d.TPoleRingMaterial,
+                .TPoleRingSigma_MSm = ShortingSigma(d.TPoleRingMaterial)}
+        End Function
+
+        ''' <summary>
+        ''' Conductivity (MS/m) of a shorting material from the database by name; else 35.34 for
+        ''' Aluminum and 58.14 for the rest, as the L(x,F,I) panel takes them.
+        ''' </summary>
+        Private Function ShortingSigma(name As String) As Double
+            Try
+                Dim m = _shortingRepo?.GetByName(name)
+                If m IsNot Nothing AndAlso m.Conductivity_MSm > 0 Then Return m.Conductivity_MSm
+            Catch
+            End Try
+            Return If(name = "Aluminum", 35.34, 58.14)
         End Function
 #End Region
 
