@@ -143,7 +143,17 @@ Partial Public Class SpiderDesignControl
                             End Sub
 
         ' Each handler ignores its event arguments and funnels into RefreshAction.
-        AddHandler WireTypeCombo.SelectionChanged, Sub() RefreshAction()
+        ' A listed wire type fills its resistance and mass from the wire table; Custom keeps the
+        ' typed values. The box changes rerun RefreshAction as well.
+        AddHandler WireTypeCombo.SelectionChanged,
+            Sub()
+                Dim i = WireTypeCombo.SelectedIndex
+                If i >= 0 AndAlso i <> LeadWireCustomIndex Then
+                    ResistanceBox.Text = LeadWireRes(i).ToString(Globalization.CultureInfo.InvariantCulture)
+                    MassBox.Text = LeadWireMass(i).ToString(Globalization.CultureInfo.InvariantCulture)
+                End If
+                RefreshAction()
+            End Sub
         AddHandler InputsCombo.SelectionChanged, Sub() RefreshAction()
         AddHandler ResistanceBox.TextChanged, Sub() RefreshAction()
         AddHandler MassBox.TextChanged, Sub() RefreshAction()
