@@ -31,6 +31,8 @@ Public Class MachineFingerprint
     End Function
 
     Private Shared Function GetRegistryValue(keyPath As String, valueName As String) As String
+        ' Off Windows there is no registry (it throws): the value counts as absent, as 005 treats it.
+        If Not OperatingSystem.IsWindows() Then Return String.Empty
         Using key = Registry.LocalMachine.OpenSubKey(keyPath)
             ' A missing key or value yields an empty string, which GetMachineHash treats as
             ' absent.

@@ -7,6 +7,7 @@
 '''   POST /api/licence/activate, /refresh  always refused (403, {"message","displayMessage"}): it grants no licence
 '''   POST /api/feedback                    needs header X-FenneLio-Key; stores the report as {id}.json, returns {"ok","id"}
 '''   GET  /api/version                     {"latestVersion",...} from the version given on the command line
+'''   GET  /board                           the stored reports as an HTML list (003's Help > Known Issues)
 ''' Usage: ServerStub [--port 5080] [--version 1.0.0] [--min-version V] [--download-url U] [--message M]
 '''                   [--api-key YOUR_API_KEY] [--data folder-for-feedback]
 ''' </summary>
@@ -70,6 +71,11 @@ Module Program
                 Reply(ctx, 200, New With {.latestVersion = _version, .downloadUrl = _downloadUrl,
                                           .minSupportedVersion = _minVersion, .message = _message})
             End If
+            Return
+        End If
+
+        If method = "GET" AndAlso route = "/board" Then
+            ShowBoard(ctx)
             Return
         End If
 
@@ -157,6 +163,22 @@ Module Program
         IO.File.WriteAllText(file, body, Encoding.UTF8)
         Console.WriteLine($"Feedback stored: {file}")
         Reply(ctx, 200, New With {.ok = True, .id = id})
+    End Sub
+
+    ''' <summary>The issues board that 003's Help ▸ Known Issues opens: the stored reports, newest first.</summary>
+    Private Sub ShowBoard(ctx As HttpListenerContext)
+        Dim html As New StringBuilder("<!DOCTYPE html><html><head><meta charset=""utf-8""><title>Known issues</title></head><body><h1>Known issues</h1><ul>")
+        For Each file As String In Directory.GetFiles(_dataFolder, "*.json").OrderByDescending(Function(f) f)
+            Dim fields = If(ReadFields(IO.File.ReadAllText(file)), New Dictionary(Of String, String))
+            html.Append($"<li>[{WebUtility.HtmlEncode(fields.GetValueOrDefault("type", ""))}] " &
+                        $"{WebUtility.HtmlEncode(fields.GetValueOrDefault("title", ""))} ({Path.GetFileNameWithoutExtension(file)})</li>")
+        Next
+        Dim bytes As Byte() = Encoding.UTF8.GetBytes(html.Append("</ul></body></html>").ToString())
+        ctx.Response.StatusCode = 200
+        ctx.Response.ContentType = "text/html; charset=utf-8"
+        ctx.Response.ContentLength64 = bytes.Length
+        ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
+        ctx.Response.Close()
     End Sub
 
     ''' <summary>The string-valued members of a JSON object body, or Nothing when the body is no JSON object.</summary>

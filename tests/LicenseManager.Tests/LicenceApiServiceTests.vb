@@ -28,7 +28,7 @@ Public Class LicenceApiServiceTests
         Assert.NotEqual(registered.Response.RegistrationToken, verified.Response.RegistrationToken)
 
         Dim activated = Await api.ActivateAsync(New ActivateRequest With {
-            .LicenceKey = "AAAA-BBBB-CCCC-DDDD", .MachineHash = "00000000-0000-0000-0000-000000000000",
+            .LicenceKey = "AAAA-BBBB-CCCC-DDDD", .MachineHash = MachineFingerprint.GetMachineHash(),
             .ProductCode = "FENNELIO", .AppVersion = "1.0", .OsInfo = "test",
             .RegistrationToken = verified.Response.RegistrationToken})
         Assert.False(activated.Success)
