@@ -732,7 +732,7 @@ Partial Public Class MainWindow
 End Class
 
 Friend Module AppDefaults
-    ''' <summary>Four significant digits without exponent: 10234.5 gives "10230", 0.012345 gives
+    ''' <summary>Four significant digits without exponent: 10234.5 gives "10230", 0.0123456 gives
     ''' "0.01235".</summary>
     Friend Function FormatSD(v As Double) As String
         If v = 0 OrElse Double.IsNaN(v) OrElse Double.IsInfinity(v) Then Return v.ToString()

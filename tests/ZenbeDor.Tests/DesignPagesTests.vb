@@ -178,6 +178,26 @@ Public Class DesignPagesTests
         Assert.Equal(4.0, le2.Le_H(40) / le.Le_H(40), 6)
     End Sub
 
+    <Fact>
+    Public Sub LiCurveForTheLiTileFromTheBHResultAndLeAtRest()
+        ' TryComputeLiModel: pole saturation and Br from the BH result, L0 = Le(x=0), ±20 A.
+        Dim r = MotorCalculatorBH.Calculate(StandardBHInput(), Context)
+        Dim g As New LeGeometry With {.PPOD = 40, .FPID = 44.5, .FPTH = 8, .PPEX = 3, .MGTH = 24, .BPTH = 15,
+            .VCID = 40.3, .VCThick = 0.6, .CoilHeight = 25, .NTurns = 80, .Topology = "Standard"}
+        Dim l0 = MotorCalculations_Le.ComputeLe(g, -8, 8, 81, 0.2).Le_H(40) * 1000.0
+        Dim li = LiModel.ComputeLiCurve("Standard", l0, 80, r.PoleSaturation, r.Br_Used, 40, 20 * 80, 201, -20 * 80)
+        Assert.True(li.Success, li.ErrorMessage)
+        ' Opposing current holds L0; aiding current saturates the iron and L falls, reaching 95 %
+        ' only at NI95, here past the ±20 A × 80 turns range (the info line's "beyond plotted range").
+        Assert.Equal(l0, li.Curve.First().L_mH, 9)
+        Assert.Equal(l0, li.Curve(100).L_mH, 9)
+        Assert.True(li.NI95_At > 20 * 80)
+        For i = 101 To 200
+            Assert.True(li.Curve(i).L_mH <= li.Curve(i - 1).L_mH AndAlso li.Curve(i).L_mH > 0.95 * l0)
+        Next
+        Assert.True(li.Curve.Last().L_mH < l0)
+    End Sub
+
     ' ── Thermal (RunThermalCalc) ──
 
     <Fact>
