@@ -307,7 +307,7 @@ Partial Public Class MainWindow
         femmHeader.Children.Add(leXfButton)
 
         ' The Le(I) button reuses the Test FEMM background and carries a tooltip. Its click goes
-        ' to OnCheckFEMMSignedBias.
+        ' to ButtonHandlers.OnLeISweepClick.
         Dim leIBiasButton As New Button With {
             .Content = "Le(I)",
             .FontSize = 10,

@@ -15,7 +15,7 @@ Partial Public Class MainWindow
     Private Function CreateSweepResultPanel(designData As DesignTabData, rs As SweepResultSet) As UIElement
         ' Builds the whole panel in one pass. It stores references on rs (SummaryLabel, ExportBtn,
         ' HeaderBorder, BodyPanel, NormalizeBtn, CaseBtns, CaseBtnPanel, ChartCanvas) and a
-        ' TextBlock per cell in each case's RowCells. UpdateSweepCaseRow and DrawSweepTraces reach
+        ' TextBlock per cell in each case's RowCells. UpdateSweepCaseRow and DrawSweepBProfileChart reach
         ' the controls only through those references, so this method must run before either can
         ' change anything.
         Dim root As New StackPanel() With {.Orientation = Orientation.Vertical}

@@ -125,7 +125,7 @@ Partial Public Class MainWindow
 }
         methodRow.Children.Add(designData.LeSweepMethodMagRadio)
         methodRow.Children.Add(designData.LeSweepMethodAcRadio)
-        ' Neither the x-sweep boxes nor the method radios are wired to LeSweepUpdateCaseCount,
+        ' Neither the x-sweep boxes nor the method radios are wired to the case-count recompute,
         ' so editing n points or switching method leaves the Cases and Estimated labels
         ' unchanged until one of the wired controls below changes.
         xSweepPanel.Children.Add(methodRow)
@@ -382,7 +382,7 @@ Function(d) GetNumericValue(d, "TPSD")))
         estRow.Margin = New Thickness(0, 0, 0, 8)
         estRow.Children.Add(CreateLeFieldLabel("Sec/nonlinear solve (estimate):"))
         ' Wired to recompute on every TextChanged, which fires per keystroke, so partial text
-        ' such as "4." or an empty box reaches LeSweepUpdateCaseCount while the user is still
+        ' such as "4." or an empty box reaches the case-count recompute while the user is still
         ' typing.
         designData.LeSweepSecPerSolveBx = CreateLeNumBox("4.0", 44)
         AddHandler designData.LeSweepSecPerSolveBx.TextChanged, AddressOf sweepEvents.OnTimeBudgetTextChanged
