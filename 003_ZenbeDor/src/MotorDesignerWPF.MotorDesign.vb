@@ -454,7 +454,7 @@ Partial Public Class MainWindow
                 For Each pt As LeAcPoint In curve
                     ' Effective inductance is written in mH, while frequency and resistance keep
                     ' their own units.
-                    sb.AppendLine($"{pt.Frequency_Hz:F3},{pt.L_eff_H * 1000:F6},{pt.R_L_ohm:F6}")
+                    sb.AppendLine(FormattableString.Invariant($"{pt.Frequency_Hz:F3},{pt.L_eff_H * 1000:F6},{pt.R_L_ohm:F6}"))
                 Next
                 System.IO.File.WriteAllText(csvPath, sb.ToString())
                 csvOut = csvPath

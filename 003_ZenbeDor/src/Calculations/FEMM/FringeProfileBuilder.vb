@@ -1143,7 +1143,7 @@ Public Class FringeProfileBuilder
     ''' saturation passes. Grid points RunSingleProfile skips are still counted.
     ''' </summary>
     Public Shared Function EstimateProfileCount(fpths As IEnumerable(Of Double), satCount As Integer, includeTPole As Boolean?) As Integer
-        Dim shaftCount As Integer = If(includeTPole = True, ShaftODRatioValues.Length, 1)
+        Dim shaftCount As Integer = If(includeTPole = True, ShaftODRatioValues.Length + 1, 1)
         Return fpths.Count() * GapRatioValues.Length * PpexRatioValues.Length * shaftCount * (1 + satCount)
     End Function
 
