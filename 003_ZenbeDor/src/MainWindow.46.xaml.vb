@@ -379,9 +379,12 @@ Partial Public Class MainWindow
         root.RowDefinitions.Add(New RowDefinition With {.Height = GridLength.Auto})
         root.RowDefinitions.Add(New RowDefinition With {.Height = New GridLength(1, GridUnitType.Star)})
         root.RowDefinitions.Add(New RowDefinition With {.Height = GridLength.Auto})
+        ' Four rows, status bar last in row 3: ApplyMeasuredMinimumWindowSize reads rows 0, 1 and 3
+        ' and re-queues itself until the root grid has four.
+        root.RowDefinitions.Add(New RowDefinition With {.Height = GridLength.Auto})
         Grid.SetRow(mainMenu, 0)
         Grid.SetRow(DesignTabs, 1)
-        Grid.SetRow(statusBar, 2)
+        Grid.SetRow(statusBar, 3)
         root.Children.Add(mainMenu)
         root.Children.Add(DesignTabs)
         root.Children.Add(statusBar)
