@@ -16,7 +16,7 @@ Module Program
         "PI = math.pi" & vbLf &
         "sqrt = math.sqrt; sin = math.sin; cos = math.cos; tan = math.tan; exp = math.exp; log = math.log" & vbLf &
         "floor = math.floor; ceil = math.ceil; min = math.min; max = math.max; atan = math.atan" & vbLf &
-        "format = string.format; strlen = string.len; strsub = string.sub" & vbLf &
+        "format = string.format" & vbLf &
         "function re(z) if type(z) == 'table' then return z.re end return z end" & vbLf &
         "function im(z) if type(z) == 'table' then return z.im end return 0 end" & vbLf &
         "function abs(z) if type(z) == 'table' then return sqrt(z.re * z.re + z.im * z.im) end return math.abs(z) end" & vbLf
@@ -111,9 +111,7 @@ Module Program
     Private Sub Register()
         ' Documents and console
         Def("create", Function(a) ResetModel())
-        Def("newdocument", Function(a) ResetModel())
-        For Each nm In {"hideconsole", "showconsole", "mi_zoomnatural", "mi_zoom", "mi_refreshview", "mi_addboundprop",
-                        "mi_setsegmentprop", "mi_setarcsegmentprop", "mi_seteditmode", "mo_close", "mi_close", "mo_seteditmode"}
+        For Each nm In {"hideconsole", "mi_zoomnatural", "mi_addboundprop", "mi_setarcsegmentprop", "mi_seteditmode"}
             Def(nm, Function(a) Nothing)
         Next
         Def("messagebox", Function(a)
@@ -123,9 +121,6 @@ Module Program
         Def("quit", Function(a)
                         Throw New QuitException()
                     End Function)
-        Def("exitpost", Function(a)
-                            Throw New QuitException()
-                        End Function)
         ' Problem, materials, circuits
         Def("mi_probdef", Function(a)
                               _model.Frequency = Num(a, 0)

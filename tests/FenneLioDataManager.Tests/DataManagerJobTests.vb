@@ -151,17 +151,8 @@ Public Class DataManagerJobTests
                 ' The inserted row counts for GetNextSortOrder: same supplier, category, active.
                 Assert.Equal(2, c.ExecuteScalar(Of Integer)(String.Format(NextSortOrder, table), Params("@SupplierId", SupplierFor(table, sid), "@CategoryName", Cat)))
             Next
-            ' Tables without categories.
-            Call New ShortingMaterialRepository(c).Insert(New ShortingMaterial With {.Name = "NEW 120000", .Conductivity_MSm = 0.0, .Density_kgm3 = 0.0, .SortOrder = 1, .ShowInGui = True, .IsActive = True})
-            Assert.Contains(New ShortingMaterialRepository(c).GetAll(), Function(m) m.Name = "NEW 120000")
-            Dim bh = New MaterialBHRepository(c)
-            bh.InsertMagnetMaterial(New MagnetBHMaterial With {.Name = "New Magnet 120000", .Category = "Ferrite", .Hc_Am = 0.0, .MuRec = 1.05, .Br_Tesla = 0.0, .BHmax_kJm3 = 0.0, .Source = "", .Notes = ""})
-            bh.InsertSteelMaterial(New SteelBHMaterial With {.Name = "New Steel 120000", .Category = "Low Carbon", .InitialMu = 1000.0, .Bsat = 2.0, .Conductivity = 0.0, .Source = "", .Notes = ""})
-            Assert.Contains(bh.GetAllMagnetMaterials(), Function(m) m.Name = "New Magnet 120000")
-            Assert.Contains(bh.GetAllSteelMaterials(), Function(m) m.Name = "New Steel 120000")
-            Dim leadWires = New LeadWireMaterialRepository(c)
-            leadWires.Insert(New LeadWireMaterialData With {.Name = "New Lead Wire 120000", .OD_mm = 1.0, .StrandCount = 14})
-            Assert.Contains(leadWires.GetAll(), Function(m) m.Name = "New Lead Wire 120000")
+            ' The tables without categories insert through the repositories' Insert, as
+            ' FenneLioData.Tests' MaterialsRoundTrip does.
         End Using
     End Sub
 
@@ -250,7 +241,7 @@ Public Class DataManagerJobTests
     End Sub
 
     <Fact>
-    Public Sub Supplier_NewEditAndLink()
+    Public Sub Supplier_NewAndLink()
         Using db As New TestDatabase()
             Dim repo = New SupplierRepository(db.Context)
             ' New: inserted, linked to the current table, listed for it.
@@ -260,13 +251,9 @@ Public Class DataManagerJobTests
             Assert.Contains(repo.GetForTable("Cones"), Function(s) s.Id = supplier.Id)
             ' A second New with the same name finds the existing one.
             Assert.Equal(supplier.Id, repo.GetByName("Example Cones Ltd").Id)
-            ' Edit: read by Id, changed, saved.
-            Dim full = repo.GetById(supplier.Id)
-            full.Phone = "555-0100"
-            repo.Update(full)
-            Assert.Equal("555-0100", repo.GetById(supplier.Id).Phone)
+            ' Edit (GetById, Update) is FenneLioData.Tests' SuppliersAndTheirTableMapsRoundTrip.
             ' The supplier combo has no DisplayMemberPath, so it shows ToString.
-            Assert.Equal("Example Cones Ltd", full.ToString())
+            Assert.Equal("Example Cones Ltd", repo.GetById(supplier.Id).ToString())
             ' Link: offered for a table it is not linked to, then listed for it.
             Assert.DoesNotContain(repo.GetForTable("Spiders"), Function(s) s.Id = supplier.Id)
             repo.MapToTable(supplier.Id, "Spiders")
@@ -415,10 +402,7 @@ Public Class DataManagerJobTests
             Dim copied = bh.GetMagnetCurvePoints(bh.GetMagnetMaterialByName("Curve Source").ID)
             bh.SaveMagnetCurvePoints(targetId, copied)
             Assert.Equal(saved.Select(Function(p) p.B_Tesla), bh.GetMagnetCurvePoints(targetId).Select(Function(p) p.B_Tesla))
-            ' Steel curves take the same path through their own tables.
-            Dim steelId = bh.InsertSteelMaterial(New SteelBHMaterial With {.Name = "Curve Steel", .Category = "Low Carbon", .InitialMu = 1000, .Bsat = 2, .Source = "", .Notes = ""})
-            bh.SaveSteelCurvePoints(steelId, New List(Of BHCurvePoint) From {New BHCurvePoint With {.PointIndex = 0, .H_Am = 0, .B_Tesla = 0}, New BHCurvePoint With {.PointIndex = 1, .H_Am = 1000, .B_Tesla = 1.5}})
-            Assert.Equal(2, bh.GetSteelCurvePoints(bh.GetSteelMaterialByName("Curve Steel").ID).Count)
+            ' Steel curves (SaveSteelCurvePoints) are saved and read in FenneLioData.Tests' MaterialsRoundTrip.
         End Using
     End Sub
 

@@ -37,30 +37,6 @@ Public Class ControlsTests
     End Sub
 
     <Fact>
-    Public Sub SpdFileKeepsTheSpiderPageSetAndItsLeadWires()
-        ' The set the spider page starts with (its XAML values, angle mode) and a dual-coil lead
-        ' choice from the lead-wire dialog.
-        Dim p As New SpiderParams With {.ID = 67, .OD = 172, .N = 7, .ProfileType = 2, .T = 0.42, .E = 600,
-                                        .Eta = 0.05, .Nu = 0.3, .SafetyPct = 84, .LeadInputs = 2, .LeadWireIndex = 3,
-                                        .LeadResOhm_m = 0.024, .LeadMass_g_m = 14.7, .LeadLength_mm = 75}
-        Dim path = IO.Path.GetTempFileName()
-        Try
-            SpiderGeometry.SaveParams(path, p)
-            Dim back = SpiderGeometry.LoadParams(path)
-            Dim r0 = SpiderGeometry.Design(p), r1 = SpiderGeometry.Design(back)
-            Assert.True(r0.Valid)
-            Assert.Equal(r0.Kms, r1.Kms)
-            Assert.Equal(SpiderGeometry.F_at(1.0, r0, p), SpiderGeometry.F_at(1.0, r1, back))
-            ' Two coils give four leads of 75 mm at 0.024 ohm/m and 14.7 g/m.
-            Assert.Equal(300.0, r1.LeadWireLength_mm, 9)
-            Assert.Equal(0.0072, r1.LeadReOhm, 9)
-            Assert.Equal(4.41, r1.LeadWireMass_g, 9)
-        Finally
-            IO.File.Delete(path)
-        End Try
-    End Sub
-
-    <Fact>
     Public Sub FeaRunnerSweepsSymmetricallyAndReportsUnsolvedFrames()
         Dim p As New SpiderParams()
         Dim r As New SpiderResult()

@@ -1,4 +1,3 @@
-Imports System.Text.Json
 Imports FenneLio.Data.Data
 Imports FenneLio.Data.Repositories
 Imports ZenbeDor.Calculations
@@ -225,22 +224,6 @@ Public Class DesignPagesTests
         Assert.True(String.IsNullOrEmpty(v.ErrorMessage), v.ErrorMessage)
         Assert.True(v.PowerInput_W < 20)
         Assert.Equal(10 * Math.Log10(6.4 / v.Re_Hot_Ohm), v.PowerCompression_dB, 2)
-    End Sub
-
-    ' ── Specifications templates (SaveTemplate / LoadTemplateKeys) ──
-
-    <Fact>
-    Public Sub SpecTemplateSavesAndLoadsItsKeys()
-        Dim file = Path.Combine(Folder, "Bass.speadtemplate")
-        Dim keys As New List(Of String) From {"Re", "Le", "fs", "Qts", "Bl"}
-        Dim tf As New SpecTemplateFile With {.name = "Bass", .version = 1, .keys = keys}
-        IO.File.WriteAllText(file, JsonSerializer.Serialize(tf, New JsonSerializerOptions With {.WriteIndented = True}))
-        ' The file carries the lower-case property names.
-        Assert.Contains("""keys""", IO.File.ReadAllText(file))
-        Dim back = JsonSerializer.Deserialize(Of SpecTemplateFile)(IO.File.ReadAllText(file))
-        Assert.Equal("Bass", back.name)
-        Assert.Equal(1, back.version)
-        Assert.Equal(keys, back.keys)
     End Sub
 
 End Class

@@ -23,9 +23,12 @@ Public Class ReverseTests
             .VentDiaFrontIn = VentIn, .VentDiaRearIn = If(two, VentIn, 0), .ExcursionScale = 0}
     End Function
 
+    ' AugmentedPR is calculated exactly as PassiveRadiator (CalculateVented with IsPR), so its row
+    ' would repeat that one.
     Public Shared ReadOnly Property AllTypes As IEnumerable(Of Object())
         Get
-            Return [Enum].GetNames(GetType(EnclosureType)).Select(Function(t) New Object() {t})
+            Return [Enum].GetNames(GetType(EnclosureType)).Where(Function(t) t <> NameOf(EnclosureType.AugmentedPR)).
+                Select(Function(t) New Object() {t})
         End Get
     End Property
 
@@ -80,7 +83,7 @@ Public Class ReverseTests
                 Assert.True(r.Fb > 0)
                 Assert.Equal(VentIn, r.VentDiaIn, 6)
                 Assert.True(r.VentLenIn > 0)
-            Case EnclosureType.PassiveRadiator, EnclosureType.AugmentedPR
+            Case EnclosureType.PassiveRadiator
                 Dim r = ReverseCalcs.CalculateVented(Vented(True))
                 Assert.True(r.IsValid, r.ErrorMsg)
                 Assert.True(r.PRMassG > 0)

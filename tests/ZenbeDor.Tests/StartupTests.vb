@@ -3,19 +3,11 @@ Imports FenneLio.Data.Repositories
 Imports ZenbeDor.Calculations
 
 ''' <summary>
-''' What Application.OnStartup and the MainWindow constructor (MainWindow.9 InitializeDatabase) run
-''' before any window exists.
+''' What the MainWindow constructor (MainWindow.9 InitializeDatabase) runs before any window exists.
+''' The refusal Application.OnStartup acts on, CheckLicence("FENNELIO") without a licence file, is
+''' tested in tests/GalneLia.Tests (NoLicenceFileIsRefused).
 ''' </summary>
 Public Class StartupTests
-
-    <Fact>
-    Public Sub LicenceCheckRefusesWithoutALicenceFile()
-        ' OnStartup shows FailReason and shuts down when IsLicensed is False; this machine holds no
-        ' FenneLio licence.
-        Dim result = GalneLia.LicenceClient.CheckLicence("FENNELIO")
-        Assert.False(result.IsLicensed)
-        Assert.False(String.IsNullOrWhiteSpace(result.FailReason))
-    End Sub
 
     <Fact>
     Public Sub DatabaseLoadsAsTheMainWindowLoadsIt()

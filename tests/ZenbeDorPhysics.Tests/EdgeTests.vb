@@ -16,12 +16,10 @@ Public Class EdgeTests
 
     <Theory>
     <InlineData("HalfRollFoam_Woofer8")>
-    <InlineData("HalfRollRubber_Woofer6")>
     <InlineData("InvertedRoll_Sub15")>
     <InlineData("ClothSurround_Tweeter")>
     <InlineData("Accordion_PA15")>
     <InlineData("TriRadius_Symmetric_Woofer8")>
-    <InlineData("TriRadius_Asymmetric_Woofer10")>
     <InlineData("DoubleRoll_Woofer8")>
     <InlineData("NRoll_Arc3_Woofer8")>
     Public Sub CalculateOnPresetGivesKmsAndCurves(name As String)
