@@ -82,7 +82,7 @@ Namespace Calculations.FEMM
         Public Shared Function ParseSimulationResults(design As SpeakerDesign, steelMat As SteelBHMaterial, workDir As String) As FemmResults
             Dim g As New FemmLuaBuilder_Pancake.DerivedGeometry(design)
             Dim res As New FemmResults With {.GapCenterZ = g.CoilCenterZ}
-            Dim gap = ParseProfile(IO.Path.Combine(workDir, "FemmGap.txt"))
+            Dim gap = FringeProfileBuilder.ParseBProfile(IO.Path.Combine(workDir, "FemmGap.txt"))
             If gap.Count < 10 Then
                 res.ErrorMessage = $"FEMM gap output missing or short ({gap.Count} points)."
                 Return res
@@ -92,8 +92,8 @@ Namespace Calculations.FEMM
             res.IntGapB = gap.Average(Function(p) p.B)
             res.PeakGapB = gap.Max(Function(p) p.B)
             Dim offsetTot As Double = g.Z1 + 0.5 - g.CoilCenterZ
-            res.TotalBProfile = ParseProfile(IO.Path.Combine(workDir, "FemmProfile.txt")).Select(Function(p) New FemmProfilePoint(p.Position + offsetTot, p.B)).ToList()
-            Dim coil = ParseProfile(IO.Path.Combine(workDir, "FemmCoil.txt"))
+            res.TotalBProfile = FringeProfileBuilder.ParseBProfile(IO.Path.Combine(workDir, "FemmProfile.txt")).Select(Function(p) New FemmProfilePoint(p.Position + offsetTot, p.B)).ToList()
+            Dim coil = FringeProfileBuilder.ParseBProfile(IO.Path.Combine(workDir, "FemmCoil.txt"))
             If coil.Count > 0 Then res.IntCoilB = coil.Average(Function(p) p.B)
             If res.TotalBProfile.Count > 1 Then
                 Dim peak As Double = res.TotalBProfile.Max(Function(p) p.B)
@@ -108,14 +108,14 @@ Namespace Calculations.FEMM
             res.PoleSaturation = poleSat
             res.BackplateSaturation = bpSat
             res.FrontplateSaturation = fpSat
-            Dim axis = ParseProfile(IO.Path.Combine(workDir, "FemmAxis.txt"))
+            Dim axis = FringeProfileBuilder.ParseBProfile(IO.Path.Combine(workDir, "FemmAxis.txt"))
             If axis.Count > 0 Then res.BSat = axis.Max(Function(p) p.B)
             res.Success = True
             Return res
         End Function
 
         Private Shared Sub Section(file As String, bKnee As Double, ByRef avg As Double, ByRef pk As Double, ByRef pct As Double)
-            Dim pts = ParseProfile(file)
+            Dim pts = FringeProfileBuilder.ParseBProfile(file)
             If pts.Count = 0 Then Return
             avg = pts.Average(Function(p) p.B)
             pk = pts.Max(Function(p) p.B)
@@ -127,25 +127,6 @@ Namespace Calculations.FEMM
             Dim above = profile.Where(Function(p) p.B >= level).ToList()
             If above.Count < 2 Then Return 0.0
             Return above.Last().Position - above.First().Position
-        End Function
-
-        ''' <summary>
-        ''' Lines of at least two whitespace-separated numbers become (position, B); other lines
-        ''' are skipped and a missing file gives an empty list.
-        ''' </summary>
-        Public Shared Function ParseProfile(filePath As String) As List(Of FemmProfilePoint)
-            Dim result As New List(Of FemmProfilePoint)()
-            If Not IO.File.Exists(filePath) Then Return result
-            For Each line In IO.File.ReadLines(filePath)
-                Dim parts() As String = line.Trim().Split(New Char() {" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
-                Dim pos As Double, b As Double
-                If parts.Length >= 2 AndAlso
-                   Double.TryParse(parts(0), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, pos) AndAlso
-                   Double.TryParse(parts(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, b) Then
-                    result.Add(New FemmProfilePoint(pos, b))
-                End If
-            Next
-            Return result
         End Function
 
         ''' <summary>

@@ -249,13 +249,13 @@ Namespace Calculations.FEMM
         Public Shared Function ParseSimulationResults(input As CYokeGeometryInput, workDir As String) As FemmCYokeResults
             Dim g As New DerivedGeometry(input)
             Dim res As New FemmCYokeResults()
-            Dim gap = FemmLuaBuilder.ParseProfile(IO.Path.Combine(workDir, "PlotCYokeGap.txt"))
+            Dim gap = FringeProfileBuilder.ParseBProfile(IO.Path.Combine(workDir, "PlotCYokeGap.txt"))
             If gap.Count < 10 Then
                 res.ErrorMessage = $"FEMM C-yoke gap output missing or short ({gap.Count} points)."
                 Return res
             End If
             res.GapBProfile = gap
-            res.FullBProfile = FemmLuaBuilder.ParseProfile(IO.Path.Combine(workDir, "PlotCYokeFull.txt"))
+            res.FullBProfile = FringeProfileBuilder.ParseBProfile(IO.Path.Combine(workDir, "PlotCYokeFull.txt"))
             res.IntGapB = gap.Average(Function(p) p.B)
             res.GapFluxDensity = res.IntGapB
             res.PeakGapB = gap.Max(Function(p) p.B)
@@ -265,7 +265,7 @@ Namespace Calculations.FEMM
             Next
             For Each tl In TermLines(g)
                 Dim term As CYokePermeanceTerm = TermByName(res, tl.Name)
-                Dim pts = FemmLuaBuilder.ParseProfile(IO.Path.Combine(workDir, "PlotCYoke_" & tl.Name & ".txt"))
+                Dim pts = FringeProfileBuilder.ParseBProfile(IO.Path.Combine(workDir, "PlotCYoke_" & tl.Name & ".txt"))
                 If pts.Count = 0 Then Continue For
                 term.IsActive = True
                 term.SampleCount = pts.Count

@@ -1113,7 +1113,7 @@ Public Class FringeProfileBuilder
     ''' Reads whitespace-separated lines and keeps the first two numbers of each as position and B.
     ''' Any other line is skipped, and read errors leave whatever had been parsed so far.
     ''' </summary>
-    Private Shared Function ParseBProfile(filePath As String) As List(Of FemmProfilePoint)
+    Friend Shared Function ParseBProfile(filePath As String) As List(Of FemmProfilePoint)
         Dim result As New List(Of FemmProfilePoint)()
         Try
             ' ReadLines streams the file. A missing file throws here, and the Catch turns that
