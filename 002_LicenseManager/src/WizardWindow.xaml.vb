@@ -208,8 +208,7 @@ Public Class WizardWindow
             ShowError(Step4Error, "Please select a product.")
             Return
         End If
-        ' The item's Tag holds the product code, for example "PMP" for the single preselected
-        ' item.
+        ' The item's Tag holds the product code, for example "FENNELIO" for the preselected item.
         Dim productCode As String = selected.Tag.ToString()
 
         Step4Error.Visibility = Visibility.Collapsed
