@@ -29,6 +29,8 @@ Class MainWindow
             ' filling a list that would be empty.
             Hide()
             Dim wizard As WizardWindow = New WizardWindow(Me)
+            ' Closed without activating, the wizard leaves this window hidden: show it then.
+            AddHandler wizard.Closed, Sub(s, ev) If Not IsVisible Then RefreshAndShow()
             wizard.Show()
             Return
         End If
