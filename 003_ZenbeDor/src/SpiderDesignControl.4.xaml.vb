@@ -178,7 +178,8 @@ Partial Public Class SpiderDesignControl
     End Sub
 
     Private Sub slSafetyPct_ValueChanged(ByVal s As Object, ByVal e As RoutedPropertyChangedEventArgs(Of Double))
-        If _suppress Then Return
+        ' Not yet loaded: InitializeComponent's Minimum coerces the value; the view's angle stands.
+        If _suppress OrElse Not IsLoaded Then Return
         ' In angle mode the safety slider edits the connector angle instead of a percentage.
         If IsAngleSliderMode() AndAlso tbConnectorAngle IsNot Nothing AndAlso tbSafetyPct IsNot Nothing Then
             ' Angle mode: slider drives connector angle
