@@ -499,6 +499,8 @@ Partial Public Class SpiderDesignControl
                                            ' disp passed to RunFEA.
                                            If animCache IsNot Nothing Then _feaResult = animCache.NearestFrame(slDisplacement.Value)
                                            UpdateFEAStatus()
+                                           ' A sweep that ends without a valid curve shows the curve's error.
+                                           If kmsCurve IsNot Nothing AndAlso Not kmsCurve.Valid AndAlso tbFEAStatus IsNot Nothing Then tbFEAStatus.Text = kmsCurve.ErrorMessage : tbFEAStatus.Foreground = New SolidColorBrush(Color.FromRgb(180, 20, 20))
                                            RefreshPopups()
                                        End Sub)
 
