@@ -104,10 +104,10 @@ Partial Public Class SpiderDesignControl
                                     ' next 3D build therefore uses the recomputed radii as well.
                                     _result = Physics.SpiderGeometry.Design(_params)
                                     If _result.Valid Then
-                                        ' Resistance is shown to one decimal and wire length to
-                                        ' whole millimetres. For example 3.24 Ω and 409.6 mm give
-                                        ' "3.2 Ω  (410 mm wire)".
-                                        ResistanceResultBlock.Text = _result.LeadReOhm.ToString("F1") & " Ω  (" &
+                                        ' Resistance is shown to four decimals, as on the drawing
+                                        ' sheet, and wire length to whole millimetres. For example
+                                        ' 0.01234 Ω and 409.6 mm give "0.0123 Ω  (410 mm wire)".
+                                        ResistanceResultBlock.Text = _result.LeadReOhm.ToString("F4") & " Ω  (" &
                                             _result.LeadWireLength_mm.ToString("F0") & " mm wire)"
                                         ' Mass is shown to two decimals, so 0.456 g reads "0.46
                                         ' g".
