@@ -610,10 +610,13 @@ Partial Public Class MainWindow
             End Try
         Else
             ' The handler variable is declared before the lambda so the lambda can remove itself.
-            ' The set is then applied once, not every time the control loads again.
+            ' The set is then applied once, not every time the control loads again. Until then the
+            ' control holds the JSON, so a save in between writes the set as it was read.
+            rs.PendingSetJson = json
             Dim h As RoutedEventHandler = Nothing
             h = Sub(s, e)
                     RemoveHandler rs.Loaded, h
+                    rs.PendingSetJson = Nothing
                     Try
                         rs.LoadSet(json)
                     Catch ex As Exception

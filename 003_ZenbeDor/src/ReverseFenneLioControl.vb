@@ -101,6 +101,11 @@ Partial Public Class ReverseFenneLioControl
     ''' </summary>
     Private _slotOpen(MAX_DESIGN_SLOTS) As Boolean
     Private _setUpDone As Boolean = False
+    ''' <summary>
+    ''' A set queued (QueueRSLoad) before the control first loads; SerializeSet returns it until the
+    ''' control has loaded it, so a save keeps it as it was read.
+    ''' </summary>
+    Friend PendingSetJson As String = Nothing
 
     ' ── Computation engine instances & stored results ────────────────────────
     ' _db holds the ReverseDB instance. Initialise() is called in

@@ -705,6 +705,7 @@ Partial Public Class ReverseFenneLioControl
     Public Function SerializeSet() As String
         ' Unlike SaveSetToFolder, all six slots are captured here, whether open or empty, in slot
         ' order 1 to 6, and nothing is written to disk.
+        If PendingSetJson IsNot Nothing Then Return PendingSetJson
         CurrentToSlotData()
         Dim s As New RSSetFile() With {
             .ActiveSlot = _currentSlot,
