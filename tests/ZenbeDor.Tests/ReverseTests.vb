@@ -183,18 +183,40 @@ Public Class ReverseTests
     <Fact>
     Public Sub SpdFileReaderReadsInchFileAsMetric()
         Dim p = Path.Combine(Path.GetTempPath(), "zd-" & Guid.NewGuid().ToString("N") & ".SPD")
+        Dim wir = Path.Combine(Path.GetTempPath(), "zd-" & Guid.NewGuid().ToString("N") & ".wir")
         Try
             ' One token a line, as the VB6 program wrote them.
             Dim tok = Enumerable.Repeat("0", 58).ToArray()
             tok(1) = """Woofer 12""" : tok(4) = "T-Pole"
-            tok(7) = "1.5" : tok(17) = "0.5"
+            tok(7) = "1.5" : tok(12) = Path.GetFileName(wir) : tok(14) = "30" : tok(17) = "0.5"
             tok(20) = "(in)" : tok(21) = "4" : tok(22) = "0.25" : tok(23) = "1.5"
             tok(26) = "(in)" : tok(27) = "4.5" : tok(28) = "0.75" : tok(29) = "2"
             tok(32) = "(mm)" : tok(33) = "110" : tok(34) = "6" : tok(35) = "2" : tok(36) = "8"
+            ' Cone Tk37-45 and spider Tk46-51; the spider deflection in its group's inches.
+            tok(37) = "Cones" : tok(38) = "PC-12" : tok(39) = "(in)" : tok(40) = "12" : tok(41) = "0.0531"
+            tok(44) = "28.5" : tok(45) = "42.5" : tok(46) = "Spiders" : tok(47) = "SP-6" : tok(48) = "(in)"
+            tok(49) = "0.02" : tok(50) = "120" : tok(51) = "3.5"
             tok(53) = "C-8B" : tok(54) = "SAE 1010"
             File.WriteAllLines(p, tok)
+            ' An AWG wire file: gauge, ohm/km, weight, insulated OD in inches.
+            File.WriteAllLines(wir, {"AWG", "1,29,0,0,0.0127", "2,30,338.6,0,0.0113"})
+            Dim wires As New ZenbeDor.Data.WireDatabase()
+            wires.LoadFile(wir)
 
-            Dim d = SPDFileReader.ReadFile(p)
+            ' Without the wire data the size stays as the file gives it.
+            Assert.Equal(30.0, SPDFileReader.ReadFile(p).WireSize)
+            Dim d = SPDFileReader.ReadFile(p, wires)
+            ' AWG 30 is 0.2546 mm bare.
+            Assert.Equal(0.2546, d.WireSize, 4)
+            Assert.Equal("PC-12", d.ConePartNumber)
+            Assert.Equal("12", d.ConeSize)
+            Assert.Equal(0.0531, d.ConeSd, 6)
+            Assert.Equal(28.5, d.ConeFo, 6)
+            Assert.Equal(42.5, d.ConeEdgeWeight, 6)
+            Assert.Equal("SP-6", d.SpiderPartNumber)
+            Assert.Equal(0.508, d.SpiderDeflection, 6)
+            Assert.Equal(120.0, d.SpiderDeflectionWeight, 6)
+            Assert.Equal(3.5, d.MiscWeight, 6)
             Assert.Equal("Woofer 12", d.PrintTitle)
             Assert.Equal("TPole", d.MotorGeometry)
             Assert.Equal(101.6, d.FrontplateOuterDiameter, 6)
@@ -224,6 +246,7 @@ Public Class ReverseTests
             Assert.Throws(Of InvalidDataException)(Function() SPDFileReader.ReadFile(p & ".missing"))
         Finally
             File.Delete(p)
+            File.Delete(wir)
         End Try
     End Sub
 

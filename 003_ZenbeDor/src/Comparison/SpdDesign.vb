@@ -36,14 +36,28 @@ Public Class SpdDesign
     Public Property VB6_Bg           As Double = 0   ' target gap flux density (T) - for comparison
     Public Property VB6_BL           As Double = 0   ' actual voice coil length (mm)
 
+    ' ── Cone and spider (soft parts) ─────────────────────────────────────
+    Public Property ConeDB           As String = ""
+    Public Property ConePartNumber   As String = ""
+    Public Property ConeSize         As String = ""
+    Public Property ConeSd           As Double = 0   ' m²
+    Public Property ConeFo           As Double = 0   ' Hz
+    Public Property ConeEdgeWeight   As Double = 0   ' g
+    Public Property SpiderDB         As String = ""
+    Public Property SpiderPartNumber As String = ""
+    Public Property SpiderDeflection As Double = 0   ' mm
+    Public Property SpiderDeflectionWeight As Double = 0   ' g
+    Public Property MiscWeight       As Double = 0   ' g
+
     ' ── Wire ──────────────────────────────────────────────────────────────
     Public Property WireFileName   As String = ""   ' .wir basename (e.g. "AWG_Round")
     Public Property WireAWGOrSize  As Double = 0    ' AWG number (metric) or wire size value (Imperial)
     ''' <summary>
-    ''' This and the three wire fields below stay at their defaults unless the wire lookup ran and
+    ''' This and the four wire fields below stay at their defaults unless the wire lookup ran and
     ''' found an entry.
     ''' </summary>
     Public Property WireOD_mm      As Double = 0    ' resolved from database (mm), 0 if not found
+    Public Property WireDiameter_mm As Double = 0   ' bare diameter from database (mm), 0 if not found
     Public Property WireResOhmPerKm As Double = 0   ' Ohm/km, resolved from database
     Public Property WireIsMetric   As Boolean = False
     Public Property WireMaterial   As String = ""   ' Cu, Al, etc. from database

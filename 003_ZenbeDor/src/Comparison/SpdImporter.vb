@@ -82,6 +82,20 @@ Public Class SpdImporter
             d.VHID = Mm(Dbl(tokens, 36), bpUnit)
             d.PPOD = d.VCID   ' pressplate OD is not in .spd — always equals vcid
 
+            ' ── Cone (Tk37-45, units Tk39) and spider (Tk46-51, units Tk48) ──
+            ' Sd is held in m² and the weights in g; the spider deflection is a length.
+            d.ConeDB = Tok(tokens, 37)
+            d.ConePartNumber = Tok(tokens, 38)
+            d.ConeSize = Tok(tokens, 40)
+            d.ConeSd = Dbl(tokens, 41)
+            d.ConeFo = Dbl(tokens, 44)
+            d.ConeEdgeWeight = Dbl(tokens, 45)
+            d.SpiderDB = Tok(tokens, 46)
+            d.SpiderPartNumber = Tok(tokens, 47)
+            d.SpiderDeflection = Mm(Dbl(tokens, 49), Tok(tokens, 48))
+            d.SpiderDeflectionWeight = Dbl(tokens, 50)
+            d.MiscWeight = Dbl(tokens, 51)
+
             ' ── Materials ───────────────────────────────────────────────────
             d.MagnetMaterialSpd = Tok(tokens, 53)
             d.MagnetMaterial    = d.MagnetMaterialSpd
@@ -96,6 +110,7 @@ Public Class SpdImporter
                 Dim entry = wireDb.LookupFromSpd(d.WireFileName, d.WireAWGOrSize)
                 If entry IsNot Nothing Then
                     d.WireOD_mm          = entry.OD_mm
+                    d.WireDiameter_mm    = entry.DiameterMm
                     d.WireResOhmPerKm    = entry.ResistanceOhmPerKm
                     d.WireIsMetric       = entry.IsMetric
                     d.WireMaterial       = entry.Material

@@ -2,21 +2,22 @@ Namespace FileIO
 ''' <summary>
 ''' Reads a VB6 .SPD design into an SPDDesign for the import window. The file itself is parsed by
 ''' Comparison.SpdImporter, which already converts every length to mm, so a design read here is
-''' metric; ConvertToMetric converts any part group still marked "(in)".
+''' metric; ConvertToMetric converts any part group still marked "(in)". With the program's wire
+''' data, an AWG wire size becomes the database's diameter in mm.
 ''' </summary>
 Public Class SPDFileReader
 
     Private Const InToMm As Double = 25.4
 
-    Public Shared Function ReadFile(path As String) As SPDDesign
-        Dim src As Comparison.SpdDesign = Comparison.SpdImporter.Load(path)
+    Public Shared Function ReadFile(path As String, Optional wireDb As Data.WireDatabase = Nothing) As SPDDesign
+        Dim src As Comparison.SpdDesign = Comparison.SpdImporter.Load(path, wireDb)
         If Not src.IsValid Then Throw New IO.InvalidDataException(src.LoadError)
         Return New SPDDesign() With {
             .PrintTitle = src.DesignName,
             .FileName = path,
             .VCID = src.VCID,
             .WindingHeight = src.WindingHeight,
-            .WireSize = src.WireAWGOrSize,
+            .WireSize = If(src.WireDiameter_mm > 0 AndAlso Not src.WireIsMetric, src.WireDiameter_mm, src.WireAWGOrSize),
             .WireDB = src.WireFileName,
             .FrontplateOuterDiameter = src.FPOD,
             .FrontplateThickness = src.FPTH,
@@ -29,6 +30,17 @@ Public Class SPDFileReader
             .PolePieceOuterDiameter = src.PPOD,
             .PolePieceExtension = src.PPEX,
             .VentHoleDiameter = src.VHID,
+            .ConeDB = src.ConeDB,
+            .ConePartNumber = src.ConePartNumber,
+            .ConeSize = src.ConeSize,
+            .ConeSd = src.ConeSd,
+            .ConeFo = src.ConeFo,
+            .ConeEdgeWeight = src.ConeEdgeWeight,
+            .SpiderDB = src.SpiderDB,
+            .SpiderPartNumber = src.SpiderPartNumber,
+            .SpiderDeflection = src.SpiderDeflection,
+            .SpiderDeflectionWeight = src.SpiderDeflectionWeight,
+            .MiscWeight = src.MiscWeight,
             .MagnetMaterial = src.MagnetMaterial,
             .MetalMaterial = src.SteelMaterial,
             .MotorGeometry = src.Geometry,
