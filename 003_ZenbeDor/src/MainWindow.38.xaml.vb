@@ -334,8 +334,11 @@ Partial Public Class MainWindow
                                  End If
                                  Return GetDoubleValue(designData, "DCRdisp", 0)
                              End Function
+                ' The box the user types in loses the "auto" Tag; the box a handler writes gets it,
+                ' so RunThermalCalc takes the typed one as the drive.
                 AddHandler wC.TextChanged, Sub(s, ev)
                                                If syncing Then Return
+                                               wC.Tag = Nothing
                                                Dim w As Double
                                                Dim re = getDcr()
                                                If Double.TryParse(wC.Text, w) AndAlso w > 0 AndAlso re > 0 Then
@@ -343,11 +346,13 @@ Partial Public Class MainWindow
                                                    ' V = √(P·Re). Example: 10 W into 6.4 Ω gives √64 =
                                                    ' 8.00 Vrms.
                                                    vC.Text = Math.Sqrt(w * re).ToString("F2")
+                                                   vC.Tag = "auto"
                                                    syncing = False
                                                End If
                                            End Sub
                 AddHandler vC.TextChanged, Sub(s, ev)
                                                If syncing Then Return
+                                               vC.Tag = Nothing
                                                Dim vr As Double
                                                Dim re = getDcr()
                                                If Double.TryParse(vC.Text, vr) AndAlso vr > 0 AndAlso re > 0 Then
@@ -355,6 +360,7 @@ Partial Public Class MainWindow
                                                    ' P = V²/Re. Example: 8 Vrms across 6.4 Ω gives 64 /
                                                    ' 6.4 = 10.00 W.
                                                    wC.Text = (vr * vr / re).ToString("F2")
+                                                   wC.Tag = "auto"
                                                    syncing = False
                                                End If
                                            End Sub
