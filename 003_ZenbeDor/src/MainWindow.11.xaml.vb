@@ -341,10 +341,12 @@ Partial Public Class MainWindow
 
         ' The measurement needs real ActualWidth and ActualHeight values, which only exist after
         ' this grid has been returned, placed and laid out. Posting at ContextIdle delays it until
-        ' then, and the method posts itself again if layout still is not ready.
+        ' then, and the method posts itself again if layout still is not ready. The same post ends
+        ' the start-up SuppressDirty, so later edits mark the tab dirty.
+        Dim overview As New DesignOverviewContext With {.Owner = Me, .DesignTab = designData}
         Dispatcher.BeginInvoke(Sub()
                                    '________________________________________________________________________
-                                   ApplyMeasuredMinimumWindowSize(designData)
+                                   overview.ApplyMinimumSizeAndClean()
                                End Sub,
                                DispatcherPriority.ContextIdle)
 
