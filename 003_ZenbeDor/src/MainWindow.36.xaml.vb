@@ -511,10 +511,12 @@ Partial Public Class MainWindow
 
     ''' <summary>
     ''' SuppressDirty stays True while values are written, so loading does not mark the design as
-    ''' changed. The Finally block clears it even if a write throws.
+    ''' changed; SuppressGeomChange keeps the geometry handler from prompting and loading its
+    ''' defaults over the file's values. The Finally block clears both even if a write throws.
     ''' </summary>
     Private Sub ApplyFenneLioDesignFile(designData As DesignTabData, file As FenneLioDesignFile)
         designData.SuppressDirty = True
+        designData.SuppressGeomChange = True
         Try
             ' Motor, voice coil and thermal sections write every key present in the file. Soft
             ' parts write only keys listed in SoftPartsFieldKeys.
@@ -562,7 +564,12 @@ Partial Public Class MainWindow
 
         Finally
             designData.SuppressDirty = False
+            designData.SuppressGeomChange = False
         End Try
+        ' The motor labels and T-pole/shaft rows follow the loaded geometry.
+        Dim geometry As String = GetComboText(designData, "MotorGeometry")
+        UpdateMotorLabelsForGeometry(designData, geometry)
+        UpdateTPoleShaftVisibility(designData, geometry)
 
         ' Row stretching is queued on the dispatcher to run after this call returns, once the new
         ' values are in the controls.
