@@ -122,9 +122,10 @@ Partial Public Class MainWindow
                 ' for typed text. The key and focus handlers reach designData through coilHandlers.
                 If TypeOf ctrl Is ComboBox Then
                     Dim cb = CType(ctrl, ComboBox)
-                    AddHandler cb.SelectionChanged, Sub(s, e)
-                                                        Coil_Check_for_enough(designData)
-                                                    End Sub
+                    ' Deferred past the selection change, so the check (and, for Coil_Layer, the
+                    ' DCR caption) reads the new text.
+                    Dim layerUpdater As New CoilLayerUpdater(Nothing) With {.LayerName = ctrlName, .Context = coilHandlers}
+                    AddHandler cb.SelectionChanged, AddressOf layerUpdater.OnLayerSelectionChanged
                     ' Also trigger for editable combos when Enter is pressed or focus lost
                     AddHandler cb.PreviewKeyDown, AddressOf coilHandlers.OnKeyDownCheck
                     AddHandler cb.LostFocus, AddressOf coilHandlers.OnSelectionCheck
