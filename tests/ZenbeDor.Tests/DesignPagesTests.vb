@@ -100,7 +100,9 @@ Public Class DesignPagesTests
         Assert.True(r.IsValid)
         ' Gap width is the radial gap between front-plate bore and pole.
         Assert.Equal((44.5 - 40) / 2, r.GapWidth, 6)
-        Assert.True(r.GapFluxDensity > 0 AndAlso r.MagnetWeight > 0)
+        Assert.True(r.GapFluxDensity > 0)
+        ' The 120 × 60 × 24 mm ferrite ring (203,575 mm³ at about 5 g/cm³) weighs about 1 kg, in grams.
+        Assert.InRange(r.MagnetWeight, 990.0, 1030.0)
         ' A thicker magnet drives more flux into the same gap.
         Dim thicker = StandardMotorInput()
         thicker.MagnetThickness = 30
@@ -123,6 +125,8 @@ Public Class DesignPagesTests
         Assert.True(String.IsNullOrEmpty(r.ErrorMessage), r.ErrorMessage)
         Assert.True(r.GapFluxDensity > 0)
         Assert.Equal(2.25, r.GapWidth, 6)
+        ' The same ferrite ring (C8) in grams.
+        Assert.InRange(r.MagnetWeight, 990.0, 1030.0)
         ' A material the database does not hold is reported, not guessed.
         Dim unknown = StandardBHInput()
         unknown.MagnetMaterialName = "No Such Magnet"

@@ -68,7 +68,7 @@ Public Class MotorCalculator
         Public Property GapWidth As Double = 0D     ' Width of the gap in mm
         Public Property GapArea As Double = 0D      ' Area of the gap in sq. mm
         Public Property MagnetBL As Double = 0D
-        Public Property MagnetWeight As Double = 0D  ' Weight of the magnet
+        Public Property MagnetWeight As Double = 0D  ' Weight of the magnet in grams
         Public Property MagnetArea As Double = 0D  ' Area of the magnet in sq. mm
         ''' <summary>
         ''' Dimensionless permeance coefficient used in Bd = Br / (1 + Ur / OperatingPoint).
@@ -782,8 +782,8 @@ Public Class MotorCalculator
             If Bg_Pole < MaxBG Then MaxBG = Bg_Pole
             If Bg_Backplate < MaxBG Then MaxBG = Bg_Backplate
 
-            ' Calculate magnet weight
-            Dim MagnetWeight As Double = 0.0001759 * ((0.25 * (MGOD ^ 2) * Pi * MGTH) - (0.25 * (MGID ^ 2) * Pi * MGTH))
+            ' Calculate magnet weight (g): the density is in oz/mm³, 28.3495 g/oz
+            Dim MagnetWeight As Double = 0.0001759 * 28.3495 * ((0.25 * (MGOD ^ 2) * Pi * MGTH) - (0.25 * (MGID ^ 2) * Pi * MGTH))
             ' Magnet volume (π/4)(MGOD² − MGID²)·MGTH times a fixed factor; the C-yoke routine
             ' uses a different factor.
             result.MagnetWeight = MagnetWeight
@@ -1018,8 +1018,8 @@ Public Class MotorCalculator
             If Bg_backplate < MaxBG Then MaxBG = Bg_backplate
             If Bg_AverageWall < MaxBG Then MaxBG = Bg_AverageWall
 
-            ' Calculate magnet weight
-            Dim MagnetWeight As Double = 0.0002656 * ((0.25 * (MGOD ^ 2) * Pi * MGTH) - (0.25 * (MGID ^ 2) * Pi * MGTH))
+            ' Calculate magnet weight (g): the density is in oz/mm³, 28.3495 g/oz
+            Dim MagnetWeight As Double = 0.0002656 * 28.3495 * ((0.25 * (MGOD ^ 2) * Pi * MGTH) - (0.25 * (MGID ^ 2) * Pi * MGTH))
             ' Same volume as the standard path, with a different fixed factor.
             result.MagnetWeight = MagnetWeight
 

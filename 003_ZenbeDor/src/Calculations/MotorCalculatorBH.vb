@@ -677,10 +677,10 @@ Namespace Calculations
                 result.PoleSat_Curve = CurveSatFromThresholds(result.PoleFlux, B_linLimit, B_knee, B_hardSat)
                 result.BackplateSat_Curve = CurveSatFromThresholds(result.BackplateFlux, B_linLimit, B_knee, B_hardSat)
 
-                ' Magnet weight (density in g/mm3)
+                ' Magnet weight (density in oz/mm3)
                 Dim density As Double = 0.0001759
-                ' The starting density applies to any category not listed; g/mm³ times mm³ gives
-                ' grams.
+                ' The starting density applies to any category not listed; oz/mm³ times mm³ times
+                ' 28.3495 g/oz gives grams.
                 Select Case magnet.Category
                     Case "NdFeB"
                         density = 0.0002656
@@ -690,7 +690,7 @@ Namespace Calculations
                         density = 0.000258
                 End Select
                 ' Uses the full annulus between magnet OD and ID, not the trimmed PgBI area.
-                result.MagnetWeight = density * Pi / 4 * (VPTDM ^ 2 - VPTIM ^ 2) * VMTH
+                result.MagnetWeight = density * 28.3495 * Pi / 4 * (VPTDM ^ 2 - VPTIM ^ 2) * VMTH
                 ' Stored in gauss, while the B curve below still receives Bg in tesla.
                 result.GapFluxDensity = Bg * 10000
 
