@@ -511,10 +511,12 @@ Partial Public Class MainWindow
 
     ''' <summary>
     ''' SuppressDirty stays True while values are written, so loading does not mark the design as
-    ''' changed. The Finally block clears it even if a write throws.
+    ''' changed; SuppressGeomChange keeps the geometry handler from prompting and loading its
+    ''' defaults over the file's values. The Finally block clears both even if a write throws.
     ''' </summary>
     Private Sub ApplyFenneLioDesignFile(designData As DesignTabData, file As FenneLioDesignFile)
         designData.SuppressDirty = True
+        designData.SuppressGeomChange = True
         Try
             ' Motor, voice coil and thermal sections write every key present in the file. Soft
             ' parts write only keys listed in SoftPartsFieldKeys.
@@ -562,7 +564,12 @@ Partial Public Class MainWindow
 
         Finally
             designData.SuppressDirty = False
+            designData.SuppressGeomChange = False
         End Try
+        ' The motor labels and T-pole/shaft rows follow the loaded geometry.
+        Dim geometry As String = GetComboText(designData, "MotorGeometry")
+        UpdateMotorLabelsForGeometry(designData, geometry)
+        UpdateTPoleShaftVisibility(designData, geometry)
 
         ' Row stretching is queued on the dispatcher to run after this call returns, once the new
         ' values are in the controls.
@@ -610,10 +617,13 @@ Partial Public Class MainWindow
             End Try
         Else
             ' The handler variable is declared before the lambda so the lambda can remove itself.
-            ' The set is then applied once, not every time the control loads again.
+            ' The set is then applied once, not every time the control loads again. Until then the
+            ' control holds the JSON, so a save in between writes the set as it was read.
+            rs.PendingSetJson = json
             Dim h As RoutedEventHandler = Nothing
             h = Sub(s, e)
                     RemoveHandler rs.Loaded, h
+                    rs.PendingSetJson = Nothing
                     Try
                         rs.LoadSet(json)
                     Catch ex As Exception
