@@ -183,12 +183,11 @@ Public Class ReverseTests
     <Fact>
     Public Sub SpdFileReaderReadsInchFileAsMetric()
         Dim p = Path.Combine(Path.GetTempPath(), "zd-" & Guid.NewGuid().ToString("N") & ".SPD")
-        Dim wir = Path.Combine(Path.GetTempPath(), "zd-" & Guid.NewGuid().ToString("N") & ".wir")
         Try
             ' One token a line, as the VB6 program wrote them.
             Dim tok = Enumerable.Repeat("0", 58).ToArray()
             tok(1) = """Woofer 12""" : tok(4) = "T-Pole"
-            tok(7) = "1.5" : tok(12) = Path.GetFileName(wir) : tok(14) = "30" : tok(17) = "0.5"
+            tok(7) = "1.5" : tok(12) = "AWG Round.wir" : tok(14) = "30" : tok(17) = "0.5"
             tok(20) = "(in)" : tok(21) = "4" : tok(22) = "0.25" : tok(23) = "1.5"
             tok(26) = "(in)" : tok(27) = "4.5" : tok(28) = "0.75" : tok(29) = "2"
             tok(32) = "(mm)" : tok(33) = "110" : tok(34) = "6" : tok(35) = "2" : tok(36) = "8"
@@ -198,14 +197,7 @@ Public Class ReverseTests
             tok(49) = "0.02" : tok(50) = "120" : tok(51) = "3.5"
             tok(53) = "C-8B" : tok(54) = "SAE 1010"
             File.WriteAllLines(p, tok)
-            ' An AWG wire file: gauge, ohm/km, weight, insulated OD in inches.
-            File.WriteAllLines(wir, {"AWG", "1,29,0,0,0.0127", "2,30,338.6,0,0.0113"})
-            Dim wires As New ZenbeDor.Data.WireDatabase()
-            wires.LoadFile(wir)
-
-            ' Without the wire data the size stays as the file gives it.
-            Assert.Equal(30.0, SPDFileReader.ReadFile(p).WireSize)
-            Dim d = SPDFileReader.ReadFile(p, wires)
+            Dim d = SPDFileReader.ReadFile(p)
             ' AWG 30 is 0.2546 mm bare.
             Assert.Equal(0.2546, d.WireSize, 4)
             Assert.Equal("PC-12", d.ConePartNumber)
@@ -246,7 +238,6 @@ Public Class ReverseTests
             Assert.Throws(Of InvalidDataException)(Function() SPDFileReader.ReadFile(p & ".missing"))
         Finally
             File.Delete(p)
-            File.Delete(wir)
         End Try
     End Sub
 

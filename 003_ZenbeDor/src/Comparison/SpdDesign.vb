@@ -53,11 +53,10 @@ Public Class SpdDesign
     Public Property WireFileName   As String = ""   ' .wir basename (e.g. "AWG_Round")
     Public Property WireAWGOrSize  As Double = 0    ' AWG number (metric) or wire size value (Imperial)
     ''' <summary>
-    ''' This and the four wire fields below stay at their defaults unless the wire lookup ran and
+    ''' This and the three wire fields below stay at their defaults unless the wire lookup ran and
     ''' found an entry.
     ''' </summary>
     Public Property WireOD_mm      As Double = 0    ' resolved from database (mm), 0 if not found
-    Public Property WireDiameter_mm As Double = 0   ' bare diameter from database (mm), 0 if not found
     Public Property WireResOhmPerKm As Double = 0   ' Ohm/km, resolved from database
     Public Property WireIsMetric   As Boolean = False
     Public Property WireMaterial   As String = ""   ' Cu, Al, etc. from database

@@ -110,7 +110,6 @@ Public Class SpdImporter
                 Dim entry = wireDb.LookupFromSpd(d.WireFileName, d.WireAWGOrSize)
                 If entry IsNot Nothing Then
                     d.WireOD_mm          = entry.OD_mm
-                    d.WireDiameter_mm    = entry.DiameterMm
                     d.WireResOhmPerKm    = entry.ResistanceOhmPerKm
                     d.WireIsMetric       = entry.IsMetric
                     d.WireMaterial       = entry.Material

@@ -240,7 +240,7 @@ Public Class WireDatabase
     End Function
 
     ''' <summary>True if the wir file name prefix indicates metric (mm) data.</summary>
-    Private Shared Function IsMetricByName(key As String) As Boolean
+    Friend Shared Function IsMetricByName(key As String) As Boolean
         Dim k = key.ToLower()
         ' Prefixes are checked before substrings, so "a_class1" counts as imperial. An
         ' unrecognized name defaults to imperial.

@@ -2,22 +2,22 @@ Namespace FileIO
 ''' <summary>
 ''' Reads a VB6 .SPD design into an SPDDesign for the import window. The file itself is parsed by
 ''' Comparison.SpdImporter, which already converts every length to mm, so a design read here is
-''' metric; ConvertToMetric converts any part group still marked "(in)". With the program's wire
-''' data, an AWG wire size becomes the database's diameter in mm.
+''' metric; ConvertToMetric converts any part group still marked "(in)". An AWG wire size becomes
+''' its diameter in mm by the wire database's AWG rule.
 ''' </summary>
 Public Class SPDFileReader
 
     Private Const InToMm As Double = 25.4
 
-    Public Shared Function ReadFile(path As String, Optional wireDb As Data.WireDatabase = Nothing) As SPDDesign
-        Dim src As Comparison.SpdDesign = Comparison.SpdImporter.Load(path, wireDb)
+    Public Shared Function ReadFile(path As String) As SPDDesign
+        Dim src As Comparison.SpdDesign = Comparison.SpdImporter.Load(path)
         If Not src.IsValid Then Throw New IO.InvalidDataException(src.LoadError)
         Return New SPDDesign() With {
             .PrintTitle = src.DesignName,
             .FileName = path,
             .VCID = src.VCID,
             .WindingHeight = src.WindingHeight,
-            .WireSize = If(src.WireDiameter_mm > 0 AndAlso Not src.WireIsMetric, src.WireDiameter_mm, src.WireAWGOrSize),
+            .WireSize = If(Data.WireDatabase.IsMetricByName(src.WireFileName), src.WireAWGOrSize, Data.WireDatabase.AwgToDiamMm(src.WireAWGOrSize)),
             .WireDB = src.WireFileName,
             .FrontplateOuterDiameter = src.FPOD,
             .FrontplateThickness = src.FPTH,
