@@ -32,8 +32,15 @@ Public Class DatabaseTests
             ' that every step ran: M31 fills Nu_xy of the stiff-cloth cards seeded by M13.
             Dim nu = db.Context.ExecuteScalar(Of Double)("SELECT Nu_xy FROM Materials WHERE Name = 'Cloth Heavy Stiff'")
             Assert.Equal(0.3, nu)
-            ' A second run on the same file changes nothing and does not fail.
-            db.Context.InitializeDatabase()
+            ' A second run on the same file (each open in 003 and 004) changes no table's row count.
+            Dim tables As New List(Of String)
+            Using r = db.Context.ExecuteReader("SELECT name FROM sqlite_master WHERE type = 'table'")
+                While r.Read() : tables.Add(r.GetString(0)) : End While
+            End Using
+            Dim rowCounts = Function() tables.Select(Function(t) t & " " & db.Context.ExecuteScalar(Of Long)("SELECT COUNT(*) FROM [" & t & "]")).ToList()
+            Dim before = rowCounts()
+            db.Context.RunMigrations()
+            Assert.Equal(before, rowCounts())
             Assert.Equal(13, db.Context.GetSchemaVersion())
         End Using
     End Sub
@@ -48,15 +55,17 @@ Public Class ProgramLoadTests
     Public Sub NewDatabaseFillsEveryListTheProgramsRead()
         Using db As New TempDatabase()
             Dim ctx = db.Context
-            Assert.NotEmpty(New WireTypeRepository(ctx).GetIncludedCategoryNames())
+            Assert.Equal({"Aluminium 1350"}, New WireTypeRepository(ctx).GetIncludedCategoryNames())
             Assert.NotEmpty(New VCIDSizeRepository(ctx).GetForGui())
             Assert.NotEmpty(New FormerMaterialRepository(ctx).GetDefaultCategoryItems())
             Assert.NotEmpty(New CollarMaterialRepository(ctx).GetForGui())
             Assert.NotEmpty(New ShortingMaterialRepository(ctx).GetNamesForGui())
             Dim bh As New MaterialBHRepository(ctx)
-            Assert.Contains("C8", bh.GetMagnetMaterialNames())
-            Assert.Contains("1006 Steel", bh.GetSteelMaterialNames())
+            ' The magnets and steels 003's code names (canon, C-yoke default, calibration presets).
+            Assert.Equal({"C1", "C8", "NdFeB N35", "Y35"}, bh.GetMagnetMaterialNames())
+            Assert.Equal({"1006 Steel", "Vanadium Permedur"}, bh.GetSteelMaterialNames())
             Assert.NotEmpty(bh.GetSteelMaterialByName("1006 Steel").BHPoints)
+            Assert.NotEmpty(bh.GetSteelMaterialByName("Vanadium Permedur").BHPoints)
             Assert.NotEmpty(New ConeSizeRepository(ctx).GetIncludedSizeNames())
             Assert.Equal(0.39, New MagnetMaterialRepository(ctx).GetByName("C8").Br)
             Assert.NotEmpty(New FrontPlateRepository(ctx).GetUniqueOuterDiameters())
@@ -64,11 +73,12 @@ Public Class ProgramLoadTests
             Assert.NotEmpty(New MagnetPartRepository(ctx).GetUniqueOuterDiameters())
             Assert.NotEmpty(New LeadWireMaterialRepository(ctx).GetNames())
             Dim wires As New WireConductorRepository(ctx)
-            Assert.NotEmpty(wires.GetConductors())
+            ' 003's Wire Type starts at the first conductor and lists that category's sizes.
+            Assert.NotEmpty(New WireTypeRepository(ctx).GetDiametersByCategory(wires.GetConductors()(0).Name))
             Assert.NotEmpty(wires.GetBuildGrades())
             Assert.NotEmpty(wires.GetInsulationNames())
             Assert.NotEmpty(New LiCoefficientsRepository(ctx).GetAllCoefficients())
-            Assert.Equal("Generic", New SupplierRepository(ctx).GetDefault().Name)
+            Assert.Equal("Default", New SupplierRepository(ctx).GetDefault().Name)
 
             Dim spiderMats = New SpiderMaterialRepository(ctx).GetSpiderMaterials()
             Dim cloth = Assert.Single(spiderMats, Function(m) m.Name = "Poly-Cotton Cloth A")

@@ -139,7 +139,7 @@ Public Class ComparisonSweepTests
 
     ''' <summary>
     ''' The Le calibration batch over LeDiag files as the Le(x) sweep writes them, on a database from
-    ''' 006's schema (seed "1006 Steel") plus the batch's canon magnet "C1".
+    ''' 006's schema, whose seeds hold the batch's canon steel "1006 Steel" and magnet "C1".
     ''' </summary>
     <Fact>
     Public Sub LeCalibrationBatchJoinsFemmLeWithAnalyticalLeAndBh()
@@ -147,9 +147,6 @@ Public Class ComparisonSweepTests
         Dim ctx As New FenneLio.Data.Data.DatabaseContext(Path.Combine(dir, "le.db"))
         Try
             ctx.InitializeDatabase()
-            Dim repo As New FenneLio.Data.Repositories.MaterialBHRepository(ctx)
-            repo.InsertMagnetMaterial(New FenneLio.Data.Repositories.MagnetBHMaterial With {
-                .Name = "C1", .Category = "Ferrite", .Br_Tesla = 0.39, .Hc_Am = 240000, .MuRec = 1.05, .Source = "", .Notes = ""})
             Dim inDir = Path.Combine(dir, "Le_Validation")
             Directory.CreateDirectory(inDir)
             File.WriteAllLines(Path.Combine(inDir, "LeDiag_20260101_120000_C3_Standard_F8.0_M15.0_P1.0_W12.0_B6.0_T0.0.csv"), {
