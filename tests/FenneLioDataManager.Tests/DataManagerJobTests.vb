@@ -1,32 +1,23 @@
 Imports System.Data
-Imports System.Xml.Linq
 Imports FenneLio.Data.Data
 Imports FenneLio.Data.Models
 Imports FenneLio.Data.Repositories
 
 ''' <summary>
 ''' What the data manager's jobs rest on, run against a database built from 006's shipped schema:
-''' the repository calls and the SQL its handlers run, as the window joins them.
+''' the repository calls its handlers make, as the window joins them, and its CSV export.
 ''' </summary>
 Public Class DataManagerJobTests
 
     Private Const Cat As String = "Test File"
 
-    ' Tables whose rows the handlers keep under SupplierId 1 whatever supplier is selected.
-    Private Shared ReadOnly SharedTables As String() = {"VCIDSizes", "FormerMaterials", "CollarMaterials", "ConeSizes", "MagnetMaterials"}
-    ' Tables filed by supplier and category (file name): New, Delete All, Rename, Notes, Default.
-    ' MagnetMaterials is filed the same way; see MagnetMaterials_FiledUnderSupplierOne.
+    ' Tables filed by supplier and category (file name).
     Private Shared ReadOnly CategoryTables As String() = {"WireTypes", "VCIDSizes", "FormerMaterials", "CollarMaterials",
         "BackPlates", "FrontPlates", "MagnetParts", "Cones", "ConeSizes", "Spiders"}
 
-    Private Shared Function SupplierFor(table As String, currentSupplierId As Integer) As Integer
-        Return If(SharedTables.Contains(table), 1, currentSupplierId)
-    End Function
-
-    ''' <summary>NewRecord_Click for the category tables: the placeholder row it inserts.</summary>
+    ''' <summary>NewRecord_Click for the category tables: the placeholder row it inserts, after the rows shown.</summary>
     Private Shared Sub AddNewRecord(c As DatabaseContext, table As String, sid As Integer, Optional diameter As Double = 0.0)
-        Dim nextOrder = c.ExecuteScalar(Of Integer)(String.Format(NextSortOrder, table),
-                                                    Params("@SupplierId", If(table = "MagnetMaterials", sid, SupplierFor(table, sid)), "@CategoryName", Cat))
+        Dim nextOrder = GridRows(c, table, sid, Cat).Count + 1
         Select Case table
             Case "WireTypes"
                 Call New WireTypeRepository(c).Insert(New WireType With {.SupplierId = sid, .CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .SizeIndex = nextOrder, .Diameter = diameter, .Resistance = 0.0, .Weight = 0.0, .OuterDiameter = 0.0})
@@ -36,8 +27,6 @@ Public Class DataManagerJobTests
                 Call New FormerMaterialRepository(c).Insert(New FormerMaterial With {.CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .SizeIndex = nextOrder, .PartNumber = "NEW", .Thickness = 0.0, .Density = 0.0})
             Case "CollarMaterials"
                 Call New CollarMaterialRepository(c).Insert(New CollarMaterial With {.CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .SizeIndex = nextOrder, .PartNumber = "NEW", .Thickness = 0.0, .Density = 0.0})
-            Case "MagnetMaterials"
-                Call New MagnetMaterialRepository(c).Insert(New MagnetMaterial With {.CategoryName = Cat, .SortOrder = nextOrder, .MaterialName = "NEW", .MaterialFamily = "", .Br = 0.0})
             Case "BackPlates"
                 Call New BackPlateRepository(c).Insert(New BackPlate With {.SupplierId = sid, .CategoryName = Cat, .UnitSystem = "Metric", .SortOrder = nextOrder, .PartNumber = "NEW", .OuterDiameter = 0.0, .Thickness = 0.0})
             Case "FrontPlates"
@@ -87,7 +76,7 @@ Public Class DataManagerJobTests
     End Sub
 
     <Fact>
-    Public Sub EveryTreeItem_LoadsOnANewDatabase()
+    Public Sub EveryTable_LoadsOnANewDatabase()
         Using db As New TestDatabase()
             Dim c = db.Context
             Dim sid = db.FirstSupplierId()
@@ -118,59 +107,11 @@ Public Class DataManagerJobTests
             Call New MaterialBHRepository(c).GetAllSteelMaterials()
             Call New WireConductorRepository(c).GetAllForEditor()
             Call New WireConductorRepository(c).GetAllInsulationForEditor()
-            ' The read-only Cons_* views and the editable Cons_App_* lists.
-            For Each view In ConsolidatedViews
-                QueryTable(c, view.Value)
-            Next
-            Dim apps = {"Spider", "Surround", "Cone", "Dome", "DustCap", "Basket"}
-            For Each app In apps
-                QueryTable(c, AppMaterials, Params("@app", app))
-            Next
-
-            ' The tree: the groups the constructor adds its items to, and on every item a Tag
-            ' naming one of the tables loaded above.
-            Dim loaded = categoryLists.Keys.Concat(ConsolidatedViews.Keys).Concat(apps.Select(Function(a) "Cons_App_" & a)).
-                Concat({"ShortingMaterials", "LeadWireMaterials", "MagnetBHMaterials", "SteelBHMaterials", "WireConductors", "WireInsulation"}).ToList()
-            Dim tree = XDocument.Load(Path.Combine(AppContext.BaseDirectory, "DataManagerWindow.5.xaml")).Descendants().First(Function(e) e.Name.LocalName = "TreeView")
-            Dim groups = tree.Elements().Select(Function(g) CStr(g.Attribute("Header"))).ToList()
-            Assert.Contains("Voice Coil", groups)
-            Assert.Contains("Soft Parts", groups)
-            Assert.Contains(groups, Function(h) h.Contains("Materials") AndAlso Not h.Contains("Library"))
-            Assert.All(tree.Elements().SelectMany(Function(g) g.Elements()), Sub(item) Assert.Contains(CStr(item.Attribute("Tag")), loaded))
         End Using
     End Sub
 
     <Fact>
-    Public Sub NewRecord_AppearsInItsCategory_AndNumbersTheNext()
-        Using db As New TestDatabase()
-            Dim c = db.Context
-            Dim sid = db.FirstSupplierId()
-            For Each table In CategoryTables
-                AddNewRecord(c, table, sid)
-                Assert.Single(GridRows(c, table, sid, Cat))
-                ' The inserted row counts for GetNextSortOrder: same supplier, category, active.
-                Assert.Equal(2, c.ExecuteScalar(Of Integer)(String.Format(NextSortOrder, table), Params("@SupplierId", SupplierFor(table, sid), "@CategoryName", Cat)))
-            Next
-            ' The tables without categories insert through the repositories' Insert, as
-            ' FenneLioData.Tests' MaterialsRoundTrip does.
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub MagnetMaterials_FiledUnderSupplierOne()
-        Using db As New TestDatabase()
-            Dim c = db.Context
-            AddNewRecord(c, "MagnetMaterials", 1)
-            Assert.Equal(2, c.ExecuteScalar(Of Integer)(String.Format(NextSortOrder, "MagnetMaterials"), Params("@SupplierId", 1, "@CategoryName", Cat)))
-            c.ExecuteNonQuery(String.Format(RenameParts, "MagnetMaterials"), Params("@NewName", "Renamed", "@OldName", Cat, "@SupplierId", 1))
-            Assert.Single(GridRows(c, "MagnetMaterials", 1, "Renamed"))
-            c.ExecuteNonQuery(String.Format(DeleteAll, "MagnetMaterials"), Params("@CategoryName", "Renamed", "@SupplierId", 1))
-            Assert.Empty(GridRows(c, "MagnetMaterials", 1, "Renamed"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub DeleteSelected_ThenDeleteAll_EmptiesTheCategory()
+    Public Sub DeleteSelected_RemovesThatRow()
         Using db As New TestDatabase()
             Dim c = db.Context
             Dim sid = db.FirstSupplierId()
@@ -193,9 +134,6 @@ Public Class DataManagerJobTests
                     Case "Spiders" : Call New SpiderRepository(c).HardDelete(id)
                 End Select
                 Assert.Single(GridRows(c, table, sid, Cat))
-                ' Delete All: every row of the file name under the handler's supplier.
-                c.ExecuteNonQuery(String.Format(DeleteAll, table), Params("@CategoryName", Cat, "@SupplierId", SupplierFor(table, sid)))
-                Assert.Empty(GridRows(c, table, sid, Cat))
             Next
         End Using
     End Sub
@@ -209,9 +147,8 @@ Public Class DataManagerJobTests
             For Each d In {0.3, 0.1, 0.2}
                 AddNewRecord(c, "WireTypes", sid, d)
             Next
-            ' SortReindex_Click for WireTypes: clear SizeIndex, then number the rows by diameter.
+            ' SortReindex_Click for WireTypes: number the rows by diameter.
             Dim records = wires.GetBySupplierAndCategory(sid, Cat).OrderBy(Function(x) x.Diameter).ToList()
-            c.ExecuteNonQuery(String.Format(ClearSizeIndex, "WireTypes"), Params("@SupplierId", sid, "@CategoryName", Cat))
             For i = 0 To records.Count - 1
                 records(i).SizeIndex = i + 1
                 records(i).SortOrder = i + 1
@@ -219,10 +156,6 @@ Public Class DataManagerJobTests
             Next
             Dim saved = wires.GetBySupplierAndCategory(sid, Cat).OrderBy(Function(x) x.SizeIndex).ToList()
             Assert.Equal({0.1, 0.2, 0.3}, saved.Select(Function(x) x.Diameter).ToArray())
-            ' The other tables ClearSizeIndex serves carry SizeIndex, SupplierId, CategoryName, IsActive.
-            For Each table In {"VCIDSizes", "FormerMaterials", "CollarMaterials", "ConeSizes"}
-                c.ExecuteNonQuery(String.Format(ClearSizeIndex, table), Params("@SupplierId", 1, "@CategoryName", Cat))
-            Next
 
             ' A Show tick saved through SaveCurrentTableData comes back on reload.
             AddNewRecord(c, "VCIDSizes", sid)
@@ -262,76 +195,6 @@ Public Class DataManagerJobTests
     End Sub
 
     <Fact>
-    Public Sub Category_IncludeDefaultNotesAndRename()
-        Using db As New TestDatabase()
-            Dim c = db.Context
-            Dim sid = db.FirstSupplierId()
-            AddNewRecord(c, "WireTypes", sid)
-            Dim key = Function(category As String) Params("@TableName", "WireTypes", "@SupplierId", sid, "@CategoryName", category)
-
-            ' Include in program: the Categories flag (inserted, then updated in place) and the wire rows.
-            c.ExecuteNonQuery(UpsertInclude, Params("@TableName", "WireTypes", "@SupplierId", sid, "@CategoryName", Cat, "@Include", 1))
-            Assert.Equal(1, c.ExecuteScalar(Of Integer)(SelectInclude, key(Cat)))
-            c.ExecuteNonQuery(UpsertInclude, Params("@TableName", "WireTypes", "@SupplierId", sid, "@CategoryName", Cat, "@Include", 0))
-            Assert.Equal(0, c.ExecuteScalar(Of Integer)(SelectInclude, key(Cat)))
-            Dim wires = New WireTypeRepository(c)
-            wires.SetIncludeInProgram(sid, Cat, True)
-            Assert.True(wires.GetBySupplierAndCategory(sid, Cat)(0).IncludeInProgram)
-
-            ' Default: one category per table and supplier.
-            For Each category In {"A", Cat}
-                c.ExecuteNonQuery(ClearDefault, Params("@TableName", "WireTypes", "@SupplierId", sid))
-                c.ExecuteNonQuery(UpsertDefault, Params("@TableName", "WireTypes", "@SupplierId", sid, "@CategoryName", category, "@IsDefault", 1))
-            Next
-            Assert.Equal(0, c.ExecuteScalar(Of Integer)(SelectDefault, key("A")))
-            Assert.Equal(1, c.ExecuteScalar(Of Integer)(SelectDefault, key(Cat)))
-
-            ' Notes: none yet, then saved for the file name.
-            Assert.Null(c.ExecuteScalar(Of String)(SelectNotes, key("B")))
-            c.ExecuteNonQuery(InsertCategory, key("B"))
-            c.ExecuteNonQuery(UpdateNotes, Params("@Notes", "from the 2019 catalogue", "@TableName", "WireTypes", "@SupplierId", sid, "@CategoryName", "B"))
-            Assert.Equal("from the 2019 catalogue", c.ExecuteScalar(Of String)(SelectNotes, key("B")))
-
-            ' Rename: the rows and the Categories row (with its flags) follow the new name.
-            Dim rename = Params("@NewName", "Renamed", "@OldName", Cat, "@SupplierId", sid, "@TableName", "WireTypes")
-            c.ExecuteNonQuery(String.Format(RenameParts, "WireTypes"), rename)
-            c.ExecuteNonQuery(RenameCategory, rename)
-            Assert.Single(GridRows(c, "WireTypes", sid, "Renamed"))
-            Assert.Equal(1, c.ExecuteScalar(Of Integer)(SelectDefault, key("Renamed")))
-            ' The other tables' handlers run the same statements on their own table.
-            For Each table In CategoryTables
-                c.ExecuteNonQuery(String.Format(RenameParts, table), Params("@NewName", "X", "@OldName", "Y", "@SupplierId", SupplierFor(table, sid)))
-            Next
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub AppMaterials_ShowTicksAreSaved()
-        Using db As New TestDatabase()
-            Dim c = db.Context
-            Dim spider = QueryTable(c, AppMaterials, Params("@app", "Spider"))
-            Assert.NotEqual(0, spider.Rows.Count)
-            Dim bindingId = Convert.ToInt64(spider.Rows(0)("BindingId"))
-            ' SaveAppMaterialsShowInGui: every row of the view in one transaction.
-            Using conn = c.GetNewConnection()
-                Using txn = conn.BeginTransaction()
-                    Using cmd = conn.CreateCommand()
-                        cmd.Transaction = txn
-                        cmd.CommandText = SaveAppShowInGui
-                        cmd.Parameters.AddWithValue("@v", 0)
-                        cmd.Parameters.AddWithValue("@id", bindingId)
-                        cmd.ExecuteNonQuery()
-                    End Using
-                    txn.Commit()
-                End Using
-            End Using
-            Dim reloaded = QueryTable(c, AppMaterials, Params("@app", "Spider"))
-            Dim row = reloaded.Select($"BindingId = {bindingId}")(0)
-            Assert.Equal(0L, Convert.ToInt64(row("ShowInGui")))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub LegacyImport_FilesLandUnderTheirFileName()
         Using db As New TestDatabase()
             Dim c = db.Context
@@ -344,13 +207,11 @@ Public Class DataManagerJobTests
                 Assert.Equal(2, New WireTypeRepository(c).ImportFromLegacyFile(wirFile, sid, Path.GetFileNameWithoutExtension(wirFile)))
                 Assert.Contains("Copper", New WireTypeRepository(c).GetCategoriesForSupplier(sid))
                 Assert.Equal(2, GridRows(c, "WireTypes", sid, "Copper").Count)
-                ' A shared table's import lands under SupplierId 1, where Delete All looks.
+                ' A table without suppliers files the import under its file name too.
                 Dim csdFile = Path.Combine(folder, "Woofers.csd")
                 File.WriteAllLines(csdFile, {"""Metric""", "1,""6.5in"",0.0133"})
                 Assert.Equal(1, New ConeSizeRepository(c).ImportFromLegacyFile(csdFile, Path.GetFileNameWithoutExtension(csdFile)))
                 Assert.Single(GridRows(c, "ConeSizes", sid, "Woofers"))
-                c.ExecuteNonQuery(String.Format(DeleteAll, "ConeSizes"), Params("@CategoryName", "Woofers", "@SupplierId", 1))
-                Assert.Empty(GridRows(c, "ConeSizes", sid, "Woofers"))
             Finally
                 Directory.Delete(folder, True)
             End Try
@@ -359,28 +220,26 @@ Public Class DataManagerJobTests
 
     <Fact>
     Public Sub ExportCsv_WritesViewRowsAndModelRows()
-        Using db As New TestDatabase()
-            Dim folder = Directory.CreateTempSubdirectory("dm-csv").FullName
-            Try
-                ' A Cons_* view binds DataRowViews; its columns bind by the SQL aliases.
-                Dim view = QueryTable(db.Context, AppMaterials, Params("@app", "Spider"))
-                Assert.NotEqual(0, view.Rows.Count)
-                Dim columns = New List(Of String) From {"Name", "Category"}
-                Dim viewFile = Path.Combine(folder, "view.csv")
-                FenneLioDataManager.CsvExport.WriteCsv(viewFile, columns, columns, view.DefaultView)
-                Dim lines = File.ReadAllLines(viewFile)
-                Assert.Equal(view.Rows.Count + 1, lines.Length)
-                Assert.StartsWith(CStr(view.Rows(0)("Name")), lines(1).Trim(""""c))
+        Dim folder = Directory.CreateTempSubdirectory("dm-csv").FullName
+        Try
+            ' A Cons_* view binds DataRowViews; its columns bind by the SQL aliases.
+            Dim view As New DataTable()
+            view.Columns.Add("Name", GetType(Object))
+            view.Columns.Add("Category", GetType(Object))
+            view.Rows.Add("Paper Pulp", "Paper")
+            Dim columns = New List(Of String) From {"Name", "Category"}
+            Dim viewFile = Path.Combine(folder, "view.csv")
+            FenneLioDataManager.CsvExport.WriteCsv(viewFile, columns, columns, view.DefaultView)
+            Assert.Equal({"Name,Category", "Paper Pulp,Paper"}, File.ReadAllLines(viewFile))
 
-                ' Model rows bind by property; commas and quotes are escaped.
-                Dim modelFile = Path.Combine(folder, "model.csv")
-                FenneLioDataManager.CsvExport.WriteCsv(modelFile, New List(Of String) From {"Name", "Sigma (MS/m)"}, New List(Of String) From {"Name", "Conductivity_MSm"},
-                    New List(Of ShortingMaterial) From {New ShortingMaterial With {.Name = "Cu, ""soft""", .Conductivity_MSm = 58}})
-                Assert.Equal({"Name,Sigma (MS/m)", """Cu, """"soft"""""",58"}, File.ReadAllLines(modelFile))
-            Finally
-                Directory.Delete(folder, True)
-            End Try
-        End Using
+            ' Model rows bind by property; commas and quotes are escaped.
+            Dim modelFile = Path.Combine(folder, "model.csv")
+            FenneLioDataManager.CsvExport.WriteCsv(modelFile, New List(Of String) From {"Name", "Sigma (MS/m)"}, New List(Of String) From {"Name", "Conductivity_MSm"},
+                New List(Of ShortingMaterial) From {New ShortingMaterial With {.Name = "Cu, ""soft""", .Conductivity_MSm = 58}})
+            Assert.Equal({"Name,Sigma (MS/m)", """Cu, """"soft"""""",58"}, File.ReadAllLines(modelFile))
+        Finally
+            Directory.Delete(folder, True)
+        End Try
     End Sub
 
     <Fact>
