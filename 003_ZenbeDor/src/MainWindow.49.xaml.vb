@@ -46,8 +46,7 @@ Partial Public Class MainWindow
                         System.Globalization.CultureInfo.InvariantCulture,
                         ambientTemp)
 
-        ' Both materials are required even for the CYoke path and for geometry-only runs, although
-        ' only the standard full solve passes them on.
+        ' Both materials are required for every path: each run and geometry check passes them on.
         Dim magnetType As String = GetComboValue(designData, "MagnetType")
         Dim metalMaterial As String = GetComboValue(designData, "MetalMaterial")
         If String.IsNullOrEmpty(magnetType) OrElse String.IsNullOrEmpty(metalMaterial) Then
@@ -173,14 +172,14 @@ Partial Public Class MainWindow
                     Return
                 End If
 
-                ' The CYoke geometry check ignores coilGeometry, and neither CYoke call receives
-                ' ambientTemp or the selected materials.
+                ' The CYoke geometry check ignores coilGeometry; both CYoke calls take the selected
+                ' materials but not ambientTemp.
                 If geometryOnly Then
                     ' Task.Run keeps the FEMM work off the UI thread, and Await resumes on the UI
                     ' thread, so lblStatus can be set afterwards. An empty or Nothing string means
                     ' success.
                     Dim geomErr As String = Await Task.Run(
-                        Function() FemmLuaBuilder_CYoke.GeometryAndExitLua(cy))
+                        Function() FemmLuaBuilder_CYoke.GeometryAndExitLua(cy, metalMaterial, magnetType))
                     If String.IsNullOrEmpty(geomErr) Then
                         lblStatus.Text = "FEMM: CYoke geometry opened — inspect in FEMM window"
                     Else
@@ -194,7 +193,7 @@ Partial Public Class MainWindow
                 ' This closure captures cy, which is fully built before the task starts and is not
                 ' changed afterwards.
                 Dim cyRes = Await Task.Run(
-                    Function() FemmLuaBuilder_CYoke.RunAndParseCYoke(cy))
+                    Function() FemmLuaBuilder_CYoke.RunAndParseCYoke(cy, metalMaterial, magnetType))
                 If cyRes.Success Then
                     Dim gapB As Double = cyRes.GapFluxDensity
                     ' Tesla to gauss is a factor of 10000, so 1.15 T shows as 11500 G.
@@ -288,7 +287,7 @@ Partial Public Class MainWindow
             If geometryOnly Then
                 ' ── Geometry-only mode: open FEMM, skip solve ────────────────────────
                 Dim geomError As String = Await Task.Run(
-                    Function() FemmLuaBuilder.GeometryAndExitLua(gs))
+                    Function() FemmLuaBuilder.GeometryAndExitLua(gs, metalMaterial, magnetType))
                 ' coilGeometry only chooses the wording of the status text; the same
                 ' GeometryAndExitLua call runs either way.
                 If String.IsNullOrEmpty(geomError) Then

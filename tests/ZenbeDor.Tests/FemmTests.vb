@@ -4,7 +4,7 @@ Imports ZenbeDor.Calculations.FEMM
 Imports ZenbeDor.Models
 
 ''' <summary>
-''' A database with one steel (B-H curve) and one ferrite magnet, a private work folder, and the
+''' A database with one steel (B-H curve), a ferrite and an NdFeB magnet, a private work folder, and the
 ''' FE-program path setting pointed at stubs/FemmStub (built beside the tests).
 ''' </summary>
 Public Class FemmFixture
@@ -15,6 +15,7 @@ Public Class FemmFixture
     Public ReadOnly Repo As MaterialBHRepository
     Public Const Steel As String = "Test 1010"
     Public Const Magnet As String = "Test Y30"
+    Public Const NdMagnet As String = "Test N35"
 
     Public Sub New()
         Directory.CreateDirectory(Folder)
@@ -29,6 +30,7 @@ Public Class FemmFixture
         Next
         Repo.SaveSteelCurvePoints(sid, curve)
         Repo.InsertMagnetMaterial(New MagnetBHMaterial With {.Name = Magnet, .Category = "Ferrite", .Br_Tesla = 0.39, .Hc_Am = 240000, .MuRec = 1.05, .Source = "", .Notes = ""})
+        Repo.InsertMagnetMaterial(New MagnetBHMaterial With {.Name = NdMagnet, .Category = "NdFeB", .Br_Tesla = 1.2, .Hc_Am = 900000, .MuRec = 1.05, .Source = "", .Notes = ""})
         FemmInterface.FemmExePath = Path.Combine(AppContext.BaseDirectory, If(OperatingSystem.IsWindows(), "FemmStub.exe", "FemmStub"))
         FemmInterface.WorkDir = Path.Combine(Folder, "SpeaDFEMM")
         FemmInterface.MaterialRepository = Repo
@@ -101,7 +103,7 @@ Public Class FemmTests
     End Sub
 
     <Fact>
-    Public Sub CYokeSweep_WritesOneCsvRowPerCase()
+    Public Sub CYokeSweep_WritesOneCsvRowPerCase_AndRunFemmTakesTheDesignMagnet()
         Dim cfg As New CYokeFemmSweepEngine.SweepConfig With {
             .BaseInput = FemmFixture.CYoke(), .SteelName = FemmFixture.Steel, .MagnetName = FemmFixture.Magnet, .Temperature = 20}
         cfg.ParameterRanges.Add(New CYokeFemmSweepEngine.ParameterRange With {.Name = "TopDiskTH", .FromValue = 4, .ToValue = 5, .StepValue = 1})
@@ -110,6 +112,9 @@ Public Class FemmTests
         Assert.Equal(2, res.CasesSucceeded)
         Assert.Equal(3, File.ReadAllLines(res.OutputCsvPath).Length)
         Assert.True(res.Rows(0).FemmResult.Pg.IsActive AndAlso res.Rows(0).FemmResult.GapFluxDensity > 0)
+        ' The Motor page's C-yoke Run FEMM after these ferrite runs, on the same design with NdFeB.
+        Dim nd = FemmLuaBuilder_CYoke.RunAndParseCYoke(FemmFixture.CYoke(), FemmFixture.Steel, FemmFixture.NdMagnet)
+        Assert.True(nd.GapFluxDensity > 2 * res.Rows(1).FemmResult.GapFluxDensity)
     End Sub
 
     <Fact>

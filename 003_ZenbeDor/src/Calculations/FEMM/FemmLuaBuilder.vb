@@ -130,15 +130,15 @@ Namespace Calculations.FEMM
         End Function
 
         ''' <summary>
-        ''' Opens the pancake model in FEMM for inspection with the materials of the last run (or
-        ''' the defaults) and returns at once: "" when FEMM was started, else the reason.
+        ''' Opens the pancake model in FEMM for inspection with the design's materials and returns
+        ''' at once: "" when FEMM was started, else the reason.
         ''' </summary>
-        Public Shared Function GeometryAndExitLua(design As SpeakerDesign) As String
+        Public Shared Function GeometryAndExitLua(design As SpeakerDesign, steelName As String, magnetName As String) As String
             Try
                 Dim steel As SteelBHMaterial = Nothing, pts As List(Of BHPoint) = Nothing, hc As Double, muRec As Double
-                Dim err As String = FemmInterface.LoadMaterials(FemmInterface.LastSteelName, FemmInterface.LastMagnetName, 20.0, Nothing, steel, pts, hc, muRec)
+                Dim err As String = FemmInterface.LoadMaterials(steelName, magnetName, 20.0, Nothing, steel, pts, hc, muRec)
                 If err <> "" Then Return err
-                Return FemmInterface.StartFemm(BuildSimulationScript(design, steel, pts, FemmInterface.LastMagnetName, hc, muRec, FemmInterface.WorkDir, geometryOnly:=True), "motor_geom_check.lua")
+                Return FemmInterface.StartFemm(BuildSimulationScript(design, steel, pts, magnetName, hc, muRec, FemmInterface.WorkDir, geometryOnly:=True), "motor_geom_check.lua")
             Catch ex As Exception
                 Return ex.Message
             End Try

@@ -299,15 +299,15 @@ Namespace Calculations.FEMM
         End Function
 
         ''' <summary>
-        ''' Opens the C-yoke model in FEMM for inspection (materials of the last run, or the
-        ''' defaults) without waiting. Returns "" when FEMM was started, else the reason.
+        ''' Opens the C-yoke model in FEMM for inspection with the design's materials without
+        ''' waiting. Returns "" when FEMM was started, else the reason.
         ''' </summary>
-        Public Shared Function GeometryAndExitLua(input As CYokeGeometryInput) As String
+        Public Shared Function GeometryAndExitLua(input As CYokeGeometryInput, steelName As String, magnetName As String) As String
             Try
                 Dim steel As SteelBHMaterial = Nothing, pts As List(Of BHPoint) = Nothing, hc As Double, muRec As Double
-                Dim err As String = FemmInterface.LoadMaterials(FemmInterface.LastSteelName, FemmInterface.LastMagnetName, 20.0, Nothing, steel, pts, hc, muRec)
+                Dim err As String = FemmInterface.LoadMaterials(steelName, magnetName, 20.0, Nothing, steel, pts, hc, muRec)
                 If err <> "" Then Return err
-                Dim lua As String = BuildSimulationScript(input, steel, pts, FemmInterface.LastMagnetName, hc, muRec, FemmInterface.WorkDir, geometryOnly:=True)
+                Dim lua As String = BuildSimulationScript(input, steel, pts, magnetName, hc, muRec, FemmInterface.WorkDir, geometryOnly:=True)
                 Return FemmInterface.StartFemm(lua, "cyoke_geom_check.lua")
             Catch ex As Exception
                 Return ex.Message
@@ -315,10 +315,10 @@ Namespace Calculations.FEMM
         End Function
 
         ''' <summary>
-        ''' Solves the C-yoke model with the materials of the last run (or the defaults) at 20 °C.
+        ''' Solves the C-yoke model with the design's materials at 20 °C.
         ''' </summary>
-        Public Shared Function RunAndParseCYoke(input As CYokeGeometryInput) As FemmCYokeResults
-            Return FemmInterface.RunSimulationCYoke(input, FemmInterface.LastSteelName, FemmInterface.LastMagnetName, 20.0, Nothing)
+        Public Shared Function RunAndParseCYoke(input As CYokeGeometryInput, steelName As String, magnetName As String) As FemmCYokeResults
+            Return FemmInterface.RunSimulationCYoke(input, steelName, magnetName, 20.0, Nothing)
         End Function
 
         Private Shared Function F(v As Double) As String
