@@ -113,7 +113,7 @@ Partial Public Class MainWindow
 .FontSize = 11,
 .Margin = New Thickness(0, 0, 18, 0),
 .VerticalAlignment = VerticalAlignment.Center,
-.ToolTip = "Two magnetostatic solves per position (I=0 and I=I_test). Δλ/I_test = Le. Frequency input ignored. Uses full nonlinear solver; saturation captured exactly at the PM operating point."
+.ToolTip = "Two magnetostatic solves per position (I=I_test and I=2·I_test). Δλ/I_test = Le. Frequency input ignored. Uses full nonlinear solver; saturation captured exactly at the PM operating point."
 }
         designData.LeSweepMethodAcRadio = New RadioButton() With {
 .Content = "AC nonlinear time-harmonic (1 solve/pt, freq-aware)",

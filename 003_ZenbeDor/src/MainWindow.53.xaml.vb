@@ -395,21 +395,16 @@ Partial Public Class MainWindow
         End Try
     End Function
     ''' <summary>
-    ''' FEMM Le(x) of a pancake design: one L(x,F,I) run over nX positions from xMin to xMax at the one
-    ''' frequency (0 = magnetostatic) and test current, PM on, no shorting rings. Cancelling the token
-    ''' stops the FEMM run.
+    ''' FEMM Le(x) of a pancake design over nX positions from xMin to xMax (SolveLeXSweep_Pancake): at
+    ''' f = 0 the incremental Le from the test current and twice it, at f > 0 the AC Le with the design's
+    ''' shorting rings. Cancelling the token stops the FEMM run.
     ''' </summary>
     Private Function ComputeDesignLeX(design As SpeakerDesign, steelName As String, magnetName As String, temperature As Double,
                                       xMin As Double, xMax As Double, nX As Integer, current_A As Double, freq_Hz As Double,
                                       token As System.Threading.CancellationToken) As Calculations.LeResult
         Dim xs = Enumerable.Range(0, nX).Select(Function(k) If(nX > 1, xMin + k * (xMax - xMin) / (nX - 1), xMin)).ToList()
         Using token.Register(AddressOf Calculations.FEMM.FemmInterface.CancelLxFISweep)
-            Dim r = Calculations.FEMM.FemmInterface.RunLxFISweep_Pancake(design, steelName, magnetName, temperature, _bhRepo, xs,
-                                                       New List(Of Double) From {freq_Hz}, New List(Of Double) From {current_A},
-                                                       True, Nothing, 0, 0)
-            Dim pts = r.Points.OrderBy(Function(p) p.X_mm).ToList()
-            Return New Calculations.LeResult With {.X_mm = pts.Select(Function(p) p.X_mm).ToArray(),
-                .Le_H = pts.Select(Function(p) p.L_H).ToArray(), .DiagnosticStatus = r.DiagnosticStatus}
+            Return Calculations.FEMM.FemmInterface.SolveLeXSweep_Pancake(design, steelName, magnetName, temperature, _bhRepo, xs, current_A, freq_Hz)
         End Using
     End Function
 

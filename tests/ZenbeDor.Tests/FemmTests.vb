@@ -131,6 +131,16 @@ Public Class FemmTests
     End Sub
 
     <Fact>
+    Public Sub LeXSweep_MagnetostaticLeIsIncremental_AsTheAcLeAtLowFrequency()
+        ' The Le(x) page's default mode (f = 0) against its AC mode at 100 Hz, at rest.
+        Dim le = Function(f As Double) FemmInterface.SolveLeXSweep_Pancake(FemmFixture.Pancake(), FemmFixture.Steel, FemmFixture.Magnet, 20,
+                                                                           _f.Repo, New List(Of Double) From {0}, 0.01, f)
+        Dim dc = le(0), ac = le(100)
+        Assert.Equal({0.0}, dc.X_mm)
+        Assert.InRange(dc.Le_H(0) / ac.Le_H(0), 0.5, 2.0)
+    End Sub
+
+    <Fact>
     Public Sub LiProbe_SolvesEachBiasThenProbesIt()
         Dim res = FemmInterface.RunLiProbe_CYoke(FemmFixture.CYoke(), 17.3, 17.8, 4, 60, FemmFixture.Steel, FemmFixture.Magnet, 20, _f.Repo,
                                                  New List(Of Double) From {-300, 0, 300}, New List(Of Double) From {1000}, 0.1,

@@ -691,6 +691,24 @@ Namespace Calculations.FEMM
                     .Re_Voltage = p.Re_Voltage, .Im_Voltage = p.Im_Voltage}).ToList()}
         End Function
 
+        ''' <summary>
+        ''' Le(x) of a pancake coil over the positions, PM on, with the design's shorting and the
+        ''' materials' conductivities. At f = 0 it is the incremental inductance (λ(2I) − λ(I)) / I
+        ''' of two magnetostatic solves per position; at f > 0 the L of the one solve at I.
+        ''' </summary>
+        Public Function SolveLeXSweep_Pancake(design As SpeakerDesign, steelName As String, magnetName As String, temperature As Double,
+                                              repo As MaterialBHRepository, xList_mm As List(Of Double), current_A As Double, freq_Hz As Double) As LeResult
+            Dim sig = MaterialSigmas(steelName, magnetName, repo)
+            Dim currents As New List(Of Double) From {current_A}
+            If freq_Hz <= 0 Then currents.Add(2 * current_A)
+            Dim r = RunLxFISweep_Pancake(design, steelName, magnetName, temperature, repo, xList_mm, New List(Of Double) From {freq_Hz}, currents,
+                                         True, ShortingFromDesign(design), sig.Item1, sig.Item2)
+            Dim byX = r.Points.GroupBy(Function(p) p.X_mm).OrderBy(Function(g) g.Key).ToList()
+            Return New LeResult With {.X_mm = byX.Select(Function(g) g.Key).ToArray(),
+                .Le_H = byX.Select(Function(g) If(freq_Hz > 0, g.First().L_H, (g.Last().Re_Lambda - g.First().Re_Lambda) / current_A)).ToArray(),
+                .DiagnosticStatus = r.DiagnosticStatus}
+        End Function
+
         Private Function ToLeAc(r As LxFIResult) As LeAcResult
             Dim res As New LeAcResult With {.Success = r.Success AndAlso r.Points.Count > 0, .DiagnosticStatus = r.DiagnosticStatus}
             If r.Points.Count > 0 Then
