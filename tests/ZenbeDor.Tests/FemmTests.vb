@@ -82,12 +82,19 @@ Public Class FemmTests
     End Sub
 
     <Fact>
-    Public Sub PancakeSimulation_GivesGapProfile_AndAWiderGapGivesLessField()
+    Public Sub PancakeSimulation_GivesGapProfile_XmaxAsTheBHEngine_AndAWiderGapGivesLessField()
         Dim narrow = FemmInterface.RunSimulation(FemmFixture.Pancake(27.0), FemmFixture.Steel, FemmFixture.Magnet, 20, _f.Repo)
         Assert.True(narrow.Success, narrow.ErrorMessage)
         Assert.True(narrow.GapBProfile.Count >= 10)
         Assert.InRange(narrow.IntGapB, 0.1, 3.0)
         Assert.True(narrow.IntCoilB > 0)
+        ' Xmax82 is the one-sided excursion on both sides of the Motor page's Diff column.
+        Dim bh = Calculations.MotorCalculatorBH.Calculate(New Calculations.MotorCalculatorBH.MotorInputBH With {
+            .Geometry = Calculations.MotorCalculatorBH.MotorGeometry.Standard, .FrontplateOD = 100, .FrontplateID = 27, .FrontplateThickness = 6,
+            .MagnetOD = 100, .MagnetID = 50, .MagnetThickness = 15, .BackplateOD = 100, .BackplateThickness = 6,
+            .PoleDiameter = 25, .PoleExtension = 1, .WindingHeight = 12, .VCID = 25.6, .Turns = 80,
+            .MagnetMaterialName = FemmFixture.Magnet, .SteelMaterialName = FemmFixture.Steel, .OperatingTemp = 20}, _f.Context)
+        Assert.InRange(narrow.Xmax82 / bh.Xmax82, 0.8, 1.2)
         Dim wide = FemmInterface.RunSimulation(FemmFixture.Pancake(29.0), FemmFixture.Steel, FemmFixture.Magnet, 20, _f.Repo)
         Assert.True(wide.IntGapB < narrow.IntGapB)
         Assert.True(FemmInterface.RunBLDirect(FemmFixture.Pancake(), FemmFixture.Steel, FemmFixture.Magnet, 20, _f.Repo) > 0)

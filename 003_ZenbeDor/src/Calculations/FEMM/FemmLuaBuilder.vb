@@ -96,9 +96,14 @@ Namespace Calculations.FEMM
             Dim coil = FringeProfileBuilder.ParseBProfile(IO.Path.Combine(workDir, "FemmCoil.txt"))
             If coil.Count > 0 Then res.IntCoilB = coil.Average(Function(p) p.B)
             If res.TotalBProfile.Count > 1 Then
-                Dim peak As Double = res.TotalBProfile.Max(Function(p) p.B)
-                res.Xmax82 = WidthAbove(res.TotalBProfile, 0.82 * peak)
-                res.Xmax70 = WidthAbove(res.TotalBProfile, 0.7 * peak)
+                ' As the B-H engine gives them: the one-sided excursion at which B averaged over the
+                ' winding height falls below 82 % / 70 % of its maximum.
+                Dim zs = res.TotalBProfile.Select(Function(p) p.Position).ToArray()
+                Dim bl = CoilBLIntegrator.Integrate(zs, res.TotalBProfile.Select(Function(p) p.B).ToArray(),
+                                                    CoilBLIntegrator.BuildLambda(zs, CoilProfile.Uniform, design.WindingHeight, 0, 1, 1),
+                                                    0.0, True, design.WindingHeight)
+                res.Xmax82 = bl.Xmax82
+                res.Xmax70 = bl.Xmax70
             End If
             Dim bKnee As Double = If(steelMat.BHPoints IsNot Nothing AndAlso steelMat.BHPoints.Count > 0, steelMat.BHPoints.Max(Function(p) p.B), steelMat.Bsat)
             Dim poleSat As Double, bpSat As Double, fpSat As Double
@@ -121,13 +126,6 @@ Namespace Calculations.FEMM
             pk = pts.Max(Function(p) p.B)
             If bKnee > 0 Then pct = avg / bKnee * 100.0
         End Sub
-
-        ''' <summary>Distance between the first and last profile points at or above the level.</summary>
-        Private Shared Function WidthAbove(profile As List(Of FemmProfilePoint), level As Double) As Double
-            Dim above = profile.Where(Function(p) p.B >= level).ToList()
-            If above.Count < 2 Then Return 0.0
-            Return above.Last().Position - above.First().Position
-        End Function
 
         ''' <summary>
         ''' Opens the pancake model in FEMM for inspection with the design's materials and returns

@@ -40,14 +40,13 @@ Public Class FemmResults
     Public Property BLDirect As Double = 0
 
     ''' <summary>
-    ''' Breite des bei 82% Peak-Wert,
-    ''' wird entlang Gap-Center-Z berechnet
+    ''' Einseitiger Hub ab Gap-Mitte, bei dem das über die Wicklungshöhe gemittelte B unter 82%
+    ''' seines Maximums fällt (wie CoilBLIntegrator in der B-H-Rechnung)
     ''' </summary>
     Public Property Xmax82 As Double = 0
 
     ''' <summary>
-    ''' Breite des bei 70% Peak-Wert,
-    ''' wird entlang Gap-Center-Z berechnet
+    ''' Wie Xmax82, bei 70%
     ''' </summary>
     Public Property Xmax70 As Double = 0
 
