@@ -221,6 +221,9 @@ Partial Public Class MainWindow
             ' The sweep runs on a thread-pool thread and the UI thread awaits it without
             ' blocking. The returned string is the final message shown to the user.
             Dim result As String = Await Task.Run(Function() FringeProfileBuilder.RunSweepAsync(materialName, "Pancake", Owner._bhRepo, repository, progress, cancelToken, useTPole.Value, fpthValues, shaftODRatios).Result)
+            ' The B-H engine reads profiles through FringeProfileReader, which counts them when
+            ' initialised: it is initialised again so the next calculation uses the stored ones.
+            FringeProfileReader.Initialise(Owner._dbContext)
 
             ' Disposed and cleared as soon as the sweep returns, so a later CancelSweep sees
             ' Nothing and does nothing.
