@@ -490,11 +490,11 @@ Public Class Model
             If rs <= 0 OrElse areaS <= 0 Then Continue For
             Dim rRing = 2 * Math.PI * rs / (ring.Mat.Sigma * 1000000.0 * areaS)
             Dim lRing = Mu0 * rs * Math.Max(Math.Log(8 * rs / Math.Sqrt(areaS / Math.PI)) - 1.75, 0.1)
-            ' A ring around the core at a height where the coil's core flux still runs axially
-            ' links that share of it (a transformer through the core); any ring also couples
-            ' through air by its overlap with the coil.
+            ' A ring (or cap) reaching out to the gap at a height where the coil's core flux still
+            ' runs axially links that share of it (a transformer through the core); any ring also
+            ' couples through air by its overlap with the coil.
             Dim mCore As Double = 0
-            If Gaps.Count > 0 AndAlso ring.R1 >= MainGap().RIn - 0.01 Then mCore = ShareAbove((ring.Z1 + ring.Z2) / 2)
+            If Gaps.Count > 0 AndAlso ring.R2 >= MainGap().RIn - 0.01 Then mCore = ShareAbove((ring.Z1 + ring.Z2) / 2)
             Dim pc As Complex = k * eta * pCore * fEddy
             Dim overlap = Math.Max(0, Math.Min(ring.Z2, c.Z2) - Math.Max(ring.Z1, c.Z1)) / Math.Max(c.Z2 - c.Z1, 0.000001)
             Dim mAir = overlap * Math.Min(rs, rc) / Math.Max(rs, rc) * Math.Sqrt(lRing * n * n * pSol)

@@ -125,16 +125,21 @@ Public Class FemmTests
     End Sub
 
     <Fact>
-    Public Sub LxFISweep_GivesAPointPerGridCell_AndEddyCurrentsLowerLAtHigherFrequency()
-        Dim res = FemmInterface.RunLxFISweep_Pancake(FemmFixture.Pancake(), FemmFixture.Steel, FemmFixture.Magnet, 20, _f.Repo,
-                                                     New List(Of Double) From {-2, 0, 2}, New List(Of Double) From {100, 2000},
-                                                     New List(Of Double) From {1}, True, Nothing, 6.0, 0.0)
+    Public Sub LxFISweep_GivesAPointPerGridCell_AndEddyCurrentsAndACopperCapLowerL()
+        Dim sweep = Function(cap As FemmLuaBuilder_LxFI.ShortingConfig) FemmInterface.RunLxFISweep_Pancake(
+            FemmFixture.Pancake(), FemmFixture.Steel, FemmFixture.Magnet, 20, _f.Repo, New List(Of Double) From {-2, 0, 2},
+            New List(Of Double) From {100, 1000}, New List(Of Double) From {1}, True, cap, 6.0, 0.0)
+        Dim res = sweep(Nothing)
         Assert.True(res.Success, res.DiagnosticStatus)
         Assert.Equal(6, res.Points.Count)
         Assert.Contains("DONE", res.StatusLines)
         Dim at0 = res.Points.Where(Function(p) p.X_mm = 0).ToList()
         Assert.True(at0.All(Function(p) p.L_H > 0))
-        Assert.True(at0.Single(Function(p) p.Freq_Hz = 2000).L_H < at0.Single(Function(p) p.Freq_Hz = 100).L_H)
+        Assert.True(at0.Single(Function(p) p.Freq_Hz = 1000).L_H < at0.Single(Function(p) p.Freq_Hz = 100).L_H)
+        ' A copper cap on the pole (a disc from the axis) is a shorted turn at every coil position.
+        Dim capped = sweep(New FemmLuaBuilder_LxFI.ShortingConfig With {.CapPresent = True, .CapThickness_mm = 0.2, .CapHeight_mm = 3})
+        Dim at1k = Function(r As FemmInterface.LxFIResult) r.Points.Where(Function(p) p.Freq_Hz = 1000).Select(Function(p) p.L_H).ToArray()
+        Assert.All(at1k(capped).Zip(at1k(res)), Sub(l) Assert.True(l.First < l.Second))
     End Sub
 
     <Fact>
