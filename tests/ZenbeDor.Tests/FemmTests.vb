@@ -4,7 +4,7 @@ Imports ZenbeDor.Calculations.FEMM
 Imports ZenbeDor.Models
 
 ''' <summary>
-''' A database with one steel (B-H curve) and one ferrite magnet, a private work folder, and the
+''' A database with one steel (B-H curve), a ferrite and an NdFeB magnet, a private work folder, and the
 ''' FE-program path setting pointed at stubs/FemmStub (built beside the tests).
 ''' </summary>
 Public Class FemmFixture
@@ -15,6 +15,7 @@ Public Class FemmFixture
     Public ReadOnly Repo As MaterialBHRepository
     Public Const Steel As String = "Test 1010"
     Public Const Magnet As String = "Test Y30"
+    Public Const NdMagnet As String = "Test N35"
 
     Public Sub New()
         Directory.CreateDirectory(Folder)
@@ -29,6 +30,7 @@ Public Class FemmFixture
         Next
         Repo.SaveSteelCurvePoints(sid, curve)
         Repo.InsertMagnetMaterial(New MagnetBHMaterial With {.Name = Magnet, .Category = "Ferrite", .Br_Tesla = 0.39, .Hc_Am = 240000, .MuRec = 1.05, .Source = "", .Notes = ""})
+        Repo.InsertMagnetMaterial(New MagnetBHMaterial With {.Name = NdMagnet, .Category = "NdFeB", .Br_Tesla = 1.2, .Hc_Am = 900000, .MuRec = 1.05, .Source = "", .Notes = ""})
         FemmInterface.FemmExePath = Path.Combine(AppContext.BaseDirectory, If(OperatingSystem.IsWindows(), "FemmStub.exe", "FemmStub"))
         FemmInterface.WorkDir = Path.Combine(Folder, "SpeaDFEMM")
         FemmInterface.MaterialRepository = Repo
@@ -80,12 +82,19 @@ Public Class FemmTests
     End Sub
 
     <Fact>
-    Public Sub PancakeSimulation_GivesGapProfile_AndAWiderGapGivesLessField()
+    Public Sub PancakeSimulation_GivesGapProfile_XmaxAsTheBHEngine_AndAWiderGapGivesLessField()
         Dim narrow = FemmInterface.RunSimulation(FemmFixture.Pancake(27.0), FemmFixture.Steel, FemmFixture.Magnet, 20, _f.Repo)
         Assert.True(narrow.Success, narrow.ErrorMessage)
         Assert.True(narrow.GapBProfile.Count >= 10)
         Assert.InRange(narrow.IntGapB, 0.1, 3.0)
         Assert.True(narrow.IntCoilB > 0)
+        ' Xmax82 is the one-sided excursion on both sides of the Motor page's Diff column.
+        Dim bh = Calculations.MotorCalculatorBH.Calculate(New Calculations.MotorCalculatorBH.MotorInputBH With {
+            .Geometry = Calculations.MotorCalculatorBH.MotorGeometry.Standard, .FrontplateOD = 100, .FrontplateID = 27, .FrontplateThickness = 6,
+            .MagnetOD = 100, .MagnetID = 50, .MagnetThickness = 15, .BackplateOD = 100, .BackplateThickness = 6,
+            .PoleDiameter = 25, .PoleExtension = 1, .WindingHeight = 12, .VCID = 25.6, .Turns = 80,
+            .MagnetMaterialName = FemmFixture.Magnet, .SteelMaterialName = FemmFixture.Steel, .OperatingTemp = 20}, _f.Context)
+        Assert.InRange(narrow.Xmax82 / bh.Xmax82, 0.8, 1.2)
         Dim wide = FemmInterface.RunSimulation(FemmFixture.Pancake(29.0), FemmFixture.Steel, FemmFixture.Magnet, 20, _f.Repo)
         Assert.True(wide.IntGapB < narrow.IntGapB)
         Assert.True(FemmInterface.RunBLDirect(FemmFixture.Pancake(), FemmFixture.Steel, FemmFixture.Magnet, 20, _f.Repo) > 0)
@@ -101,7 +110,7 @@ Public Class FemmTests
     End Sub
 
     <Fact>
-    Public Sub CYokeSweep_WritesOneCsvRowPerCase()
+    Public Sub CYokeSweep_WritesOneCsvRowPerCase_AndRunFemmTakesTheDesignMagnet()
         Dim cfg As New CYokeFemmSweepEngine.SweepConfig With {
             .BaseInput = FemmFixture.CYoke(), .SteelName = FemmFixture.Steel, .MagnetName = FemmFixture.Magnet, .Temperature = 20}
         cfg.ParameterRanges.Add(New CYokeFemmSweepEngine.ParameterRange With {.Name = "TopDiskTH", .FromValue = 4, .ToValue = 5, .StepValue = 1})
@@ -110,19 +119,37 @@ Public Class FemmTests
         Assert.Equal(2, res.CasesSucceeded)
         Assert.Equal(3, File.ReadAllLines(res.OutputCsvPath).Length)
         Assert.True(res.Rows(0).FemmResult.Pg.IsActive AndAlso res.Rows(0).FemmResult.GapFluxDensity > 0)
+        ' The Motor page's C-yoke Run FEMM after these ferrite runs, on the same design with NdFeB.
+        Dim nd = FemmLuaBuilder_CYoke.RunAndParseCYoke(FemmFixture.CYoke(), FemmFixture.Steel, FemmFixture.NdMagnet)
+        Assert.True(nd.GapFluxDensity > 2 * res.Rows(1).FemmResult.GapFluxDensity)
     End Sub
 
     <Fact>
-    Public Sub LxFISweep_GivesAPointPerGridCell_AndEddyCurrentsLowerLAtHigherFrequency()
-        Dim res = FemmInterface.RunLxFISweep_Pancake(FemmFixture.Pancake(), FemmFixture.Steel, FemmFixture.Magnet, 20, _f.Repo,
-                                                     New List(Of Double) From {-2, 0, 2}, New List(Of Double) From {100, 2000},
-                                                     New List(Of Double) From {1}, True, Nothing, 6.0, 0.0)
+    Public Sub LxFISweep_GivesAPointPerGridCell_AndEddyCurrentsAndACopperCapLowerL()
+        Dim sweep = Function(cap As FemmLuaBuilder_LxFI.ShortingConfig) FemmInterface.RunLxFISweep_Pancake(
+            FemmFixture.Pancake(), FemmFixture.Steel, FemmFixture.Magnet, 20, _f.Repo, New List(Of Double) From {-2, 0, 2},
+            New List(Of Double) From {100, 1000}, New List(Of Double) From {1}, True, cap, 6.0, 0.0)
+        Dim res = sweep(Nothing)
         Assert.True(res.Success, res.DiagnosticStatus)
         Assert.Equal(6, res.Points.Count)
         Assert.Contains("DONE", res.StatusLines)
         Dim at0 = res.Points.Where(Function(p) p.X_mm = 0).ToList()
         Assert.True(at0.All(Function(p) p.L_H > 0))
-        Assert.True(at0.Single(Function(p) p.Freq_Hz = 2000).L_H < at0.Single(Function(p) p.Freq_Hz = 100).L_H)
+        Assert.True(at0.Single(Function(p) p.Freq_Hz = 1000).L_H < at0.Single(Function(p) p.Freq_Hz = 100).L_H)
+        ' A copper cap on the pole (a disc from the axis) is a shorted turn at every coil position.
+        Dim capped = sweep(New FemmLuaBuilder_LxFI.ShortingConfig With {.CapPresent = True, .CapThickness_mm = 0.2, .CapHeight_mm = 3})
+        Dim at1k = Function(r As FemmInterface.LxFIResult) r.Points.Where(Function(p) p.Freq_Hz = 1000).Select(Function(p) p.L_H).ToArray()
+        Assert.All(at1k(capped).Zip(at1k(res)), Sub(l) Assert.True(l.First < l.Second))
+    End Sub
+
+    <Fact>
+    Public Sub LeXSweep_MagnetostaticLeIsIncremental_AsTheAcLeAtLowFrequency()
+        ' The Le(x) page's default mode (f = 0) against its AC mode at 100 Hz, at rest.
+        Dim le = Function(f As Double) FemmInterface.SolveLeXSweep_Pancake(FemmFixture.Pancake(), FemmFixture.Steel, FemmFixture.Magnet, 20,
+                                                                           _f.Repo, New List(Of Double) From {0}, 0.01, f)
+        Dim dc = le(0), ac = le(100)
+        Assert.Equal({0.0}, dc.X_mm)
+        Assert.InRange(dc.Le_H(0) / ac.Le_H(0), 0.5, 2.0)
     End Sub
 
     <Fact>
