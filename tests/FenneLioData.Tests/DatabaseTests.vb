@@ -55,7 +55,7 @@ Public Class ProgramLoadTests
     Public Sub NewDatabaseFillsEveryListTheProgramsRead()
         Using db As New TempDatabase()
             Dim ctx = db.Context
-            Assert.Equal({"Aluminium 1350"}, New WireTypeRepository(ctx).GetIncludedCategoryNames())
+            Assert.Equal({"Aluminium 1350", "Copper ETP"}, New WireTypeRepository(ctx).GetIncludedCategoryNames())
             Assert.NotEmpty(New VCIDSizeRepository(ctx).GetForGui())
             Assert.NotEmpty(New FormerMaterialRepository(ctx).GetDefaultCategoryItems())
             Assert.NotEmpty(New CollarMaterialRepository(ctx).GetForGui())
