@@ -7,23 +7,7 @@ Imports Microsoft.IdentityModel.Tokens
 ''' LocalApplicationData (XDG_DATA_HOME on Linux, LOCALAPPDATA on Windows).
 ''' </summary>
 Public Class LicenceClientTests
-    Implements IDisposable
-
-    Private ReadOnly _root As String = Path.Combine(Path.GetTempPath(), "galnelia-tests-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _oldXdg As String = Environment.GetEnvironmentVariable("XDG_DATA_HOME")
-    Private ReadOnly _oldLocal As String = Environment.GetEnvironmentVariable("LOCALAPPDATA")
-
-    Public Sub New()
-        Directory.CreateDirectory(_root)
-        Environment.SetEnvironmentVariable("XDG_DATA_HOME", _root)
-        Environment.SetEnvironmentVariable("LOCALAPPDATA", _root)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("XDG_DATA_HOME", _oldXdg)
-        Environment.SetEnvironmentVariable("LOCALAPPDATA", _oldLocal)
-        Directory.Delete(_root, True)
-    End Sub
+    Inherits TempLocalAppData
 
     ''' <summary>Writes FENNELIO.lic where CheckLicence looks for it.</summary>
     Private Sub WriteLicenceFile(content As String)

@@ -3,23 +3,7 @@
 ''' and the licences listed as cards, from a fresh temporary LocalApplicationData.
 ''' </summary>
 Public Class CredentialStoreTests
-    Implements IDisposable
-
-    Private ReadOnly _root As String = Path.Combine(Path.GetTempPath(), "licensemanager-tests-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _oldXdg As String = Environment.GetEnvironmentVariable("XDG_DATA_HOME")
-    Private ReadOnly _oldLocal As String = Environment.GetEnvironmentVariable("LOCALAPPDATA")
-
-    Public Sub New()
-        Directory.CreateDirectory(_root)
-        Environment.SetEnvironmentVariable("XDG_DATA_HOME", _root)
-        Environment.SetEnvironmentVariable("LOCALAPPDATA", _root)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("XDG_DATA_HOME", _oldXdg)
-        Environment.SetEnvironmentVariable("LOCALAPPDATA", _oldLocal)
-        Directory.Delete(_root, True)
-    End Sub
+    Inherits TempLocalAppData
 
     <Fact>
     Public Sub ListsReadableLicenceFilesAndSkipsCorruptOnes()
