@@ -160,7 +160,10 @@ Partial Public Class MainWindow
                     Case "extended" : geoValue = "Extended"
                     Case Else : geoValue = "Standard"
                 End Select
-                ' MotorGeometry control may be a Button (actual type) or ComboBox
+                ' MotorGeometry control may be a Button (actual type) or ComboBox. SuppressGeomChange
+                ' keeps the geometry handler from prompting and loading its defaults over the
+                ' file's values; the labels and rows are updated below.
+                designData.SuppressGeomChange = True
                 If TypeOf geoCtrl Is ComboBox Then
                     Dim combo = CType(geoCtrl, ComboBox)
                     For Each item In combo.Items
@@ -175,6 +178,7 @@ Partial Public Class MainWindow
                     ' When the control is a button, the geometry is shown only as its caption.
                     CType(geoCtrl, Button).Content = geoValue
                 End If
+                designData.SuppressGeomChange = False
                 ' Update label text ("Cup Height" vs "Pole Height") and ring row visibility
                 UpdateMotorLabelsForGeometry(designData, geoValue)
                 UpdateTPoleShaftVisibility(designData, geoValue)

@@ -46,7 +46,8 @@ Partial Public Class MainWindow
                         System.Globalization.CultureInfo.InvariantCulture,
                         ambientTemp)
 
-        ' Both materials are required for every path: each run and geometry check passes them on.
+        ' Both materials are required for every path: each run and geometry check passes them on,
+        ' except BL direct, which takes the last run's (the full solve just before it).
         Dim magnetType As String = GetComboValue(designData, "MagnetType")
         Dim metalMaterial As String = GetComboValue(designData, "MetalMaterial")
         If String.IsNullOrEmpty(magnetType) OrElse String.IsNullOrEmpty(metalMaterial) Then
@@ -331,7 +332,8 @@ Partial Public Class MainWindow
                         ' out for the result afterwards.
                         lblStatus.Text &= "  |  Running BL direct…"
                         ' A second, separate FEMM run that gets its dimensions one by one; TPSD,
-                        ' vents, bump depth and the selected materials are not passed.
+                        ' vents, bump depth and the selected materials are not passed: it takes
+                        ' the materials of the full solve just above.
                         Dim bl As Double = Await Task.Run(
                             Function() FemmLuaBuilder.RunAndParseBLDirect(
                                 gs.FrontplateOD, gs.FrontplateThickness,

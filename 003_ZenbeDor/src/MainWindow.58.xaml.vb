@@ -75,8 +75,9 @@ Partial Public Class MainWindow
         End Sub
 
         Friend Sub OnMotorGeometryChanged(s As Object, e As SelectionChangedEventArgs)
-            ' The flag is raised only while this handler restores a cancelled choice. Returning
-            ' here stops that restore from re-entering the handler and prompting again.
+            ' The flag is raised while this handler restores a cancelled choice, and while a design
+            ' file or SPD import writes its own values. Returning here stops the restore from
+            ' re-entering the handler, and a load from being reset to defaults.
             If ParentHandlers.Config.SuppressGeomChange Then Return
 
             ' When no item is selected, the geometry is treated as Standard.

@@ -500,7 +500,10 @@ Partial Public Class SpiderDesignControl
                                            If animCache IsNot Nothing Then _feaResult = animCache.NearestFrame(slDisplacement.Value)
                                            UpdateFEAStatus()
                                            ' A sweep that ends without a valid curve shows the curve's error.
-                                           If kmsCurve IsNot Nothing AndAlso Not kmsCurve.Valid AndAlso tbFEAStatus IsNot Nothing Then tbFEAStatus.Text = kmsCurve.ErrorMessage : tbFEAStatus.Foreground = New SolidColorBrush(Color.FromRgb(180, 20, 20))
+                                           If kmsCurve IsNot Nothing AndAlso Not kmsCurve.Valid AndAlso tbFEAStatus IsNot Nothing Then
+                                               tbFEAStatus.Text = kmsCurve.ErrorMessage
+                                               tbFEAStatus.Foreground = New SolidColorBrush(Color.FromRgb(180, 20, 20))
+                                           End If
                                            RefreshPopups()
                                        End Sub)
 

@@ -32,14 +32,15 @@ Public Class DatabaseTests
             ' that every step ran: M31 fills Nu_xy of the stiff-cloth cards seeded by M13.
             Dim nu = db.Context.ExecuteScalar(Of Double)("SELECT Nu_xy FROM Materials WHERE Name = 'Cloth Heavy Stiff'")
             Assert.Equal(0.3, nu)
-            ' A second run on the same file (each open in 003 and 004) changes no table's row count.
+            ' A second InitializeDatabase on the same file (the schema script, then the migrations
+            ' each open in 003 and 004 runs) changes no table's row count.
             Dim tables As New List(Of String)
             Using r = db.Context.ExecuteReader("SELECT name FROM sqlite_master WHERE type = 'table'")
                 While r.Read() : tables.Add(r.GetString(0)) : End While
             End Using
             Dim rowCounts = Function() tables.Select(Function(t) t & " " & db.Context.ExecuteScalar(Of Long)("SELECT COUNT(*) FROM [" & t & "]")).ToList()
             Dim before = rowCounts()
-            db.Context.RunMigrations()
+            db.Context.InitializeDatabase()
             Assert.Equal(before, rowCounts())
             Assert.Equal(13, db.Context.GetSchemaVersion())
         End Using

@@ -235,6 +235,10 @@ Public Class ReverseTests
             Assert.False(m.NeedsConversion)
             Assert.True(m.IsMetric)
 
+            ' A wire size of 0 (none given) is not AWG 0: it stays 0.
+            tok(14) = "0" : File.WriteAllLines(p, tok)
+            Assert.Equal(0.0, SPDFileReader.ReadFile(p).WireSize)
+
             Assert.Throws(Of InvalidDataException)(Function() SPDFileReader.ReadFile(p & ".missing"))
         Finally
             File.Delete(p)

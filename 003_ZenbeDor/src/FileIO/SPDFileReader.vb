@@ -2,8 +2,8 @@ Namespace FileIO
 ''' <summary>
 ''' Reads a VB6 .SPD design into an SPDDesign for the import window. The file itself is parsed by
 ''' Comparison.SpdImporter, which already converts every length to mm, so a design read here is
-''' metric; ConvertToMetric converts any part group still marked "(in)". An AWG wire size becomes
-''' its diameter in mm by the wire database's AWG rule.
+''' metric; ConvertToMetric converts any part group still marked "(in)". An AWG wire size above 0
+''' becomes its diameter in mm by the wire database's AWG rule; a size of 0 (none given) stays 0.
 ''' </summary>
 Public Class SPDFileReader
 
@@ -17,7 +17,7 @@ Public Class SPDFileReader
             .FileName = path,
             .VCID = src.VCID,
             .WindingHeight = src.WindingHeight,
-            .WireSize = If(Data.WireDatabase.IsMetricByName(src.WireFileName), src.WireAWGOrSize, Data.WireDatabase.AwgToDiamMm(src.WireAWGOrSize)),
+            .WireSize = If(Data.WireDatabase.IsMetricByName(src.WireFileName) OrElse src.WireAWGOrSize <= 0, src.WireAWGOrSize, Data.WireDatabase.AwgToDiamMm(src.WireAWGOrSize)),
             .WireDB = src.WireFileName,
             .FrontplateOuterDiameter = src.FPOD,
             .FrontplateThickness = src.FPTH,

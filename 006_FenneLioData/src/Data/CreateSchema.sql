@@ -336,8 +336,8 @@ INSERT OR IGNORE INTO Categories (SupplierId, TableName, CategoryName, MaterialT
 -- Filed under the first conductor name (WireConductorMaterials by name), the Wire Type 003 starts with.
 -- Round copper wire 0.20 mm under 'Copper ETP': R = 1.72e-8 / (pi * 0.1e-3^2) ohm/m, 8.96 g/cm3.
 INSERT INTO WireTypes (SupplierId, CategoryName, SortOrder, SizeIndex, Diameter, Resistance, Weight, OuterDiameter, IncludeInProgram, Notes)
-    SELECT 1, 'Aluminium 1350', 1, 1, 0.20, 0.9008, 0.0848, 0.226, 1, 'Seed row'
-    UNION ALL SELECT 1, 'Copper ETP', 1, 1, 0.20, 0.5475, 0.2815, 0.226, 1, 'Seed row'
+    SELECT * FROM (SELECT 1, 'Aluminium 1350', 1, 1, 0.20, 0.9008, 0.0848, 0.226, 1, 'Seed row'
+    UNION ALL SELECT 1, 'Copper ETP', 1, 1, 0.20, 0.5475, 0.2815, 0.226, 1, 'Seed row')
     WHERE NOT EXISTS (SELECT 1 FROM WireTypes);
 
 INSERT INTO VCIDSizes (SupplierId, CategoryName, SortOrder, SizeIndex, Diameter, Description)
