@@ -1597,7 +1597,7 @@ Public NotInheritable Class EdgeGeometry
                     d += Math.Abs(q.R2 - p.R2Rad) * 0.6
                     d += Math.Abs(q.Cx - p.R2Ctr) * 0.4
                 ElseIf p.Type = 5 OrElse p.Type = 6 Then
-                    d += Math.Abs(q.N - p.N_rolls) * 0.5
+                    d += Math.Abs(q.N - If(p.Type = 5, 2, p.N_rolls)) * 0.5
                 End If
                 ' An exact match found after other anchors have been added clears them, so that
                 ' match is always returned alone.
