@@ -209,7 +209,7 @@ Partial Public Class SpiderGeometry
         Dim bakedWarnings As New List(Of String)
         ' Each failed limit adds one entry. If any entry exists the method returns with Valid
         ' False before the per-roll arrays below are allocated, and no Kms is computed.
-        If p.N < 1 OrElse p.N > 9 Then
+        If p.N < 4 OrElse p.N > 9 Then
             bakedWarnings.Add($"N={p.N} (baked 4-9)")
         End If
         If p.T < 0.2 OrElse p.T > 0.8 Then
