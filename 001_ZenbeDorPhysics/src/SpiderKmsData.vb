@@ -185,6 +185,7 @@ Public Class SpiderKmsData
         ' infinitely far away. Dir is not part of the distance.
         If profile <> c.Profile Then Return Double.PositiveInfinity
         Dim d As Double = 0
+        d += Sq((hpp - c.Hpp) / Scale("Hpp"))
         d += Sq((t - c.T) / Scale("T"))
         d += Sq((n - c.N) / Scale("N"))
         d += Sq((od - c.OD) / Scale("OD"))
