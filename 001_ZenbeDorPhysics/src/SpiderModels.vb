@@ -130,34 +130,34 @@ Partial Public Class SpiderGeometry
             a.N = CInt(tok(k)) : k += 1
             a.ID = CInt(tok(k)) : k += 1
             a.OD = CInt(tok(k)) : k += 1
-            a.H = CDbl(tok(k)) : k += 1
-            a.T = CDbl(tok(k)) : k += 1
+            a.H = Double.Parse(tok(k), System.Globalization.CultureInfo.InvariantCulture) : k += 1
+            a.T = Double.Parse(tok(k), System.Globalization.CultureInfo.InvariantCulture) : k += 1
             a.ang = CInt(tok(k)) : k += 1
             a.var = CInt(tok(k)) : k += 1
             a.dir = CInt(tok(k)) : k += 1
-            a.Rstart = CDbl(tok(k)) : k += 1
-            a.Rout = CDbl(tok(k)) : k += 1
+            a.Rstart = Double.Parse(tok(k), System.Globalization.CultureInfo.InvariantCulture) : k += 1
+            a.Rout = Double.Parse(tok(k), System.Globalization.CultureInfo.InvariantCulture) : k += 1
             ReDim a.lev(PF_NL - 1)
             For i = 0 To PF_NL - 1
-                a.lev(i) = CDbl(tok(k)) : k += 1
+                a.lev(i) = Double.Parse(tok(k), System.Globalization.CultureInfo.InvariantCulture) : k += 1
             Next
             ReDim a.Z(PF_NL - 1, PF_NT - 1)
             For r = 0 To PF_NL - 1
                 For c = 0 To PF_NT - 1
-                    a.Z(r, c) = CDbl(tok(k)) : k += 1
+                    a.Z(r, c) = Double.Parse(tok(k), System.Globalization.CultureInfo.InvariantCulture) : k += 1
                 Next
             Next
             ReDim a.S(PF_NL - 1, PF_NT - 1)
             For r = 0 To PF_NL - 1
                 For c = 0 To PF_NT - 1
-                    a.S(r, c) = CDbl(tok(k)) : k += 1
+                    a.S(r, c) = Double.Parse(tok(k), System.Globalization.CultureInfo.InvariantCulture) : k += 1
                 Next
             Next
             ReDim a.Sn(PF_NL - 1)
             For i = 0 To PF_NL - 1
-                a.Sn(i) = CDbl(tok(k)) : k += 1
+                a.Sn(i) = Double.Parse(tok(k), System.Globalization.CultureInfo.InvariantCulture) : k += 1
             Next
-            If k < tok.Length Then a.SLen = CDbl(tok(k))
+            If k < tok.Length Then a.SLen = Double.Parse(tok(k), System.Globalization.CultureInfo.InvariantCulture)
             _pf.Add(a)
         Next
     End Sub
@@ -286,10 +286,9 @@ Partial Public Class SpiderGeometry
         If rv < a.Rstart OrElse rv > a.Rout Then Return Double.NaN
         Dim tn = (rv - a.Rstart) / Math.Max(0.000001, (a.Rout - a.Rstart))
         Dim v = SamplePF(a.Z, a, tn, Math.Abs(disp))
-        ' Only the cross-direction fallback negates: a negative displacement served by a
-        ' positive-direction anchor returns -v. A negative-direction anchor's values are returned
-        ' as stored.
-        Return If(disp < 0 AndAlso a.dir = +1, -v, v)
+        ' Only the cross-direction fallback negates: a displacement served by an anchor of the
+        ' opposite direction returns -v. A same-direction anchor's values are returned as stored.
+        Return If((disp < 0 AndAlso a.dir = +1) OrElse (disp >= 0 AndAlso a.dir = -1), -v, v)
     End Function
 
     ''' <summary>
