@@ -1,4 +1,4 @@
-Public Class BigGraphCurve
+Partial Public Class BigGraphCurve
     Public SlotN As Integer
     Public Name As String
     Public SplFile As String
