@@ -239,9 +239,9 @@ Namespace Calculations
                 If integratedB(i) < level82 AndAlso xRight82 = 0.0 Then xRight82 = Math.Abs(bX(i))
                 If integratedB(i) < level70 AndAlso xRight70 = 0.0 Then xRight70 = Math.Abs(bX(i))
             Next
-            ' Symmetric distance (min of both sides)
-            res.Xmax82 = Math.Min(xLeft82, xRight82)
-            res.Xmax70 = Math.Min(xLeft70, xRight70)
+            ' Symmetric distance (min of the sides where a drop was found)
+            res.Xmax82 = If(xLeft82 = 0.0, xRight82, If(xRight82 = 0.0, xLeft82, Math.Min(xLeft82, xRight82)))
+            res.Xmax70 = If(xLeft70 = 0.0, xRight70, If(xRight70 = 0.0, xLeft70, Math.Min(xLeft70, xRight70)))
 
             Return res
         End Function
