@@ -427,11 +427,11 @@ Public Class CoilCalculator
         ' formerDensity, so formerDensity is treated as mass per square metre of wall.
         Dim formerWeight As Double = (Pi * (vcid * conversionFactor) * formerHeightMM / 1000000) * formerDensity
         Dim collarWeight As Double = 0.0
-        Dim collarLen As Double = formerHeight - windingHeight
+        Dim collarLen As Double = formerHeightMM - windingHeightMM
         ' A collar adds weight only when the former extends past the winding and a positive collar
         ' density is given; otherwise collarWeight stays 0.
         If collarLen > 0 AndAlso collarDensity > 0 Then
-            Dim collarDia As Double = vcid + (2 * formerThickness)
+            Dim collarDia As Double = vcidMM + (2 * formerThickness)
             collarWeight = (Pi * collarDia * collarLen / 1000000) * collarDensity
         End If
         Dim totalCoilWeight As Double = BC + formerWeight + collarWeight
@@ -613,9 +613,9 @@ Public Class CoilCalculator
         Dim BC As Double = Circum0r * ((wireWeight / stretchFactor * coilLFT_M) / unitWireL) / stretchFactor
         Dim formerWeight As Double = (Pi * (vcid * conversionFactor) * formerHeightMM / 1000000) * formerDensity
         Dim collarWeight As Double = 0.0
-        Dim collarLen As Double = formerHeight - windingHeight
+        Dim collarLen As Double = formerHeightMM - windingHeightMM
         If collarLen > 0 AndAlso collarDensity > 0 Then
-            Dim collarDia As Double = vcid + (2 * formerThickness)
+            Dim collarDia As Double = vcidMM + (2 * formerThickness)
             collarWeight = (Pi * collarDia * collarLen / 1000000) * collarDensity
         End If
         Dim totalCoilWeight As Double = BC + formerWeight + collarWeight
@@ -707,7 +707,7 @@ Public Class CoilCalculator
             Case "4 SVC", "4 DVC", "4 Bifilar", "4 Trifilar", "4 Quadfilar"
                 ' Closed form for four layers, with the constant terms collecting the per-layer
                 ' turn reductions and diameter steps.
-                windingHeightMM = 0.5 * wireDiaNested * ((targetLengthNested + 6 * formerMM * Pi + 43.982297150257104 * wireDiaNested * TR) / (Pi * (2 * formerMM + 2 * wireDiaNested * TR)))
+                windingHeightMM = 0.5 * wireDiaNested * ((targetLengthNested + 6 * formerMM * Pi + 43.982297150257104 * wireDiaNested * TR) / (Pi * (2 * formerMM + 3 * wireDiaNested * TR)))
             Case "6 SVC", "6 TVC", "6 Bifilar", "6 Trifilar", "6 Quadfilar"
                 windingHeightMM = (1 / 3) * wireDiaNested * ((targetLengthNested + 15 * formerMM * Pi + 172.78759594743863 * wireDiaNested * TR) / (Pi * (2 * formerMM + 5 * wireDiaNested * TR)))
             Case "8 SVC", "8 DVC", "8 QVC", "8 Bifilar", "8 Trifilar", "8 Quadfilar"
