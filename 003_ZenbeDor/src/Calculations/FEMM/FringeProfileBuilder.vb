@@ -1276,9 +1276,10 @@ Public Class FringeProfileBuilder
                     Next
 
                     ' Runs after all saturation profiles, because it needs both base and saturated
-                    ' profiles. It is passed completed by reference, so its per-point increments
-                    ' add to the count reported below.
-                    BuildSatCorrectionTable(topology, steelMat, bKnee, fringeRepo, progress, ct, startTime, completed, totalProfiles, errors)
+                    ' profiles. It is passed a copy of completed, so its per-point increments do
+                    ' not add to the profile count reported below.
+                    Dim corrCompleted As Integer = completed
+                    BuildSatCorrectionTable(topology, steelMat, bKnee, fringeRepo, progress, ct, startTime, corrCompleted, totalProfiles, errors)
                 End If  ' runSatPasses
             End Sub, ct)
         ' Measured after the worker finishes, so it covers FEMM time and repository writes.
