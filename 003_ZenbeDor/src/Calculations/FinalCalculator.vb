@@ -233,9 +233,10 @@ Namespace Calculations
                     result.Fme = result.BL / Math.Sqrt(input.DCR)
                 End If
 
-                ' ReSeries copies DCR, and ReParallel is a quarter of it, so 6.4 gives 1.6.
+                ' ReSeries copies DCR, and ReParallel divides it by the square of the coil count,
+                ' so 6.4 with 2 coils gives 1.6.
                 result.ReSeries = input.DCR
-                result.ReParallel = input.DCR / 4.0
+                result.ReParallel = If(n > 1, input.DCR / (n * n), input.DCR)
 
                 result.IsValid = True
 
