@@ -269,9 +269,9 @@ Public Module LeCalibrationBatch
     End Function
 
     Private Function EmitErrorRow(fname As String, errMsg As String) As String
-        ' Writes the quoted file name, 27 empty fields and the quoted message, so the file name
+        ' Writes the quoted file name, 28 empty fields and the quoted message, so the file name
         ' and the error text stay in separate cells.
-        Return CsvQ(fname) & String.Concat(Enumerable.Repeat(",", 27)) & CsvQ(errMsg)
+        Return CsvQ(fname) & String.Concat(Enumerable.Repeat(",", 29)) & CsvQ(errMsg)
     End Function
 
     Private Function CsvQ(s As String) As String
