@@ -117,7 +117,7 @@ Public Class MotorCalculator
         Public Property BackplateThicknessUsed As Double = 0D
         ''' <summary>
         ''' VPPOD, VPPEX, AirGapLength and PoleShaftDiameter are read back by the fringe-profile
-        ''' curve; the C-yoke routine never sets them, so they stay 0 there.
+        ''' curve; the C-yoke routine sets only AirGapLength and VPPEX, so the others stay 0 there.
         ''' </summary>
         Public Property VPPOD As Double = 0D
         Public Property VentHoleIdUsed As Double = 0D
@@ -178,7 +178,7 @@ Public Class MotorCalculator
         ' Geometry properties
         Public Property Asymmetry As Double = 0D
         ''' <summary>
-        ''' Set only by the standard routine; the fringe-profile curve divides it by FPTH to get its
+        ''' Set by the standard and C-yoke routines; the fringe-profile curve divides it by FPTH to get its
         ''' gap ratio.
         ''' </summary>
         Public Property AirGapLength As Double = 0D    ' Gap length
@@ -197,7 +197,8 @@ Public Class MotorCalculator
         Public Property IntegratedCoilB As Double
         ''' <summary>
         ''' Distance in mm from that centre to the nearer side where the windowed average first
-        ''' falls below 82% (or 70%) of its peak; 0 if either side never falls that low.
+        ''' falls below 82% (or 70%) of its peak; a side that never falls that low is ignored, and
+        ''' 0 means neither side does.
         ''' </summary>
         Public Property Xmax82 As Double = 0D
         Public Property Xmax70 As Double = 0D
@@ -856,9 +857,8 @@ Public Class MotorCalculator
         ' Create a new result object
         Dim result As New MotorResult()
         result.GeometryType = MotorGeometry.CYoke
-        ' No input checks come before these formulas. With BPOD not above FPOD, Lg is zero or
-        ' negative, and the divisions and logarithms give Infinity or NaN rather than an error
-        ' message.
+        ' BPOD must be above FPOD so that Lg is positive; otherwise the routine returns an error
+        ' message before the divisions and logarithms below.
         Try
             ' Extract input properties
             Dim FPOD As Double = input.FPOD
@@ -889,8 +889,14 @@ Public Class MotorCalculator
             ' Calculate gap dimensions for C-yoke geometry
             Dim Lg As Double = (BPOD - FPOD) / 2
             ' The gap lies between FPOD and BPOD, so BPOD 60 and FPOD 56 give Lg 2. AirGapLength
-            ' is not set, so the fringe-profile curve sees a gap ratio of 0.
+            ' and VPPEX are set so the fringe-profile curve sees this gap.
+            If BPOD <= FPOD Then
+                result.ErrorMessage = "Backplate OD must be greater than Frontplate OD"
+                Return result
+            End If
             result.GapWidth = Lg
+            result.AirGapLength = Lg
+            result.VPPEX = input.PPEX
 
             ' Calculate permeance parts for C-yoke (slightly different than standard)
             Dim Pg As Double = Pi * (FPOD + Lg) * (FPTH / Lg) ' Gap Permeance
@@ -1314,10 +1320,10 @@ Public Class MotorCalculator
         Next
 
         ' Take the smaller magnitude (shorter distance)
-        result.Xmax82 = Math.Min(xmax82Pos, xmax82Neg)
+        result.Xmax82 = If(xmax82Pos = 0, xmax82Neg, If(xmax82Neg = 0, xmax82Pos, Math.Min(xmax82Pos, xmax82Neg)))
         ' Min picks the nearer crossing, so +3.2 and −3.5 give 3.2. If one side never falls below
-        ' its target, its 0 wins and Xmax is 0.
-        result.Xmax70 = Math.Min(xmax70Pos, xmax70Neg)
+        ' its target, the other side's crossing is used; Xmax is 0 only when neither side falls.
+        result.Xmax70 = If(xmax70Pos = 0, xmax70Neg, If(xmax70Neg = 0, xmax70Pos, Math.Min(xmax70Pos, xmax70Neg)))
     End Sub
 
 End Class
