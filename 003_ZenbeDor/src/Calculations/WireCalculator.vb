@@ -144,9 +144,9 @@ Namespace Calculations
             ' The loose rules apply in order: anything containing "copper" or exactly "cu" maps to
             ' Copper ETP, "alum" to Aluminium 1350 and "ccaw" to CCAW 15% (USA); e.g. " CU " trims
             ' to "cu" and resolves to Copper ETP.
-            If s.Contains("copper") OrElse s = "cu" Then Return GetConductor("Copper ETP")
-            If s.Contains("alum") Then Return GetConductor("Aluminium 1350")
-            If s.Contains("ccaw") Then Return GetConductor("CCAW 15% (USA)")
+            If s.Contains("copper") OrElse s = "cu" Then Return Conductors.FirstOrDefault(Function(c) String.Equals(c.Name, "Copper ETP", StringComparison.OrdinalIgnoreCase))
+            If s.Contains("alum") Then Return Conductors.FirstOrDefault(Function(c) String.Equals(c.Name, "Aluminium 1350", StringComparison.OrdinalIgnoreCase))
+            If s.Contains("ccaw") Then Return Conductors.FirstOrDefault(Function(c) String.Equals(c.Name, "CCAW 15% (USA)", StringComparison.OrdinalIgnoreCase))
             Return Nothing
         End Function
 
