@@ -1,6 +1,8 @@
 Option Strict On
 Option Explicit On
 
+Imports System.Globalization
+
 Namespace Calibration
 
     ''' <summary>
@@ -139,19 +141,20 @@ Namespace Calibration
             ' and tesla-metre values use F4, peak B uses F3, and percentages and seconds use F2.
             ' For example, 3.14159 with F2 becomes 3.14. Only the three name fields and
             ' ErrorMessage go through CsvEscape.
+            Dim ic As CultureInfo = CultureInfo.InvariantCulture
             Return String.Join(",", {
                 CsvEscape(PresetName), CsvEscape(SteelMaterial), CsvEscape(MagnetMaterial),
-                Status.ToString(), ElapsedSeconds.ToString("F2"),
-                BH_Bg.ToString("F1"), FEMM_Bg.ToString("F1"), Diff_Bg.ToString("F2"),
-                BH_IntCoilB.ToString("F4"), FEMM_IntCoilB.ToString("F4"), Diff_IntCoilB.ToString("F2"),
-                BH_BL.ToString("F4"), FEMM_BL.ToString("F4"), Diff_BL.ToString("F2"),
-                FEMM_BLDirect.ToString("F4"), Diff_BLDirect.ToString("F2"),
-                BH_FPSat.ToString("F2"), FEMM_FPSat.ToString("F2"), Diff_FPSat.ToString("F2"),
-                BH_BPSat.ToString("F2"), FEMM_BPSat.ToString("F2"), Diff_BPSat.ToString("F2"),
-                BH_PoleSat.ToString("F2"), FEMM_PoleSat.ToString("F2"), Diff_PoleSat.ToString("F2"),
-                FEMM_FPPeakB.ToString("F3"), FEMM_BPPeakB.ToString("F3"), FEMM_PolePeakB.ToString("F3"),
-                BH_Iterations.ToString(), If(BH_Converged, "Yes", "No"),
-                BH_Br_Used.ToString("F4"), BH_SigT.ToString("F4"), BH_SigP.ToString("F4"),
+                Status.ToString(), ElapsedSeconds.ToString("F2", ic),
+                BH_Bg.ToString("F1", ic), FEMM_Bg.ToString("F1", ic), Diff_Bg.ToString("F2", ic),
+                BH_IntCoilB.ToString("F4", ic), FEMM_IntCoilB.ToString("F4", ic), Diff_IntCoilB.ToString("F2", ic),
+                BH_BL.ToString("F4", ic), FEMM_BL.ToString("F4", ic), Diff_BL.ToString("F2", ic),
+                FEMM_BLDirect.ToString("F4", ic), Diff_BLDirect.ToString("F2", ic),
+                BH_FPSat.ToString("F2", ic), FEMM_FPSat.ToString("F2", ic), Diff_FPSat.ToString("F2", ic),
+                BH_BPSat.ToString("F2", ic), FEMM_BPSat.ToString("F2", ic), Diff_BPSat.ToString("F2", ic),
+                BH_PoleSat.ToString("F2", ic), FEMM_PoleSat.ToString("F2", ic), Diff_PoleSat.ToString("F2", ic),
+                FEMM_FPPeakB.ToString("F3", ic), FEMM_BPPeakB.ToString("F3", ic), FEMM_PolePeakB.ToString("F3", ic),
+                BH_Iterations.ToString(ic), If(BH_Converged, "Yes", "No"),
+                BH_Br_Used.ToString("F4", ic), BH_SigT.ToString("F4", ic), BH_SigP.ToString("F4", ic),
                 CsvEscape(ErrorMessage)
             })
         End Function
