@@ -192,9 +192,9 @@ Public Class WireDatabase
         Dim candidates As List(Of WireEntry) = Nothing
         If Not _fileMap.TryGetValue(key, candidates) Then Return Nothing
         ' For metric files ClosestMatch uses DiameterMm; for imperial uses AWG (properly set).
-        ' This is called with a diameter; if the file is imperial the AWG will be wrong —
-        ' caller should prefer LookupByFileAndAWG for imperial files.
-        Return ClosestMatch(candidates, diamMm)
+        ' This is called with a diameter; for imperial files it is converted to an AWG number
+        ' before matching.
+        Return ClosestMatch(candidates, If(candidates(0).IsMetric, diamMm, DiamMmToAwg(diamMm)))
     End Function
 
     ''' <summary>All entries for a specific wir file key (normalized).</summary>
