@@ -290,7 +290,7 @@ Partial Public Class EdgeDesignControl
             Case Else
                 ' Type 1 always bows downward; other types follow the first-roll choice.
                 Dim sgn As Double = If(p.Type = 1 OrElse Not p.FirstRollUp, -1.0, 1.0)
-                For i = 0 To OverlayAlpha
+                For i = 0 To 80
                     Dim x As Double = aw * i / 80
                     pts.Add(New Point(x, sgn * ArcHalfWave(x, aw, Hpp) * Hpp))
                 Next
@@ -566,10 +566,10 @@ Partial Public Class EdgeDesignControl
         ' The surround mass is also kept in _lastSurrMassG for use outside this function.
         _lastSurrMassG = m.MSurr
         m.VoiceCoilMass = ParseSafe(tbVCMass, 2.5)
-        ' Half the roll counts toward the moving mass. The outer lip is left out, and MDust enters
-        ' neither the diaphragm mass nor mms.
+        ' Half the roll counts toward the moving mass. The outer lip is left out, and MDust is
+        ' kept out of the diaphragm mass but counts in mms.
         m.MDiaphragm = m.MCone + m.InnerLipMass + 0.5 * m.MRoll
-        Dim mms As Double = m.MCone + m.VoiceCoilMass + m.InnerLipMass + 0.5 * m.MRoll
+        Dim mms As Double = m.MCone + m.VoiceCoilMass + m.InnerLipMass + 0.5 * m.MRoll + m.MDust
         ' FoHz is set only when there is a valid result with positive Kms and mms above 0.001. It
         ' grows with the square root of Kms/mms, so four times Kms doubles it.
         If _edgeResult IsNot Nothing AndAlso _edgeResult.IsValid AndAlso _edgeResult.Kms > 0 AndAlso mms > 0.001 Then
