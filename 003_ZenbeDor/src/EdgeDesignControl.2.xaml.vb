@@ -281,6 +281,7 @@ Partial Public Class EdgeDesignControl
     End Sub
 
     Private Sub OnLoaded(s As Object, e As RoutedEventArgs)
+        Dim firstLoad As Boolean = Not _initialized
         ' This is set first so that the combo builds, the example load and the pending-state calls
         ' below are no longer short-circuited by their _initialized guards.
         _initialized = True
@@ -307,9 +308,11 @@ Partial Public Class EdgeDesignControl
             RaiseEvent StatusChanged(_materialsNote)
         End If
         UpdateRowVisibility(0)
-        ' The built-in example is loaded before any pending parameters and assembly state, so
-        ' values queued before Loaded override it.
-        LoadEdgeExample(EdgeExamples.HalfRollFoam_Woofer8())
+        ' On the first load only, the built-in example is loaded before any pending parameters and
+        ' assembly state, so values queued before Loaded override it.
+        If firstLoad Then
+            LoadEdgeExample(EdgeExamples.HalfRollFoam_Woofer8())
+        End If
         If _pendingParams IsNot Nothing Then
             ' Pending state is cleared before it is applied, so a re-entrant path cannot apply it
             ' twice.
