@@ -84,6 +84,7 @@ Partial Public Class EdgeDesignControl
         ' Scale so that the whole section fits into the canvas.
         Dim Scale As Double = Math.Min((w - 2 * OriginY) / Math.Max(secW, 1),
                                    (h - 2 * OriginY) / Math.Max(ModelHeight - yBotGeo, 1))
+        If Scale <= 0 Then Return
         ' A full section is centred on the canvas, and a half section starts at the left margin.
         Dim OriginX As Double = If(_sectionFull, w / 2, OriginY)
 
