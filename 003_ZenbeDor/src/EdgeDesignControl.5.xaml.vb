@@ -165,7 +165,7 @@ Partial Public Class EdgeDesignControl
         Dim saveImage As Action(Of String) = Sub(path) SaveEdgeElementImage(path)
         ' The print file stem depends on asAssembly, and _currentFile is passed alongside it.
         AddHandler btnPrint.Click, Sub(s2, e2) PrintVisual(diagram, btnBar, wnd, _currentFile, If(asAssembly, "Cone_Assembly_Drawing", "Surround_Drawing"))
-        AddHandler btnPdf.Click, Sub(s2, e2) ExportPdf.Show_PDF_Menu(diagram, btnBar, wnd, ExportPdf.Currentdwg, "Surround_Drawing")
+        AddHandler btnPdf.Click, Sub(s2, e2) ExportPdf.Show_PDF_Menu(diagram, btnBar, wnd, ExportPdf.Currentdwg, If(asAssembly, "Cone_Assembly_Drawing", "Surround_Drawing"))
         ' The window is shown modeless, and the field is overwritten by each new drawing window.
         _drawWindow = wnd : wnd.Show()
     End Sub
