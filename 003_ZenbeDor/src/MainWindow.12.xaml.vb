@@ -57,13 +57,13 @@ Partial Public Class MainWindow
             spec.WireGauge = wireGauge.ToString("F3")
 
             If Not String.IsNullOrEmpty(wireType) Then
-                ' Tests run in order, so any type whose upper-cased text contains "AL" is labelled
-                ' Aluminum before the "CCA" test is reached. An empty type leaves WireMaterial
-                ' unset.
-                If wireType.ToUpper().Contains("AL") Then
-                    spec.WireMaterial = "Aluminum"
-                ElseIf wireType.ToUpper().Contains("CCA") Then
+                ' Tests run in order, so a copper-clad type (upper-cased text containing "CCA" or
+                ' "CLAD") is labelled CCA before the "AL" test is reached. An empty type leaves
+                ' WireMaterial unset.
+                If wireType.ToUpper().Contains("CCA") OrElse wireType.ToUpper().Contains("CLAD") Then
                     spec.WireMaterial = "CCA"
+                ElseIf wireType.ToUpper().Contains("AL") Then
+                    spec.WireMaterial = "Aluminum"
                 Else
                     spec.WireMaterial = "Copper"
                 End If
@@ -159,10 +159,10 @@ Partial Public Class MainWindow
             Return
         End If
         ' Redraws the preview first so the page matches what the drawing window receives. The spec
-        ' is gathered next, whatever the redraw did.
+        ' is gathered next, and the window opens only when VCID and winding height are valid.
         GenerateVoiceCoilDrawingOnPage(designData)
         Dim spec = GatherVoiceCoilSpec(designData)
-        If spec IsNot Nothing Then
+        If spec IsNot Nothing AndAlso spec.VCID > 0 AndAlso spec.WindingHeight > 0 Then
             ' The window is shown modelessly and owned by the main window, so it stays in front of
             ' it and closes with it.
             Dim drawWin As New VoiceCoilDrawingWindow(spec)
