@@ -52,15 +52,15 @@ Partial Public Class MainWindow
             xMax = Math.Max(xMax, femmXs.Max())
             yMax = Math.Max(yMax, femmYs.Max())
         End If
-        ' Linear map in which xMin lands at 0 and xMax at the canvas width. With xMin=-30, xMax=30
-        ' and cw=600, x=0 maps to 300 and x=15 maps to 450.
+        ' Linear map in which xMin lands at the Y-axis (40) and xMax at cw-40. With xMin=-30, xMax=30
+        ' and cw=600, x=0 maps to 300 and x=15 maps to 430.
         Dim mapX = Function(x As Double) As Double
-                       Return (x - xMin) / (xMax - xMin) * cw
+                       Return 40 + (x - xMin) / (xMax - xMin) * (cw - 80)
                    End Function
-        ' Flips Y so that 0 T sits 20 px above the bottom and yMax sits at the top. With ch=300
-        ' and yMax=1.2, y=0.6 maps to 300-20-0.5*280=140.
+        ' Flips Y so that 0 T sits on the X-axis (ch-40) and yMax at the Y-axis top (40). With ch=300
+        ' and yMax=1.2, y=0.6 maps to 300-40-0.5*220=150.
         Dim mapY = Function(y As Double) As Double
-                       Return ch - 20 - (y / yMax) * (ch - 20)
+                       Return ch - 40 - (y / yMax) * (ch - 80)
                    End Function
         ' Draw minimal border around entire canvas with wider right/bottom for data labels
         ' X-axis (bottom border)
