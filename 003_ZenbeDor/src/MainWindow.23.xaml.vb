@@ -80,11 +80,12 @@ Partial Public Class MainWindow
 
         ' Update on selection change (comboboxes are editable, user can type or select)
         AddHandler combo.SelectionChanged, Sub(s, e)
-                                               ' Text is read rather than SelectedItem because the
-                                               ' combos are editable and may hold typed values.
+                                               ' SelectedItem is read first because Text is not yet
+                                               ' updated when this event fires. Text is the fallback
+                                               ' since the combos are editable and may hold typed values.
                                                ' Empty text skips the query, so the target keeps
                                                ' whatever items it already had.
-                                               Dim filterVal = combo.Text
+                                               Dim filterVal = If(combo.SelectedItem IsNot Nothing, combo.SelectedItem.ToString(), combo.Text)
                                                If Not String.IsNullOrEmpty(filterVal) Then
                                                    ' The repository query runs synchronously on the UI
                                                    ' thread every time the event fires.
