@@ -555,7 +555,7 @@ Partial Public Class MainWindow
     ''' Calculate coil and populate all outputs
     ''' </summary>
     Private Sub CalculateCoil(designData As DesignTabData, Optional skipDCRUpdate As Boolean = False)
-        ' Exceptions are swallowed. A failure leaves earlier outputs in place and skips the later
+        ' Exceptions are caught. A failure clears the calculated outputs and skips the later
         ' steps, including the motor-tab updates.
         Try
             ' Gather inputs from controls
@@ -742,6 +742,7 @@ Partial Public Class MainWindow
             Motor_Check_Enough(designData)
 
         Catch
+            CoilClear(designData)
         End Try
     End Sub
 
