@@ -388,6 +388,7 @@ Partial Public Class MainWindow
             If designData.MotorDrawingCanvas IsNot Nothing Then DrawMotorOnCanvas(designData.MotorDrawingCanvas, designData)
             UpdateMotorTabMeasured(designData)
         Catch ex As Exception
+            WriteLeDiag("UpdateMotorTabValues EXCEPTION" & vbCrLf & ex.ToString())
         End Try
 
     End Sub
