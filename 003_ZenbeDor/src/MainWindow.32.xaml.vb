@@ -19,9 +19,9 @@ Partial Public Class MainWindow
     ''' Runs the B/H motor calculation for a cup-yoke design and fills the BH column through a
     ''' BhTabWriter. The result is stored in LastBHCYokeResult before any check, so the FEMM path
     ''' can later compare against it. A successful run writes gap flux, saturation, BL, Xmax, weight
-    ''' and MMF values, updates the diff column when a successful FEMM result already exists, and
-    ''' redraws the motor canvas and B curves. A failed run blanks the "_BH" outputs and shows the
-    ''' error instead.
+    ''' and MMF values, updates the diff column when it converged and a successful FEMM result
+    ''' already exists, and redraws the motor canvas and B curves. A failed run blanks the "_BH"
+    ''' outputs and shows the error instead.
     ''' </summary>
     Private Sub UpdateMotorTabValues_CYoke(designData As DesignTabData)
         ' The writer is built with Nothing and gets DesignData afterwards; SetBhValue is then
@@ -138,9 +138,9 @@ Partial Public Class MainWindow
                 safeUpdate.Invoke(key, "-")
             Next
             ' Trigger the FEMM diff update if a FEMM result exists
-            If designData.LastFemmCYokeResult IsNot Nothing AndAlso designData.LastFemmCYokeResult.Success Then
-                ' The diff is refreshed here only when a FEMM result exists and reports Success;
-                ' the reverse case is handled in UpdateMotorTabFEMM_CYoke.
+            If result.Converged AndAlso designData.LastFemmCYokeResult IsNot Nothing AndAlso designData.LastFemmCYokeResult.Success Then
+                ' The diff is refreshed here only when this B/H result converged and a FEMM result
+                ' exists and reports Success; the reverse case is handled in UpdateMotorTabFEMM_CYoke.
                 UpdateCYokeDiffColumn(designData, result, designData.LastFemmCYokeResult)
             End If
             ' Redrawn after all values are written.
