@@ -483,15 +483,19 @@ Partial Public Class MainWindow
 
         stack.Children.Add(innerGrid)
 
-        ' These handlers only toggle IsEnabled; input background colours are set only by
-        ' SetInductanceRowEnabled.
+        ' These handlers toggle IsEnabled and the matching White or LightGray input background,
+        ' using the same colours as SetInductanceRowEnabled.
         AddHandler presentCheckBox.Checked, Sub(sender, e)
                                                 input1.IsEnabled = True
                                                 input2.IsEnabled = True
+                                                input1.Background = Brushes.White
+                                                input2.Background = Brushes.White
                                             End Sub
         AddHandler presentCheckBox.Unchecked, Sub(sender, e)
                                                   input1.IsEnabled = False
                                                   input2.IsEnabled = False
+                                                  input1.Background = Brushes.LightGray
+                                                  input2.Background = Brushes.LightGray
                                               End Sub
     End Sub
 
