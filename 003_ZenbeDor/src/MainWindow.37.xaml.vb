@@ -451,15 +451,15 @@ Partial Public Class MainWindow
                     Me.Dispatcher.Invoke(Sub()
                                              ' Refresh all combo boxes that might have been modified
                                              RefreshFromDatabase()
-                                             lblStatus.Text = "Database refreshed"
                                          End Sub)
+                    managerProcess.Dispose()
                 End Sub
 
                 ' The handler is attached before Start, so the exit is seen even if the manager
                 ' closes quickly.
                 managerProcess.Start()
-                ' This status stays until the Exited handler replaces it with "Database
-                ' refreshed".
+                ' This status stays until the refresh run by the Exited handler reports its own
+                ' outcome.
                 lblStatus.Text = "Database Manager opened - will refresh on close"
             Else
                 ' Ask user to locate the executable
@@ -486,8 +486,8 @@ Partial Public Class MainWindow
                         AddHandler browseProcess.Exited, Sub(s, args)
                                                              Me.Dispatcher.Invoke(Sub()
                                                                                       RefreshFromDatabase()
-                                                                                      lblStatus.Text = "Database refreshed"
                                                                                   End Sub)
+                                                             browseProcess.Dispose()
                                                          End Sub
                         browseProcess.Start()
                     End If
@@ -501,7 +501,7 @@ Partial Public Class MainWindow
     ' Refresh all combo boxes and calculations from database
     Private Sub RefreshFromDatabase()
         ' Everything runs inside one Try. An error in any repository call stops the remaining
-        ' updates silently, and the status text is not changed.
+        ' updates, and the status text reports the failure.
         Try
             If _dbContext Is Nothing Then Return
 
@@ -571,7 +571,8 @@ Partial Public Class MainWindow
             ' Reached only when every step above succeeded.
             lblStatus.Text = "Database refreshed"
         Catch ex As System.Exception
-            ' Silently ignore errors during refresh
+            ' Report errors during refresh in the status bar
+            lblStatus.Text = $"Database refresh failed: {ex.Message}"
         End Try
     End Sub
 
