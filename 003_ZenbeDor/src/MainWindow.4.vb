@@ -323,10 +323,10 @@ Partial Public Class MainWindow
         Dim addDia = Sub(txt As String, hwMm As Double, yCenterMm As Double, rank As Integer)
                          Dim xr As Double = ptX(hwMm)
                          Dim yc As Double = ptY(yCenterMm)
-                         ' Every call passes 0 for hwMm, so the short leader starts 2 px right of
-                         ' the axis. The radius is passed as yCenterMm, so each label sits at the
-                         ' height equal to that radius, and rank nudges it down by that many
-                         ' pixels.
+                         ' The pole calls pass 0 for hwMm, so their short leader starts 2 px right
+                         ' of the axis, and the magnet's mid-height as yCenterMm, so the pole label
+                         ' sits on the pole. The other calls pass the part's radius and a height
+                         ' within the part. rank nudges each label down by that many pixels.
                          Dim ax1 = xr + 6.0 : Dim ax0 = xr + 2.0
                          drawCanvas.Children.Add(New Line() With {.X1 = ax0, .Y1 = yc + rank, .X2 = ax1, .Y2 = yc + rank, .Stroke = Brushes.DodgerBlue, .StrokeThickness = 0.7})
                          Dim tb0 As New TextBlock() With {.Text = txt, .FontSize = 11, .Foreground = Brushes.DodgerBlue, .Background = Brushes.White}
@@ -356,12 +356,12 @@ Partial Public Class MainWindow
         If isTPoleOuterDraw Then
             ' The T-pole labels its stem width, while the plain pole labels PPOD. In the T-pole
             ' case PPOD is labelled instead with the inner diameters further down.
-            addDia("Ø" & tPOD_Outer.ToString("F1"), 0, rtPOD_Outer, 1)
+            addDia("Ø" & tPOD_Outer.ToString("F1"), 0, (yMG0 + yMG1) / 2.0, 1)
         Else
-            addDia("Ø" & PPOD.ToString("F1"), 0, rAxis, 1)
+            addDia("Ø" & PPOD.ToString("F1"), 0, (yMG0 + yMG1) / 2.0, 1)
         End If
-        addDia("Ø" & BPOD.ToString("F1"), 0, BPOD / 2, 2)
-        addDia("Ø" & MGOD.ToString("F1"), 0, MGOD / 2, 3)
+        addDia("Ø" & BPOD.ToString("F1"), BPOD / 2, (yBD1 + yBP1) / 2.0, 2)
+        addDia("Ø" & MGOD.ToString("F1"), MGOD / 2, (yMG0 + yMG1) / 2.0, 3)
 
         ' ════════════════════════════════════════════════════════
         '  DIAMETER LABELS  (pole and front plate)
@@ -376,12 +376,12 @@ Partial Public Class MainWindow
                      End Sub
 
         If isTPoleOuterDraw Then
-            diaInR("Ø" & PPOD.ToString("F1"), 0, rAxis, 0)
-            diaInR("Ø" & FPID.ToString("F1"), 0, FPID / 2, 1)
-            diaInR("Ø" & FPOD.ToString("F1"), 0, FPOD / 2, 2)
+            diaInR("Ø" & PPOD.ToString("F1"), rAxis, yEX1, 0)
+            diaInR("Ø" & FPID.ToString("F1"), FPID / 2, yFP1, 1)
+            diaInR("Ø" & FPOD.ToString("F1"), FPOD / 2, (yFP0 + yFP1) / 2.0, 2)
         Else
-            diaInR("Ø" & FPID.ToString("F1"), 0, FPID / 2, 0)
-            diaInR("Ø" & FPOD.ToString("F1"), 0, FPOD / 2, 1)
+            diaInR("Ø" & FPID.ToString("F1"), FPID / 2, yFP1, 0)
+            diaInR("Ø" & FPOD.ToString("F1"), FPOD / 2, (yFP0 + yFP1) / 2.0, 1)
         End If
 
         ' ---- Title ----
