@@ -126,7 +126,7 @@ Partial Public Class MainWindow
     ''' boxes. Every failure inside the Try is caught, shown in the label and in a dialog, and not
     ''' rethrown.
     ''' </summary>
-    Private Sub RunPhase3BatchBhAnalysis(designData As DesignTabData)
+    Private Async Sub RunPhase3BatchBhAnalysis(designData As DesignTabData)
         Dim inputDir As String =
             "C:\Projects\FenneLioSolution\Diagnostic Files\Le_Validation"
         Dim outputDir As String =
@@ -170,14 +170,14 @@ Partial Public Class MainWindow
             designData.LeSweepStatusLabel.Text =
                 $"Phase 3 batch BH: processing {diagFiles.Length} files…"
 
-            ' Runs synchronously on the calling thread, and the dialog below appears only after it
-            ' returns. Its return value is shown as the rows written.
+            ' Runs on a worker thread while the window stays responsive, and the dialog below
+            ' appears only after it returns. Its return value is shown as the rows written.
             Dim rowsWritten As Integer =
-            Calculations.LeCalibrationBatch.ProcessLeDiagDirectory(
+            Await Task.Run(Function() Calculations.LeCalibrationBatch.ProcessLeDiagDirectory(
                 inputDir,
                 outputPath,
                 _dbContext
-                )
+                ))
 
             ' Shows rows written against files scanned, for example 12/15, so files that gave no
             ' row can be seen from the label alone.
