@@ -168,7 +168,7 @@ Partial Public Class MainWindow
             SetXlRoters(designData, "XlMinBP", rotersResult.MinimumBackplateThickness.ToString("F2"))
 
             ' When the solver does not converge, only the XlBg B-H cell gets the error text. The
-            ' other B-H cells and all colours keep what an earlier run left there.
+            ' other B-H cells show "-" and the Bg and BL pairs lose their colours.
             If bhResult.Converged Then
                 Dim bhBg_T As Double = bhResult.GapFluxDensity / 10000.0   ' G → T
                 Dim bhBLx As Double = bhResult.IntegratedCoilB           ' Tm
@@ -200,6 +200,18 @@ Partial Public Class MainWindow
                 ' Shows the solver's own message when it gives one, otherwise a generic "No
                 ' converge".
                 SetXlBH(designData, "XlBg", If(String.IsNullOrEmpty(bhResult.ErrorMessage), "No converge", bhResult.ErrorMessage))
+                For Each rowKey In {"XlBL", "XlXmax82", "XlXmax70", "XlFPSat", "XlBPSat", "XlPoleSat", "XlGapW", "XlMagWt", "XlMinBP"}
+                    SetXlBH(designData, rowKey, "-")
+                Next
+                ' Give the Bg and BL pairs the foreground of a cell that is never coloured
+                If designData.MotorTabOutputs.ContainsKey("XlGapW_Roters") Then
+                    Dim plainBrush = designData.MotorTabOutputs("XlGapW_Roters").Foreground
+                    For Each cellKey In {"XlBg_Roters", "XlBg_BH", "XlBL_Roters", "XlBL_BH"}
+                        If designData.MotorTabOutputs.ContainsKey(cellKey) Then
+                            designData.MotorTabOutputs(cellKey).Foreground = plainBrush
+                        End If
+                    Next
+                End If
             End If
 
             ' ── Fringe profile source note ───────────────────────────────
