@@ -17,7 +17,7 @@ Partial Public Class MainWindow
     ''' Runs a FEMM job from the current tab's state. It checks its inputs, disables the button for
     ''' the chosen mode, and builds a SpeakerDesign from the tab controls. It then takes either the
     ''' CYoke path or the standard path, each in geometry-only or full-solve mode. The Finally block
-    ''' restores both buttons, so any Return inside the Try still re-enables them.
+    ''' restores the button this call disabled, so any Return inside the Try still re-enables it.
     ''' </summary>
     Private Async Function SimulateInFemm(designData As DesignTabData, Optional geometryOnly As Boolean = False, Optional coilGeometry As Boolean = False) As Task
         ' This guard and the materials guard below return before any button is disabled, so
@@ -41,10 +41,10 @@ Partial Public Class MainWindow
         Dim ambientTemp As Double = 20.0   ' default 20°C
         ' Invariant culture means a dot is the decimal separator whatever the Windows locale, so
         ' "20.5" parses.
-        Double.TryParse(ambientTempStr,
+        If Not Double.TryParse(ambientTempStr,
                         System.Globalization.NumberStyles.Float,
                         System.Globalization.CultureInfo.InvariantCulture,
-                        ambientTemp)
+                        ambientTemp) Then ambientTemp = 20.0
 
         ' Both materials are required for every path: each run and geometry check passes them on,
         ' except BL direct, which takes the last run's (the full solve just before it).
@@ -370,14 +370,13 @@ Partial Public Class MainWindow
                             MessageBoxButton.OK, MessageBoxImage.Error)
             lblStatus.Text = "FEMM: error"
         Finally
-            ' Restore both buttons
-            If runBtn IsNot Nothing Then
-                ' Both buttons get their fixed captions back whichever mode ran, including the
-                ' button that was never disabled.
+            ' Restore the button for the mode that ran
+            If runBtn IsNot Nothing AndAlso Not geometryOnly Then
+                ' The button disabled above gets its fixed caption back.
                 runBtn.IsEnabled = True
                 runBtn.Content = "▶ Run FEMM"
             End If
-            If checkGeomBtn IsNot Nothing Then
+            If checkGeomBtn IsNot Nothing AndAlso geometryOnly Then
                 checkGeomBtn.IsEnabled = True
                 checkGeomBtn.Content = "🔍 Check Geometry"
             End If
