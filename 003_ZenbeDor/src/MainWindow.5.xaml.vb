@@ -589,8 +589,12 @@ Partial Public Class MainWindow
         sys.Fs = New NLCCurve() With {.Valid = True, .Xs = s.Driver.Xs, .Ys = xFs, .XLo = s.Driver.XLo, .XHi = s.Driver.XHi, _
                                       .YLo = Math.Max(0.0, axFsYLo * 0.9), .YHi = axFsYHi * 1.1}
 
-        ' Fs(0) = resonance at the middle sample point
-        Dim midLo As Integer = (n - 1) \ 2 : sys.Fs0 = xFs(midLo) : sys.Fs.K0 = sys.Fs0
+        ' Fs(0) = resonance at the sample point nearest x = 0
+        Dim midLo As Integer = 0
+        For k As Integer = 1 To n - 1
+            If Math.Abs(s.Driver.Xs(k)) < Math.Abs(s.Driver.Xs(midLo)) Then midLo = k
+        Next
+        sys.Fs0 = xFs(midLo) : sys.Fs.K0 = sys.Fs0
 
         ' Bl(x) — needed for Qts(x)
         Dim xBlX() As Double = Nothing, xBlY() As Double = Nothing
@@ -622,8 +626,8 @@ Partial Public Class MainWindow
             xQts(i) = iQts
             axQtsLo = Math.Min(axQtsLo, iQts) : axQtsHi = Math.Max(axQtsHi, iQts)
         Next
-        ' The rest value is taken at midLo = (241 - 1)\2 = 120, the center sample. It sits at x =
-        ' 0 only when XLo = -XHi; otherwise Fs0 and this K0 belong to the window's midpoint.
+        ' The rest value is taken at midLo, the sample nearest x = 0, so Fs0 and this K0 belong
+        ' to the rest position even when XLo differs from -XHi.
         sys.Qts = New NLCCurve() With {.Valid = True, .Xs = s.Driver.Xs, .Ys = xQts, .XLo = s.Driver.XLo, .XHi = s.Driver.XHi, _
                                        .YLo = Math.Max(0.0, axQtsLo * 0.9), .YHi = axQtsHi * 1.1, .K0 = xQts(midLo)}
 
