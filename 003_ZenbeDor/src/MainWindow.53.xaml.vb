@@ -265,6 +265,7 @@ Partial Public Class MainWindow
                         Dim diagDir = "C:\Projects\FenneLioSolution\Diagnostic Files\Le_Validation"
                         If Not System.IO.Directory.Exists(diagDir) Then System.IO.Directory.CreateDirectory(diagDir)
                         Dim g = sc.LeGeom
+                        sc.RunTimeSec = (DateTime.Now - caseStart).TotalSeconds
                         ' The timestamp has one-second resolution, but the CaseID in the name
                         ' keeps files from cases finished in the same second distinct.
                         Dim diagTs = DateTime.Now.ToString("yyyyMMdd_HHmmss")
