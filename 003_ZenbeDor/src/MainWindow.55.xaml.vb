@@ -103,6 +103,7 @@ Partial Public Class MainWindow
 
             ' --- Build matrix freq sweep cases ---
             Dim allLeSweepCases As New List(Of LeSweepCase)()
+            Dim caseVentHoleIDs As New List(Of Double)()
             ' caseIndex runs from 1 across the whole matrix, so case IDs are unique even between
             ' topologies.
             Dim caseIndex As Integer = 0
@@ -135,6 +136,7 @@ Partial Public Class MainWindow
                                                 g.TPSD = TPSD
                                                 ' "F{0:0000}" pads to four digits: case 12 becomes
                                                 ' F0012, and case 10000 widens to F10000.
+                                                caseVentHoleIDs.Add(VHID)
                                                 allLeSweepCases.Add(New LeSweepCase With {
                                                     .CaseID = String.Format("F{0:0000}", caseIndex),
                                                     .Topology = topology,
@@ -259,7 +261,7 @@ Partial Public Class MainWindow
                         .BackplateThickness = cs.LeGeom.BPTH,
                         .PoleOD = initPpod,
                         .PoleExtension = cs.LeGeom.PPEX,
-                        .VentHoleID = 0,
+                        .VentHoleID = caseVentHoleIDs(i),
                         .PerimeterVentDiameter = initPvDia,
                         .PerimeterVentCount = initPvNum,
                         .BackplateBumpDepth = initBpbd,
@@ -278,8 +280,8 @@ Partial Public Class MainWindow
                         Double.TryParse(designData.OutputLabels("VoiceCoilOD").Text, VoiceCoilOD)
                     End If
                     ' VCOD was set from VCID + 2 × VCThick, for example 25 + 2 × 0.15 = 25.3. A
-                    ' parsed VoiceCoilOD label above VCID replaces that value for every case.
-                    If VoiceCoilOD > leDesign.VCID Then
+                    ' parsed VoiceCoilOD label above VCID replaces that value when VCThick is not swept.
+                    If VoiceCoilOD > leDesign.VCID AndAlso sweepVCThick.Count() <= 1 Then
                         leDesign.VCOD = VoiceCoilOD
                     End If
 
