@@ -325,7 +325,7 @@ Partial Public Class MainWindow
         ''' Recomputes each row's value count and the product of all counts, with a time estimate.
         ''' </summary>
         Friend Sub RefreshCaseCount()
-            Dim total As Integer = 1
+            Dim total As Double = 1
             Dim hasAny As Boolean = False
             For k As Integer = 0 To 4
                 Dim nm As String = TryCast(ParamCombos(k).SelectedItem, String)
@@ -351,10 +351,10 @@ Partial Public Class MainWindow
                 If c > 0 Then total *= c : hasAny = True
             Next
             If hasAny Then
-                ' Time is estimated at 2.4 s per case. For example, 20 cases give CInt(48.0) = 48,
+                ' Time is estimated at 2.4 s per case. For example, 20 cases give Math.Round(48.0) = 48,
                 ' shown as 0m 48s, and 100 cases give 240 s, shown as 4m 0s.
-                Dim est As Integer = CInt(total * 2.4)
-                Dim mins As Integer = est \ 60 : Dim secs As Integer = est Mod 60
+                Dim est As Double = Math.Round(total * 2.4)
+                Dim mins As Double = Math.Floor(est / 60) : Dim secs As Double = est Mod 60
                 TotalCasesLabel.Text = $"Total cases: {total}   (estimated {mins}m {secs}s at ~2.4s/case)"
             Else
                 TotalCasesLabel.Text = "Total cases: 0"
