@@ -65,13 +65,12 @@ Partial Public Class MainWindow
                 Dim magnetType As String = Owner.GetComboValue(DesignSheet, "MagnetType")
                 Dim metalMaterial As String = Owner.GetComboValue(DesignSheet, "MetalMaterial")
 
-                ' 20 °C applies only when the sheet has no FemmTemperature text box; if the box
-                ' exists but its text does not parse, TryParse leaves 0. This parse uses the
-                ' current culture, unlike the label parses below.
+                ' 20 °C applies when the sheet has no FemmTemperature text box or its text does
+                ' not parse. This parse uses the current culture, unlike the label parses below.
                 Dim temperatureC As Double = 20.0
                 If DesignSheet.Controls.ContainsKey("FemmTemperature") Then
                     Dim tb = TryCast(DesignSheet.Controls("FemmTemperature"), TextBox)
-                    If tb IsNot Nothing Then Double.TryParse(tb.Text, temperatureC)
+                    If tb IsNot Nothing AndAlso Not Double.TryParse(tb.Text, temperatureC) Then temperatureC = 20.0
                 End If
 
                 Dim VoiceCoilID As Double = Owner.GetNumericValue(DesignSheet, "VCID")
@@ -197,12 +196,12 @@ Partial Public Class MainWindow
                 Dim magnetType As String = Owner.GetComboValue(DesignSheet, "MagnetType")
                 Dim metalMaterial As String = Owner.GetComboValue(DesignSheet, "MetalMaterial")
 
-                ' Same temperature rule as the campaign handler: default 20 °C, 0 if the text box
-                ' holds unparseable text.
+                ' Same temperature rule as the campaign handler: default 20 °C, kept if the text
+                ' box holds unparseable text.
                 Dim temperatureC As Double = 20.0
                 If DesignSheet.Controls.ContainsKey("FemmTemperature") Then
                     Dim tb = TryCast(DesignSheet.Controls("FemmTemperature"), TextBox)
-                    If tb IsNot Nothing Then Double.TryParse(tb.Text, temperatureC)
+                    If tb IsNot Nothing AndAlso Not Double.TryParse(tb.Text, temperatureC) Then temperatureC = 20.0
                 End If
 
                 Dim VoiceCoilID As Double = Owner.GetNumericValue(DesignSheet, "VCID")
