@@ -106,6 +106,7 @@ Partial Public Class MainWindow
                 If res.Success Then
                     Dim pointFilter As New LeXfPointFilter(Nothing)
                     Dim csvPath = ""
+                    Dim csvError As String = Nothing
                     ' The inner Try keeps a failed directory or file write from aborting the
                     ' summary. csvPath stays empty if the failure happens before it is assigned.
                     Try
@@ -124,6 +125,7 @@ Partial Public Class MainWindow
                         Next
                         System.IO.File.WriteAllText(csvPath, sbcsv.ToString())
                     Catch ex As Exception
+                        csvError = ex.Message
                     End Try
 
                     ' The x nearest zero is taken from the results rather than assumed to be 0.0,
@@ -154,11 +156,11 @@ Partial Public Class MainWindow
                         sb.AppendLine($"   x={pt.X_mm,6:F2} mm : {pt.L_eff_H * 1000:F4} mH")
                     Next
                     sb.AppendLine()
-                    ' The CSV path is shown even when the write failed, in which case it may be
-                    ' empty.
-                    sb.AppendLine($"{res.Points.Count} points  ->  {csvPath}")
+                    ' The CSV path is shown only when the write succeeded; otherwise the write
+                    ' error is shown.
+                    sb.AppendLine(If(csvError Is Nothing, $"{res.Points.Count} points  ->  {csvPath}", $"{res.Points.Count} points, CSV not written: {csvError}"))
                     MessageBox.Show(sb.ToString(), "CYoke Le(x,f)", MessageBoxButton.OK, MessageBoxImage.Information)
-                    Owner.lblStatus.Text = $"CYoke Le(x,f): {res.Points.Count} points written"
+                    Owner.lblStatus.Text = If(csvError Is Nothing, $"CYoke Le(x,f): {res.Points.Count} points written", $"CYoke Le(x,f): {res.Points.Count} points, CSV not written")
                 Else
                     ' DiagnosticStatus carries the sweep's own failure text; the exception path
                     ' below only covers errors thrown in this handler.
