@@ -220,7 +220,12 @@ Partial Public Class MainWindow
                 End Sub)
             ' The sweep runs on a thread-pool thread and the UI thread awaits it without
             ' blocking. The returned string is the final message shown to the user.
-            Dim result As String = Await Task.Run(Function() FringeProfileBuilder.RunSweepAsync(materialName, "Pancake", Owner._bhRepo, repository, progress, cancelToken, useTPole.Value, fpthValues, shaftODRatios).Result)
+            Dim result As String
+            Try
+                result = Await Task.Run(Function() FringeProfileBuilder.RunSweepAsync(materialName, "Pancake", Owner._bhRepo, repository, progress, cancelToken, useTPole.Value, fpthValues, shaftODRatios).Result)
+            Catch ex As Exception
+                result = $"Sweep failed: {ex.GetBaseException().Message}"
+            End Try
             ' The B-H engine reads profiles through FringeProfileReader, which counts them when
             ' initialised: it is initialised again so the next calculation uses the stored ones.
             FringeProfileReader.Initialise(Owner._dbContext)
@@ -277,6 +282,7 @@ Partial Public Class MainWindow
                 CancelButton = other.CancelButton
                 CancelStatusText = other.CancelStatusText
                 ResultsProgressBar = other.ResultsProgressBar
+                Owner = other.Owner
             End If
         End Sub
 
