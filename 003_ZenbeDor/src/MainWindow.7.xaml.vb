@@ -100,15 +100,19 @@ Partial Public Class MainWindow
         Return result
     End Function
 
+    Private _specTemplateLastSaveOk As Boolean
+
     ''' <summary>
     ''' Writes indented JSON with version 1, replacing any existing file of the same name; errors
-    ''' are shown to the user and not passed on, so callers carry on as if it succeeded.
+    ''' are shown to the user and not passed on, and _specTemplateLastSaveOk records the outcome.
     ''' </summary>
     Private Sub SaveTemplate(name As String, keys As List(Of String))
+        _specTemplateLastSaveOk = False
         Try
             Dim tf As New SpecTemplateFile With {.name = name, .version = 1, .keys = keys}
             Dim opts As New JsonSerializerOptions With {.WriteIndented = True}
             IO.File.WriteAllText(IO.Path.Combine(SpecTemplatesDir(), name & ".speadtemplate"), JsonSerializer.Serialize(tf, opts))
+            _specTemplateLastSaveOk = True
         Catch ex As Exception
             MessageBox.Show("Could not save template: " & ex.Message, "Save Template")
         End Try
@@ -230,6 +234,7 @@ Partial Public Class MainWindow
         ' Repopulating after the save makes the new file appear and selects it; clearing the dirty
         ' flag afterwards lets UpdateTemplateButtons show the clean name with Save disabled.
         SaveTemplate(name, CurrentCheckedKeys(designData))
+        If Not _specTemplateLastSaveOk Then Return
         PopulateTemplateCombo(designData, name)
         _specTemplateDirty = False
         UpdateTemplateButtons(designData)
@@ -245,6 +250,7 @@ Partial Public Class MainWindow
         Dim sel As String = TryCast(cmb.SelectedItem, String)
         If sel Is Nothing OrElse sel = "Klippel LPM" OrElse sel = "Klippel LSI" OrElse sel = "Custom" Then Return
         SaveTemplate(sel, CurrentCheckedKeys(designData))
+        If Not _specTemplateLastSaveOk Then Return
         _specTemplateDirty = False
         UpdateTemplateButtons(designData)
     End Sub
