@@ -147,7 +147,7 @@ Partial Public Class MainWindow
         ''' </summary>
         Friend Function TemperatureToColor(t As Double) As Color
             ' Clamping to 0..1 keeps every colour channel inside the Byte range for any t.
-            Dim frac As Double = Math.Max(0, Math.Min(1, (t - TemperatureMin) / (TemperatureMax - TemperatureMin)))
+            Dim frac As Double = If(TemperatureMax <> TemperatureMin, Math.Max(0, Math.Min(1, (t - TemperatureMin) / (TemperatureMax - TemperatureMin))), 0)
             Dim red, green, blue As Byte
             If frac < 0.25 Then
                 Dim s As Double = frac / 0.25
