@@ -57,7 +57,7 @@ Partial Public Class MainWindow
         If tb IsNot Nothing Then
             ' InvariantCulture makes "20.5" parse the same way on every machine, regardless of the
             ' user's decimal separator.
-            Double.TryParse(tb.Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, runTemp)
+            If Not Double.TryParse(tb.Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, runTemp) Then runTemp = 20.0
         End If
 
         ' Find the tab's CupConfiguration combo — we'll drive it directly so the FEMM
