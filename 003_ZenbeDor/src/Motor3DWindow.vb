@@ -222,12 +222,12 @@ Public Class Motor3DWindow
             BuildCYokeAssembly(scale, yOfs)
         Else
             ' Example: BPOD 100, MGOD 90 and FPOD 95 give scale 0.02. With BPBD 5, BPTH 10, MGTH
-            ' 20, FPTH 8 and PPEX 3 the summed height is 43, which scales to 0.86, so yOfs is
-            ' -0.43.
+            ' 20, FPTH 8 and PPEX 3 the summed height is 46, which scales to 0.92, so yOfs is
+            ' -0.46.
             Dim maxOD As Double = Math.Max(_BPOD, Math.Max(_MGOD, _FPOD))
             Dim scale As Double = 2.0 / maxOD
             Dim totalH As Double = (_BPBD + _BPTH + _MGTH +
-                                   Math.Max(_FPTH, _PPEX)) * scale
+                                   _FPTH + Math.Max(0.0, _PPEX)) * scale
             Dim yOfs As Double = -totalH / 2.0
             BuildMotorAssembly(scale, yOfs)
         End If
