@@ -195,7 +195,7 @@ Partial Public Class MainWindow
                     ' Geometry comes from LeGeom and is formatted to two decimals, three for
                     ' VCThick. The VHID column is always written as 0. Unlike the on-screen table,
                     ' inductance values are written for every case whatever its status.
-                    writer.WriteLine($"{sc.CaseID},{sc.Topology},{g.FPTH:F2},{g.BPTH:F2},{g.MGTH:F2},{g.PPEX:F2},0,{g.CoilHeight:F2},{g.VCThick:F3},{g.NTurns},{sc.Le0_mH:F4},{sc.LeNegX_mH:F4},{sc.LePosX_mH:F4},{sc.AsymmetryPct:F2},{sc.Xsym_mm:F2},{sc.RunTimeSec:F1},{sc.Status},{femmStatusClean}")
+                    writer.WriteLine(FormattableString.Invariant($"{sc.CaseID},{sc.Topology},{g.FPTH:F2},{g.BPTH:F2},{g.MGTH:F2},{g.PPEX:F2},0,{g.CoilHeight:F2},{g.VCThick:F3},{g.NTurns},{sc.Le0_mH:F4},{sc.LeNegX_mH:F4},{sc.LePosX_mH:F4},{sc.AsymmetryPct:F2},{sc.Xsym_mm:F2},{sc.RunTimeSec:F1},{sc.Status},{femmStatusClean}"))
                 Next
 
                 ' Dense curves section — one block per case, x_mm row + analytical
