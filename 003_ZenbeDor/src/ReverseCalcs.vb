@@ -689,7 +689,7 @@ x0:     hnew = 1000000000 ' Start at infinity
                 _v_Fs = Fs
                 ' Ripple is computed from s and clamped at zero, so alignments whose formula goes
                 ' negative report no ripple.
-                _v_Ripple = 20.0 * Math.Log((4 + 4 * s ^ 2 + s ^ 4) / (-12 * s ^ 2 + 3 * s ^ 4 - 4))
+                _v_Ripple = 20.0 * Math.Log10((4 + 4 * s ^ 2 + s ^ 4) / (-12 * s ^ 2 + 3 * s ^ 4 - 4))
                 If _v_Ripple < 0 Then _v_Ripple = 0
                 Return True
             End If
