@@ -522,7 +522,7 @@ Partial Public Class ReverseFenneLioControl
     End Sub
 
     ' Reads the cone size, looks up Sd and writes it into txtTargetSd;
-    ' with no match it is treated as an ordinary input change.
+    ' with or without a match it is then treated as an ordinary input change.
     Private Sub cboConeSize_Changed(ByVal sender As Object, ByVal e As RoutedEventArgs)
         ' The same guards as AnyInput_Changed, so filling from code during a load does not
         ' overwrite Sd.
@@ -532,9 +532,10 @@ Partial Public Class ReverseFenneLioControl
         Dim sd As Double? = _db.GetSdForConeSize(coneText)
         If Not sd.HasValue Then sd = GetSdFromConeSize(coneText)
         If sd.HasValue Then
-            ' With a match this method neither marks the slot dirty nor recalculates; it only
-            ' rewrites the Sd box in the current display unit.
+            ' With a match this method rewrites the Sd box in the current display unit, then
+            ' treats it as an ordinary input change.
             txtTargetSd.Text = FormatSdForDisplay(sd.Value)
+            AnyInput_Changed(sender, e)
         Else
             AnyInput_Changed(sender, e)
         End If
