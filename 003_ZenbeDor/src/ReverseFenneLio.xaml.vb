@@ -119,9 +119,10 @@ Partial Public Class ReverseFenneLioControl
             End If
 
             Dim eg As Double
-            ' This TryParse overload uses the current culture, unlike the invariant-culture
-            ' parsing of the other fields. On failure it yields 2.83 instead of an error.
-            inp.Eg = If(Double.TryParse(txtEginput.Text, eg), eg, 2.83)
+            ' This TryParse uses the invariant culture, like the parsing of the other fields.
+            ' On failure it yields 2.83 instead of an error.
+            inp.Eg = If(Double.TryParse(txtEginput.Text, Globalization.NumberStyles.Float,
+                                        CultureInfo.InvariantCulture, eg), eg, 2.83)
             inp.LowFreq = FREQ_LOW_VALUES(_freqLowIndex)
             inp.HighFreq = FREQ_HIGH_VALUES(_freqHighIndex)
             inp.DbPerDiv = DB_DIV_VALUES(_dbDivIndex)
@@ -244,7 +245,8 @@ Partial Public Class ReverseFenneLioControl
             End If
 
             Dim eg As Double
-            inp.Eg = If(Double.TryParse(txtEginput.Text, eg), eg, 2.83)
+            inp.Eg = If(Double.TryParse(txtEginput.Text, Globalization.NumberStyles.Float,
+                                        CultureInfo.InvariantCulture, eg), eg, 2.83)
             inp.LowFreq = FREQ_LOW_VALUES(_freqLowIndex)
             inp.HighFreq = FREQ_HIGH_VALUES(_freqHighIndex)
             inp.DbPerDiv = DB_DIV_VALUES(_dbDivIndex)
@@ -349,7 +351,8 @@ Partial Public Class ReverseFenneLioControl
             inp.Pfill = _defaultPFil
             inp.AutoLoss = _defaultAutoLoss
             Dim eg As Double
-            inp.Eg = If(Double.TryParse(txtEginput.Text, eg), eg, 2.83)
+            inp.Eg = If(Double.TryParse(txtEginput.Text, Globalization.NumberStyles.Float,
+                                        ic, eg), eg, 2.83)
             inp.LowFreq = FREQ_LOW_VALUES(_freqLowIndex)
             inp.HighFreq = FREQ_HIGH_VALUES(_freqHighIndex)
             inp.DbPerDiv = DB_DIV_VALUES(_dbDivIndex)
