@@ -504,9 +504,9 @@ Partial Public Class ReverseFenneLioControl
             ' The rip factor from the Qrip box is passed in the Qtc field.
             inp.Qtc = Double.Parse(txtTargetQrip.Text, CultureInfo.InvariantCulture)  ' Rip factor
             Dim ginput As Double
-            ' The voltage box is parsed with the current culture. When it does not parse, 2.83 is
+            ' The voltage box is parsed with the invariant culture. When it does not parse, 2.83 is
             ' used without any error shown.
-            inp.Eg = If(Double.TryParse(txtEginput.Text, ginput), ginput, 2.83)
+            inp.Eg = If(Double.TryParse(txtEginput.Text, NumberStyles.Float, CultureInfo.InvariantCulture, ginput), ginput, 2.83)
             ' The axis settings come from lookup tables by index. An index outside a table throws
             ' inside this Try and is reported as a parse error.
             inp.LowFreq = FREQ_LOW_VALUES(_freqLowIndex)
@@ -598,7 +598,7 @@ Partial Public Class ReverseFenneLioControl
             inp.Pfill = _defaultPFil
             inp.AutoLoss = _defaultAutoLoss
             Dim ginput As Double
-            inp.Eg = If(Double.TryParse(txtEginput.Text, ginput), ginput, 2.83)
+            inp.Eg = If(Double.TryParse(txtEginput.Text, NumberStyles.Float, CultureInfo.InvariantCulture, ginput), ginput, 2.83)
             inp.LowFreq = FREQ_LOW_VALUES(_freqLowIndex)
             inp.HighFreq = FREQ_HIGH_VALUES(_freqHighIndex)
             inp.DbPerDiv = DB_DIV_VALUES(_dbDivIndex)
