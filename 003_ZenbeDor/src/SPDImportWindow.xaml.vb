@@ -23,8 +23,13 @@ Public Class SPDImportWindow
     ''' </summary>
     Public Event ImportRequested As EventHandler(Of FileIO.SPDDesign)
 
+    Private _importButtonContent As Object
+    Private _importButtonBackground As Media.Brush
+
     Public Sub New()
         InitializeComponent()
+        _importButtonContent = btnImport.Content
+        _importButtonBackground = btnImport.Background
     End Sub
 
     Private Sub BtnBrowse_Click(sender As Object, e As RoutedEventArgs)
@@ -55,6 +60,8 @@ Public Class SPDImportWindow
             txtFilePath.Text = filePath
 
             contentGrid.Visibility = Visibility.Visible
+            btnImport.Content = _importButtonContent
+            btnImport.Background = _importButtonBackground
             btnImport.IsEnabled = True
 
             ' Only the status text depends on NeedsConversion here; the actual conversion waits
