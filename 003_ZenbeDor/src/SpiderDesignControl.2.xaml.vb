@@ -314,7 +314,7 @@ Partial Public Class SpiderDesignControl
             ' Fire FEA solver in the background.
             If _feaEnabled AndAlso Not _feaBusy Then
                 RunFEA(slDisplacement.Value)
-            ElseIf _feaEnabled AndAlso tbFEAStatus IsNot Nothing Then
+            ElseIf Not _feaEnabled AndAlso tbFEAStatus IsNot Nothing Then
                 tbFEAStatus.Text = "FEA pending — enable to refresh"
                 tbFEAStatus.Foreground = New SolidColorBrush(Color.FromRgb(140, 100, 0))
             End If
