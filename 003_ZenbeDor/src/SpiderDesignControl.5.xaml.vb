@@ -54,13 +54,13 @@ Partial Public Class SpiderDesignControl
 
         ' Resistance — editable
         sp.Children.Add(lbl("Resistance (Ω/m)"))
-        ' Shown with up to four significant digits, so 0.123456 appears as "0.1235". RefreshAction
-        ' parses the text back on every change.
-        Dim ResistanceBox = txtF(_params.LeadResOhm_m.ToString("G4")) : sp.Children.Add(ResistanceBox)
+        ' Shown in full with a point as separator, so the text parses back to the same value.
+        ' RefreshAction parses the text back on every change.
+        Dim ResistanceBox = txtF(_params.LeadResOhm_m.ToString("R", Globalization.CultureInfo.InvariantCulture)) : sp.Children.Add(ResistanceBox)
 
         ' Mass — editable
         sp.Children.Add(lbl("Mass (g/m)"))
-        Dim MassBox = txtF(_params.LeadMass_g_m.ToString("G4")) : sp.Children.Add(MassBox)
+        Dim MassBox = txtF(_params.LeadMass_g_m.ToString("R", Globalization.CultureInfo.InvariantCulture)) : sp.Children.Add(MassBox)
 
         ' Coil config
         sp.Children.Add(lbl("Coil / leads"))
@@ -72,7 +72,7 @@ Partial Public Class SpiderDesignControl
 
         ' Lead length — editable
         sp.Children.Add(lbl("Lead length per lead (mm)"))
-        Dim LengthBox = txtF(_params.LeadLength_mm.ToString("G4")) : sp.Children.Add(LengthBox)
+        Dim LengthBox = txtF(_params.LeadLength_mm.ToString("R", Globalization.CultureInfo.InvariantCulture)) : sp.Children.Add(LengthBox)
 
         ' Re (read-only)
         sp.Children.Add(lbl("Re leads"))
@@ -121,6 +121,9 @@ Partial Public Class SpiderDesignControl
 
         ' Sync UI state to params
         Dim RefreshAction = Sub()
+                                ' A dual coil forces "180° apart" and locks the combo.
+                                If InputsCombo.SelectedIndex = 1 Then PlacementCombo.SelectedIndex = 1
+                                PlacementCombo.IsEnabled = InputsCombo.SelectedIndex <> 1
                                 ' Copies every control, not just the one that fired, so it does
                                 ' not matter which handler triggered the refresh.
                                 _params.LeadWireIndex = WireTypeCombo.SelectedIndex
@@ -158,12 +161,23 @@ Partial Public Class SpiderDesignControl
         AddHandler ResistanceBox.TextChanged, Sub() RefreshAction()
         AddHandler MassBox.TextChanged, Sub() RefreshAction()
         AddHandler LengthBox.TextChanged, Sub() RefreshAction()
+        AddHandler PlacementCombo.SelectionChanged, Sub() RefreshAction()
+        AddHandler AttachmentCombo.SelectionChanged, Sub() RefreshAction()
+        ' Values as they were before the dialog, put back if it is not confirmed with OK.
+        Dim oldWireIndex = _params.LeadWireIndex
+        Dim oldInputs = _params.LeadInputs
+        Dim oldPlacement = _params.LeadPlacement
+        Dim oldAttachment = _params.LeadAttachment
+        Dim oldResOhm = _params.LeadResOhm_m
+        Dim oldMass = _params.LeadMass_g_m
+        Dim oldLength = _params.LeadLength_mm
+        Dim oldResult = _result
         ' This first call fills the readouts. It also writes the clamped selections back into
         ' _params, so a stored wire index of 12 becomes 8.
         RefreshAction()
         ' In a single-line If, both colon-separated statements depend on the condition. A dual
-        ' coil forces "180° apart" and locks the combo. This check runs once, when the dialog is
-        ' built.
+        ' coil forces "180° apart" and locks the combo. RefreshAction repeats this check on every
+        ' change.
         If InputsCombo.SelectedIndex = 1 Then PlacementCombo.SelectedIndex = 1 : PlacementCombo.IsEnabled = False
 
         ' OK / Cancel
@@ -175,8 +189,17 @@ Partial Public Class SpiderDesignControl
         ' with a false result.
         AddHandler btnOK.Click, Sub(sender2, ev2) DialogWindow.DialogResult = True
         DialogWindow.Content = New ScrollViewer With {.Content = sp, .VerticalScrollBarVisibility = ScrollBarVisibility.Auto}
-        ' Blocks until the dialog closes. The returned result is not used.
-        DialogWindow.ShowDialog()
+        ' Blocks until the dialog closes. Unless OK was pressed, the earlier values are put back.
+        If Not DialogWindow.ShowDialog().GetValueOrDefault() Then
+            _params.LeadWireIndex = oldWireIndex
+            _params.LeadInputs = oldInputs
+            _params.LeadPlacement = oldPlacement
+            _params.LeadAttachment = oldAttachment
+            _params.LeadResOhm_m = oldResOhm
+            _params.LeadMass_g_m = oldMass
+            _params.LeadLength_mm = oldLength
+            _result = oldResult
+        End If
     End Sub
 
     ''' <summary>
