@@ -307,7 +307,7 @@ Partial Public Class SpiderDesignControl
         ' The lip label appears only for lips wider than 2 mm; the OD text adds the lip width
         ' above 1 mm.
         If r.LipWidth > 2 Then Lbl(cv, "Lip", ml + (r.R_rolls_outer + r.LipWidth * 0.2) * actual_scale, mt + 2, 9, New SolidColorBrush(Color.FromArgb(150, 110, AngularSegmentCount, 0)), False)
-        HorizDim(cv, ml, ml + rLip * actual_scale, ryTop, $"ID/2={r.R_inner:F1}mm")
+        HorizDim(cv, ml, ml + r.R_inner * actual_scale, ryTop, $"ID/2={r.R_inner:F1}mm")
         Dim odDimLbl = $"OD={r.R_outer * 2:F0}mm"
         If r.LipWidth > 1 Then odDimLbl &= $"  Lip={r.LipWidth:F1}mm"
         Lbl(cv, odDimLbl, ml + r.R_rolls_outer * actual_scale - 2, ryPitch, 9, Brushes.DimGray, False)
