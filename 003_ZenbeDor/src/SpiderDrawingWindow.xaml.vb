@@ -38,7 +38,7 @@ Public Class SpiderDrawingWindow
     Private _drawingCanvas As Canvas
     ''' <summary>
     ''' Root content of the window, holding the toolbar and the scrolled page. CreatePrintVisual
-    ''' paints this whole element, toolbar included, into the exported page.
+    ''' paints only the page held by its scroll viewer into the exported page.
     ''' </summary>
     Private _mainContainer As Grid
 
@@ -1076,13 +1076,13 @@ Public Class SpiderDrawingWindow
     End Function
 
     ''' <summary>
-    ''' Paints the whole window content (toolbar, page and margins) through a VisualBrush into a
+    ''' Paints the whole drawing page, including parts scrolled out of view, through a VisualBrush into a
     ''' fixed 816 by 1056 canvas. Measure and Arrange are required because the canvas is never
     ''' placed in a window; without layout it would render at zero size.
     ''' </summary>
     Private Function CreatePrintVisual() As FrameworkElement
         Dim printCanvas = New Canvas() With {.Width = 816, .Height = 1056, .Background = Brushes.White}
-        Dim vb = New VisualBrush(_mainContainer)
+        Dim vb = New VisualBrush(CType(CType(_mainContainer.Children(1), ScrollViewer).Content, Visual))
         Dim r = New Rectangle() With {.Width = 816, .Height = 1056, .Fill = vb}
         printCanvas.Children.Add(r)
         printCanvas.Measure(New Size(816, 1056))
