@@ -21,7 +21,7 @@ Public Class VoiceCoil3DWindow
     Private _camera As PerspectiveCamera
     Private _modelGroup As Model3DGroup
     ''' <summary>
-    ''' Set by left-button down and cleared by left-button up; MouseMove rotates the model only
+    ''' Set by left-button down and cleared by left-button up or lost capture; MouseMove rotates the model only
     ''' while it is True.
     ''' </summary>
     Private _isRotating As Boolean = False
@@ -158,12 +158,13 @@ Public Class VoiceCoil3DWindow
         viewGrid.Children.Add(logoEl)
         border.Child = viewGrid
 
-        ' All four handlers are attached to the viewport rather than the window, so dragging
-        ' and zooming respond to input over the 3D area.
-        AddHandler _viewport.MouseLeftButtonDown, AddressOf Viewport_MouseLeftButtonDown
-        AddHandler _viewport.MouseLeftButtonUp, AddressOf Viewport_MouseLeftButtonUp
-        AddHandler _viewport.MouseMove, AddressOf Viewport_MouseMove
-        AddHandler _viewport.MouseWheel, AddressOf Viewport_MouseWheel
+        ' All four handlers are attached to the viewport's border rather than the window, so dragging
+        ' and zooming respond to input anywhere over the 3D area.
+        AddHandler border.MouseLeftButtonDown, AddressOf Viewport_MouseLeftButtonDown
+        AddHandler border.MouseLeftButtonUp, AddressOf Viewport_MouseLeftButtonUp
+        AddHandler border.MouseMove, AddressOf Viewport_MouseMove
+        AddHandler border.MouseWheel, AddressOf Viewport_MouseWheel
+        AddHandler _viewport.LostMouseCapture, AddressOf Viewport_LostMouseCapture
 
         ' Instructions
         Dim instructions = New TextBlock With {
@@ -655,6 +656,10 @@ Public Class VoiceCoil3DWindow
     Private Sub Viewport_MouseLeftButtonUp(sender As Object, e As Input.MouseButtonEventArgs)
         _isRotating = False
         _viewport.ReleaseMouseCapture()
+    End Sub
+
+    Private Sub Viewport_LostMouseCapture(sender As Object, e As Input.MouseEventArgs)
+        _isRotating = False
     End Sub
 
     Private Sub Viewport_MouseMove(sender As Object, e As Input.MouseEventArgs)
