@@ -570,7 +570,7 @@ Public Class VoiceCoilDrawingWindow
 
         ' Draw Winding - left side
         Dim leftWinding = New Rectangle() With {
-            .Width = coilOR - formerOR,
+            .Width = Math.Max(0, coilOR - formerOR),
             .Height = windH,
             .Fill = windingColor,
             .Stroke = lineColor,
@@ -585,7 +585,7 @@ Public Class VoiceCoilDrawingWindow
 
         ' Draw Winding - right side
         Dim rightWinding = New Rectangle() With {
-            .Width = coilOR - formerOR,
+            .Width = Math.Max(0, coilOR - formerOR),
             .Height = windH,
             .Fill = windingColor,
             .Stroke = lineColor,
@@ -630,7 +630,7 @@ Public Class VoiceCoilDrawingWindow
             ' The outward fold reaches half the winding build, so an 8 px build gives a 4 px fold.
             ' Its thickness is the wall width but never less than 2 px, so a thin wall stays
             ' visible.
-            Dim odFoldDepth As Double = (coilOR - formerOR) / 2  ' Fold extends partway
+            Dim odFoldDepth As Double = Math.Max(0, coilOR - formerOR) / 2  ' Fold extends partway
             Dim odFoldThickness As Double = Math.Max(formerOR - formerIR, 2)  ' Former thickness
 
             ' Left OD fold
@@ -991,10 +991,9 @@ Public Class VoiceCoilDrawingWindow
         ' Collar entry - only if collar exists
         If hasCollar Then
             Dim collarEntry = New StackPanel() With {.Orientation = Orientation.Horizontal}
-            ' The collar caption is the fixed text "Collar (Kapton)". The former and winding
-            ' captions, by contrast, take their materials from the spec.
+            ' The collar, former and winding captions all take their materials from the spec.
             collarEntry.Children.Add(New Rectangle() With {.Width = 15, .Height = 10, .Fill = New SolidColorBrush(Color.FromRgb(210, 140, 40)), .Stroke = Brushes.Black, .StrokeThickness = 0.5, .Margin = New Thickness(0, 0, 5, 0)})
-            collarEntry.Children.Add(New TextBlock() With {.Text = "Collar (Kapton)", .FontSize = 8})
+            collarEntry.Children.Add(New TextBlock() With {.Text = "Collar (" & _spec.CollarMaterial & ")", .FontSize = 8})
             legendPanel.Children.Add(collarEntry)
         End If
 
@@ -1084,11 +1083,10 @@ Public Class VoiceCoilDrawingWindow
             ' The collar or extension dimension appears only when the offset exceeds 5 px (0.625
             ' mm). It is labelled "Collar" or "Ext" using the same hasCollar test as the drawing.
             Dim extLabel As String = If(hasCollar, "Collar", "Ext")
-            ' Collar height = formerH - windH - 0.5mm fold allowance
-            Dim collarH As Double = _spec.FormerHeight - _spec.WindingHeight - 0.5
-            ' The label text is computed from the millimetre values minus 0.5. For example, FH 20
-            ' and WH 10 give "9.5 mm", and without a fold the drawn span is 76 px, which also
-            ' equals 9.5 mm at 8 px/mm.
+            ' Collar height = drawn collar span converted back to mm
+            Dim collarH As Double = collarBottomOffset / scale
+            ' The label text is the drawn span divided by the scale. For example, FH 20 and WH 10
+            ' give a 76 px span without a fold, which is "9.5 mm" at 8 px/mm.
             AddVerticalDimension(centerX - coilOR - 30, top, top + collarBottomOffset, extLabel & ": " & collarH.ToString("F1") & " mm")
         End If
 
@@ -1324,10 +1322,11 @@ Public Class VoiceCoilDrawingWindow
         row += 1
 
         ' Collar Specifications Section
-        If _spec.CollarMaterial <> "None" AndAlso _spec.CollarHeight > 0 Then
-            ' This test is a case-sensitive comparison with "None" and also requires CollarHeight
-            ' > 0. A material such as "none" with height 2 gets a table section even though the
-            ' drawing treats it as having no collar.
+        If Not String.IsNullOrEmpty(_spec.CollarMaterial) AndAlso
+           Not _spec.CollarMaterial.ToLower().Contains("none") AndAlso
+           _spec.CollarMaterial.Trim() <> "" AndAlso _spec.CollarHeight > 0 Then
+            ' This test uses the same collar check as the drawing and also requires
+            ' CollarHeight > 0.
             AddSectionHeader(grid, row, "COLLAR SPECIFICATIONS")
             row += 1
 
@@ -1511,6 +1510,8 @@ Public Class VoiceCoilDrawingWindow
             Try
                 ' A fresh element tree is built for export, separate from the on-screen sheet.
                 Dim printVisual = CreatePrintVisual()
+                printVisual.Measure(New Size(Double.PositiveInfinity, Double.PositiveInfinity))
+                printVisual.Arrange(New Rect(printVisual.DesiredSize))
                 Dim doc As New Xps.Packaging.XpsDocument(saveDialog.FileName, IO.FileAccess.Write)
                 Dim writer = Xps.Packaging.XpsDocument.CreateXpsDocumentWriter(doc)
                 ' The writer outputs the visual as one fixed page of the XPS package.
@@ -1535,6 +1536,8 @@ Public Class VoiceCoilDrawingWindow
             Dim printDialog As New PrintDialog()
             If printDialog.ShowDialog() = True Then
                 Dim printVisual = CreatePrintVisual()
+                printVisual.Measure(New Size(printDialog.PrintableAreaWidth, printDialog.PrintableAreaHeight))
+                printVisual.Arrange(New Rect(New Size(printDialog.PrintableAreaWidth, printDialog.PrintableAreaHeight)))
                 ' PrintVisual sends the element as a single page titled "Voice Coil Drawing".
                 printDialog.PrintVisual(printVisual, "Voice Coil Drawing")
             End If
