@@ -82,10 +82,10 @@ Partial Public Class MainWindow
         Dim magTypeName = GetComboValue(designData, "MagnetType")
         Dim steelName = GetComboValue(designData, "MetalMaterial")
 
-        ' The default of 20 is used only when the FemmTemperature box is absent.
+        ' The default of 20 is used when the FemmTemperature box is absent or its text does not parse.
         Dim femmTemp = 20.0
         Dim tempBox = TryCast(designData.Controls.GetValueOrDefault("FemmTemperature"), TextBox)
-        If tempBox IsNot Nothing Then Double.TryParse(tempBox.Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, femmTemp)
+        If tempBox IsNot Nothing AndAlso Not Double.TryParse(tempBox.Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, femmTemp) Then femmTemp = 20.0
 
         ' Only front plate thickness, pole diameter and front plate ID are validated. These three
         ' appear as divisors or limits in the case arithmetic below.
@@ -325,6 +325,7 @@ Partial Public Class MainWindow
         Dim origBPTH = If(bpthBox IsNot Nothing, bpthBox.Text, Nothing)
 
         Dim totalCases As Integer = nCases
+        Dim sweepFailed As Boolean = False
 
         Try
             For caseIdx = 0 To totalCases - 1
@@ -567,6 +568,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             ' An exception ends the remaining cases. The Finally block still restores the inputs
             ' and buttons.
+            sweepFailed = True
             designData.SweepStatusLabel.Text = $"Error: {ex.Message}"
         Finally
             ' Restore original values — the sweep modes set these boxes directly as case overrides
@@ -591,11 +593,11 @@ Partial Public Class MainWindow
             designData.SweepRunButton.IsEnabled = True
             designData.SweepCancelButton.IsEnabled = False
 
-            ' A cancelled sweep leaves the export button disabled. Only an uncancelled sweep
-            ' enables it.
+            ' A cancelled or failed sweep leaves the export button disabled. Only an uncancelled
+            ' sweep that ended without an exception enables it.
             If cts.Token.IsCancellationRequested Then
                 designData.SweepStatusLabel.Text = "Cancelled"
-            Else
+            ElseIf Not sweepFailed Then
                 ' Cases marked "ot conv" count as completed along with "Done". The total is the
                 ' possibly clamped nCases.
                 Dim completed = result.Cases.Where(Function(c) c.Status = "Done" OrElse c.Status = "ot conv").Count()
