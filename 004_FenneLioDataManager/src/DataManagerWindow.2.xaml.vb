@@ -35,7 +35,7 @@ Partial Public Class DataManagerWindow
         Dim selectedFile As String = cboCategory.SelectedItem?.ToString()
         If selectedFile Is Nothing Then selectedFile = "Standard"
         ' VCIDSizes always uses SupplierId=1 (shared data), others use secondary supplier
-        Dim supplierId As Integer = If(_currentTable = "VCIDSizes" OrElse _currentTable = "FormerMaterials" OrElse _currentTable = "CollarMaterials" OrElse _currentTable = "ConeSizes", 1, _currentSupplierId)
+        Dim supplierId As Integer = If(_currentTable = "VCIDSizes" OrElse _currentTable = "FormerMaterials" OrElse _currentTable = "CollarMaterials" OrElse _currentTable = "ConeSizes" OrElse _currentTable = "MagnetMaterials", 1, _currentSupplierId)
 
         Try
             ' The sort order is computed under the same supplier used for the row's table. Shared
