@@ -148,7 +148,7 @@ Partial Public Class DataManagerWindow
         If dataView Is Nothing Then Exit Sub
 
         ' Counts every row that was written, not just the ones whose tick changed, so the status
-        ' reports the size of the view.
+        ' reports how many rows were saved.
         Dim changedCount = 0
         Try
             Using conn = _context.GetNewConnection()
@@ -157,6 +157,7 @@ Partial Public Class DataManagerWindow
                 ' transaction is disposed uncommitted and rolled back, and no row is saved.
                 Using txn = conn.BeginTransaction()
                     For Each rowView As DataRowView In dataView
+                        If Convert.IsDBNull(rowView("BindingId")) Then Continue For
                         ' A command has to be tied to the connection's open transaction in
                         ' Microsoft.Data.Sqlite, so each per-row command is given txn before it
                         ' runs.
