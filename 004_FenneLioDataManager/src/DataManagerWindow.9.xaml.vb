@@ -27,6 +27,14 @@ Partial Public Class DataManagerWindow
         If cboSupplier.SelectedItem IsNot Nothing AndAlso _context IsNot Nothing Then
             Dim selected = TryCast(cboSupplier.SelectedItem, Supplier)
             If selected IsNot Nothing Then
+                If _hasUnsavedChanges Then
+                    If MessageBox.Show("You have unsaved changes. Do you want to save them first?", "Unsaved Changes", MessageBoxButton.YesNo, MessageBoxImage.Warning) = MessageBoxResult.Yes Then
+                        SaveAndSort_Click(Nothing, Nothing)
+                    Else
+                        _hasUnsavedChanges = False
+                        UpdateSaveButtonState()
+                    End If
+                End If
                 _currentSupplierId = selected.Id
                 ' A new supplier can have a different set of categories, so the category list is
                 ' rebuilt, which also reloads the grid.
@@ -242,6 +250,7 @@ Partial Public Class DataManagerWindow
         ' Set default selection to first item
         If categories.Count > 0 Then
             cboCategory.SelectedIndex = 0
+            _lastCategoryValue = categories(0)
         Else
             ' With no categories the grid is cleared here. The refresh that follows still loads
             ' the tables that do not use categories, while the category-based ones return early

@@ -245,6 +245,9 @@ Partial Public Class DataManagerWindow
     ''' </summary>
     Private Sub OpenDatabase(path As String)
         Try
+            ' Edits still pending belong to the database being closed, so the supplier list refilled
+            ' below must not offer to save them into the new one.
+            _hasUnsavedChanges = False
             ' Disposing first releases the previous connection before a new one is made, which
             ' also lets the same path be reopened.
             If _context IsNot Nothing Then
