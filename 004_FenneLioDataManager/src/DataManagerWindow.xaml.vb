@@ -240,8 +240,8 @@ Partial Public Class DataManagerWindow
     ''' <summary>
     ''' Steps run in a fixed order: close the old connection, create the new context, build or
     ''' migrate its schema, rebuild every repository on it, fill the supplier list, then enable
-    ''' the controls and remember the path. If a step throws, only the error box is shown;
-    ''' _context, already assigned, points at the new context while later steps are skipped.
+    ''' the controls and remember the path. If a step throws, the error box is shown, any new
+    ''' context is closed, _context is left Nothing and the controls are disabled.
     ''' </summary>
     Private Sub OpenDatabase(path As String)
         Try
@@ -252,6 +252,7 @@ Partial Public Class DataManagerWindow
             ' also lets the same path be reopened.
             If _context IsNot Nothing Then
                 _context.Dispose()
+                _context = Nothing
             End If
 
             _context = New DatabaseContext(path)
@@ -298,6 +299,12 @@ Partial Public Class DataManagerWindow
             SaveLastDatabasePath(path)
 
         Catch ex As Exception
+            If _context IsNot Nothing Then
+                _context.Dispose()
+                _context = Nothing
+            End If
+            _supplierRepo = Nothing
+            EnableControls(False)
             MessageBox.Show($"Error opening database: {ex.Message}", "Error",
                            MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
