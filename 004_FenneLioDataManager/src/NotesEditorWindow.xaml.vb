@@ -16,8 +16,8 @@ Partial Public Class NotesEditorWindow
             Return txtNotes.Text
         End Get
         Set(value As String)
-            txtNotes.Text = value
             _originalNotes = value
+            txtNotes.Text = value
         End Set
     End Property
 
