@@ -67,9 +67,14 @@ Namespace Data
                 Dim hasSteelMaterials = TableExists(conn, "SteelMaterials")
                 Dim curveTableNames As New List(Of String)
                 ' Only the tables found here are dropped in Step 5, so a missing table never
-                ' causes a DROP error.
+                ' causes a DROP error. A table that still holds rows is kept, so its data stays.
                 For Each ct In {"BHCurves", "DemagCurves", "MechanicalProperties", "ThermalProperties"}
-                    If TableExists(conn, ct) Then curveTableNames.Add(ct)
+                    If TableExists(conn, ct) Then
+                        Using cmd = conn.CreateCommand()
+                            cmd.CommandText = $"SELECT EXISTS(SELECT 1 FROM {ct})"
+                            If Convert.ToInt32(cmd.ExecuteScalar()) = 0 Then curveTableNames.Add(ct)
+                        End Using
+                    End If
                 Next
                 ' Stays Nothing unless a rebuild is pending and the view exists. Nothing tells
                 ' Step 3 to leave the view alone.
