@@ -380,8 +380,8 @@ Namespace Data
         ''' <summary>
         ''' Renames every 'DustCap' binding to 'Dome', then inserts a new 'DustCap' binding for each
         ''' 'Cone' binding, copying its fields, all in one transaction. This step writes no
-        ''' SchemaVersion row. The presence of any 'Dome' binding is its only guard against running
-        ''' again.
+        ''' SchemaVersion row. The presence of any 'Dome' binding or of a seeded 'DustCap' copy is
+        ''' its only guard against running again.
         ''' </summary>
         Private Sub RunMigration23(conn As SqliteConnection)
             Dim diagDir As String = "C:\Projects\FenneLioSolution\Diagnostic Files"
@@ -395,12 +395,13 @@ Namespace Data
 
                 If Not TableExists(conn, "ApplicationBindings") Then Return
 
-                ' Skip if the migration has already run (Dome exists already)
+                ' Skip if the migration has already run (Dome or a seeded DustCap copy exists already)
                 Dim domeExists As Boolean = False
                 ' COUNT(*) always returns one row, so the conversion gets a number even when no
                 ' binding matches.
                 Using chkCmd = conn.CreateCommand()
-                    chkCmd.CommandText = "SELECT COUNT(*) FROM ApplicationBindings WHERE Application = 'Dome'"
+                    chkCmd.CommandText = "SELECT COUNT(*) FROM ApplicationBindings WHERE Application = 'Dome' " &
+                                         "OR (Application = 'DustCap' AND Notes = 'Duplicated from Cone (DM-5, 2026-07-14)')"
                     domeExists = Convert.ToInt32(chkCmd.ExecuteScalar()) > 0
                 End Using
 
