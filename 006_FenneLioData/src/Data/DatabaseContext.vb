@@ -65,13 +65,12 @@ Namespace Data
 
             Dim schema As String = GetEmbeddedSchema()
 
-            Using connection = GetConnection()
-                Using command = connection.CreateCommand()
-                    ' The whole schema runs as one command text, so it may hold several
-                    ' statements.
-                    command.CommandText = schema
-                    command.ExecuteNonQuery()
-                End Using
+            Dim connection = GetConnection()
+            Using command = connection.CreateCommand()
+                ' The whole schema runs as one command text, so it may hold several
+                ' statements.
+                command.CommandText = schema
+                command.ExecuteNonQuery()
             End Using
 
             ' Migrations run only after the schema step, so they can rely on its tables existing.
