@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.IO
 Imports Microsoft.Data.Sqlite
 Imports FenneLio.Data.Data
@@ -548,9 +549,9 @@ Namespace Repositories
             Dim s = value.Trim().Trim(""""c)
             ' An empty field gives 0 rather than an error, so a blank thickness is imported as 0.
             If String.IsNullOrEmpty(s) Then Return 0
-            ' Double.Parse uses the current culture's number format and throws a FormatException
+            ' Double.Parse uses the invariant culture's number format and throws a FormatException
             ' on bad text; the import loop relies on that throw to skip the row.
-            Return Double.Parse(s)
+            Return Double.Parse(s, CultureInfo.InvariantCulture)
         End Function
 
         ''' <summary>
@@ -561,9 +562,9 @@ Namespace Repositories
             Dim s = value.Trim().Trim(""""c)
             If String.IsNullOrEmpty(s) Then Return Nothing
             Dim result As Double
-            ' TryParse also follows the current culture, so a decimal separator that differs from
-            ' the culture's makes the value Nothing.
-            If Double.TryParse(s, result) Then Return result
+            ' TryParse also follows the invariant culture, so the decimal separator is always a
+            ' dot.
+            If Double.TryParse(s, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, result) Then Return result
             Return Nothing
         End Function
 
