@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Globalization
 Imports Microsoft.Data.Sqlite
 Imports FenneLio.Data.Models
 Imports FenneLio.Data.Data
@@ -265,7 +266,7 @@ Namespace Repositories
             Dim trimmed As String = value.Trim().Trim(""""c)
             If String.IsNullOrEmpty(trimmed) Then Return Nothing
             Dim d As Double
-            If Double.TryParse(trimmed, d) Then Return d
+            If Double.TryParse(trimmed, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, d) Then Return d
             Return Nothing
         End Function
 
