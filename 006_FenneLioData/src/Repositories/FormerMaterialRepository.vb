@@ -200,12 +200,13 @@ Namespace Repositories
                 ' the result.
                 If parts.Length >= 4 Then
                     Try
-                        ' Integer.Parse and Double.Parse use the current culture. A field that
-                        ' fails to parse throws, and the Catch below drops just that line.
+                        ' Integer.Parse uses the current culture and Double.Parse the invariant
+                        ' culture. A field that fails to parse throws, and the Catch below drops
+                        ' just that line.
                         Dim sizeIndex As Integer = Integer.Parse(parts(0).Trim().Trim(""""c))
                         Dim partNumber As String = parts(1).Trim().Trim(""""c)
-                        Dim thickness As Double = Double.Parse(parts(2).Trim().Trim(""""c))
-                        Dim density As Double = Double.Parse(parts(3).Trim().Trim(""""c))
+                        Dim thickness As Double = Double.Parse(parts(2).Trim().Trim(""""c), System.Globalization.CultureInfo.InvariantCulture)
+                        Dim density As Double = Double.Parse(parts(3).Trim().Trim(""""c), System.Globalization.CultureInfo.InvariantCulture)
 
                         ' Optional columns: MaterialType (index 4) and ThermalClass (index 5)
                         Dim materialType As String = Nothing
