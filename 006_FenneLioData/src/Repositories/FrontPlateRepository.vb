@@ -361,14 +361,14 @@ Namespace Repositories
 
         ''' <summary>
         ''' Surrounding spaces and quotes are removed first, so a quoted "12.5" and a bare 12.5 both
-        ''' give 12.5; blank or unparseable text gives 0.0 instead of throwing, and TryParse follows
-        ''' the current culture.
+        ''' give 12.5; blank or unparseable text gives 0.0 instead of throwing, and TryParse uses
+        ''' the invariant culture.
         ''' </summary>
         Private Shared Function ParseDouble(value As String) As Double
             Dim v = value.Trim().Trim(""""c)
             If String.IsNullOrEmpty(v) Then Return 0.0
             Dim result As Double
-            If Double.TryParse(v, result) Then Return result
+            If Double.TryParse(v, System.Globalization.NumberStyles.Float Or System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.InvariantCulture, result) Then Return result
             Return 0.0
         End Function
 
