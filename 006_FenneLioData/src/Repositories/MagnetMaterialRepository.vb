@@ -161,7 +161,8 @@ Public Class MagnetMaterialRepository
                 End Using
             End Using
         Catch
-            ' If we can't check, assume column doesn't exist
+            ' If we can't check, pass the error on instead of assuming the column is missing
+            Throw
         End Try
         Return False
     End Function
