@@ -352,6 +352,7 @@ Namespace Repositories
                 Try
                     ' Format: row#, PartNumber, OD, TH, ID, Weight?, Notes?
                     Dim notes = If(fields.Length > 6, fields(6).Trim().Trim(""""c), "")
+                    Dim weightText = If(fields.Length > 5, fields(5).Trim().Trim(""""c), "")
                     Dim part As New MagnetPart With {
                         .SupplierId = supplierId,
                         .CategoryName = categoryName,
@@ -361,6 +362,7 @@ Namespace Repositories
                         .OuterDiameter = ParseDouble(fields(2)),
                         .Thickness = ParseDouble(fields(3)),
                         .InnerDiameter = ParseDouble(fields(4)),
+                        .Weight = If(String.IsNullOrEmpty(weightText), CType(Nothing, Double?), ParseDouble(weightText)),
                         .Notes = If(String.IsNullOrEmpty(notes), Nothing, notes),
                         .IsActive = True
                     }
