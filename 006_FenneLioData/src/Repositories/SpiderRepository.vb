@@ -286,13 +286,13 @@ Namespace Repositories
         ''' <summary>
         ''' Spaces and quotes are trimmed first, so a quoted 12.5 parses to 12.5. Empty or
         ''' unparseable text gives Nothing instead of an exception. Double.TryParse here follows the
-        ''' current culture's number format.
+        ''' invariant culture's number format.
         ''' </summary>
         Private Shared Function ParseNullableDouble(value As String) As Double?
             Dim cleaned = value.Trim().Trim(""""c)
             If String.IsNullOrEmpty(cleaned) Then Return Nothing
             Dim result As Double
-            If Double.TryParse(cleaned, result) Then Return result
+            If Double.TryParse(cleaned, System.Globalization.NumberStyles.Float Or System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.InvariantCulture, result) Then Return result
             Return Nothing
         End Function
 
