@@ -159,7 +159,7 @@ Public Class VCIDSizeRepository
 
             Try
                 Dim sizeIndex = Integer.Parse(parts(0).Trim().Trim(""""c))
-                Dim diameter = Double.Parse(parts(1).Trim().Trim(""""c))
+                Dim diameter = Double.Parse(parts(1).Trim().Trim(""""c), System.Globalization.CultureInfo.InvariantCulture)
 
                 Dim record As New VCIDSize() With {
                     .CategoryName = categoryName,
