@@ -311,15 +311,15 @@ Namespace Repositories
                 ' than aborting the loop.
                 Try
                     Dim sizeIndex As Integer = Integer.Parse(parts(0).Trim().Trim(""""c))
-                    Dim diameter As Double = Double.Parse(parts(1).Trim().Trim(""""c))
-                    Dim resistance As Double = Double.Parse(parts(2).Trim().Trim(""""c))
-                    Dim weight As Double = Double.Parse(parts(3).Trim().Trim(""""c))
+                    Dim diameter As Double = Double.Parse(parts(1).Trim().Trim(""""c), System.Globalization.CultureInfo.InvariantCulture)
+                    Dim resistance As Double = Double.Parse(parts(2).Trim().Trim(""""c), System.Globalization.CultureInfo.InvariantCulture)
+                    Dim weight As Double = Double.Parse(parts(3).Trim().Trim(""""c), System.Globalization.CultureInfo.InvariantCulture)
                     Dim outerDiameter As Double? = Nothing
 
                     ' An empty or missing fifth field leaves OuterDiameter as Nothing instead of
                     ' zero; for example "3, 0.5, 8.9, 1.75," yields a null outer diameter.
                     If parts.Length > 4 AndAlso Not String.IsNullOrEmpty(parts(4).Trim().Trim(""""c)) Then
-                        outerDiameter = Double.Parse(parts(4).Trim().Trim(""""c))
+                        outerDiameter = Double.Parse(parts(4).Trim().Trim(""""c), System.Globalization.CultureInfo.InvariantCulture)
                     End If
 
                     Dim wireType As New WireType() With {
@@ -547,17 +547,18 @@ Namespace Repositories
                 {"@Diameter", diameter}
             }
 
-            ' Matching within 0.0001 rather than by equality lets a diameter parsed back from a
-            ' formatted string, such as 0.5, still find a stored 0.50004; LIMIT 1 returns a single
+            ' Matching within 0.0001, or on the same value rounded to three decimals, rather than by
+            ' equality lets a diameter parsed back from a formatted string, such as 0.5, still find a
+            ' stored 0.50004 or 0.5004; the closest row comes first, and LIMIT 1 returns a single
             ' row even when several suppliers match.
-            Using reader = Context.ExecuteReader("SELECT * FROM WireTypes WHERE CategoryName = @CategoryName AND ABS(Diameter - @Diameter) < 0.0001 AND IsActive = 1 LIMIT 1", parameters)
+            Using reader = Context.ExecuteReader("SELECT * FROM WireTypes WHERE CategoryName = @CategoryName AND (ABS(Diameter - @Diameter) < 0.0001 OR ROUND(Diameter, 3) = ROUND(@Diameter, 3)) AND IsActive = 1 ORDER BY ABS(Diameter - @Diameter) LIMIT 1", parameters)
                 If reader.Read() Then
                     Return MapFromReader(reader)
                 End If
             End Using
 
             ' Nothing means no active row in the category lies within the tolerance of the
-            ' requested diameter.
+            ' requested diameter or rounds to the same three decimals.
             Return Nothing
         End Function
     End Class
