@@ -1463,30 +1463,30 @@ Public NotInheritable Class EdgeGeometry
                 a.N = CInt(k(ip)) : ip += 1
                 a.ID = CInt(k(ip)) : ip += 1
                 a.OD = CInt(k(ip)) : ip += 1
-                a.H = CDbl(k(ip)) : ip += 1
-                a.T = CDbl(k(ip)) : ip += 1
-                a.R2 = CDbl(k(ip)) : ip += 1
-                a.Cx = CDbl(k(ip)) : ip += 1
-                a.CF = CDbl(k(ip)) : ip += 1
+                a.H = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1
+                a.T = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1
+                a.R2 = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1
+                a.Cx = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1
+                a.CF = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1
                 a.dir = CInt(k(ip)) : ip += 1
-                a.Rstart = CDbl(k(ip)) : ip += 1
-                a.Rout = CDbl(k(ip)) : ip += 1
+                a.Rstart = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1
+                a.Rout = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1
                 ReDim a.lev(PF_NL - 1)
-                For i As Integer = 0 To PF_NL - 1 : a.lev(i) = CDbl(k(ip)) : ip += 1 : Next
+                For i As Integer = 0 To PF_NL - 1 : a.lev(i) = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1 : Next
                 ReDim a.R(PF_NL - 1, PF_NT - 1)
                 For i As Integer = 0 To PF_NL - 1
-                    For j As Integer = 0 To PF_NT - 1 : a.R(i, j) = CDbl(k(ip)) : ip += 1 : Next
+                    For j As Integer = 0 To PF_NT - 1 : a.R(i, j) = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1 : Next
                 Next
                 ReDim a.Z(PF_NL - 1, PF_NT - 1)
                 For i As Integer = 0 To PF_NL - 1
-                    For j As Integer = 0 To PF_NT - 1 : a.Z(i, j) = CDbl(k(ip)) : ip += 1 : Next
+                    For j As Integer = 0 To PF_NT - 1 : a.Z(i, j) = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1 : Next
                 Next
                 ReDim a.S(PF_NL - 1, PF_NT - 1)
                 For i As Integer = 0 To PF_NL - 1
-                    For j As Integer = 0 To PF_NT - 1 : a.S(i, j) = CDbl(k(ip)) : ip += 1 : Next
+                    For j As Integer = 0 To PF_NT - 1 : a.S(i, j) = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1 : Next
                 Next
                 ReDim a.Sn(PF_NL - 1)
-                For i As Integer = 0 To PF_NL - 1 : a.Sn(i) = CDbl(k(ip)) : ip += 1 : Next
+                For i As Integer = 0 To PF_NL - 1 : a.Sn(i) = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1 : Next
                 _pf.Add(a)
             Catch
                 Rogue += 1 ' bad line -> skip
