@@ -129,7 +129,8 @@ Public Class SpiderTests
         Dim head As New List(Of String) From {"Profile", "Dir", "A", "Hpp", "T", "N", "OD", "ID", "Tp", "Pt", "SL", "Verdict", "Xmax", "Xedge"}
         For k = 0 To 79 : head.Add("K" & k.ToString("000")) : Next
         Dim row = Function(dir As String, xmax As Double) As String
-                      Dim f As New List(Of String) From {"Arc", dir, "", "6", "0.8", "7", "172", "67", "0", "0", "1", "good",
+                      ' Hpp 3.13 mm is the height the preset solves to.
+                      Dim f As New List(Of String) From {"Arc", dir, "", "3.13", "0.8", "7", "172", "67", "0", "0", "1", "good",
                                                          xmax.ToString(CultureInfo.InvariantCulture), ""}
                       ' K rises linearly from 2 to 6 N/mm over the 80 samples.
                       For k = 0 To 79 : f.Add((2.0 + 4.0 * k / 79).ToString("R", CultureInfo.InvariantCulture)) : Next
