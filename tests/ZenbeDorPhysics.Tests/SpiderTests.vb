@@ -59,6 +59,11 @@ Public Class SpiderTests
         Assert.Contains(r.ValidationMessages, Function(m) m.Contains("Outside baked range") AndAlso m.Contains("R_mean=19."))
         Assert.Equal(0.0, SpiderGeometry.Kms_at(1.0, r, small))
         Assert.Equal(0.0, SpiderGeometry.F_at(1.0, r, small))
+
+        ' Three rolls are below the baked 4-9.
+        Dim few = SpiderExamples.Get(SpiderExample.Woofer10)
+        few.N = 3
+        Assert.Contains(SpiderGeometry.Calculate(few).ValidationMessages, Function(m) m.Contains("Outside baked range") AndAlso m.Contains("N=3"))
     End Sub
 
     <Fact>
@@ -140,6 +145,8 @@ Public Class SpiderTests
         Try
             SpiderGeometry.KmsData = New SpiderKmsData(store)
             Assert.Equal(2, SpiderGeometry.KmsData.Count)
+            ' 3 mm off in Hpp is 3 scaled units away.
+            Assert.Equal(3.0, SpiderGeometry.KmsData.NearestDistance(p.ProfileType, True, 45, 6.13, 0.8, 7, 172, 67, 0, 0, 1), 9)
 
             Dim r = SpiderGeometry.Calculate(p)
 
