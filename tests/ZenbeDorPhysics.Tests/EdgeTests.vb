@@ -180,6 +180,9 @@ Public Class EdgeTests
         For i = 0 To 10 : f.Add(Inv(1.0 + i)) : Next
         Dim csv = Path.Combine(AppContext.BaseDirectory, "EdgePFStore.csv")
         IO.File.WriteAllLines(csv, {"# test store", String.Join(",", f)})
+        ' The store is first read here, under a comma-decimal culture.
+        Dim culture = CultureInfo.CurrentCulture
+        CultureInfo.CurrentCulture = New CultureInfo("de-DE")
         Try
             Dim p = EdgeExamples.HalfRollRubber_Woofer6()
             Dim r = EdgeGeometry.Calculate(p)
@@ -202,6 +205,7 @@ Public Class EdgeTests
             Assert.False(EdgeGeometry.HasFEAField(pt, rt))
             Assert.True(Double.IsNaN(EdgeGeometry.StressScale_FEA(1.0, rt, pt)))
         Finally
+            CultureInfo.CurrentCulture = culture
             IO.File.Delete(csv)
         End Try
     End Sub
