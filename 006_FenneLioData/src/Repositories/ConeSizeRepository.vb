@@ -197,7 +197,7 @@ Namespace Repositories
                     Try
                         Dim sizeIndex As Integer = Integer.Parse(parts(0).Trim().Trim(""""c))
                         Dim sizeName As String = parts(1).Trim().Trim(""""c)
-                        Dim sd As Double = Double.Parse(parts(2).Trim().Trim(""""c))
+                        Dim sd As Double = Double.Parse(parts(2).Trim().Trim(""""c), System.Globalization.CultureInfo.InvariantCulture)
 
                         Dim item As New ConeSize With {
                             .CategoryName = categoryName,
