@@ -382,14 +382,14 @@ Namespace Repositories
 
         ''' <summary>
         ''' Strips surrounding spaces and quotes, then parses with Double.TryParse, which follows
-        ''' the current culture's number format. Any failure yields 0.0, for example "\"12.5\""
+        ''' the invariant culture's number format. Any failure yields 0.0, for example "\"12.5\""
         ''' gives 12.5 and "abc" gives 0.0.
         ''' </summary>
         Private Shared Function ParseDouble(value As String) As Double
             Dim cleanValue = value.Trim().Trim(""""c)
             If String.IsNullOrEmpty(cleanValue) Then Return 0.0
             Dim result As Double
-            If Double.TryParse(cleanValue, result) Then
+            If Double.TryParse(cleanValue, System.Globalization.NumberStyles.Float Or System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.InvariantCulture, result) Then
                 Return result
             End If
             Return 0.0
