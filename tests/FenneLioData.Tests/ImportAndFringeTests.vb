@@ -82,6 +82,23 @@ Public Class LegacyImportTests
             Assert.Equal(2, stored)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' The files' dot decimals read the same on a machine whose culture has a decimal comma.
+    ''' </summary>
+    <Fact>
+    Public Sub ImportsTheSameUnderADecimalCommaCulture()
+        Dim saved = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            ImportsTheGoodRowsOfALegacyFile(".wir", "Metric|1,0.20,0.55,0.28,0.226|2,0.25,0.35,0.44|3,0.3")
+            ImportsTheGoodRowsOfALegacyFile(".bp", "Metric|1,BP-1,100,8,38|2,BP-2,120.0,10.0,44,,30,1.0|3,x")
+            ImportsTheGoodRowsOfALegacyFile(".cn", "Metric|1,CN-1,160,,35.0,7.2|2,CN-2,200|x")
+            ImportsTheGoodRowsOfALegacyFile(".csd", "Metric|1,6.5 in,0.0133|2,8 in,0.022|3,x")
+        Finally
+            Globalization.CultureInfo.CurrentCulture = saved
+        End Try
+    End Sub
 End Class
 
 Public Class FringeProfileTests
