@@ -45,6 +45,23 @@ Public Class DatabaseTests
             Assert.Equal(13, db.Context.GetSchemaVersion())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub RerunMigrationsKeepLegacyRowsAndBindings()
+        Using db As New TempDatabase()
+            Dim ctx = db.Context
+            ' A legacy curve table that still holds rows survives Migration 11.
+            ctx.ExecuteNonQuery("CREATE TABLE BHCurves (X REAL)")
+            ctx.ExecuteNonQuery("INSERT INTO BHCurves VALUES (1.5)")
+            ' Cone bindings without DustCap ones: Migration 23 seeds DustCap copies once, and a
+            ' later start does not rename those copies to Dome.
+            ctx.ExecuteNonQuery("DELETE FROM ApplicationBindings WHERE Application IN ('Dome', 'DustCap')")
+            ctx.RunMigrations()
+            ctx.RunMigrations()
+            Assert.Equal(1L, ctx.ExecuteScalar(Of Long)("SELECT COUNT(*) FROM BHCurves"))
+            Assert.Equal(0L, ctx.ExecuteScalar(Of Long)("SELECT COUNT(*) FROM ApplicationBindings WHERE Application = 'Dome'"))
+        End Using
+    End Sub
 End Class
 
 Public Class ProgramLoadTests
