@@ -212,20 +212,20 @@ Partial Public Class MainWindow
                     writer.Write($"{sc.CaseID},x_mm")
                     ' Each curve row starts with the CaseID and a label, then one value per
                     ' position, so a spreadsheet reads x values across the row.
-                    For Each xv As Double In sc.AnalyticalLe.X_mm : writer.Write("," & xv.ToString("F3")) : Next
+                    For Each xv As Double In sc.AnalyticalLe.X_mm : writer.Write("," & xv.ToString("F3", Globalization.CultureInfo.InvariantCulture)) : Next
                     writer.WriteLine()
                     ' Le_analytical_mH row
                     writer.Write($"{sc.CaseID},Le_analytical_mH")
                     ' Values are stored in henries and written in millihenries, e.g. 0.00052 H
                     ' becomes 0.520000.
-                    For Each lv As Double In sc.AnalyticalLe.Le_H : writer.Write("," & (lv * 1000.0).ToString("F6")) : Next
+                    For Each lv As Double In sc.AnalyticalLe.Le_H : writer.Write("," & (lv * 1000.0).ToString("F6", Globalization.CultureInfo.InvariantCulture)) : Next
                     writer.WriteLine()
                     ' The FEMM row is written only when the case is flagged valid and both the
                     ' FEMM object and its Le_H array exist.
                     If sc.FemmDataValid AndAlso sc.FemmLe IsNot Nothing AndAlso sc.FemmLe.Le_H IsNot Nothing Then
                         writer.Write($"{sc.CaseID},Le_femm_mH")
                         ' Uses the same henry-to-millihenry conversion as the analytical row.
-                        For Each lv As Double In sc.FemmLe.Le_H : writer.Write("," & (lv * 1000.0).ToString("F6")) : Next
+                        For Each lv As Double In sc.FemmLe.Le_H : writer.Write("," & (lv * 1000.0).ToString("F6", Globalization.CultureInfo.InvariantCulture)) : Next
                         writer.WriteLine()
                     End If
                 Next
