@@ -81,6 +81,15 @@ Public Class DesignPagesTests
         Assert.Equal(0.45, d, 3)
         ' A DCR no wire in range can reach is refused.
         Assert.Equal(-1.0, WireCalculator.SolveDiameterForDcr(target * 10000, Function(t) CanonCoil(t).DCR))
+        ' The winding height solved from a four-layer coil's wire resistance is the height it was wound to.
+        Dim four = CanonCoil(0.45, layer:="4 SVC")
+        Dim w = WireCalculator.ComputeProperties("CCAW 15% (USA)", "Grade 2 (heavy)", 0.45)
+        Assert.Equal(25.0, CoilCalculator.CalculateWindingHeightFromDCR(four.WireLength * w.Dcr_ohm_per_1000m / 1000.0,
+            40.3, 0.1, w.OuterDiameter_mm, w.Dcr_ohm_per_1000m, "4 SVC"), 6)
+        ' A collar weighs the same whether the coil is given in millimetres or in inches.
+        Dim mm = CoilCalculator.Calculate(40.3, 25, 40, 0.1, 270, 0.45, 100, 1, "2 SVC", collarDensity:=300)
+        Dim inch = CoilCalculator.Calculate(40.3 / 25.4, 25 / 25.4, 40 / 25.4, 0.1, 270, 0.45, 100, 1, "2 SVC", isMetric:=False, collarDensity:=300)
+        Assert.Equal(mm.CollarWeight, inch.CollarWeight, 9)
     End Sub
 
     ' ── Motor (Motor_Check_Enough, UpdateMotorTabValues, UpdateMotorTabValues_CYoke) ──
@@ -107,6 +116,11 @@ Public Class DesignPagesTests
         Dim thicker = StandardMotorInput()
         thicker.MagnetThickness = 30
         Assert.True(New MotorCalculator().Calculate(thicker).GapFluxDensity > r.GapFluxDensity)
+        ' A C-yoke whose cup bore is not wider than the top plate has no gap and is refused.
+        Dim noGap = StandardMotorInput()
+        noGap.Geometry = MotorCalculator.MotorGeometry.CYoke
+        noGap.BPOD = noGap.FPOD
+        Assert.False(New MotorCalculator().Calculate(noGap).IsValid)
     End Sub
 
     Private Shared Function StandardBHInput() As MotorCalculatorBH.MotorInputBH
@@ -164,6 +178,9 @@ Public Class DesignPagesTests
         Assert.Equal(r.BLCurveX.Length, ys.Length)
         Dim iRest = Array.IndexOf(r.BLCurveX, r.BLCurveX.OrderBy(Function(x) Math.Abs(x)).First())
         Assert.True(ys(iRest) > ys.First() AndAlso ys(iRest) > ys.Last())
+        ' A field that falls off on one side only gives that side's Xmax.
+        Dim oneSided = CoilBLIntegrator.Integrate({-4.0, -3, -2, -1, 0, 1, 2, 3, 4}, {0.0, 0, 0, 1, 1, 1, 1, 1, 1}, Nothing, 0, True, 0)
+        Assert.Equal(2.0, oneSided.Xmax82)
     End Sub
 
     <Fact>
