@@ -83,6 +83,10 @@ Public Class ReverseTests
                 Assert.True(r.Fb > 0)
                 Assert.Equal(VentIn, r.VentDiaIn, 6)
                 Assert.True(r.VentLenIn > 0)
+                ' The B3 ripple is in decibels (base-10 log), as for the other alignments.
+                Dim h = r.Fb / r.Fo
+                Dim s = (2 * h ^ 2 + Math.Sqrt(4 * h ^ 4 - 2 * h ^ 2)) / h
+                Assert.Equal(Math.Max(0, 20 * Math.Log10((4 + 4 * s ^ 2 + s ^ 4) / (-12 * s ^ 2 + 3 * s ^ 4 - 4))), r.Ripple, 6)
             Case EnclosureType.PassiveRadiator
                 Dim r = ReverseCalcs.CalculateVented(Vented(True))
                 Assert.True(r.IsValid, r.ErrorMsg)
