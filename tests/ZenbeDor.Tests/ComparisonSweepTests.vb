@@ -182,6 +182,8 @@ Public Class ComparisonSweepTests
             Assert.Equal((anal - 0.45) / 0.45 * 100.0, Double.Parse(c(19), inv), 1)
             Assert.InRange(Double.Parse(c(20), inv), 1000.0, 20000.0) ' Bg in gauss from the B-H engine
             Assert.EndsWith("""Missing essential geometry (FPTH=8, MGTH=0, BPTH=0, PPOD=0)""", rows(1))
+            ' The error row keeps the 30 columns of the header, the message in the last one.
+            Assert.Contains("""" & New String(","c, 29) & """Missing", rows(1))
             Assert.Throws(Of DirectoryNotFoundException)(Sub() Calculations.LeCalibrationBatch.ProcessLeDiagDirectory(Path.Combine(dir, "none"), outCsv, ctx))
         Finally
             ctx.Dispose()
