@@ -24,10 +24,10 @@ Partial Public Class MainWindow
         ' Bands by distance from 1.0: 1.03 falls in A, 1.10 in B and 1.30 in C; the bounds are
         ' inclusive, so 1.05 counts as A and 1.15 as B.
         Dim catA As Integer = done.Where(Function(c) c.IntCoilB_Ratio >= 0.95 AndAlso c.IntCoilB_Ratio <= 1.05).Count()
-        Dim catB As Integer = done.Where(Function(c) (c.IntCoilB_Ratio < 0.95 OrElse c.IntCoilB_Ratio > 1.05) AndAlso Math.Abs(c.IntCoilB_Ratio - 1.0) <= 0.15).Count()
+        Dim catB As Integer = done.Where(Function(c) (c.IntCoilB_Ratio < 0.95 OrElse c.IntCoilB_Ratio > 1.05) AndAlso c.IntCoilB_Ratio >= 0.85 AndAlso c.IntCoilB_Ratio <= 1.15).Count()
         ' A finished case with a ratio of zero or below lies outside bands A and B and is excluded
         ' here too, so it is counted in no band.
-        Dim catC As Integer = done.Where(Function(c) c.IntCoilB_Ratio > 0 AndAlso Math.Abs(c.IntCoilB_Ratio - 1.0) > 0.15).Count()
+        Dim catC As Integer = done.Where(Function(c) c.IntCoilB_Ratio > 0 AndAlso (c.IntCoilB_Ratio < 0.85 OrElse c.IntCoilB_Ratio > 1.15)).Count()
         Dim errCnt As Integer = rs.Cases.Where(Function(c) c.Status = "Error").Count()
         Dim pending As Integer = rs.Cases.Where(Function(c) c.Status = "Pending" OrElse c.Status = "Running").Count()
         If rs.SummaryLabel IsNot Nothing Then
