@@ -37,16 +37,14 @@ Partial Public Class MainWindow
             ' Base ref = 0: ratio not computable — use grey "no-value" colors
             Return (Color.FromRgb(&H94, &HA3, &HB8), Color.FromRgb(&HF1, &HF5, &HF9))
         End If
-        ' Deviation is symmetric around 1, so 0.96 and 1.04 both give 0.04 and land in the same
-        ' zone.
-        Dim dev As Double = Math.Abs(ratio - 1.0)
-        ' The bounds are inclusive, so exactly 1.05 (deviation 0.05) is still green, and 1.15 is
+        ' The zones are symmetric around 1, so 0.96 and 1.04 land in the same zone. The ratio is
+        ' compared with the bounds directly, since ratio - 1 for exactly 1.05 comes out a little
+        ' above 0.05. The bounds are inclusive, so exactly 1.05 is still green, and 1.15 is
         ' still amber.
-        If dev <= 0.05 Then Return (SweepGreen, SweepBgGrn)
-        If dev <= 0.15 Then Return (SweepAmber, SweepBgAmb)
-        ' Everything past 15% ends here. For example, 1.2 gives deviation 0.2, a negative ratio
-        ' such as -0.5 gives 1.5, and a NaN ratio fails both comparisons above, so all three come
-        ' back red.
+        If ratio >= 0.95 AndAlso ratio <= 1.05 Then Return (SweepGreen, SweepBgGrn)
+        If ratio >= 0.85 AndAlso ratio <= 1.15 Then Return (SweepAmber, SweepBgAmb)
+        ' Everything past 15% ends here. For example, 1.2, a negative ratio such as -0.5, and a
+        ' NaN ratio, which fails both comparisons above, all come back red.
         Return (SweepRed, SweepBgRed)
     End Function
 
