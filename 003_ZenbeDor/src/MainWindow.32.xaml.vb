@@ -150,7 +150,7 @@ Partial Public Class MainWindow
             ' Draw the B curves
             DrawBCurves(designData, Nothing, Nothing)
         Catch ex As Exception
-            ' Silent fail
+            WriteLeDiag("UpdateMotorTabValues_CYoke EXCEPTION" & vbCrLf & ex.ToString())
         End Try
     End Sub
 
