@@ -243,7 +243,7 @@ Partial Public Class MainWindow
                     Dim temperature As Double = 20.0
                     ' Pass Temperature from the Design Conditions tab if available
                     Dim tempBox As TextBox = TryCast(designData.Controls.GetValueOrDefault("FemmTemperature"), TextBox)
-                    If tempBox IsNot Nothing Then Double.TryParse(tempBox.Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, temperature)
+                    If tempBox IsNot Nothing AndAlso Not Double.TryParse(tempBox.Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, temperature) Then temperature = 20.0
                     ' The FEMM run uses the same effective range, nX and mode as the analytical
                     ' run, so the two profiles are meant to share X positions point for point.
                     sc.FemmLe = Await System.Threading.Tasks.Task.Run(
