@@ -76,9 +76,8 @@ Partial Public Class MainWindow
             Dim currentTemp As Double = 20
             Dim TempBase2 = TryCast(designData.Controls.GetValueOrDefault("FemmTemperature"), TextBox)
             If TempBase2 IsNot Nothing Then
-                ' A parse failure here writes 0 into currentTemp rather than keeping 20, because
-                ' TryParse always assigns its output argument.
-                Double.TryParse(TempBase2.Text, NumberStyles.Float, CultureInfo.InvariantCulture, currentTemp)
+                ' Text that does not parse keeps the 20 default.
+                If Not Double.TryParse(TempBase2.Text, NumberStyles.Float, CultureInfo.InvariantCulture, currentTemp) Then currentTemp = 20
             End If
 
             ' Test current for the freq sweep: defaults to 1 A, can be changed in LeSweepTestCurrBox.
