@@ -46,12 +46,12 @@ Partial Public Class MainWindow
 
                 sweep.MagnetType = Owner.GetComboValue(DesignSheet, "MagnetType")
                 sweep.MetalMaterial = Owner.GetComboValue(DesignSheet, "MetalMaterial")
-                ' 20.0 is kept only when the FemmTemperature control is absent or is not a
-                ' TextBox; otherwise TryParse writes into the field using the current culture.
+                ' 20.0 is kept when the FemmTemperature control is absent, is not a TextBox or
+                ' holds text that does not parse; TryParse uses the current culture.
                 sweep.Temperature = 20.0
                 If DesignSheet.Controls.ContainsKey("FemmTemperature") Then
                     Dim tb = TryCast(DesignSheet.Controls("FemmTemperature"), TextBox)
-                    If tb IsNot Nothing Then Double.TryParse(tb.Text, sweep.Temperature)
+                    If tb IsNot Nothing AndAlso Not Double.TryParse(tb.Text, sweep.Temperature) Then sweep.Temperature = 20.0
                 End If
                 sweep.VoiceCoilId = Owner.GetNumericValue(DesignSheet, "VCID")
                 sweep.VoiceCoilOd = 0
