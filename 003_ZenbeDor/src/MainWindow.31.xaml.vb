@@ -60,15 +60,15 @@ Partial Public Class MainWindow
             Dim magType = GetComboValue(designData, "MagnetType")
             Dim steelMat = GetComboValue(designData, "MetalMaterial")
 
-            ' The 20 default holds only when there is no FemmTemperature text box. Unparsable text
-            ' leaves 0, because Double.TryParse resets its output argument on failure.
+            ' The 20 default holds when there is no FemmTemperature text box or its text does not
+            ' parse.
             Dim opTemp As Double = 20.0
             Dim tempElement As FrameworkElement = Nothing
             designData.Controls.TryGetValue("FemmTemperature", tempElement)
             Dim tempCtrl = TryCast(tempElement, TextBox)
             ' Invariant culture means a decimal point is always read as ".", whatever the user's
             ' locale.
-            If tempCtrl IsNot Nothing Then Double.TryParse(tempCtrl.Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, opTemp)
+            If tempCtrl IsNot Nothing AndAlso Not Double.TryParse(tempCtrl.Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, opTemp) Then opTemp = 20.0
 
             ' The T-pole shaft diameter is passed only for T-pole geometry and is zeroed
             ' otherwise, so a stale TPSD entry cannot affect a standard motor.
