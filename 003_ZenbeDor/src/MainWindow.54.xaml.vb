@@ -100,8 +100,8 @@ Partial Public Class MainWindow
             ' Invariant culture is used, so a decimal point is expected whatever the user's
             ' locale.
             If tempBox IsNot Nothing Then
-                Double.TryParse(tempBox.Text, System.Globalization.NumberStyles.Float,
-                        System.Globalization.CultureInfo.InvariantCulture, temperatureC)
+                If Not Double.TryParse(tempBox.Text, System.Globalization.NumberStyles.Float,
+                        System.Globalization.CultureInfo.InvariantCulture, temperatureC) Then temperatureC = 20.0
             End If
 
             ' ── 2. AC-mode test parameters from the UI ──────────────────
@@ -262,8 +262,8 @@ Partial Public Class MainWindow
             ' starting from 20 °C.
             Dim tempBox As TextBox = TryCast(designData.Controls.GetValueOrDefault("FemmTemperature"), TextBox)
             If tempBox IsNot Nothing Then
-                Double.TryParse(tempBox.Text, System.Globalization.NumberStyles.Float,
-                        System.Globalization.CultureInfo.InvariantCulture, temperatureC)
+                If Not Double.TryParse(tempBox.Text, System.Globalization.NumberStyles.Float,
+                        System.Globalization.CultureInfo.InvariantCulture, temperatureC) Then temperatureC = 20.0
             End If
 
             ' Only the test current is read here; the frequency box is ignored because the sweep
