@@ -147,16 +147,15 @@ Partial Public Class MainWindow
                 Dim frequencyHz = 1000.0     ' Fixed test frequency (Hz)
                 Dim metalMaterial = Owner.GetComboValue(DesignSheet, "MetalMaterial")
                 Dim magnetType = Owner.GetComboValue(DesignSheet, "MagnetType")
-                ' Temperature stays at 20 when the box is missing or is not a TextBox. When the
-                ' box holds text that fails to parse, TryParse assigns its out argument anyway and
-                ' leaves 0.
+                ' Temperature stays at 20 when the box is missing, is not a TextBox or holds text
+                ' that fails to parse.
                 Dim temperature As Double = 20.0
                 If DesignSheet.Controls.ContainsKey("FemmTemperature") Then
                     Dim temperatureBox As TextBox = TryCast(DesignSheet.Controls("FemmTemperature"), TextBox)
                     If temperatureBox IsNot Nothing Then
                         ' This parse uses the current culture, whereas the coil OD and turns below
                         ' use the invariant culture.
-                        Double.TryParse(temperatureBox.Text, temperature)
+                        If Not Double.TryParse(temperatureBox.Text, temperature) Then temperature = 20.0
                     End If
                 End If
 
