@@ -264,9 +264,10 @@ Partial Public Class MainWindow
                 If res.Success Then
                     ' ---- Write the raw CSV to disk for offline plotting --------------
                     Dim csvPath As String = ""
+                    Dim csvError As String = Nothing
                     Try
                         ' The directory is created if missing; an error here or in writing is
-                        ' swallowed by the empty Catch below.
+                        ' kept in csvError by the Catch below.
                         Dim outDir = "C:\Projects\FenneLioSolution\Diagnostic Files"
                         If Not System.IO.Directory.Exists(outDir) Then System.IO.Directory.CreateDirectory(outDir)
                         ' The name carries the time to the second, so two sweeps finishing in the
@@ -284,12 +285,10 @@ Partial Public Class MainWindow
                                           $"{p.L_inc_H.ToString("E6", System.Globalization.CultureInfo.InvariantCulture)}," &
                                           $"{p.R_L_ohm.ToString("E6", System.Globalization.CultureInfo.InvariantCulture)}")
                         Next
-                        ' csvPath is assigned before this write, so the summary shows a path even
-                        ' if only the write itself failed; it stays empty only when the failure
-                        ' comes earlier.
                         System.IO.File.WriteAllText(csvPath, sb.ToString())
-                    Catch
+                    Catch ex As Exception
                         ' Diagnostic file is best-effort; do not fail the run if it doesn't save.
+                        csvError = ex.Message
                     End Try
 
                     ' ---- Console summary with two curves -----------------------------
@@ -339,10 +338,10 @@ Partial Public Class MainWindow
                     Next
                     sum.AppendLine()
                     ' The count covers all points, not just the two slices shown above.
-                    sum.AppendLine($"{res.Points.Count} points  ->  {csvPath}")
+                    sum.AppendLine(If(csvError Is Nothing, $"{res.Points.Count} points  ->  {csvPath}", $"{res.Points.Count} points, CSV not written: {csvError}"))
 
                     MessageBox.Show(sum.ToString(), "CYoke Le(I,f)", MessageBoxButton.OK, MessageBoxImage.Information)
-                    Owner.lblStatus.Text = $"CYoke Le(I,f): {res.Points.Count} points written"
+                    Owner.lblStatus.Text = If(csvError Is Nothing, $"CYoke Le(I,f): {res.Points.Count} points written", $"CYoke Le(I,f): {res.Points.Count} points, CSV not written")
                 Else
                     ' The success and failure paths each set their own status text; the Catch
                     ' below leaves the status from the start of the sweep.
