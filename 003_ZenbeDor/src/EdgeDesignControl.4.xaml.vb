@@ -47,6 +47,7 @@ Partial Public Class EdgeDesignControl
     Dim scX = availW / Math.Max(totalMM, 1)
     Dim scY = availH / Math.Max(needH, 4)
     Dim sc = Math.Min(scX, scY)
+    If sc <= 0 Then Exit Sub
 
     Dim totalPx = totalMM * sc
     ' Left end of the profile, centred in the space between the gauge strip and the right
