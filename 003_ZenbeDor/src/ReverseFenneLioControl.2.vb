@@ -47,7 +47,7 @@ Partial Public Class ReverseFenneLioControl
         Dim ginput As Double
         ' The input voltage is only overwritten when the box parses to a positive number. Blank,
         ' zero, negative or unparsable text leaves the slot's previous voltage in place.
-        If Double.TryParse(txtEginput.Text, ginput) AndAlso ginput > 0 Then d.InputVoltage = ginput
+        If Double.TryParse(txtEginput.Text, NumberStyles.Float, CultureInfo.InvariantCulture, ginput) AndAlso ginput > 0 Then d.InputVoltage = ginput
     End Sub
 
     ' Write _slots(slotIndex) values into all UI controls.
@@ -80,7 +80,7 @@ Partial Public Class ReverseFenneLioControl
             SetEnclosureType(d.EncType)
             ' The "G" format gives the shortest round-trip text, so 2.83 is written back as
             ' "2.83".
-            txtEginput.Text = d.InputVoltage.ToString("G")
+            txtEginput.Text = d.InputVoltage.ToString("G", CultureInfo.InvariantCulture)
             ' An unnamed slot is labelled by its number, for example "Slot 3".
             lblDesignName.Text = If(d.DesignName <> "", d.DesignName, $"Slot {slotIndex}")
         Finally
