@@ -626,9 +626,9 @@ Partial Public Class ReverseFenneLioControl
 
     Private Sub txtEginput_LostFocus(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim val As Double
-        ' Parsed with the current culture. Empty, unreadable, zero or negative input is reset to
+        ' Parsed with the invariant culture. Empty, unreadable, zero or negative input is reset to
         ' 2.83, and the design is recalculated either way.
-        If Not Double.TryParse(txtEginput.Text, val) OrElse val <= 0 Then
+        If Not Double.TryParse(txtEginput.Text, NumberStyles.Float, CultureInfo.InvariantCulture, val) OrElse val <= 0 Then
             txtEginput.Text = "2.83"
         End If
         Calculate()
