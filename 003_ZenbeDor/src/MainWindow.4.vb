@@ -70,9 +70,9 @@ Partial Public Class MainWindow
         '  GEOMETRY
         ' ════════════════════════════════════════════════════════
         Dim maxR As Double = Math.Max(BPOD, Math.Max(MGOD, FPOD)) / 2.0
-        ' Total stack height from the base to the top of the front plate or pole extension,
-        ' whichever is taller, plus 4 mm of headroom.
-        Dim totalH As Double = BPBD + BPTH + MGTH + Math.Max(FPTH, PPEX) + 4.0
+        ' Total stack height from the base to the top of the pole extension above the front plate,
+        ' plus 4 mm of headroom.
+        Dim totalH As Double = BPBD + BPTH + MGTH + FPTH + Math.Max(0.0, PPEX) + 4.0
 
 
         ' ---- Scale & margins ----
