@@ -172,12 +172,13 @@ Public Class Motor3DWindow
 
         viewBorder.Child = viewportGrid
 
-        ' The handlers hang on the viewport, so clicks on the title or hint text never start a
-        ' drag.
-        AddHandler _viewport.MouseLeftButtonDown, AddressOf Viewport_MouseDown
-        AddHandler _viewport.MouseLeftButtonUp, AddressOf Viewport_MouseUp
-        AddHandler _viewport.MouseMove, AddressOf Viewport_MouseMove
-        AddHandler _viewport.MouseWheel, AddressOf Viewport_MouseWheel
+        ' The handlers hang on the viewport's border, so input anywhere over the 3D area counts,
+        ' while clicks on the title or hint text never start a drag.
+        AddHandler viewBorder.MouseLeftButtonDown, AddressOf Viewport_MouseDown
+        AddHandler viewBorder.MouseLeftButtonUp, AddressOf Viewport_MouseUp
+        AddHandler viewBorder.MouseMove, AddressOf Viewport_MouseMove
+        AddHandler viewBorder.MouseWheel, AddressOf Viewport_MouseWheel
+        AddHandler _viewport.LostMouseCapture, Sub() _isRotating = False
 
         Dim controlsLabel As New TextBlock With {
             .Text = "Drag to rotate  •  Scroll to zoom",
