@@ -256,6 +256,7 @@ Partial Public Class SpiderDesignControl
         ' These handlers are attached to the whole window, not just the viewport.
         AddHandler _previewWindow.MouseMove, AddressOf Vp3d_MouseMove
         AddHandler _previewWindow.MouseUp, AddressOf Vp3d_MouseUp
+        AddHandler _previewWindow.LostMouseCapture, Sub() _3dDragging = False
         AddHandler _previewWindow.MouseWheel, AddressOf Vp3d_Wheel
         AddHandler _previewWindow.MouseDoubleClick, AddressOf Vp3d_DoubleClick
         ' Shown non-modally, so the main control stays usable while the view is open.
