@@ -108,6 +108,7 @@ Partial Public Class EdgeDesignControl
         AddHandler _3dWindow.MouseDown, AddressOf Vp3d_MouseDown
         AddHandler _3dWindow.MouseMove, AddressOf Vp3d_MouseMove
         AddHandler _3dWindow.MouseUp, AddressOf Vp3d_MouseUp
+        AddHandler _3dWindow.LostMouseCapture, Sub() _3dDragging = False
         AddHandler _3dWindow.MouseWheel, AddressOf Vp3d_Wheel
         AddHandler _3dWindow.MouseDoubleClick, AddressOf Vp3d_DoubleClick
         _3dWindow.Show()
