@@ -377,11 +377,11 @@ Partial Public Class MainWindow
         Canvas.SetTop(formerRectRight, formerTopY)
         drawCanvas.Children.Add(formerRectRight)
         ' The winding width is the gap between the OD radius and the outside of the former wall.
-        Dim windingRectL As New Rectangle With {.Width = odRadius - formerInnerR, .Height = windingHeight, .Fill = coilBrush, .Stroke = Brushes.Black, .StrokeThickness = 1}
+        Dim windingRectL As New Rectangle With {.Width = Math.Max(0, odRadius - formerInnerR), .Height = windingHeight, .Fill = coilBrush, .Stroke = Brushes.Black, .StrokeThickness = 1}
         Canvas.SetLeft(windingRectL, centerX - odRadius)
         Canvas.SetTop(windingRectL, windingTopY)
         drawCanvas.Children.Add(windingRectL)
-        Dim windingRectR As New Rectangle With {.Width = odRadius - formerInnerR, .Height = windingHeight, .Fill = coilBrush, .Stroke = Brushes.Black, .StrokeThickness = 1}
+        Dim windingRectR As New Rectangle With {.Width = Math.Max(0, odRadius - formerInnerR), .Height = windingHeight, .Fill = coilBrush, .Stroke = Brushes.Black, .StrokeThickness = 1}
         Canvas.SetLeft(windingRectR, centerX + formerInnerR)
         Canvas.SetTop(windingRectR, windingTopY)
         drawCanvas.Children.Add(windingRectR)
