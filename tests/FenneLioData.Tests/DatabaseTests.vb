@@ -66,7 +66,7 @@ End Class
 
 Public Class ProgramLoadTests
     ''' <summary>
-    ''' The lists the main program fills from a new database when it loads (MainWindow.9, the
+    ''' The lists the main program fills from a new database when it loads (MainWindow.StartupAndDatabase, the
     ''' diaphragm and spider pages) all have entries.
     ''' </summary>
     <Fact>

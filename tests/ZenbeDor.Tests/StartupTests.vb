@@ -3,7 +3,7 @@ Imports FenneLio.Data.Repositories
 Imports ZenbeDor.Calculations
 
 ''' <summary>
-''' What the MainWindow constructor (MainWindow.9 InitializeDatabase) runs before any window exists.
+''' What the MainWindow constructor (MainWindow.StartupAndDatabase InitializeDatabase) runs before any window exists.
 ''' The refusal Application.OnStartup acts on, CheckLicence("FENNELIO") without a licence file, is
 ''' tested in tests/GalneLia.Tests (NoLicenceFileIsRefused).
 ''' </summary>
