@@ -1,7 +1,7 @@
 Partial Public Class SpiderGeometry
 
     ''' <summary>
-    ''' Phase 2 measured anchors (AL2 topologies only).
+    ''' Measured anchors (AL2 topologies only).
     ''' </summary>
     Private Shared ReadOnly AL2_KMS As Double() = {1.0, 1.0}
 

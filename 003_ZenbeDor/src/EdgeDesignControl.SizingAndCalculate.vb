@@ -11,7 +11,7 @@ Imports ZenbeDor.Physics
 Partial Public Class EdgeDesignControl
     Inherits UserControl
 
-#Region "Cone / active-width sizing chain (Phase 1)"
+#Region "Cone / active-width sizing chain"
 
     ''' <summary>SizeName dropdown options, smaller → larger (cone area S_d, Table 3).</summary>
     Private Sub BuildConeSizeCombo()

@@ -6,7 +6,7 @@ Partial Public Class MainWindow
     Inherits Window
 
     ''' <summary>
-    ''' Phase 5 (2026-05-21) — Fringe Profile Sweep management page.
+    ''' Fringe Profile Sweep management page.
     ''' Top-level sidebar Tool button that opens a tab containing:
     '''   1. Recipe picker — steel material picker, saturation passes (base/80%/
     '''      100%/120%), FPTH subset checkboxes (all checked by default), T-pole toggle

@@ -93,7 +93,7 @@ Partial Public Class MainWindow
         xSweepGrid.Children.Add(designData.LeSweepFreqBox)
         xSweepPanel.Children.Add(xSweepGrid)
 
-        ' 2026-04-20: method-selection radios (MagnetoStatic diff vs AC).
+        ' Method-selection radios (MagnetoStatic diff vs AC).
         Dim methodRow As New StackPanel() With {.Orientation = Orientation.Horizontal}
         methodRow.Margin = New Thickness(0, 0, 0, 8)
         methodRow.Children.Add(New TextBlock() With {
@@ -486,7 +486,7 @@ Function(d) GetNumericValue(d, "TPSD")))
 .Cursor = Cursors.Hand,
 .ToolTip = "Frequency sweep at x=0 from 10 Hz to 10 kHz (log-spaced, ~25 points). AC nonlinear time-harmonic with σ ON. Outputs L_eff(f) and R_L(f) — the §4.4 design diagnostic. Writes CSV to %TEMP%\SpeaDFEMM\."
 }
-        ' 2026-04-27: Analytical Le(f) tool — runs the LR-N shorted-secondary §4.1 model
+        ' Analytical Le(f) tool — runs the LR-N shorted-secondary §4.1 model
         ' at x=0, no FEMM. Side-by-side with btnAcFreqSweep's CSV gives a direct read on
         ' whether the v4 analytical replicates FEMM's strong low-mid frequency content
         ' rolloff (1314→194 mH across 10 Hz–1.2 kHz). Uses the same 25 log-spaced
@@ -502,7 +502,7 @@ Function(d) GetNumericValue(d, "TPSD")))
 .Cursor = Cursors.Hand,
 .ToolTip = "Run analytical LR-N shorted-secondary Le(ω) model at x=0. Instant — no FEMM solve. Same 25 log-spaced frequencies (10 Hz - 10 kHz) as the Freq Sweep button so the CSVs align row-by-row for Excel comparison. Default parameters are a hand-fit of canon FEMM data."
 }
-        ' 2026-04-28: Load any previously-saved FEMM freq sweep CSV (LeFreqSweep_*.csv
+        ' Load any previously-saved FEMM freq sweep CSV (LeFreqSweep_*.csv
         ' from %TEMP%\SpeaDFEMM\) so we don't have to re-run the ~40 min sweep every
         ' time we want to look at yesterday's data. Auto-pops the file dialog at the
         ' CSV folder on first click.
@@ -517,7 +517,7 @@ Function(d) GetNumericValue(d, "TPSD")))
 .Cursor = Cursors.Hand,
 .ToolTip = "Load a previously-saved FEMM freq sweep CSV (LeFreqSweep_*.csv from %TEMP%\SpeaDFEMM\). Brings back yesterday's data without re-running the ~40 min sweep. Auto-selects the newest file in that folder if it exists."
 }
-        ' 2026-04-26: launch the Le(f) plot in a separate WPF window with
+        ' Launch the Le(f) plot in a separate WPF window with
         ' auto-refresh on each new FEMM sweep / analytical model run. Single instance shared.
         Dim btnShowPlot As New Button() With {
 .Content = "Show Le(f) Plot",
@@ -530,7 +530,7 @@ Function(d) GetNumericValue(d, "TPSD")))
 .Cursor = Cursors.Hand,
 .ToolTip = "Open the Le(f) plot in a separate window. Window stays open and auto-refreshes when new FEMM or analytical data is computed."
 }
-        ' 2026-04-21: launches a multi-case FEMM AC freq sweep at x=0 for every case
+        ' Launches a multi-case FEMM AC freq sweep at x=0 for every case
         ' in the matrix, writing per-case CSVs. Overnight unattended data harvester
         ' with the same matrix axes UI as the orange btnRun.
         Dim btnMatrixFreqSweep As New Button() With {
@@ -545,7 +545,7 @@ Function(d) GetNumericValue(d, "TPSD")))
 .ToolTip = "Runs a FEMM AC freq sweep at x=0 for every case in the matrix (checked axes × levels × topologies). Writes per-case CSV to %TEMP%\SpeaDFEMM\. For unattended overnight runs — uses the same matrix axes UI as the orange Run sweep button."
 }
 
-        ' 2026-04-22: Phase 3 batch BH calibration harvester. Consumes LeDiag_*.csv
+        ' Batch BH calibration harvester. Consumes LeDiag_*.csv
         ' from the Le_Validation folder; produces a joint calibration CSV with FEMM
         ' Le(0) alongside the SAT engine's v4 analytical Le(0) and residuals.
         Dim btnPhase3BatchBH As New Button() With {

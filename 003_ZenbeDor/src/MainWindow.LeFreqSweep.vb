@@ -15,7 +15,7 @@ Imports ZenbeDor.Models
 Partial Public Class MainWindow
 
     ''' <summary>
-    ''' Phase 4 Step F — separate quick-look test at x=0 (gap centre).
+    ''' Separate quick-look test at x=0 (gap centre).
     ''' Single FEMM solve in AC mode at the user-specified test frequency.
     ''' Result is shown in a MessageBox AND written to the Le sweep status
     ''' label. Does NOT touch any plots or CSV outputs — purely a sanity-
@@ -190,7 +190,7 @@ Partial Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' Phase 4 Step F — quick-look frequency sweep at x=0 (gap centre).
+    ''' Quick-look frequency sweep at x=0 (gap centre).
     ''' Solves at log-spaced frequencies. Plot is drawn to a secondary Le
     ''' sweep plot area; full results also written to a CSV file in %TEMP%.
     ''' </summary>

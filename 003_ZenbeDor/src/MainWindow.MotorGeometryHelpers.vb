@@ -210,7 +210,7 @@ Partial Public Class MainWindow
             End If
 
             ' Update recommendation labels based on geometry
-            ' S 180 Phase 2: Updated to work with both Designer page and Voice Coil tab labels
+            ' Updated to work with both Designer page and Voice Coil tab labels
             Dim recPPODLabel As String = If(isYoke, "Recommended Disk OD", "Recommended PPOD")
             ' Each caption is chosen once and then reused with different suffixes. The designer
             ' page gets " (mm)" and the voice coil tab gets ":". With CYoke, for example, the
@@ -250,7 +250,7 @@ Partial Public Class MainWindow
                 End If
             End If
 
-            ' S 231: Update field labels based on geometry
+            ' Update field labels based on geometry
             ' Cache TextBlock references
             Dim fpSatBarLabel As TextBlock = TryCast(designData.Controls("FPSatBar_SectionLabel"), TextBlock)
             ' Unlike the other lookups in this method, these index Controls directly without a
@@ -265,7 +265,7 @@ Partial Public Class MainWindow
             Dim ppodLabel As TextBlock = TryCast(designData.Controls("PPOD_Label"), TextBlock)
             Dim ppexLabel As TextBlock = TryCast(designData.Controls("PPEX_Label"), TextBlock)
 
-            ' S 177: Define popup label keys for centralized management
+            ' Define popup label keys for centralized management
             Dim popupPrefixes As String() = {"FPSatBar", "BPSatBar", "PoleSatBar"}
             ' TPole and Standard differ only in the pole section caption and the PPOD and PPEX
             ' field captions. TPole also leaves the pole section tooltip untouched, so the
@@ -284,7 +284,7 @@ Partial Public Class MainWindow
                     If ppodLabel IsNot Nothing Then ppodLabel.Text = "TPole Dia. (mm)"
                     If ppexLabel IsNot Nothing Then ppexLabel.Text = "Pole Ext. (mm)"
 
-                    ' S 177: Update popup "sat:" labels for TPole
+                    ' Update popup "sat:" labels for TPole
                     For Each prefix In popupPrefixes
                         ' Each key is built as prefix plus suffix, for example
                         ' "FPSatBar_Popup_PoleSat_Lbl". Three prefixes times three labels gives
@@ -294,7 +294,7 @@ Partial Public Class MainWindow
                         SetPopupLabel(designData, prefix & "_Popup_BPSat_Lbl", "Backplate sat:")
                     Next
 
-                    ' S 180 Phase 3B: Min Thickness label (TPole)
+                    ' Min Thickness label (TPole)
                     If designData.OutputLabels.ContainsKey("MinThickness_Label") Then
                         Dim minThLabel As TextBlock = designData.OutputLabels("MinThickness_Label")
                         If minThLabel IsNot Nothing Then minThLabel.Text = "Min. BP Thickness (mm)"
@@ -323,14 +323,14 @@ Partial Public Class MainWindow
                     If ppodLabel IsNot Nothing Then ppodLabel.Text = "Pole Dia. (mm)"
                     If ppexLabel IsNot Nothing Then ppexLabel.Text = "Washer TH (mm)"
 
-                    ' S 177: Update popup "sat:" labels for CYoke
+                    ' Update popup "sat:" labels for CYoke
                     For Each prefix In popupPrefixes
                         SetPopupLabel(designData, prefix & "_Popup_PoleSat_Lbl", "Wall sat:")
                         SetPopupLabel(designData, prefix & "_Popup_FPSat_Lbl", "Top Disk sat:")
                         SetPopupLabel(designData, prefix & "_Popup_BPSat_Lbl", "Cup Floor sat:")
                     Next
 
-                    ' S 180 Phase 3B: Min Thickness label (CYoke)
+                    ' Min Thickness label (CYoke)
                     If designData.OutputLabels.ContainsKey("MinThickness_Label") Then
                         Dim minThLabel As TextBlock = designData.OutputLabels("MinThickness_Label")
                         If minThLabel IsNot Nothing Then minThLabel.Text = "Min. Wall Thickness (mm)"
@@ -357,14 +357,14 @@ Partial Public Class MainWindow
                     If ppodLabel IsNot Nothing Then ppodLabel.Text = "Pole Dia. (mm)"
                     If ppexLabel IsNot Nothing Then ppexLabel.Text = "Pole Extension"
 
-                    ' S 177: Update popup "sat:" labels for Standard
+                    ' Update popup "sat:" labels for Standard
                     For Each prefix In popupPrefixes
                         SetPopupLabel(designData, prefix & "_Popup_PoleSat_Lbl", "Pole sat:")
                         SetPopupLabel(designData, prefix & "_Popup_FPSat_Lbl", "Frontplate sat:")
                         SetPopupLabel(designData, prefix & "_Popup_BPSat_Lbl", "Backplate sat:")
                     Next
 
-                    ' S 180 Phase 3B: Min Thickness label (Standard) - restore default
+                    ' Min Thickness label (Standard) - restore default
                     If designData.OutputLabels.ContainsKey("MinThickness_Label") Then
                         Dim minThLabel As TextBlock = designData.OutputLabels("MinThickness_Label")
                         If minThLabel IsNot Nothing Then minThLabel.Text = "Min. BP Thickness (mm)"
@@ -383,7 +383,7 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' S 177: Helper method to safely update popup "sat:" labels
+    ''' Helper method to safely update popup "sat:" labels
     ''' </summary>
     Private Sub SetPopupLabel(designData As DesignTabData, key As String, value As String)
         ' A missing key, or an entry that is not a TextBlock, makes this a no-op. Callers can
@@ -408,21 +408,21 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' S 159: Check if current cup configuration has extension (configs 3, 4, 7, 8)
+    ''' Check if current cup configuration has extension (configs 3, 4, 7, 8)
     ''' </summary>
     ''' <param name="designData">Design tab data</param>
     ''' <returns>True if cup has extension, False otherwise</returns>
     Private Function CupConfigHasExtension(designData As DesignTabData) As Boolean
-        ' S 159: Validate CupConfiguration control exists
+        ' Validate CupConfiguration control exists
         If Not designData.Controls.ContainsKey("CupConfiguration") Then Return False
 
-        ' S 159: Get dropdown and validate type
+        ' Get dropdown and validate type
         Dim cupConfigCombo As System.Windows.Controls.ComboBox = TryCast(designData.Controls("CupConfiguration"), System.Windows.Controls.ComboBox)
         ' A missing control, or one that is not a ComboBox, counts as "no extension" rather than
         ' as an error.
         If cupConfigCombo Is Nothing Then Return False
 
-        ' S 159: Read selected value
+        ' Read selected value
         Dim selectedValue As String
         ' A Nothing SelectedItem gives "". In that case the typed Text is used instead, so an
         ' editable combo with no selection is still read.
@@ -432,7 +432,7 @@ Partial Public Class MainWindow
         ' empty value matches nothing, so the result is False.
         If String.IsNullOrEmpty(selectedValue) Then selectedValue = If(cupConfigCombo.Text, "")
 
-        ' S 159: Return true if backplate has extension (identified by prefix numbers 3, 4, 7, 8)
+        ' Return true if backplate has extension (identified by prefix numbers 3, 4, 7, 8)
         Return selectedValue.StartsWith("3.") OrElse
                 selectedValue.StartsWith("4.") OrElse
                 selectedValue.StartsWith("7.") OrElse
@@ -440,7 +440,7 @@ Partial Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' S 159: Check if current cup configuration has incut (configs 2, 4, 6, 8)
+    ''' Check if current cup configuration has incut (configs 2, 4, 6, 8)
     ''' </summary>
     ''' <param name="designData">Design tab data</param>
     ''' <returns>True if cup has incut, False otherwise</returns>
@@ -452,7 +452,7 @@ Partial Public Class MainWindow
         ' then the typed Text.
         Dim selectedValue As String = If(cupConfigCombo.SelectedItem?.ToString(), "")
         If String.IsNullOrEmpty(selectedValue) Then selectedValue = If(cupConfigCombo.Text, "")
-        ' S 159 Phase 2: Backplate has incut (configs 2, 4, 6, 8)
+        ' Backplate has incut (configs 2, 4, 6, 8)
         Return selectedValue.StartsWith("2.") OrElse
                selectedValue.StartsWith("4.") OrElse
                selectedValue.StartsWith("6.") OrElse
@@ -460,7 +460,7 @@ Partial Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' S 159: Check if current cup configuration has flange (configs 5, 6, 7, 8)
+    ''' Check if current cup configuration has flange (configs 5, 6, 7, 8)
     ''' </summary>
     ''' <param name="designData">Design tab data</param>
     ''' <returns>True if cup has flange, False otherwise</returns>
@@ -473,7 +473,7 @@ Partial Public Class MainWindow
         ' flange.
         Dim selectedValue As String = If(cupConfigCombo.SelectedItem?.ToString(), "")
         If String.IsNullOrEmpty(selectedValue) Then selectedValue = If(cupConfigCombo.Text, "")
-        ' S 159 Phase 2: Backplate has flange (configs 5, 6, 7, 8)
+        ' Backplate has flange (configs 5, 6, 7, 8)
         Return selectedValue.StartsWith("5.") OrElse
                selectedValue.StartsWith("6.") OrElse
                selectedValue.StartsWith("7.") OrElse
@@ -637,7 +637,7 @@ Partial Public Class MainWindow
                 End If
             End If
 
-            ' S 177 Phase 2B: Update field highlighting after configuration change
+            ' Update field highlighting after configuration change
             UpdateWasherFieldHighlights(designData)
 
             ' Redraw motor to show/hide washer
@@ -653,7 +653,7 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' S 177 Phase 2B: Updates field highlighting for WasherID, WasherTH, WasherOD
+    ''' Updates field highlighting for WasherID, WasherTH, WasherOD
     ''' based on current configuration and values
     ''' </summary>
     Private Sub UpdateWasherFieldHighlights(designData As DesignTabData)
@@ -693,7 +693,7 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' S 177 Phase 2B: Apply or remove pink highlighting from a field control
+    ''' Apply or remove pink highlighting from a field control
     ''' </summary>
     Private Sub SetFieldViolationHighlight(designData As DesignTabData,
                                            controlName As String,
@@ -727,7 +727,7 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' S 177 Phase 2B: Auto-tag cup configuration based on washer dimensions
+    ''' Auto-tag cup configuration based on washer dimensions
     ''' Infers the configuration from existing field values
     ''' </summary>
     Private Function InferCupConfigurationFromFields(designData As DesignTabData) As String

@@ -18,21 +18,21 @@ Partial Public Class DataManagerWindow
     ' Database context and repositories for new tables
 
     ' ==========================================
-    ' TASK 9 - NEW REPOSITORIES
+    ' NEW REPOSITORIES
     ' ==========================================
 
     ' ==========================================
-    ' TASK 11 - MAGNET REPOSITORIES
+    ' MAGNET REPOSITORIES
     ' ==========================================
 
     ' ==========================================
-    ' TASK 12 - CONES AND SPIDERS REPOSITORIES
+    ' CONES AND SPIDERS REPOSITORIES
     ' ==========================================
 
     ' Current table being displayed/edited
 
     ' ==========================================
-    ' TASK 25 - IMPORT HELPER METHODS
+    ' IMPORT HELPER METHODS
     ' ==========================================
 
     ''' <summary>
@@ -152,7 +152,7 @@ Partial Public Class DataManagerWindow
     End Function
 
     ' ==========================================
-    ' TASK 25 - EXPORT METHODS
+    ' EXPORT METHODS
     ' ==========================================
 
     Private Sub ExportData_Click(sender As Object, e As RoutedEventArgs)
