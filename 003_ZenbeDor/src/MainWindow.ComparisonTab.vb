@@ -126,7 +126,7 @@ Partial Public Class MainWindow
     ''' boxes. Every failure inside the Try is caught, shown in the label and in a dialog, and not
     ''' rethrown.
     ''' </summary>
-    Private Async Sub RunPhase3BatchBhAnalysis(designData As DesignTabData)
+    Private Async Sub RunBatchBhAnalysis(designData As DesignTabData)
         Dim inputDir As String =
             "C:\Projects\FenneLioSolution\Diagnostic Files\Le_Validation"
         Dim outputDir As String =

@@ -548,7 +548,7 @@ Function(d) GetNumericValue(d, "TPSD")))
         ' Batch BH calibration harvester. Consumes LeDiag_*.csv
         ' from the Le_Validation folder; produces a joint calibration CSV with FEMM
         ' Le(0) alongside the SAT engine's v4 analytical Le(0) and residuals.
-        Dim btnPhase3BatchBH As New Button() With {
+        Dim btnBatchBH As New Button() With {
 .Content = "Phase 3 Batch BH",
 .FontSize = 11,
 .Padding = New Thickness(10, 4, 10, 4),
@@ -591,7 +591,7 @@ Function(d) GetNumericValue(d, "TPSD")))
         AddHandler btnLoadFreqCsv.Click, AddressOf sweepEvents.OnLoadFemmCsvClicked
         AddHandler btnShowPlot.Click, AddressOf sweepEvents.OnShowFreqPlotClicked
         AddHandler btnMatrixFreqSweep.Click, AddressOf sweepEvents.OnMatrixFreqSweepClicked
-        AddHandler btnPhase3BatchBH.Click, AddressOf sweepEvents.OnBatchBhAnalysisClicked
+        AddHandler btnBatchBH.Click, AddressOf sweepEvents.OnBatchBhAnalysisClicked
 
         ' Adding order sets the left-to-right order, with status and progress last. In a
         ' horizontal StackPanel inside a viewer with horizontal scrolling disabled, controls
@@ -606,7 +606,7 @@ Function(d) GetNumericValue(d, "TPSD")))
         runRow.Children.Add(btnLoadFreqCsv)
         runRow.Children.Add(btnShowPlot)
         runRow.Children.Add(btnMatrixFreqSweep)
-        runRow.Children.Add(btnPhase3BatchBH)
+        runRow.Children.Add(btnBatchBH)
         runRow.Children.Add(designData.LeSweepStatusLabel)
         runRow.Children.Add(designData.LeSweepProgressBar)
         xSweepPanel.Children.Add(runRow)

@@ -440,7 +440,7 @@ Partial Public Class MainWindow
 
         Friend Sub OnBatchBhAnalysisClicked(s As Object, e As RoutedEventArgs)
             ' Called without Await, unlike the FEMM sweep handlers above.
-            Owner.RunPhase3BatchBhAnalysis(Tab)
+            Owner.RunBatchBhAnalysis(Tab)
         End Sub
     End Class
 
