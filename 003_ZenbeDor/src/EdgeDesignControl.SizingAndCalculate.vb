@@ -156,9 +156,9 @@ Partial Public Class EdgeDesignControl
         If _sdLookup Is Nothing OrElse tbOD Is Nothing Then Return
         Dim sn = ConeSizeName
         If sn.Length = 0 Then Return
-        Dim sdCm2 = _sdLookup(sn)
-        If Not sdCm2.HasValue OrElse sdCm2.Value <= 0 Then Return
-        Dim rEffMm = Math.Sqrt(sdCm2.Value / Math.PI) * 1000.0
+        Dim sdM2 = _sdLookup(sn)
+        If Not sdM2.HasValue OrElse sdM2.Value <= 0 Then Return
+        Dim rEffMm = Math.Sqrt(sdM2.Value / Math.PI) * 1000.0
         Dim activeW = ParseSafe(tbActiveWIn, 12.0)
         Dim od = 2.0 * rEffMm + activeW
         ' The write is suppressed so that OD change handlers do not re-enter the chain. The ID
