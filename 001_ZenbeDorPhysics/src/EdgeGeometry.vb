@@ -73,13 +73,13 @@ Public NotInheritable Class EdgeGeometry
     Private Shared ReadOnly PF_TRIRADIUS As Double = 1.0
     Private Shared ReadOnly PF_NROLL As Double = 1.0
 
-    '================= FEA-anchored K(x) store (Slice 6) =================
+    '================= FEA-anchored K(x) store =================
     ' FEA anchors (EdgeKmsData/EdgeKmsCurve), nearest-anchor interpolated on the
     ' 7-param signature. See EdgeKmsData.vb. Falls back to analytic when no
     ' anchors match.
     Public Shared KmsData As EdgeKmsData = Nothing
 
-    ' ---------- Kms CLASSIFICATION / SAMPLING HELPERS (Slice 7) ----------
+    ' ---------- Kms CLASSIFICATION / SAMPLING HELPERS ----------
     Private Const KMS_DATA_MAX_DIST As Double = 2.5    ' signature distance Where the anchors are Trusted (same FEA runs -> ~0)
     ''' <summary>
     ''' This constant has two roles. It is the severity threshold in Calculate that decides whether
@@ -97,7 +97,7 @@ Public NotInheritable Class EdgeGeometry
     Private Const BLEND_FACTOR As Double = 1.35
     ' --------------------------------------------------
 
-    '================= FEA-anchored v1 bending field (Slice 10) ==============
+    '================= FEA-anchored v1 bending field ==============
     ' Per-profile PF anchors: full R(alpha,zeta) / Z(alpha,zeta) / S(alpha,zeta)
     ' fields from the PF store CSV, preloaded once (static).
     Public Shared PFStoreInfo As String = ""            ' user-facing load summary (set by EnsurePF)
@@ -253,7 +253,7 @@ Public NotInheritable Class EdgeGeometry
         ' does not affect it.
         CheckValidatedRange(p, r)
 
-        ' ---------- Slice 8: blend push/pull anchors by nearest-distance of the kms anchor dataset ----------
+        ' ---------- blend push/pull anchors by nearest-distance of the kms anchor dataset ----------
         r.UsingData = False : r.PushKms = Nothing : r.PullKms = Nothing
         ' This text label is stored in EngineMode and logged. It is reassigned as the data path
         ' progresses. _engDist stays -1 when no anchor distance is ever computed.
@@ -415,7 +415,7 @@ Public NotInheritable Class EdgeGeometry
     Public Shared Function Kms_At(r As EdgeResult, x As Double) As Double
         ' An invalid result gives 0 for every x.
         If Not r.IsValid Then Return 0
-        ' Slice 6: FEA-anchored, direction-blended K(x) when the data store matched.
+        ' FEA-anchored, direction-blended K(x) when the data store matched.
         If r.UsingData AndAlso r.PushKms IsNot Nothing AndAlso r.PullKms IsNot Nothing Then
             ' The anchor pair covers both signs of x. A NaN from SampleKms falls through to the
             ' analytic model below.
@@ -1326,7 +1326,7 @@ Public NotInheritable Class EdgeGeometry
         r.ModelVersion = "V0-Castigliano (FEA fits pending)"
     End Sub
 
-    '================= MASS (Slice 4.5) =================
+    '================= MASS =================
 
     Private Shared Sub Calc_Edge_Mass(p As EdgeParams, r As EdgeResult)
         ' Edge mass = (flange areas + roll surface) * T * density
@@ -1411,7 +1411,7 @@ Public NotInheritable Class EdgeGeometry
         Return L_rollS
     End Function
 
-    '================= FEA-anchored v1 bending field (Slice 10) ==============
+    '================= FEA-anchored v1 bending field ==============
     ' Per-profile PF anchors (R/Z/S fields over PF_NL history levels x PF_NT alpha
     ' nodes, plus a snap trace Sn) are read once from the store CSV beside the
     ' executable and blended by inverse distance on the design signature.

@@ -115,7 +115,7 @@ Public Class EdgeResult
     ' Adaptive-threshold snap verdict (Rule 1-4) for the non-limited half-profile.
     ' Banner uses this instead of the hard ValidatedRange(Xmax) cutoff so the engine
     ' surfaces real shape ("Valid to 0.72 (10x snap at 0.85)") rather than hiding them behind
-    ' a blanket error. ModelVersion tags stability of this metric for VB phase 3 / Mongo.
+    ' a blanket error. ModelVersion tags stability of this metric.
     Public Property SnapVerdict As String = ""
     ''' <summary>
     ''' Starts at 1.0 rather than 0, and so do the push and pull severities below, so unset
