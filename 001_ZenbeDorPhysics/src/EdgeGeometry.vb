@@ -1241,30 +1241,30 @@ Public NotInheritable Class EdgeGeometry
         ' nhalf is the index of x = 0 in Kms_curve, which relies on Build_Kms_Curve's symmetric
         ' layout.
         Dim nhalf As Integer = p.X_steps
-        Dim Moment_neg As New List(Of PointD)
-        Moment_neg.Add(New PointD(0, 0))
-        Dim Moment As Double = 0.0
+        Dim forcePos As New List(Of PointD)
+        forcePos.Add(New PointD(0, 0))
+        Dim force As Double = 0.0
         ' Walks from x = 0 toward +X_max, adding trapezoids. Kms values of 2.0 and 2.2 N/mm over
         ' 0.2 mm add 0.42 N.
         For i As Integer = nhalf To nK - 2
-            Moment += (r.Kms_curve(i).Y + r.Kms_curve(i + 1).Y) / 2.0 * (r.Kms_curve(i + 1).X - r.Kms_curve(i).X)
-            Moment_neg.Add(New PointD(r.Kms_curve(i + 1).X, Moment))
+            force += (r.Kms_curve(i).Y + r.Kms_curve(i + 1).Y) / 2.0 * (r.Kms_curve(i + 1).X - r.Kms_curve(i).X)
+            forcePos.Add(New PointD(r.Kms_curve(i + 1).X, force))
         Next
 
-        Dim Moment_pos As New List(Of PointD)
-        Moment = 0.0
+        Dim forceNeg As New List(Of PointD)
+        force = 0.0
         ' Walks from x = 0 toward -X_max. The negative step makes the force negative on that side,
         ' so Fx is odd whenever Kms is even.
         For i As Integer = nhalf To 1 Step -1
-            Moment += (r.Kms_curve(i).Y + r.Kms_curve(i - 1).Y) / 2.0 * (r.Kms_curve(i - 1).X - r.Kms_curve(i).X)
-            Moment_pos.Add(New PointD(r.Kms_curve(i - 1).X, Moment))
+            force += (r.Kms_curve(i).Y + r.Kms_curve(i - 1).Y) / 2.0 * (r.Kms_curve(i - 1).X - r.Kms_curve(i).X)
+            forceNeg.Add(New PointD(r.Kms_curve(i - 1).X, force))
         Next
 
         ' The negative-side points are reversed into ascending x. The final list runs from -X_max
         ' to +X_max with a single (0, 0) point and has the same length as Kms_curve.
-        Moment_pos.Reverse()
-        r.Fx_curve.AddRange(Moment_pos)
-        r.Fx_curve.AddRange(Moment_neg)
+        forceNeg.Reverse()
+        r.Fx_curve.AddRange(forceNeg)
+        r.Fx_curve.AddRange(forcePos)
     End Sub
 
 
