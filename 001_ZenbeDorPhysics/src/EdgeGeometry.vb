@@ -440,7 +440,7 @@ Public NotInheritable Class EdgeGeometry
         Dim K0 As Double = c.K(0)
         If K0 <= 0.0 Then Return c.Xmax
         Dim h As Double = c.Xmax / (n - 1)
-        Dim maxSlope As Double = Double.MaxValue
+        Dim minSlope As Double = Double.MaxValue
         Dim snap As Double = c.Xmax
         For i As Integer = 1 To n - 2
             ' Example central difference with h = 0.1: K = 2 at x = 0.9 gives F = 1.8, and K = 1.6
@@ -449,12 +449,12 @@ Public NotInheritable Class EdgeGeometry
             Dim s As Double = (c.K(i + 1) * ((i + 1) * h) - sPrev) / (2 * h)
             ' The strict < keeps the first x when slopes tie. Only interior nodes 1 through n-2
             ' are tested.
-            If s < maxSlope Then
-                maxSlope = s
+            If s < minSlope Then
+                minSlope = s
                 snap = i * h
             End If
         Next
-        severity = maxSlope / K0
+        severity = minSlope / K0
         Return snap
     End Function
 
