@@ -1389,9 +1389,9 @@ Public NotInheritable Class EdgeGeometry
                 End If
             Case 5
                 Dim w2 As Double = Math.Max(0.5, (r.ActiveW - Math.Max(0.0, p.CenterFlat)) / 2)
-                Dim la5 As Double = Arc_RadiusFromHpp(r.H_pp, w2)
+                Dim Ra As Double = Arc_RadiusFromHpp(r.H_pp, w2)
                 Dim th As Double = Arc_ThetaFromHpp(r.H_pp, w2)
-                Dim la As Double = la5 * th
+                Dim la As Double = Ra * th
                 ' 2 roll arcs + the center flat.
                 Dim totalEdgeL As Double = 2.0 * la + Math.Max(0.0, p.CenterFlat)
                 L_rollS = 2.0 * Math.PI * R_c * totalEdgeL
@@ -1399,11 +1399,11 @@ Public NotInheritable Class EdgeGeometry
                 ' N-Roll: N equal arcs + N-1 center flats.
                 Dim nR As Integer = Math.Max(2, p.N_rolls)
                 Dim wR As Double = Math.Max(0.5, (r.ActiveW - CDbl(nR - 1) * Math.Max(0.0, p.CenterFlat)) / CDbl(nR))
-                Dim la6 As Double = Arc_RadiusFromHpp(r.H_pp, wR)
+                Dim Ra As Double = Arc_RadiusFromHpp(r.H_pp, wR)
                 Dim th As Double = Arc_ThetaFromHpp(r.H_pp, wR)
                 ' The developed length is N arcs plus N-1 centre flats, with spans matching the
                 ' N-Roll Kms formula.
-                Dim totalEdgeL As Double = CDbl(nR) * la6 * th + CDbl(nR - 1) * Math.Max(0.0, p.CenterFlat)
+                Dim totalEdgeL As Double = CDbl(nR) * Ra * th + CDbl(nR - 1) * Math.Max(0.0, p.CenterFlat)
                 L_rollS = 2.0 * Math.PI * R_c * totalEdgeL
             Case Else
                 L_rollS = 2.0 * Math.PI * R_c * r.ActiveW   ' full half edge roll-length
