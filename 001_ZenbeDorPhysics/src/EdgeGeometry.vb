@@ -1444,7 +1444,7 @@ Public NotInheritable Class EdgeGeometry
             PFStoreInfo = $"0 — NOT FOUND (exe dir: {AppContext.BaseDirectory})"
             Return
         End If
-        Dim Rogue As Integer = 0
+        Dim badLines As Integer = 0
         For Each ln As String In File.ReadLines(csv)
             If ln Is Nothing Then Continue For
             Dim s As String = ln.Trim()
@@ -1489,13 +1489,13 @@ Public NotInheritable Class EdgeGeometry
                 For i As Integer = 0 To PF_NL - 1 : a.Sn(i) = Double.Parse(k(ip), System.Globalization.CultureInfo.InvariantCulture) : ip += 1 : Next
                 _pf.Add(a)
             Catch
-                Rogue += 1 ' bad line -> skip
+                badLines += 1 ' bad line -> skip
             End Try
         Next
         ' The summary reports the anchor count and path, plus the number of skipped lines when
         ' there are any.
         PFStoreInfo = $"{_pf.Count} @ {csv}" &
-                      If(Rogue > 0, $" ({Rogue} bad lines skipped)", "")
+                      If(badLines > 0, $" ({badLines} bad lines skipped)", "")
     End Sub
 
 
