@@ -1722,26 +1722,26 @@ Public NotInheritable Class EdgeGeometry
         ' negated for the lookup, and Z is negated back at the end.
         Dim fwd As Boolean = (p.Type = 3 AndAlso Not p.FirstRollUp)
         Dim dispEng As Double = If(fwd, -disp, disp)  ' Type 3 with first roll down -> negated displacement
-        Dim lowp As New List(Of PFAnchor) : Dim lowd As New List(Of Double)
+        Dim anchors As New List(Of PFAnchor) : Dim weights As New List(Of Double)
         ' The anchor direction comes from the sign of the engine displacement, and x = 0 uses +1.
         ' If that direction has no anchors, the opposite one is used.
-        FindPFAll(p, r, If(dispEng >= 0, 1, -1), lowp, lowd)
-        If lowp.Count = 0 Then FindPFAll(p, r, If(dispEng >= 0, -1, 1), lowp, lowd) ' fall back to the opposite direction
-        If lowp.Count = 0 Then Return False
+        FindPFAll(p, r, If(dispEng >= 0, 1, -1), anchors, weights)
+        If anchors.Count = 0 Then FindPFAll(p, r, If(dispEng >= 0, -1, 1), anchors, weights) ' fall back to the opposite direction
+        If anchors.Count = 0 Then Return False
         Dim da As Double = Math.Abs(dispEng)
-        Dim sz(lowp.Count - 1) As Double
+        Dim sz(anchors.Count - 1) As Double
         ' The displacement is divided by each anchor's size scale to find the matching anchor
         ' state, and Z is multiplied back. With H_pp = 8 against 10, a displacement of 4 is read
         ' at 5 and Z is scaled by 0.8. R and S are not scaled.
-        For b As Integer = 0 To lowp.Count - 1 : sz(b) = PF_SZ(lowp(b), r) : Next
+        For b As Integer = 0 To anchors.Count - 1 : sz(b) = PF_SZ(anchors(b), r) : Next
         ReDim Rsec(PF_NT - 1) : ReDim Zsec(PF_NT - 1) : ReDim Ssec(PF_NT - 1)
         For j As Integer = 0 To PF_NT - 1
             ' t places each output node exactly on anchor node j.
             Dim t As Double = CDbl(j) / CDbl(PF_NT - 1)
             Dim Rv As Double = 0.0, Zv As Double = 0.0, Sv As Double = 0.0
-            For b As Integer = 0 To lowp.Count - 1
-                Dim q = lowp(b)
-                Dim w = lowd(b)
+            For b As Integer = 0 To anchors.Count - 1
+                Dim q = anchors(b)
+                Dim w = weights(b)
                 Rv += w * SamplePF(q.R, q, t, da / sz(b))
                 Zv += w * sz(b) * SamplePF(q.Z, q, t, da / sz(b))
                 Sv += w * SamplePF(q.S, q, t, da / sz(b))
@@ -1760,15 +1760,15 @@ Public NotInheritable Class EdgeGeometry
         ' Uses the same mirroring and direction fallback as Section_FEA, so the two stay
         ' consistent for one design.
         If p.Type = 3 AndAlso Not p.FirstRollUp Then disp = -disp  ' Type 3 with first roll down -> negated displacement
-        Dim lowp As New List(Of PFAnchor) : Dim lowd As New List(Of Double)
-        FindPFAll(p, r, If(disp >= 0, 1, -1), lowp, lowd)
-        If lowp.Count = 0 Then FindPFAll(p, r, If(disp >= 0, -1, 1), lowp, lowd) ' fall back to the opposite direction
-        If lowp.Count = 0 Then Return Double.NaN
+        Dim anchors As New List(Of PFAnchor) : Dim weights As New List(Of Double)
+        FindPFAll(p, r, If(disp >= 0, 1, -1), anchors, weights)
+        If anchors.Count = 0 Then FindPFAll(p, r, If(disp >= 0, -1, 1), anchors, weights) ' fall back to the opposite direction
+        If anchors.Count = 0 Then Return Double.NaN
         Dim ToS As Double = 0.0
-        For b As Integer = 0 To lowp.Count - 1
+        For b As Integer = 0 To anchors.Count - 1
             ' Each anchor's snap value is read at the size-scaled displacement and weighted by its
             ' normalised weight.
-            ToS += lowd(b) * PF_SnAt(lowp(b), Math.Abs(disp) / PF_SZ(lowp(b), r))
+            ToS += weights(b) * PF_SnAt(anchors(b), Math.Abs(disp) / PF_SZ(anchors(b), r))
         Next
         ' The result is floored at 0.1, so any matched design returns at least 0.1. NaN signals
         ' that no anchor matched.
