@@ -1333,19 +1333,19 @@ Public NotInheritable Class EdgeGeometry
         Dim rhoM As Double = p.Rho / 1000000    ' kg/m^3 to g/mm^3
 
         ' Surround flange areas (mm^2)
-        Dim Ms_fin_i As Double = Math.PI * ((r.R_inner + p.InnerLip) ^ 2 - r.R_inner ^ 2)
+        Dim A_flange_inner As Double = Math.PI * ((r.R_inner + p.InnerLip) ^ 2 - r.R_inner ^ 2)
         ' The inner flange is the annulus from R_inner outward by InnerLip. The outer flange is
         ' the annulus from R_outer inward by OuterLip.
-        Dim Ms_fin_v As Double = Math.PI * (r.R_outer ^ 2 - (r.R_outer - p.OuterLip) ^ 2)
+        Dim A_flange_outer As Double = Math.PI * (r.R_outer ^ 2 - (r.R_outer - p.OuterLip) ^ 2)
 
         ' Edge area = flanges + roll surface (mean-radius approximation)
         Dim L_rollS As Double = Calc_Roll_Surface(p, r)
         ' The total material area in mm² is both flanges plus the developed roll surface.
-        Dim M_mat As Double = Ms_fin_i + Ms_fin_v + L_rollS
+        Dim A_mat As Double = A_flange_inner + A_flange_outer + L_rollS
 
         ' Area (mm²) × T (mm) × density (g/mm³) gives grams. 1200 kg/m³ becomes 0.0012 g/mm³, so
         ' 5000 mm² at 1 mm weighs 6 g.
-        r.M_edge_total = M_mat * p.T * rhoM
+        r.M_edge_total = A_mat * p.T * rhoM
         ' The half mass is exactly half the total.
         r.M_edge_half = r.M_edge_total / 2.0
 
