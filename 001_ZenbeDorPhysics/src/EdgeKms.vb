@@ -484,7 +484,7 @@ Public Class EdgeKmsData
         Dim frac As Double = ((Math.Log(tau) - Math.Log(tauPoles(iBelow))) / (Math.Log(tauPoles(iAbove)) - Math.Log(tauPoles(iBelow))))
         ' Limits extrapolation to 0.6 of the log pole spacing beyond either pole, so frac stays
         ' within −0.6 to 1.6.
-        frac = Math.Max(-0.6, Math.Min(1.6, frac))
+        frac = Math.Max(-TAU_EXTRAP_MAX, Math.Min(1.0 + TAU_EXTRAP_MAX, frac))
         ' K_ms
         For k As Integer = 0 To 79
             Dim a = kNorm(0, k), b = kNorm(1, k)
