@@ -145,9 +145,9 @@ Public Class EdgeKmsData
             c.CF = NumOr(cfTxt, 0.0)
             c.Xmax = NumOr(Get_(f, col, "Xmax"), 0.0)
             ' Rows without an Xedge value fall back to Xmax.
-            Dim xeTxt = NumOr(Get_(f, col, "Xedge"), Double.NaN)
+            Dim xedgeVal = NumOr(Get_(f, col, "Xedge"), Double.NaN)
             ' Example: with Xedge blank and Xmax 12, Xedge becomes 12. A parsed 0 is kept as 0.
-            c.Xedge = If(Double.IsNaN(xeTxt), c.Xmax, xeTxt)
+            c.Xedge = If(Double.IsNaN(xedgeVal), c.Xmax, xedgeVal)
 
             ' Pull the 80 K values, rejecting the row if any column is
             ' missing.
