@@ -108,7 +108,7 @@ Partial Public Class SpiderGeometry
     Public Shared Function SnapPoint(c As KmsCurve, ByRef severity As Double) As Double
         severity = 1.0
         If c Is Nothing OrElse c.Xmax <= 0 Then Return 0
-        Const nPt As Integer = 80
+        Const nPt As Integer = SpiderKmsData.NS
         Dim k0 As Double = c.K(0)
         ' When K(0) is not positive, no ratio can be formed, so Xmax is returned with severity
         ' left at 1.
@@ -141,7 +141,7 @@ Partial Public Class SpiderGeometry
     ''' </summary>
     Public Shared Function KmsHumpDrop(c As KmsCurve) As Double
         If c Is Nothing OrElse c.Xmax <= 0 Then Return 0
-        Const nPt As Integer = 80
+        Const nPt As Integer = SpiderKmsData.NS
         Dim maxDrop As Double = 0.0
         For i As Integer = 1 To nPt - 2
             Dim peak_k As Double = c.K(i)
@@ -167,7 +167,7 @@ Partial Public Class SpiderGeometry
     ''' </summary>
     Public Shared Function BasinDepth(c As KmsCurve) As Double
         If c Is Nothing OrElse c.Xmax <= 0 Then Return 0
-        Const nPt As Integer = 80
+        Const nPt As Integer = SpiderKmsData.NS
         Dim k0 As Double = c.K(0)
         If k0 <= 0 Then Return 0
         Dim kMin As Double = k0
@@ -179,7 +179,7 @@ Partial Public Class SpiderGeometry
 
     Public Shared Function Recovers(c As KmsCurve) As Boolean
         If c Is Nothing OrElse c.Xmax <= 0 Then Return False
-        Const nPt As Integer = 80
+        Const nPt As Integer = SpiderKmsData.NS
         ' Compares only the last sample, at Xmax, with the first, so a dip in between does not
         ' affect the result.
         Return c.K(nPt - 1) > c.K(0)
@@ -196,7 +196,7 @@ Partial Public Class SpiderGeometry
         Dim k0 As Double = c.K(0)
         If k0 <= 0 Then Return c.Xmax
         Dim targetK As Double = k0 / cmin
-        Const nPt As Integer = 80
+        Const nPt As Integer = SpiderKmsData.NS
         Dim dx As Double = c.Xmax / (nPt - 1)
         For i As Integer = 1 To nPt - 1
             Dim K_i As Double = c.K(i)
