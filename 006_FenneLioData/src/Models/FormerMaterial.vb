@@ -75,7 +75,7 @@ Public Class FormerMaterial
     Public Function CalculateWeight(vcidMm As Double, heightMm As Double) As Double
         ' Using VCID (outer diameter) for formers
         ' Returns weight in grams
-        Return Math.PI * vcidMm * heightMm * CDbl(Density) / 1000000.0
+        Return Math.PI * vcidMm * heightMm * Density / 1000000.0
     End Function
 
     ' Computed properties for default values
