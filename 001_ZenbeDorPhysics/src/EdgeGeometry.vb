@@ -324,9 +324,9 @@ Public NotInheritable Class EdgeGeometry
                 r.MarkedVerdict = KmsData.NearestVerdict(_pfc, _mcUsed, r.H_pp, p.T, p.ID, p.OD, _pfExtra, _pfExR2, p.R2Rad, _pfExR2Ctr, p.R2Ctr, _pfExC0)
                 ' For Accordion designs with the first roll down, push and pull are swapped: push
                 ' reads the "N" anchors and pull reads the "P" anchors.
-                Dim _preds As Boolean = (p.Type = 3 AndAlso Not p.FirstRollUp)
-                Dim _cPush As EdgeKmsCurve = KmsData.BlendDirection(_pfc, _mcUsed, r.H_pp, p.T, p.ID, p.OD, _pfExtra, _pfExR2, p.R2Rad, _pfExR2Ctr, p.R2Ctr, _pfExC0, If(_preds, "N"c, "P"c))
-                Dim _cPull As EdgeKmsCurve = KmsData.BlendDirection(_pfc, _mcUsed, r.H_pp, p.T, p.ID, p.OD, _pfExtra, _pfExR2, p.R2Rad, _pfExR2Ctr, p.R2Ctr, _pfExC0, If(_preds, "P"c, "N"c))
+                Dim _swapPushPull As Boolean = (p.Type = 3 AndAlso Not p.FirstRollUp)
+                Dim _cPush As EdgeKmsCurve = KmsData.BlendDirection(_pfc, _mcUsed, r.H_pp, p.T, p.ID, p.OD, _pfExtra, _pfExR2, p.R2Rad, _pfExR2Ctr, p.R2Ctr, _pfExC0, If(_swapPushPull, "N"c, "P"c))
+                Dim _cPull As EdgeKmsCurve = KmsData.BlendDirection(_pfc, _mcUsed, r.H_pp, p.T, p.ID, p.OD, _pfExtra, _pfExR2, p.R2Rad, _pfExR2Ctr, p.R2Ctr, _pfExC0, If(_swapPushPull, "P"c, "N"c))
                 ' If either direction has no blended curve, the whole data override is skipped and
                 ' the analytic results stand, although Covered and MarkedVerdict remain set.
                 If _cPush IsNot Nothing AndAlso _cPull IsNot Nothing Then
