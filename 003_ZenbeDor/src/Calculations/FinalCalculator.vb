@@ -120,8 +120,8 @@ Namespace Calculations
                 If input.SpiderDeflection > 0 AndAlso input.SpiderDeflMass > 0 Then
                     ' Static deflection test: compliance is deflection over the weight force of
                     ' the hanging mass (mass × 9.8). Both inputs are divided by 1000 first.
-                    Dim spivercms_m As Double = (input.SpiderDeflection / 1000.0) / (9.8 * (input.SpiderDeflMass / 1000.0))
-                    result.SpiderCms = spivercms_m * 1000000.0
+                    Dim spidercms_m As Double = (input.SpiderDeflection / 1000.0) / (9.8 * (input.SpiderDeflMass / 1000.0))
+                    result.SpiderCms = spidercms_m * 1000000.0
                 End If
 
                 If result.ConeCms > 0 AndAlso result.SpiderCms > 0 Then
