@@ -398,7 +398,7 @@ Namespace Calculations
                         ' Each end band spans WH/2 - hEnd to WH/2 in |z|, so its centre lies (WH -
                         ' hEnd)/2 from the coil centre (4 mm in the example). The end-band boxcar
                         ' is read shifted by that amount to each side.
-                        Dim xStepped As Double = CDbl(wh - hEnd) / 2.0
+                        Dim xStepped As Double = (wh - hEnd) / 2.0
                         For ii = 0 To n - 1
                             Dim atPos = bX(ii)
                             ' Interp clamps the shifted reads at the profile ends, and xWin keeps

@@ -163,7 +163,7 @@ Namespace Calculations
             Dim xArray(xSteps - 1) As Double
             Dim leArray(xSteps - 1) As Double
             ' A single step gives one point at xMin.
-            Dim stepX As Double = If(xSteps > 1, CDbl(xMax - xMin) / CDbl(xSteps - 1), 0.0)
+            Dim stepX As Double = If(xSteps > 1, (xMax - xMin) / CDbl(xSteps - 1), 0.0)
             Dim zStepM As Double = zStep / 1000.0
 
             For step_idx As Integer = 0 To xSteps - 1

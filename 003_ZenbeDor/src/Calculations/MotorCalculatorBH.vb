@@ -1106,7 +1106,7 @@ Namespace Calculations
                 ' method or a non-positive value falls through to the late-bound Br_Tesla.
                 Dim mi As System.Reflection.MethodInfo = magnetMaterial.GetType().GetMethod("GetBrAtTemp", {GetType(Double)})
                 If mi IsNot Nothing Then
-                    Dim val As Double = CDbl(mi.Invoke(magnetMaterial, {CDbl(temp)}))
+                    Dim val As Double = CDbl(mi.Invoke(magnetMaterial, {temp}))
                     If val > 0 Then Return val
                 End If
             Catch
@@ -1121,7 +1121,7 @@ Namespace Calculations
                 If mi Is Nothing Then Return False
                 ' The curve counts as usable only when GetBAtH(100 A/m, temp) returns a positive
                 ' value; a missing method or any exception selects the linear recoil line.
-                Return CDbl(mi.Invoke(magnetMaterial, {100.0, CDbl(temp)})) > 0
+                Return CDbl(mi.Invoke(magnetMaterial, {100.0, temp})) > 0
             Catch
                 Return False
             End Try
@@ -1143,7 +1143,7 @@ Namespace Calculations
             Try
                 Dim mi As System.Reflection.MethodInfo = magnetMaterial.GetType().GetMethod("GetBAtH", {GetType(Double), GetType(Double)})
                 If mi IsNot Nothing Then
-                    Bm = CDbl(mi.Invoke(magnetMaterial, {Hm_abs, CDbl(temp)}))
+                    Bm = CDbl(mi.Invoke(magnetMaterial, {Hm_abs, temp}))
                     If Bm > 0 Then Return Bm
                 End If
             Catch
