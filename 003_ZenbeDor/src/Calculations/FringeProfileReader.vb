@@ -112,7 +112,7 @@ Public Class FringeProfileReader
                                      fpSatPct As Double, poleSatPct As Double,
                                      bpThickness As Double, gapCenterZ As Double,
                                      Optional shaftODRatio As Double = 1.0,
-                                     Optional mgth As Double = 24.0) As List(Of Tuple(Of Double, Double))
+                                     Optional mgth As Double = MGTH_FIXED) As List(Of Tuple(Of Double, Double))
 
         ' Pre-flight checks (do NOT reset status message - Sync may have set
         ' a meaningful message like "(No FPTH)" that the UI needs to display)
