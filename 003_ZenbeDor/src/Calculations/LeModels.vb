@@ -121,14 +121,14 @@ Namespace Calculations
 
             ' lTotal is turned back into millimetres so the decay lengths share the mm units of z,
             ' then floored at 0.5 mm. Example: lTotal = 2e-3 m gives 4 mm.
-            Dim leakLpole_m As Double = Math.Max(lTotal * 1000.0 * LambdaMult, 0.5)
+            Dim leakLpole_mm As Double = Math.Max(lTotal * 1000.0 * LambdaMult, 0.5)
             ' Distance from R up to the core start, never negative.
-            Dim lDecayBP_m As Double = Math.Max(z_core_start - R, 0.0)
-            Dim lDecayFP_m As Double = leakLpole_m
+            Dim lDecayBP_mm As Double = Math.Max(z_core_start - R, 0.0)
+            Dim lDecayFP_mm As Double = leakLpole_mm
             ' Below-core decay length: the above-core length plus five times the R-to-core
             ' distance, scaled by the shaft factor. Example: 4 mm, MGTH 24, BPTH 15 and a factor
             ' of 1 give 4 + 39 x 5 = 199 mm.
-            Dim lDecayMP_m As Double = leakLpole_m + (lDecayBP_m * PoleExtensionFactor * v4ShaftFactor)
+            Dim lDecayMP_mm As Double = leakLpole_mm + (lDecayBP_mm * PoleExtensionFactor * v4ShaftFactor)
 
             ' Extend the path profile so the winding stays covered over the full x sweep.
             Dim xReach As Double = Math.Max(Math.Abs(xMin), Math.Abs(xMax))
@@ -145,14 +145,14 @@ Namespace Calculations
                 Dim z_mm As Double = start_z_mm + (i * zStep)
                 Dim pt As New LePathPoint With {.Z_mm = z_mm}
 
-                ' Core band edges are included. Above the core, permeance decays with lDecayFP_m;
-                ' below it, with lDecayMP_m. Each starts at pLocal, so the profile is continuous.
+                ' Core band edges are included. Above the core, permeance decays with lDecayFP_mm;
+                ' below it, with lDecayMP_mm. Each starts at pLocal, so the profile is continuous.
                 If z_mm >= z_core_start AndAlso z_mm <= z_core_end Then
                     pt.P_Local = pLocal
                 ElseIf z_mm > z_core_end Then
-                    pt.P_FPFringe = pLocal * Math.Exp(-(z_mm - z_core_end) / lDecayFP_m)
+                    pt.P_FPFringe = pLocal * Math.Exp(-(z_mm - z_core_end) / lDecayFP_mm)
                 Else
-                    pt.P_BPFringe = pLocal * Math.Exp(-(z_core_start - z_mm) / lDecayMP_m)
+                    pt.P_BPFringe = pLocal * Math.Exp(-(z_core_start - z_mm) / lDecayMP_mm)
                 End If
 
                 pt.P_Total = pt.P_Local + pt.P_FPFringe + pt.P_BPFringe + pt.P_Leak
