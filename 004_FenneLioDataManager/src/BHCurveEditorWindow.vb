@@ -268,15 +268,15 @@ Public Class BHCurveEditorWindow
                 ' with the title bar also yields False.
                 AddHandler okBtn.Click, Sub(sz, ez) dlg.DialogResult = True
 
-                Dim ok2 = dlg.ShowDialog()
+                Dim ok = dlg.ShowDialog()
                 ' Pressing Copy with nothing selected is treated the same as cancelling.
-                If Not ok2.GetValueOrDefault() OrElse lb.SelectedItem Is Nothing Then Exit Sub
+                If Not ok.GetValueOrDefault() OrElse lb.SelectedItem Is Nothing Then Exit Sub
 
                 Dim srcName = lb.SelectedItem.ToString()
-                Dim answer2 = MessageBox.Show(
+                Dim answer = MessageBox.Show(
                     $"Replace current curve points with those from '{srcName}'?",
                     "Confirm Copy", MessageBoxButton.YesNo, MessageBoxImage.Question)
-                If answer2 <> MessageBoxResult.Yes Then Exit Sub
+                If answer <> MessageBoxResult.Yes Then Exit Sub
 
                 Try
                     ' Stays 0 when the name lookup finds no material, in which case the handler
