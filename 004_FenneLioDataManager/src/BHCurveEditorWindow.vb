@@ -568,7 +568,6 @@ Public Class BHCurveEditorWindow
         _chartCanvas.Children.Add(yTitle)
 
         ' ── One curve per temperature group ──────────────────────────────────
-        Dim tempKeys = groups.Select(Function(g) g.Key).ToList()
 
         ' Groups are already sorted ascending, so colours follow temperature: −25, 25 and 100 °C
         ' get blue, teal and green.
