@@ -58,15 +58,15 @@ Public Class SpdImporter
             d.FPID = Mm(Dbl(tokens, 23), fpUnit)
 
             ' If the converted Tk7 exceeds FPID, the raw Tk7 value is taken as VCID.
-            Dim rawTK2 As Double = Dbl(tokens, 7)
-            Dim tk2mm  As Double = Mm(rawTK2, fpUnit)
+            Dim rawTk7 As Double = Dbl(tokens, 7)
+            Dim tk7mm  As Double = Mm(rawTk7, fpUnit)
             ' Worked case with unit "(in)" and FPID = 20 mm: a raw 25 converts to 635, which is
             ' more than 20, so VCID = 25. A raw 0.7 converts to 17.78, so VCID = 17.78. When FPID
             ' is 0, the converted value is always used.
-            If d.FPID > 0 AndAlso tk2mm > d.FPID Then
-                d.VCID = rawTK2
+            If d.FPID > 0 AndAlso tk7mm > d.FPID Then
+                d.VCID = rawTk7
             Else
-                d.VCID = tk2mm
+                d.VCID = tk7mm
             End If
             d.WindingHeight = Mm(Dbl(tokens, 17), fpUnit)
 
