@@ -1230,7 +1230,7 @@ Namespace Calculations
             ' Gap and pole extension normalized by frontplate thickness
             Dim curveLg As Double = result.Lg / FPTH_mm
             ' The extension is normalized by frontplate thickness, and is 0 when FPTH ≤ 0.
-            Dim FvoPL As Double = If(FPTH_mm > 0, result.VPPEX / FPTH_mm, 0.0)
+            Dim curvePpex As Double = If(FPTH_mm > 0, result.VPPEX / FPTH_mm, 0.0)
             Dim curveBPth As Double = input.BackplateThickness
             ' Coil centre height above the backplate: BP + magnet + half FP, e.g. 8 + 20 + 4 = 32
             ' mm.
@@ -1240,7 +1240,7 @@ Namespace Calculations
             Dim curveNormalization As Double = If(result.PoleShaftDiameter > 0 AndAlso result.VPPOD > 0, result.PoleShaftDiameter / result.VPPOD, 1.0)
 
             ' Get the B vs L curve from FringeProfileReader
-            Dim curvePoints = FringeProfileReader.GetBCurve(Bg, FPTH_mm, curveLg, FvoPL,
+            Dim curvePoints = FringeProfileReader.GetBCurve(Bg, FPTH_mm, curveLg, curvePpex,
                 result.FrontplateSaturationRaw, result.PoleSaturation, curveBPth, curveVFPCH, curveNormalization, input.MagnetThickness)
 
             ' An empty point list sends the call to the approximation instead.
