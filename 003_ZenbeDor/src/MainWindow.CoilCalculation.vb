@@ -402,7 +402,7 @@ Partial Public Class MainWindow
             Dim formerThickness As Double = If(former IsNot Nothing, former.Thickness, 0.1)
             ' Former weight is the effective density times the thickness. When no former is found,
             ' the fixed 270 is used.
-            Dim formerWeight As Double = If(former IsNot Nothing, CType(former.DensityKgm3Effective * formerThickness, Double), 270)
+            Dim formerWeight As Double = If(former IsNot Nothing, former.DensityKgm3Effective * formerThickness, 270)
 
             ' Collar properties
             Dim collarPN As String = GetComboText(designData, "CollarPartNumber")
@@ -616,7 +616,7 @@ Partial Public Class MainWindow
             ' Same former fallbacks as the solver: thickness 0.1 and weight 270 when no former is
             ' found.
             Dim formerThickness As Double = If(former IsNot Nothing, former.Thickness, 0.1)
-            Dim formerWeight As Double = If(former IsNot Nothing, CType(former.DensityKgm3Effective * formerThickness, Double), 270)
+            Dim formerWeight As Double = If(former IsNot Nothing, former.DensityKgm3Effective * formerThickness, 270)
 
             ' Look up collar material
             Dim collarPN As String = GetComboText(designData, "CollarPartNumber")

@@ -85,10 +85,10 @@ Partial Public Class MainWindow
         ' Only the right half is drawn, so the largest radius, not the diameter, must fit the
         ' available width. For example, a 600×500 canvas gives availW 465 and availH 278. With
         ' maxR 50 and totalH 28, sX is 9.3 and sY is about 9.93, so sc = 9.3 × 0.88 ≈ 8.18 px/mm.
-        Dim sX As Double = availW / (CDbl(maxR))
-        Dim sY As Double = availH / CDbl(totalH)
+        Dim sX As Double = availW / maxR
+        Dim sY As Double = availH / totalH
         Dim sc As Double = Math.Min(sY, sX) * 0.88
-        Dim ox As Double = CDbl(margL)
+        Dim ox As Double = margL
         Dim oy As Double = drawCanvas.Height - margT
         ' Radius 0 maps to the left margin, so the axis lies along x = ox. Heights grow upward
         ' from oy, which is why ptY subtracts.

@@ -198,7 +198,7 @@ Partial Public Class MainWindow
                     ' The Y array is indexed by the X array's length, so it must be at least as
                     ' long as the X array.
                     Dim yv = sc.BH_ProfileY(k) / bhYScale
-                    pts.Add(New Point(toX(CDbl(sc.BH_ProfileX(k))), toY(yv)))
+                    pts.Add(New Point(toX(sc.BH_ProfileX(k)), toY(yv)))
                 Next
                 cv.Children.Add(New Polyline With {.Points = pts, .Stroke = New SolidColorBrush(bhColor), .StrokeThickness = 1.5})
             End If
@@ -209,7 +209,7 @@ Partial Public Class MainWindow
                 Dim pt2 As New PointCollection
                 For k = 0 To sc.FM_ProfilePos.Length - 1
                     Dim yv = sc.FM_ProfileB(k) / femmYScale
-                    pt2.Add(New Point(toX(CDbl(sc.FM_ProfilePos(k))), toY(yv)))
+                    pt2.Add(New Point(toX(sc.FM_ProfilePos(k)), toY(yv)))
                 Next
                 cv.Children.Add(New Polyline With {.Points = pt2, .Stroke = New SolidColorBrush(femColor), .StrokeThickness = 1.5, .StrokeDashArray = New DoubleCollection({5.0, 2.0})})
             End If
