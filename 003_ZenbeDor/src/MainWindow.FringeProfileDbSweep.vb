@@ -170,7 +170,7 @@ Partial Public Class MainWindow
 
             ' Always holds True or False, never Nothing, so the .Value passed to RunSweepAsync
             ' is always available.
-            Dim useTPole As Boolean? = FlagACheckBox.IsChecked = True OrElse FlagBCheckBox.IsChecked = True OrElse FlagCCheckBox.IsChecked = True
+            Dim useTPole As Boolean? = Sat80CheckBox.IsChecked = True OrElse Sat100CheckBox.IsChecked = True OrElse Sat120CheckBox.IsChecked = True
 
             ' Build shaft OD ratios to sweep — extra ratios only when T-pole is enabled
             Dim shaftRatios As New List(Of Double)({1.0})   ' always include default (1.000)

@@ -100,19 +100,19 @@ Partial Public Class MainWindow
         Dim satBase As New CheckBox() With {
             .Content = "Base (unsaturated)", .IsChecked = True, .IsEnabled = False,
             .FontSize = 11, .Margin = New Thickness(0, 0, 12, 0), .VerticalAlignment = VerticalAlignment.Center}
-        Dim FlagACheckBox As New CheckBox() With {
+        Dim sat80 As New CheckBox() With {
             .Content = "80% Bknee", .IsChecked = True,
             .FontSize = 11, .Margin = New Thickness(0, 0, 12, 0), .VerticalAlignment = VerticalAlignment.Center}
         Dim sat100 As New CheckBox() With {
             .Content = "100% Bknee", .IsChecked = True,
             .FontSize = 11, .Margin = New Thickness(0, 0, 12, 0), .VerticalAlignment = VerticalAlignment.Center}
-        Dim FlagCCheckBox As New CheckBox() With {
+        Dim sat120 As New CheckBox() With {
             .Content = "120% Bknee", .IsChecked = True,
             .FontSize = 11, .Margin = New Thickness(0, 0, 12, 0), .VerticalAlignment = VerticalAlignment.Center}
         satRow.Children.Add(satBase)
-        satRow.Children.Add(FlagACheckBox)
+        satRow.Children.Add(sat80)
         satRow.Children.Add(sat100)
-        satRow.Children.Add(FlagCCheckBox)
+        satRow.Children.Add(sat120)
         recipeStack.Children.Add(satRow)
 
         ' FPTH subset checkboxes ─
@@ -173,9 +173,9 @@ Partial Public Class MainWindow
                                           ' In an If test, VB treats a Nothing from the nullable
                                           ' IsChecked as False, so only a checked box adds to
                                           ' satCount (0 to 3).
-                                          If FlagACheckBox.IsChecked Then satCount += 1
+                                          If sat80.IsChecked Then satCount += 1
                                           If sat100.IsChecked Then satCount += 1
-                                          If FlagCCheckBox.IsChecked Then satCount += 1
+                                          If sat120.IsChecked Then satCount += 1
                                           ' The T-pole flag is passed as the nullable IsChecked
                                           ' value exactly as it is, not converted first.
                                           Dim n = ZenbeDor.Calculations.FEMM.FringeProfileBuilder.EstimateProfileCount(selectedFpths, satCount, TPoleCheckBox.IsChecked)
@@ -207,12 +207,12 @@ Partial Public Class MainWindow
             AddHandler kv.Value.Checked, Sub() RefreshAction()
             AddHandler kv.Value.Unchecked, Sub() RefreshAction()
         Next
-        AddHandler FlagACheckBox.Checked, Sub() RefreshAction()
-        AddHandler FlagACheckBox.Unchecked, Sub() RefreshAction()
+        AddHandler sat80.Checked, Sub() RefreshAction()
+        AddHandler sat80.Unchecked, Sub() RefreshAction()
         AddHandler sat100.Checked, Sub() RefreshAction()
         AddHandler sat100.Unchecked, Sub() RefreshAction()
-        AddHandler FlagCCheckBox.Checked, Sub() RefreshAction()
-        AddHandler FlagCCheckBox.Unchecked, Sub() RefreshAction()
+        AddHandler sat120.Checked, Sub() RefreshAction()
+        AddHandler sat120.Unchecked, Sub() RefreshAction()
         AddHandler TPoleCheckBox.Checked, Sub() RefreshAction()
         AddHandler TPoleCheckBox.Unchecked, Sub() RefreshAction()
 
@@ -300,7 +300,7 @@ Partial Public Class MainWindow
 
         ' Binds RefreshProfileCount as an Action and calls it once while the page is built.
         Dim fringe As New FringeControlHandlers(Nothing) With {.Owner = Me, .ProfileCheckBoxes = ProfileCheckBoxes,
-            .FlagACheckBox = FlagACheckBox, .FlagBCheckBox = sat100, .FlagCCheckBox = FlagCCheckBox, .TPoleCheckBox = TPoleCheckBox,
+            .Sat80CheckBox = sat80, .Sat100CheckBox = sat100, .Sat120CheckBox = sat120, .TPoleCheckBox = TPoleCheckBox,
             .ProfileCountText = ProfileCountText, .RefreshAction = RefreshAction, .DbStatusText = DbStatusText,
             .ProfileProgressBar = ProfileProgressBar, .ModeComboBox = ModeComboBox, .CalculateButton = CalculateButton,
             .CancelSweepButton = CancelSweepButton, .BrowseButton = BrowseButton, .InfoText = InfoText, .HintText = HintText}

@@ -394,9 +394,9 @@ Partial Public Class MainWindow
         ''' Keys are profile values; only the checked boxes count toward the estimate.
         ''' </summary>
         Public ProfileCheckBoxes As Dictionary(Of Double, CheckBox)
-        Public FlagACheckBox As CheckBox
-        Public FlagBCheckBox As CheckBox
-        Public FlagCCheckBox As CheckBox
+        Public Sat80CheckBox As CheckBox
+        Public Sat100CheckBox As CheckBox
+        Public Sat120CheckBox As CheckBox
         Public TPoleCheckBox As CheckBox
         Public ProfileCountText As TextBlock
         ''' <summary>
@@ -423,9 +423,9 @@ Partial Public Class MainWindow
         Public Sub New(other As FringeControlHandlers)
             If other IsNot Nothing Then
                 ProfileCheckBoxes = other.ProfileCheckBoxes
-                FlagACheckBox = other.FlagACheckBox
-                FlagBCheckBox = other.FlagBCheckBox
-                FlagCCheckBox = other.FlagCCheckBox
+                Sat80CheckBox = other.Sat80CheckBox
+                Sat100CheckBox = other.Sat100CheckBox
+                Sat120CheckBox = other.Sat120CheckBox
                 TPoleCheckBox = other.TPoleCheckBox
                 ProfileCountText = other.ProfileCountText
                 RefreshAction = other.RefreshAction
@@ -446,10 +446,10 @@ Partial Public Class MainWindow
             Dim n = ProfileCheckBoxes.Where(Function(kv) CBool(kv.Value.IsChecked)).Count()
             ' models starts at 1 and adds one per checked flag. An unchecked or indeterminate box
             ' counts 0, because a Nothing condition in If is treated as False.
-            Dim models = 1 + If(FlagACheckBox.IsChecked, 1, 0) + If(FlagBCheckBox.IsChecked, 1, 0) + If(FlagCCheckBox.IsChecked, 1, 0)
+            Dim models = 1 + If(Sat80CheckBox.IsChecked, 1, 0) + If(Sat100CheckBox.IsChecked, 1, 0) + If(Sat120CheckBox.IsChecked, 1, 0)
             ' Checking TPole multiplies the workload by 11; otherwise the factor is 1.
             Dim bz As Integer = If(TPoleCheckBox.IsChecked, 11, 1)
-            ' Example: 3 profiles checked, flags A and C on, TPole on gives 3 × 18 × 9 × 3 × 11 =
+            ' Example: 3 profiles checked, 80% and 120% on, TPole on gives 3 × 18 × 9 × 3 × 11 =
             ' 16,038.
             Dim total = n * 18 * 9 * models * bz
             ' At 13 s each, 16,038 profiles take 16,038 × 13 / 3600 ≈ 57.9 h, shown with one
