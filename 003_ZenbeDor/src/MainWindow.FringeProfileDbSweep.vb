@@ -170,7 +170,7 @@ Partial Public Class MainWindow
 
             ' Always holds True or False, never Nothing, so the .Value passed to RunSweepAsync
             ' is always available.
-            Dim useTPole As Boolean? = Sat80CheckBox.IsChecked = True OrElse Sat100CheckBox.IsChecked = True OrElse Sat120CheckBox.IsChecked = True
+            Dim runSatPasses As Boolean? = Sat80CheckBox.IsChecked = True OrElse Sat100CheckBox.IsChecked = True OrElse Sat120CheckBox.IsChecked = True
 
             ' Build shaft OD ratios to sweep — extra ratios only when T-pole is enabled
             Dim shaftRatios As New List(Of Double)({1.0})   ' always include default (1.000)
@@ -222,7 +222,7 @@ Partial Public Class MainWindow
             ' blocking. The returned string is the final message shown to the user.
             Dim result As String
             Try
-                result = Await Task.Run(Function() FringeProfileBuilder.RunSweepAsync(materialName, "Pancake", Owner._bhRepo, repository, progress, cancelToken, useTPole.Value, fpthValues, shaftODRatios).Result)
+                result = Await Task.Run(Function() FringeProfileBuilder.RunSweepAsync(materialName, "Pancake", Owner._bhRepo, repository, progress, cancelToken, runSatPasses.Value, fpthValues, shaftODRatios).Result)
             Catch ex As Exception
                 result = $"Sweep failed: {ex.GetBaseException().Message}"
             End Try
