@@ -74,10 +74,10 @@ Partial Public Class MainWindow
             Dim currentMagnet As String = If(designData.LeSweepMagnetCombo?.SelectedItem?.ToString(), "C1")
 
             Dim currentTemp As Double = 20
-            Dim TempBase2 = TryCast(designData.Controls.GetValueOrDefault("FemmTemperature"), TextBox)
-            If TempBase2 IsNot Nothing Then
+            Dim femmTempBox = TryCast(designData.Controls.GetValueOrDefault("FemmTemperature"), TextBox)
+            If femmTempBox IsNot Nothing Then
                 ' Text that does not parse keeps the 20 default.
-                If Not Double.TryParse(TempBase2.Text, NumberStyles.Float, CultureInfo.InvariantCulture, currentTemp) Then currentTemp = 20
+                If Not Double.TryParse(femmTempBox.Text, NumberStyles.Float, CultureInfo.InvariantCulture, currentTemp) Then currentTemp = 20
             End If
 
             ' Test current for the freq sweep: defaults to 1 A, can be changed in LeSweepTestCurrBox.
