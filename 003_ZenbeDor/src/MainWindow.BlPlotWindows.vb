@@ -359,7 +359,7 @@ Partial Public Class MainWindow
 
         '-- Main canvas --------------------------------------------------------
         Dim plotCanvas As New Canvas() With {
-            .Width = PARAMS_HEIGHT, .Height = 460,
+            .Width = 720, .Height = 460,
             .Background = Brushes.White,
             .ClipToBounds = True}
         Dim bd As New Border() With {

@@ -28,8 +28,8 @@ Partial Public Class MainWindow
             ' it. ShowInTaskbar still gives it its own taskbar entry.
             Dim win As New Window With {
                 .Title = "Le(f) at x = 0 — FEMM (blue) vs Analytical (orange)",
-                .Width = PARAMS_HEIGHT,
-                .Height = PARAMS_HEIGHT,
+                .Width = 720,
+                .Height = 720,
                 .WindowStartupLocation = WindowStartupLocation.CenterOwner,
                 .Owner = Me,
                 .ResizeMode = ResizeMode.CanResize,

@@ -269,7 +269,7 @@ Partial Public Class MainWindow
             g = HueToRGB(p, q, dH)
             b = HueToRGB(p, q, dH - 1.0 / 3.0)
         End If
-        Return Color.FromRgb(CByte(r * COL_WIDTH), CByte(g * COL_WIDTH), CByte(b * COL_WIDTH))
+        Return Color.FromRgb(CByte(r * 255), CByte(g * 255), CByte(b * 255))
     End Function
 
     ''' <summary>

@@ -379,9 +379,9 @@ Partial Public Class MainWindow
         ''' text.
         ''' </summary>
         Friend Sub UpdateModeButtons(isStd As Boolean)
-            StandardModeButton.Background = If(isStd, New SolidColorBrush(Owner.SweepAmber), New SolidColorBrush(Color.FromRgb(CByte(NLC_KmsPoints), &HF5, &HF9)))
+            StandardModeButton.Background = If(isStd, New SolidColorBrush(Owner.SweepAmber), New SolidColorBrush(Color.FromRgb(&HF1, &HF5, &HF9)))
             StandardModeButton.Foreground = If(isStd, Brushes.White, New SolidColorBrush(Color.FromRgb(&H47, &H55, &H69)))
-            AlternateModeButton.Background = If(isStd, New SolidColorBrush(Color.FromRgb(CByte(NLC_KmsPoints), &HF5, &HF9)), New SolidColorBrush(Owner.SweepAmber))
+            AlternateModeButton.Background = If(isStd, New SolidColorBrush(Color.FromRgb(&HF1, &HF5, &HF9)), New SolidColorBrush(Owner.SweepAmber))
             AlternateModeButton.Foreground = If(isStd, New SolidColorBrush(Color.FromRgb(&H47, &H55, &H69)), Brushes.White)
         End Sub
 

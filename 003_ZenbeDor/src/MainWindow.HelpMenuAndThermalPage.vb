@@ -272,7 +272,7 @@ Partial Public Class MainWindow
                           designData.Controls("ThR_" & k) = vTb
                           Return g
                       End Function
-        Dim SL = Sub(t As String) leftPanel.Children.Add(New TextBlock() With {.Text = t, .FontSize = NLC_TileChrome * 0.42, .Foreground = sectionFg, .Margin = New Thickness(0, NLC_TileChrome * 0.2, 0, 2)})
+        Dim SL = Sub(t As String) leftPanel.Children.Add(New TextBlock() With {.Text = t, .FontSize = 10.92, .Foreground = sectionFg, .Margin = New Thickness(0, 5.2, 0, 2)})
 
         Dim FR = Sub(l As String, k As String, def As String, tt As String)
                      Dim c = specGrid(l, k, "varies", "", Nothing, tt)
@@ -703,11 +703,11 @@ Partial Public Class MainWindow
                 xCanvas.Children.Add(swatch)
             Next
             Dim hiLbl As New TextBlock() With {.Text = T_Max.ToString("F0") & "°C", .FontSize = 8, .Foreground = Brushes.Black}
-            Canvas.SetLeft(hiLbl, barX - NLC_TileChrome)
+            Canvas.SetLeft(hiLbl, barX - 26)
             Canvas.SetTop(hiLbl, barY)
             xCanvas.Children.Add(hiLbl)
             Dim loLbl As New TextBlock() With {.Text = T_Ambient.ToString("F0") & "°C", .FontSize = 8, .Foreground = Brushes.Black}
-            Canvas.SetLeft(loLbl, barX - NLC_TileChrome)
+            Canvas.SetLeft(loLbl, barX - 26)
             Canvas.SetTop(loLbl, barY + barH - 8)
             xCanvas.Children.Add(loLbl)
         End If

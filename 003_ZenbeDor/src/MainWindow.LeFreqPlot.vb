@@ -29,7 +29,7 @@ Partial Public Class MainWindow
 
         Dim marginLeft As Double = 56.0
         Dim marginRight As Double = 18.0
-        Dim marginTop As Double = NLC_TileChrome
+        Dim marginTop As Double = 26.0
         Dim panelGap As Double = 44.0
         Dim marginBottom As Double = 30.0
 

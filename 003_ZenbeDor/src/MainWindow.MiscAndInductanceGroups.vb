@@ -427,7 +427,7 @@ Partial Public Class MainWindow
             .Add(New ColumnDefinition With {.Width = New GridLength(COMBO_WIDTH_NARROW)})
             ' Fixed widths for input, sub1 label, input and sub2 label (27) keep the three
             ' structures' rows aligned in the shared stack.
-            .Add(New ColumnDefinition With {.Width = New GridLength(NLC_TileChrome)})
+            .Add(New ColumnDefinition With {.Width = New GridLength(26)})
             .Add(New ColumnDefinition With {.Width = New GridLength(COMBO_WIDTH_NARROW)})
             .Add(New ColumnDefinition With {.Width = New GridLength(27)})
         End With

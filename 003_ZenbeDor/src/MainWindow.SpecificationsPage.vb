@@ -187,7 +187,7 @@ Partial Public Class MainWindow
             .Padding = New Thickness(20),
             .HorizontalAlignment = HorizontalAlignment.Left,
             .VerticalAlignment = VerticalAlignment.Top,
-            .MinWidth = PARAMS_HEIGHT
+            .MinWidth = 720
         }
         Dim specSheetStack As New StackPanel
         ' RefreshSpecificationsTab looks the stack up by this key and exits early if the entry is
