@@ -130,7 +130,7 @@ Partial Public Class MainWindow
         ' WrapPanel holds all tiles; fixed Width so exactly 3 fit per row
         Dim tileWrapPanel As New WrapPanel With {
             .Orientation = Orientation.Horizontal,
-            .Width = (NLC_TileW + 26) * 3, ' tile + padding (8×2) + border (1×2) + margin (4×2)
+            .Width = (NLC_TileW + NLC_TileChrome) * NLC_Cols, ' tile + padding (8×2) + border (1×2) + margin (4×2)
             .HorizontalAlignment = HorizontalAlignment.Left
         }
 
