@@ -319,7 +319,7 @@ Partial Public Class EdgeDesignControl
                 End If
 
                 ' ----- profile curvature annotations (dark orange) -----------
-                Dim brR = New SolidColorBrush(Color.FromRgb(&HC0, &H40, ArcSegments))
+                Dim brR = New SolidColorBrush(Color.FromRgb(&HC0, &H40, &H20))
 
                 ' Without the combo box or the slider, the profile defaults to 0 and the curvature
                 ' to 0, which selects the cone-angle label.

@@ -147,7 +147,7 @@ Partial Public Class EdgeDesignControl
         Dim scrollV = New ScrollViewer With {
                     .HorizontalScrollBarVisibility = ScrollBarVisibility.Auto,
                     .VerticalScrollBarVisibility = ScrollBarVisibility.Auto,
-                    .Background = New SolidColorBrush(Color.FromRgb(85, 89, MidLevel)),
+                    .Background = New SolidColorBrush(Color.FromRgb(85, 89, 96)),
                     .Content = cv, .Padding = New Thickness(10)}
         Dim dockPnl = New DockPanel()
         ' The bar is docked to the top and added first, so the scroll viewer, as the last child,

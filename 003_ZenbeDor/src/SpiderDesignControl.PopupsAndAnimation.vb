@@ -115,7 +115,7 @@ Partial Public Class SpiderDesignControl
         cv.Children.Add(MkPolyline(New System.Windows.Media.PointCollection From {
     New System.Windows.Point(sX(-xC50neg), sY(-r.Kms * xC50neg)),
     New System.Windows.Point(sX(xC50pos), sY(r.Kms * xC50pos))
-}, Color.FromArgb(AngularSegmentCount, 140, 140, 220), 1.5, New System.Windows.Media.DoubleCollection({5, 3})))
+}, Color.FromArgb(80, 140, 140, 220), 1.5, New System.Windows.Media.DoubleCollection({5, 3})))
 
         ' ── Verticales xC50± ─────────────────────────────────────────────────
         For Each xv In {xC50pos, -xC50neg}
@@ -156,7 +156,7 @@ Partial Public Class SpiderDesignControl
 
         ' The label repeats r.Kms, the same slope used for the dashed tangent line drawn from
         ' -xC50neg to xC50pos.
-        Lbl(cv, $"Kms0 = {r.Kms:F4} N/mm", PL + 4, PT + 2, 10, New SolidColorBrush(Color.FromArgb(200, 60, 40, AngularSegmentCount)), False)
+        Lbl(cv, $"Kms0 = {r.Kms:F4} N/mm", PL + 4, PT + 2, 10, New SolidColorBrush(Color.FromArgb(200, 60, 40, 80)), False)
     End Sub
 
     ' ── Dessin Kms (raideur sécante) ──────────────────────────────────────────
@@ -299,7 +299,7 @@ Partial Public Class SpiderDesignControl
                 ' Kms_at_break_neg; an xv of exactly 0 also takes the negative-side value.
                 Dim kv2 As Double = If(xv > 0, r.Kms_at_break_pos, r.Kms_at_break_neg)
                 Dim dot = New System.Windows.Shapes.Ellipse With {.Width = 8, .Height = 8}
-                dot.Fill = New SolidColorBrush(Color.FromArgb(230, 200, AngularSegmentCount, 0))
+                dot.Fill = New SolidColorBrush(Color.FromArgb(230, 200, 80, 0))
                 dot.Stroke = Brushes.White
                 dot.StrokeThickness = 1.5
                 Canvas.SetLeft(dot, sX(xv) - 4)
@@ -309,7 +309,7 @@ Partial Public Class SpiderDesignControl
         End If
 
         ' The Kms0 label is drawn last, so it stays above the curves in the top-left corner.
-        Lbl(cv, $"Kms0 = {r.Kms:F4} N/mm", PL + 4, PT + 2, 10, New SolidColorBrush(Color.FromArgb(200, 60, 40, AngularSegmentCount)), False)
+        Lbl(cv, $"Kms0 = {r.Kms:F4} N/mm", PL + 4, PT + 2, 10, New SolidColorBrush(Color.FromArgb(200, 60, 40, 80)), False)
     End Sub
 
     ' ─── Bouton Play ──────────────────────────────────────────────────────────

@@ -146,7 +146,7 @@ Partial Public Class SpiderDesignControl
         ' Neck, roll and lip bands in turn, placed with the radial scale: 0–R_inner, R_inner over
         ' W_rolls, and R_rolls_outer over LipWidth.
         ZoneBand(cv, ml, cyNeck - y_offset, r.R_inner * actual_scale, y_offset * 2,
-                 Color.FromArgb(10, AngularSegmentCount, 120, 220))
+                 Color.FromArgb(10, 80, 120, 220))
         ZoneBand(cv, ml + r.R_inner * actual_scale, cyNeck - y_offset, r.W_rolls * actual_scale, y_offset * 2,
                  Color.FromArgb(8, 0, 160, 0))
         ZoneBand(cv, ml + r.R_rolls_outer * actual_scale, cyNeck - y_offset, r.LipWidth * actual_scale, y_offset * 2,
@@ -156,7 +156,7 @@ Partial Public Class SpiderDesignControl
         For Each hh In {r.H_eff, -r.H_eff}
             Dim dist = MkLine(ml + r.R_inner * actual_scale, cyNeck - hh * scaleR, ml + r.R_rolls_outer * actual_scale, cyNeck - hh * scaleR,
                               Nothing, 1, Nothing)
-            dist.Stroke = New SolidColorBrush(Color.FromArgb(25, AngularSegmentCount, AngularSegmentCount, AngularSegmentCount))
+            dist.Stroke = New SolidColorBrush(Color.FromArgb(25, 80, 80, 80))
             dist.StrokeThickness = 1
             cv.Children.Add(dist)
         Next
@@ -202,7 +202,7 @@ Partial Public Class SpiderDesignControl
                 Dim tv = SpiderGeometry.NeckZ_neutral(rv, r)
                 ptsLA.Add(New Point(ml + rv * actual_scale, cyNeck - tv * scaleR))
             Next
-            cv.Children.Add(MkPolyline(ptsLA, Color.FromRgb(25, AngularSegmentCount, 195), 1.5,
+            cv.Children.Add(MkPolyline(ptsLA, Color.FromRgb(25, 80, 195), 1.5,
                                       New DoubleCollection({8.0, 4.0})))
         End If
 
@@ -215,11 +215,11 @@ Partial Public Class SpiderDesignControl
             Dim z_ft = SpiderGeometry.NeckZ_neutral(r_fl, r)
             pFlat.Add(New Point(ml + r_fl * actual_scale, cyNeck - z_ft * scaleR))
         Next
-        cv.Children.Add(MkPolyline(pFlat, Color.FromRgb(25, AngularSegmentCount, 195), 2, Nothing))
+        cv.Children.Add(MkPolyline(pFlat, Color.FromRgb(25, 80, 195), 2, Nothing))
 
         ' Roll surface
         Dim crownPts = BuildRollPoints(0, actual_scale, cyNeck, scaleR, ml)
-        cv.Children.Add(MkPolyline(crownPts, Color.FromRgb(25, AngularSegmentCount, 195), 2, Nothing))
+        cv.Children.Add(MkPolyline(crownPts, Color.FromRgb(25, 80, 195), 2, Nothing))
 
         ' Rows below the plot: ID dimension at +5, OD text at +20, and odd/even pitch labels at
         ' +32 and +40.
@@ -240,7 +240,7 @@ Partial Public Class SpiderDesignControl
                 ptsT.Add(New Point(ml + br * actual_scale, cyNeck - sign * hl * scaleR))
                 ptsB.Add(New Point(ml + br * actual_scale, cyNeck + sign * hl * scaleR))
             Next
-            Dim tC = Color.FromArgb(140, 180, AngularSegmentCount, 0)
+            Dim tC = Color.FromArgb(140, 180, 80, 0)
             Dim tP = New DoubleCollection({6.0, 3.0})
             cv.Children.Add(MkPolyline(ptsT, tC, 1.2, tP))
             cv.Children.Add(MkPolyline(ptsB, tC, 1.2, tP))
@@ -262,14 +262,14 @@ Partial Public Class SpiderDesignControl
                 ' Each label is centred over its pitch, shifted 14 px left for the text width.
                 Dim xlbl = xs + r.RollPitches(k) * actual_scale / 2.0
                 Lbl(cv, $"P{k + 1}={r.RollPitches(k):F2}", xlbl - 14, ry, 8,
-                    New SolidColorBrush(Color.FromArgb(180, AngularSegmentCount, 50, 160)), False)
+                    New SolidColorBrush(Color.FromArgb(180, 80, 50, 160)), False)
             Next
             ' Closing marker at the rolls' outer edge, since the loop only marks roll starts.
             Dim xLastPP = ml + r.R_rolls_outer * actual_scale
             cv.Children.Add(MkLine(xLastPP, cyNeck - ppOffset, xLastPP, cyNeck + ppOffset, ppBr, 0.8, New DoubleCollection({3.0, 3.0})))
         End If
         Dim zRinner = SpiderGeometry.NeckZ_neutral(r.R_inner, r)
-        Dim dot = New Shapes.Ellipse With {.Width = 7, .Height = 7, .Fill = New SolidColorBrush(Color.FromRgb(25, AngularSegmentCount, 195)), .Stroke = Brushes.White, .StrokeThickness = 1.5}
+        Dim dot = New Shapes.Ellipse With {.Width = 7, .Height = 7, .Fill = New SolidColorBrush(Color.FromRgb(25, 80, 195)), .Stroke = Brushes.White, .StrokeThickness = 1.5}
         ' The 3.5 px shift centres the 7 px dot on the neck height at R_inner.
         Canvas.SetLeft(dot, ml + r.R_inner * actual_scale - 3.5)
         Canvas.SetTop(dot, cyNeck - zRinner * scaleR - 3.5)
@@ -298,15 +298,15 @@ Partial Public Class SpiderDesignControl
                 Dim arcAng As Double = arcAmpNeck * arcI / 10.0
                 arcPC.Add(New Point(cxArc + arcR * Math.Cos(arcAng), cyArc - arcR * Math.Sin(arcAng) * neckDir))
             Next
-            cv.Children.Add(MkPolyline(arcPC, Color.FromArgb(130, AngularSegmentCount, AngularSegmentCount, AngularSegmentCount), 1, Nothing))
+            cv.Children.Add(MkPolyline(arcPC, Color.FromArgb(130, 80, 80, 80), 1, Nothing))
             Lbl(cv, $"{r.NeckAngle:F0}°", cxArc + arcR + 2, cyArc - 12 * neckDir, 9, Brushes.DimGray, False)
         End If
 
-        Lbl(cv, "Neck", ml + r.R_inner * actual_scale * 0.3, mt + 2, 9, New SolidColorBrush(Color.FromArgb(150, 60, AngularSegmentCount, 180)), False)
+        Lbl(cv, "Neck", ml + r.R_inner * actual_scale * 0.3, mt + 2, 9, New SolidColorBrush(Color.FromArgb(150, 60, 80, 180)), False)
         Lbl(cv, "Rolls", ml + (r.R_inner + r.W_rolls * 0.3) * actual_scale, mt + 2, 9, New SolidColorBrush(Color.FromArgb(150, 0, 110, 0)), False)
         ' The lip label appears only for lips wider than 2 mm; the OD text adds the lip width
         ' above 1 mm.
-        If r.LipWidth > 2 Then Lbl(cv, "Lip", ml + (r.R_rolls_outer + r.LipWidth * 0.2) * actual_scale, mt + 2, 9, New SolidColorBrush(Color.FromArgb(150, 110, AngularSegmentCount, 0)), False)
+        If r.LipWidth > 2 Then Lbl(cv, "Lip", ml + (r.R_rolls_outer + r.LipWidth * 0.2) * actual_scale, mt + 2, 9, New SolidColorBrush(Color.FromArgb(150, 110, 80, 0)), False)
         HorizDim(cv, ml, ml + r.R_inner * actual_scale, ryTop, $"ID/2={r.R_inner:F1}mm")
         Dim odDimLbl = $"OD={r.R_outer * 2:F0}mm"
         If r.LipWidth > 1 Then odDimLbl &= $"  Lip={r.LipWidth:F1}mm"
@@ -330,7 +330,7 @@ Partial Public Class SpiderDesignControl
         ' "Tri".
         Dim proT = If(r.ProfileType = 0, "Sin", If(r.ProfileType = 1, "Arc", If(r.ProfileType = 2, "ArcLines", If(r.ProfileType = 3, "SineLines", "Tri"))))
         ' Summary line at the top, above the taper text.
-        Lbl(cv, $"N={r.N_total}  {If(r.FirstRollUp, "First↑", "First↓")}  {If(r.LastRollUp, "Last↑", "Last↓")}  {proT}  {ntT}  Aspect={r.AspectRatio:F3}", ml, mt - 16, 10, New SolidColorBrush(Color.FromArgb(200, 40, 40, AngularSegmentCount)), False)
+        Lbl(cv, $"N={r.N_total}  {If(r.FirstRollUp, "First↑", "First↓")}  {If(r.LastRollUp, "Last↑", "Last↓")}  {proT}  {ntT}  Aspect={r.AspectRatio:F3}", ml, mt - 16, 10, New SolidColorBrush(Color.FromArgb(200, 40, 40, 80)), False)
     End Sub
 
 
