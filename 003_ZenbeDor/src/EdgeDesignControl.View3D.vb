@@ -371,8 +371,8 @@ Partial Public Class EdgeDesignControl
             Dim dx = p.X - _3dMousePos.X, dy = p.Y - _3dMousePos.Y
             _3dMousePos = p
             ' Dampened rotation
-            Dim yaw = New System.Windows.Media.Media3D.Quaternion(New Media3D.Vector3D(0, 0, 1), dx * CardRubberNuGate)
-            Dim pitch = New System.Windows.Media.Media3D.Quaternion(New Media3D.Vector3D(1, 0, 0), -dy * CardRubberNuGate)
+            Dim yaw = New System.Windows.Media.Media3D.Quaternion(New Media3D.Vector3D(0, 0, 1), dx * 0.45)
+            Dim pitch = New System.Windows.Media.Media3D.Quaternion(New Media3D.Vector3D(1, 0, 0), -dy * 0.45)
             ' Each small yaw and pitch step is folded into the accumulated rotation, then
             ' normalised so repeated multiplication cannot drift away from a unit quaternion and
             ' skew the model.
