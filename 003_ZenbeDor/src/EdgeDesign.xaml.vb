@@ -42,7 +42,7 @@ Partial Public Class EdgeDesignControl
     ''' </summary>
     Private _animX As Double
 
-    Private Const OverlayAlpha As Integer = 80
+    Private Const AngularSegmentCount As Integer = 80
     Private Const CardRubberNuGate As Double = 0.45
 
 

@@ -507,7 +507,7 @@ Partial Public Class EdgeDesignControl
 
     ''' <summary>
     ''' Revolves a profile about the Z axis, using X as the radius and Y as height. Vertices form a
-    ''' grid of profile points × (OverlayAlpha + 1) angles, and the closing column at 2π repeats the
+    ''' grid of profile points × (AngularSegmentCount + 1) angles, and the closing column at 2π repeats the
     ''' first so the texture u can reach 1.
     ''' </summary>
     Private Function BuildRevolveMesh(cl As List(Of Point)) As System.Windows.Media.Media3D.MeshGeometry3D
@@ -515,21 +515,21 @@ Partial Public Class EdgeDesignControl
         Dim pts As New System.Windows.Media.Media3D.Point3DCollection()
         Dim uvs As New PointCollection()
         Dim idx As New Int32Collection()
-        Dim nCl = cl.Count - 1, nT = OverlayAlpha + 1
+        Dim nCl = cl.Count - 1, nT = AngularSegmentCount + 1
         For i = 0 To nCl
-            For j = 0 To OverlayAlpha
-                Dim a = j / OverlayAlpha * 2 * Math.PI
+            For j = 0 To AngularSegmentCount
+                Dim a = j / AngularSegmentCount * 2 * Math.PI
                 pts.Add(New System.Windows.Media.Media3D.Point3D(cl(i).X * Math.Cos(a), cl(i).X * Math.Sin(a), cl(i).Y))
                 ' u runs around the circumference and v along the profile; Max(1, …) keeps a
                 ' single-point profile from dividing by zero.
-                uvs.Add(New Point(j / OverlayAlpha, i / CDbl(Math.Max(1, nCl))))
+                uvs.Add(New Point(j / AngularSegmentCount, i / CDbl(Math.Max(1, nCl))))
             Next
         Next
         ' CutMode 1 skips the first 20 of the 80 strips (90°) and CutMode 2 skips 40 (180°). The
         ' vertices remain, but those strips get no triangles.
         Dim keepDeg As Integer = If(CutMode = 1, 20, If(CutMode = 2, 40, 0))
         For i = 0 To nCl - 1
-            For j = 0 To OverlayAlpha - 1
+            For j = 0 To AngularSegmentCount - 1
                 If keepDeg > 0 AndAlso j < keepDeg Then Continue For
                 ' j0/j1 are adjacent angles on ring i and j2/j3 the same angles on ring i + 1,
                 ' giving two triangles per quad with a consistent winding order.
@@ -551,8 +551,8 @@ Partial Public Class EdgeDesignControl
         If mesh Is Nothing Then Return
         Dim pts As New System.Windows.Media.Media3D.Point3DCollection()
         For i = 0 To cl.Count - 1
-            For j = 0 To OverlayAlpha
-                Dim a = j / OverlayAlpha * 2 * Math.PI
+            For j = 0 To AngularSegmentCount
+                Dim a = j / AngularSegmentCount * 2 * Math.PI
                 pts.Add(New System.Windows.Media.Media3D.Point3D(cl(i).X * Math.Cos(a), cl(i).X * Math.Sin(a), cl(i).Y))
             Next
         Next

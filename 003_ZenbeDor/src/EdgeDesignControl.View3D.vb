@@ -147,14 +147,14 @@ Partial Public Class EdgeDesignControl
                 _3dSurrModel.BackMaterial = _3dSurrMat
                 ' Restore the default grid texture coordinates
                 If _3dSurrMesh IsNot Nothing Then
-                    ' Rebuilds a (MidLevel+1) by (OverlayAlpha+1) grid, u running around each ring
+                    ' Rebuilds a (MidLevel+1) by (AngularSegmentCount+1) grid, u running around each ring
                     ' and v along the profile, replacing the stress coordinates that put every
                     ' vertex at v = 0.5.
                     Dim nrS As Integer = MidLevel
                     Dim restoreCoords As New System.Windows.Media.PointCollection()
                     For r As Integer = 0 To nrS
-                        For j As Integer = 0 To OverlayAlpha
-                            restoreCoords.Add(New System.Windows.Point(j / CDbl(OverlayAlpha), r / CDbl(nrS)))
+                        For j As Integer = 0 To AngularSegmentCount
+                            restoreCoords.Add(New System.Windows.Point(j / CDbl(AngularSegmentCount), r / CDbl(nrS)))
                         Next
                     Next
                     _3dSurrMesh.TextureCoordinates = restoreCoords
@@ -173,7 +173,7 @@ Partial Public Class EdgeDesignControl
         For r As Integer = 0 To nSV
             ' Every point around ring r gets the same u, so colour varies only along the profile:
             ' a ring with S of 0.75 samples three quarters of the way along the gradient.
-            For j As Integer = 0 To OverlayAlpha
+            For j As Integer = 0 To AngularSegmentCount
                 ' u = fractional S, v = 0.5
                 coords.Add(New System.Windows.Point(_3dSurrS(r), 0.5))
             Next
