@@ -147,10 +147,10 @@ Partial Public Class EdgeDesignControl
                 _3dSurrModel.BackMaterial = _3dSurrMat
                 ' Restore the default grid texture coordinates
                 If _3dSurrMesh IsNot Nothing Then
-                    ' Rebuilds a (MidLevel+1) by (AngularSegmentCount+1) grid, u running around each ring
+                    ' Rebuilds a (_3dNrSurr+1) by (AngularSegmentCount+1) grid, u running around each ring
                     ' and v along the profile, replacing the stress coordinates that put every
                     ' vertex at v = 0.5.
-                    Dim nrS As Integer = MidLevel
+                    Dim nrS As Integer = _3dNrSurr
                     Dim restoreCoords As New System.Windows.Media.PointCollection()
                     For r As Integer = 0 To nrS
                         For j As Integer = 0 To AngularSegmentCount
@@ -241,7 +241,7 @@ Partial Public Class EdgeDesignControl
         End If
 
         ' ---- Surround (main focus, more rings) ------------------------
-        surrCl = ResampleCl(sec.SurrCl, sec.SurrS, MidLevel, _3dSurrS)
+        surrCl = ResampleCl(sec.SurrCl, sec.SurrS, _3dNrSurr, _3dSurrS)
         _3dSurrMesh = BuildRevolveMesh(surrCl)
 
         ' ---- Materials + assemble -------------------------------------
@@ -328,7 +328,7 @@ Partial Public Class EdgeDesignControl
             End If
             ' This call also refreshes _3dSurrS for the new displacement, which the stress
             ' coordinates below depend on.
-            UpdateMeshPositions(_3dSurrMesh, ResampleCl(sec.SurrCl, sec.SurrS, MidLevel, _3dSurrS))
+            UpdateMeshPositions(_3dSurrMesh, ResampleCl(sec.SurrCl, sec.SurrS, _3dNrSurr, _3dSurrS))
             ' Re-apply stress tex coords if active
             If _3dStressMode Then UpdateStressTexCoords()
         End If

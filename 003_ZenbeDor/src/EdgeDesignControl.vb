@@ -74,7 +74,7 @@ Partial Public Class EdgeDesignControl
     Private _3dDragging        As Boolean
     Private Const _3dNrCone    As Integer = 50
     Private Const ArcSegments  As Integer = 32
-    Private Const MidLevel     As Integer = 96
+    Private Const _3dNrSurr    As Integer = 96
     ''' <summary>
     ''' Starts as False.
     ''' </summary>
