@@ -468,7 +468,7 @@ Public Class BigGraphWindow
         ' Double.MinValue still here means no visible curve had a point in the band.
         If top = Double.MinValue Then DrawEmptyMessage(w, h) : Return
         For g = 0 To 10 : AddYLabel((top - (g - 1) * dbprdv).ToString("F0"), h * g / 10.0 - 6, Color.FromRgb(0, 204, 0)) : Next
-        DrawCurves(w, h, lowF, highF, screenmult, Function(c) c.Spl, Function(v As Double) CDbl(h * 0.1 + (top - v) / dbprdv * (h / 10.0)))
+        DrawCurves(w, h, lowF, highF, screenmult, Function(c) c.Spl, Function(v As Double) h * 0.1 + (top - v) / dbprdv * (h / 10.0))
     End Sub
 
     ''' <summary>
@@ -527,7 +527,7 @@ Public Class BigGraphWindow
         ' Full-scale value: ten divisions, with 0 ohms at the bottom edge.
         Dim impTop15 As Double = impdv * 10
         DrawScaleLabels(h, impTop15, 1, "F0", Color.FromRgb(255, 60, 60))
-        DrawCurves(w, h, lowF, highF, screenmult, Function(c) c.Imp, Function(v As Double) CDbl(h - v / impTop15 * h))
+        DrawCurves(w, h, lowF, highF, screenmult, Function(c) c.Imp, Function(v As Double) h - v / impTop15 * h)
     End Sub
 
     Private Sub DrawExcursion(w As Double, h As Double, lowF As Double, highF As Double, screenmult As Double)
@@ -538,7 +538,7 @@ Public Class BigGraphWindow
         Dim excScale = ReverseCalcs.ComputeExcursionScale(mmx, em)
         ' Labels only every second grid line, with one decimal place.
         DrawScaleLabels(h, excScale, 2, "F1", Color.FromRgb(204, 204, 48))
-        DrawCurves(w, h, lowF, highF, screenmult, Function(c) c.Third, Function(v As Double) CDbl(h - v / excScale * h))
+        DrawCurves(w, h, lowF, highF, screenmult, Function(c) c.Third, Function(v As Double) h - v / excScale * h)
     End Sub
 
     Private Sub DrawVelocity(w As Double, h As Double, lowF As Double, highF As Double, screenmult As Double)
@@ -550,7 +550,7 @@ Public Class BigGraphWindow
         ' 17 m/s threshold line
         Dim lf As Double = h - 17.0 / vscale * h
         AddLine(0, lf, w, lf, New SolidColorBrush(Color.FromRgb(255, 60, 60)), 1)
-        DrawCurves(w, h, lowF, highF, screenmult, Function(c) c.Third, Function(v As Double) CDbl(h - v / vscale * h))
+        DrawCurves(w, h, lowF, highF, screenmult, Function(c) c.Third, Function(v As Double) h - v / vscale * h)
     End Sub
 
     Private Sub DrawPowerLog(w As Double, h As Double, lowF As Double, highF As Double, screenmult As Double)

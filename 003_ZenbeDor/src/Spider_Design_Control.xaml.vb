@@ -36,7 +36,7 @@ Partial Public Class SpiderDesignControl
         ' The horizontal scale fits R_outer into the width left after the left margin and the
         ' readout column. For example, W = 600 and R_outer = 50 gives (600 − 12 − 110) / 50 = 9.56
         ' px per unit.
-        Dim sX As Double = CDbl(W - mL - labelW) / r.R_outer
+        Dim sX As Double = (W - mL - labelW) / r.R_outer
         ' The vertical scale is taken from _sharedScaleZ rather than fitted to plotH, so Z is not
         ' scaled by this canvas's height.
         Dim sZ As Double = _sharedScaleZ
@@ -287,7 +287,7 @@ Partial Public Class SpiderDesignControl
             Dim lineSevs(220) As Double   ' per-node stress 0-1 for colouring
 
             For li As Integer = 0 To 220
-                Dim rPos As Double = rS + CDbl(rO - rS) * li / 220.0
+                Dim rPos As Double = rS + (rO - rS) * li / 220.0
                 Dim yW As Double = Double.NaN
                 Dim ssV As Double = 0.0
                 Dim sev As Double = Double.NaN
