@@ -364,8 +364,8 @@ Public Class BigGraphWindow
     ''' </summary>
     Private Sub UpdateCaption()
         Select Case _graphKind
-            Case 0 : _caption.Content = "Frequency Response" : CType(_caption, Button).Foreground = New SolidColorBrush(Color.FromRgb(0, 204, 0))
-            Case 1 : _caption.Content = "Impedance Response" : CType(_caption, Button).Foreground = New SolidColorBrush(Color.FromRgb(255, 60, 60))
+            Case 0 : _caption.Content = "Frequency Response" : _caption.Foreground = New SolidColorBrush(Color.FromRgb(0, 204, 0))
+            Case 1 : _caption.Content = "Impedance Response" : _caption.Foreground = New SolidColorBrush(Color.FromRgb(255, 60, 60))
             Case 2
                 ' The same first-curve rule as ThirdModeNow, written inline.
                 Select Case If(_curves.Count > 0, _curves(0).ThirdMode, 0)
@@ -373,7 +373,7 @@ Public Class BigGraphWindow
                     Case 1 : _caption.Content = "Excursion (mm)"
                     Case 2 : _caption.Content = "Vent Velocity (m/s)"
                 End Select
-                CType(_caption, Button).Foreground = New SolidColorBrush(Color.FromRgb(255, 255, 50))
+                _caption.Foreground = New SolidColorBrush(Color.FromRgb(255, 255, 50))
         End Select
         UpdateYButton()
     End Sub
