@@ -548,7 +548,7 @@ Public Class BigGraphWindow
         Dim vscale = ReverseCalcs.ComputeVelScale(vmx)
         DrawScaleLabels(h, vscale, 2, "F0", Color.FromRgb(255, 150, 50))
         ' 17 m/s threshold line
-        Dim lf As Double = h - 17.0 / vscale * h
+        Dim lf As Double = h - ReverseCalcs.VENT_VEL_LIMIT / vscale * h
         AddLine(0, lf, w, lf, New SolidColorBrush(Color.FromRgb(255, 60, 60)), 1)
         DrawCurves(w, h, lowF, highF, screenmult, Function(c) c.Third, Function(v As Double) h - v / vscale * h)
     End Sub
