@@ -187,7 +187,7 @@ Namespace Calculations
                         Re_iter = inp.Re_Cold_Ohm
                     Else
                         Re_iter = inp.Re_Cold_Ohm * (1.0 + inp.Alpha * (T_coil_iter - inp.T_Ambient_C))
-                        Re_iter = Math.Max(Re_iter, R_CONTACT_M2KW)
+                        Re_iter = Math.Max(Re_iter, 0.001)
                         PowerInput_iter = If(inp.InputVoltage_Vrms > 0, inp.InputVoltage_Vrms ^ 2 / Re_iter, 0)
                     End If
 
