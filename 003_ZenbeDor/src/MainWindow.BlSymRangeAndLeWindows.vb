@@ -59,7 +59,7 @@ Partial Public Class MainWindow
         Dim PlotHeight As Double = cv.Height
         Dim LeftMargin As Double = 60
         Dim RightMargin As Double = 20
-        Dim TopMargin As Double = HEADER_FONT_SIZE
+        Dim TopMargin As Double = 14
         Dim BottomMargin As Double = 44
 
         ' The offset axis spans ±Xmax (not the 95% value), so offsets are drawn against the full

@@ -243,7 +243,7 @@ Partial Public Class MainWindow
             .BorderBrush = New SolidColorBrush(DarkBorder),
             .CornerRadius = New CornerRadius(12),
             .BorderThickness = New Thickness(1),
-            .Padding = New Thickness(5, HEADER_FONT_SIZE, 3, 3)
+            .Padding = New Thickness(5, 14, 3, 3)
         }
         ' The frame is added before the badge, and a Grid draws later children on top, so the
         ' badge covers the frame border behind the header.

@@ -333,7 +333,7 @@ Partial Public Class MainWindow
                       Dim hx1 = scx(xToMM)
                       ' Each order value moves the row 24 px further down, so labels in different
                       ' rows do not overlap.
-                      Dim hBaseY = originY + HEADER_FONT_SIZE + order * 24.0
+                      Dim hBaseY = originY + 14.0 + order * 24.0
                       Dim horiz As New Line With {.X1 = hx0, .Y1 = hBaseY, .X2 = hx1, .Y2 = hBaseY}
                       horiz.Stroke = Brushes.DimGray
                       horiz.StrokeThickness = 0.8
@@ -350,7 +350,7 @@ Partial Public Class MainWindow
         If MGID > 0 Then
             Dim mgidX0 = scx(0)
             Dim mgidX1 = scx(MGID / 2.0)
-            Dim mgidY = originY + HEADER_FONT_SIZE + hiX * 24.0
+            Dim mgidY = originY + 14.0 + hiX * 24.0
             Dim mgidH As New Line With {.X1 = mgidX0, .Y1 = mgidY, .X2 = mgidX1, .Y2 = mgidY}
             mgidH.Stroke = Brushes.DimGray : mgidH.StrokeThickness = 0.8 : plotCanvas.Children.Add(mgidH)
             Dim mgidV As New Line With {.X1 = mgidX1, .Y1 = originY, .X2 = mgidX1, .Y2 = mgidY + 3}
@@ -373,7 +373,7 @@ Partial Public Class MainWindow
         Dim dHWTop = Sub(lbl As String, xFromMM As Double, xToMM As Double, order As Integer)
                          Dim tx0 = scx(xFromMM)
                          Dim tx1 = scx(xToMM)
-                         Dim tBaseY = stackTopY - HEADER_FONT_SIZE - order * 24.0
+                         Dim tBaseY = stackTopY - 14.0 - order * 24.0
                          Dim tHoriz As New Line With {.X1 = tx0, .Y1 = tBaseY, .X2 = tx1, .Y2 = tBaseY}
                          tHoriz.Stroke = Brushes.DimGray
                          tHoriz.StrokeThickness = 0.8

@@ -622,7 +622,7 @@ Private Sub FileSaveDesign(sender As Object, e As RoutedEventArgs)
         DialogWindow.Owner = Me
         DialogWindow.Background = New SolidColorBrush(Color.FromRgb(242, 244, 248))
 
-        Dim stack As New StackPanel() With {.Margin = New Thickness(HEADER_FONT_SIZE)}
+        Dim stack As New StackPanel() With {.Margin = New Thickness(14)}
 
         stack.Children.Add(New TextBlock() With {.Text = "Design name:", .FontSize = 12, .Margin = New Thickness(0, 0, 0, 5)})
 

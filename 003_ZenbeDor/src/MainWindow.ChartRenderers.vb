@@ -23,8 +23,8 @@ Partial Public Class MainWindow
             Dim xLeft As Double = RadiusMap.Invoke(rIn)
             Dim xRight As Double = RadiusMap.Invoke(rOut)
             ' Rows are 24 px apart. For example, row 2 lies 48 px below row 0, and both are
-            ' offset from HeaderTop by HEADER_FONT_SIZE.
-            Dim yRow As Double = HeaderTop + HEADER_FONT_SIZE + rowNum * 24.0
+            ' offset from HeaderTop by 14 px.
+            Dim yRow As Double = HeaderTop + 14.0 + rowNum * 24.0
             Dim xMid As Double = (xLeft + xRight) / 2.0
             ' The dimension line is drawn as two halves that stop COMBO_HEIGHT short of the
             ' midpoint on each side. This leaves a gap of twice that width where the label
@@ -54,8 +54,8 @@ Partial Public Class MainWindow
             Dim xLeft As Double = RadiusMap.Invoke(rIn)
             Dim xRight As Double = RadiusMap.Invoke(rOut)
             ' Rows are 24 px apart going up. Row 1 is 24 px higher than row 0, and both sit
-            ' HEADER_FONT_SIZE above BottomY.
-            Dim yRow As Double = BottomY - HEADER_FONT_SIZE - rowNum * 24.0
+            ' 14 px above BottomY.
+            Dim yRow As Double = BottomY - 14.0 - rowNum * 24.0
             Dim xMid As Double = (xLeft + xRight) / 2.0
             PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = yRow, .X2 = xMid - COMBO_HEIGHT, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
             PlotCanvas.Children.Add(New Line() With {.X1 = xMid + COMBO_HEIGHT, .Y1 = yRow, .X2 = xRight, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
@@ -166,13 +166,13 @@ Partial Public Class MainWindow
 
         ''' <summary>
         ''' Same layout as the top dimension in CanvasLayout, but the rows are measured from
-        ''' OriginY, so the first row lies HEADER_FONT_SIZE below the plot origin and each
+        ''' OriginY, so the first row lies 14 px below the plot origin and each
         ''' further row 24 px lower.
         ''' </summary>
         Friend Sub DrawTopLabel(text As String, rIn As Double, rOut As Double, rowNum As Integer)
             Dim xLeft As Double = XMap.Invoke(rIn)
             Dim xRight As Double = XMap.Invoke(rOut)
-            Dim yRow As Double = OriginY + HEADER_FONT_SIZE + rowNum * 24.0
+            Dim yRow As Double = OriginY + 14.0 + rowNum * 24.0
             Dim xMid As Double = (xLeft + xRight) / 2.0
             PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = yRow, .X2 = xMid - COMBO_HEIGHT, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
             PlotCanvas.Children.Add(New Line() With {.X1 = xMid + COMBO_HEIGHT, .Y1 = yRow, .X2 = xRight, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})

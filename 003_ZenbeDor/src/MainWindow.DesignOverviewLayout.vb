@@ -415,7 +415,7 @@ Partial Public Class MainWindow
             .BorderBrush = New SolidColorBrush(DarkBorder),
             .BorderThickness = New Thickness(1),
             .CornerRadius = New CornerRadius(12),
-            .Padding = New Thickness(5, HEADER_FONT_SIZE, 3, 3)
+            .Padding = New Thickness(5, 14, 3, 3)
         }
         ' The rows are not attached yet; the input stack is assigned as this border's child after
         ' all rows and WireUpWireTypeSelection are done.

@@ -75,7 +75,7 @@ Partial Public Class MainWindow
             .BorderBrush = New SolidColorBrush(DarkBorder),
             .BorderThickness = New Thickness(1),
             .CornerRadius = New CornerRadius(12),
-            .Padding = New Thickness(5, HEADER_FONT_SIZE, 5, 5),
+            .Padding = New Thickness(5, 14, 5, 5),
             .VerticalAlignment = VerticalAlignment.Top,
             .HorizontalAlignment = HorizontalAlignment.Stretch,
             .Height = 700

@@ -614,10 +614,10 @@ Partial Public Class MainWindow
              .Stroke = Brushes.Gray, .StrokeThickness = 1.0,
              .StrokeDashArray = New DoubleCollection From {6, 3}})
         Dim clLbl = New TextBlock() With {.Text = "CL", .FontSize = 8, .Foreground = Brushes.Gray}
-        ' The label is offset HEADER_FONT_SIZE px left of the marker and the same distance above
+        ' The label is offset 14 px left of the marker and the same distance above
         ' its top end.
-        Canvas.SetLeft(clLbl, CanvasX(0) - HEADER_FONT_SIZE)
-        Canvas.SetTop(clLbl, CanvasY(fpY2 + 4) - HEADER_FONT_SIZE)
+        Canvas.SetLeft(clLbl, CanvasX(0) - 14.0)
+        Canvas.SetTop(clLbl, CanvasY(fpY2 + 4) - 14.0)
         xCanvas.Children.Add(clLbl)
 
         ' ── Part labels with temperatures ────────────────────────────────────
@@ -654,7 +654,7 @@ Partial Public Class MainWindow
         Dim rowH As Double = 16
         ' The Former and Gap Air labels stack 16 px apart above the frontplate top, near the axis,
         ' with leaders drawn to their parts.
-        Dim formerLblY As Double = CanvasY(fpY2) - 2 * rowH - HEADER_FONT_SIZE
+        Dim formerLblY As Double = CanvasY(fpY2) - 2 * rowH - 14.0
         Dim gapLblY As Double = formerLblY + rowH
 
         Dim formerLbl = makeLabel("Former" & tempSubStr(formT), 10)

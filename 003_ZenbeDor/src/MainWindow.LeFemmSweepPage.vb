@@ -395,7 +395,7 @@ Function(d) GetNumericValue(d, "TPSD")))
 .Text = "Cases: —",
 .FontSize = 11,
 .FontWeight = FontWeights.SemiBold,
-.Margin = New Thickness(0, 0, HEADER_FONT_SIZE, 0),
+.Margin = New Thickness(0, 0, 14, 0),
 .VerticalAlignment = VerticalAlignment.Center
 }
         designData.LeSweepTimeEstLbl = New TextBlock() With {

@@ -35,7 +35,7 @@ Partial Public Class MainWindow
         backgroundBorder.BorderBrush = New SolidColorBrush(DarkBorder)
         backgroundBorder.CornerRadius = New CornerRadius(12)
         backgroundBorder.BorderThickness = New Thickness(1)
-        backgroundBorder.Padding = New Thickness(5, HEADER_FONT_SIZE, 3, 3)
+        backgroundBorder.Padding = New Thickness(5, 14, 3, 3)
         groupGrid.Children.Add(backgroundBorder)
 
         ' Header with Grey accent
@@ -282,7 +282,7 @@ Partial Public Class MainWindow
         backgroundBorder.BorderBrush = New SolidColorBrush(DarkBorder)
         backgroundBorder.CornerRadius = New CornerRadius(12)
         backgroundBorder.BorderThickness = New Thickness(1)
-        backgroundBorder.Padding = New Thickness(5, HEADER_FONT_SIZE, 3, 3)
+        backgroundBorder.Padding = New Thickness(5, 14, 3, 3)
         groupGrid.Children.Add(backgroundBorder)
 
         ' Header with accent

@@ -262,7 +262,7 @@ Partial Public Class MainWindow
             Dim wLbl As New TextBlock() With {.Text = $"{PVNUM}×Ø{PVDIA:F1}", .FontSize = 11, .Foreground = Brushes.Black, .Background = Brushes.White}
             ' The label is shifted 14 px left of the winding's mid-radius and sits 3 px below its
             ' lower end.
-            Canvas.SetLeft(wLbl, ptX(xW0 + PVDIA / 2) - HEADER_FONT_SIZE) : Canvas.SetTop(wLbl, ptY(dY0) + 3)
+            Canvas.SetLeft(wLbl, ptX(xW0 + PVDIA / 2) - 14.0) : Canvas.SetTop(wLbl, ptY(dY0) + 3)
             drawCanvas.Children.Add(wLbl)
         End If
 
@@ -275,7 +275,7 @@ Partial Public Class MainWindow
         cl.StrokeDashArray = New DoubleCollection(New Double() {6, 3})
         drawCanvas.Children.Add(cl)
         Dim centerDot As New TextBlock() With {.Text = "CL", .FontSize = 8, .Foreground = Brushes.Gray}
-        Canvas.SetLeft(centerDot, ox - 8) : Canvas.SetTop(centerDot, ptY(clY1) - HEADER_FONT_SIZE)
+        Canvas.SetLeft(centerDot, ox - 8) : Canvas.SetTop(centerDot, ptY(clY1) - 14.0)
         drawCanvas.Children.Add(centerDot)
 
         ' ---- Gap callout (mid-gap between pole and front plate) ----
@@ -343,7 +343,7 @@ Partial Public Class MainWindow
             ' The VHID dimension line sits 14 px below the base. Its extension lines run from the
             ' base to 3 px past it, at the axis and at the vent hole's radius, yet the label gives
             ' the full diameter.
-            Dim yV As Double = oy + HEADER_FONT_SIZE
+            Dim yV As Double = oy + 14.0
             drawCanvas.Children.Add(New Line() With {.X1 = xV0, .Y1 = yV, .X2 = xV1, .Y2 = yV, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
             drawCanvas.Children.Add(New Line() With {.X1 = xV0, .Y1 = oy, .X2 = xV0, .Y2 = yV + 3, .Stroke = Brushes.DimGray, .StrokeThickness = 0.6})
             drawCanvas.Children.Add(New Line() With {.X1 = xV1, .Y1 = oy, .X2 = xV1, .Y2 = yV + 3, .Stroke = Brushes.DimGray, .StrokeThickness = 0.6})

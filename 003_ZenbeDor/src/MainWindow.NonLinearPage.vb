@@ -346,7 +346,7 @@ Partial Public Class MainWindow
 
         ' Axis labels
         Dim xLbl As New TextBlock() With {.Text = xLabel, .FontSize = 9, .Foreground = Brushes.Black}
-        Canvas.SetLeft(xLbl, W / 2 - 15) : Canvas.SetTop(xLbl, H - HEADER_FONT_SIZE)
+        Canvas.SetLeft(xLbl, W / 2 - 15) : Canvas.SetTop(xLbl, H - 14.0)
         plotCanvas.Children.Add(xLbl)
         Dim yLbl As New TextBlock() With {
             .Text = yUnit, .FontSize = 9, .Foreground = Brushes.Black,

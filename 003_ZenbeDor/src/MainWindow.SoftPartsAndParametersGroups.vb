@@ -229,7 +229,7 @@ Partial Public Class MainWindow
     ' Create Parameters Section
     Private Function CreateParametersGroup(designData As DesignTabData) As System.Windows.Controls.Grid
         ' Built the same way as the soft-parts group (caption overlaid on a rounded border), but
-        ' with the parameters colours and top padding taken from HEADER_FONT_SIZE.
+        ' with the parameters colours and a top padding of 14.
         Dim grid As New System.Windows.Controls.Grid With {.Margin = New System.Windows.Thickness(2, 8, 2, 2)}
 
         Dim outerBorder As New System.Windows.Controls.Border With {
@@ -237,7 +237,7 @@ Partial Public Class MainWindow
             .BorderBrush = New SolidColorBrush(DarkBorder),
             .CornerRadius = New CornerRadius(12),
             .BorderThickness = New System.Windows.Thickness(1),
-            .Padding = New System.Windows.Thickness(3, HEADER_FONT_SIZE, 3, 3)
+            .Padding = New System.Windows.Thickness(3, 14, 3, 3)
         }
         grid.Children.Add(outerBorder)
 

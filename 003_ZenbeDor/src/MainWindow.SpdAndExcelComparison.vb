@@ -300,7 +300,7 @@ Partial Public Class MainWindow
 
         Dim loadBtn = New Button() With {
             .Content = "  Load Excel Comparison Sheet",
-            .Padding = New Thickness(HEADER_FONT_SIZE, 7, HEADER_FONT_SIZE, 7),
+            .Padding = New Thickness(14, 7, 14, 7),
             .FontSize = 12,
             .FontWeight = FontWeights.SemiBold,
             .Margin = New Thickness(0, 0, 10, 0),
@@ -315,7 +315,7 @@ Partial Public Class MainWindow
         ' Excel file.
         Dim runBtn = New Button() With {
             .Content = "  Run Both Calculations",
-            .Padding = New Thickness(HEADER_FONT_SIZE, 7, HEADER_FONT_SIZE, 7),
+            .Padding = New Thickness(14, 7, 14, 7),
             .FontSize = 12,
             .FontWeight = FontWeights.SemiBold,
             .Background = New SolidColorBrush(Color.FromRgb(16, 185, 129)),
