@@ -343,7 +343,7 @@ Partial Public Class MainWindow
                                                   .Margin = New Thickness(0, 0, 6, 0),
                                                   .VerticalAlignment = VerticalAlignment.Center})
         legend.Children.Add(New TextBlock() With {.Text = "Symmetry Point",
-                                                  .Margin = New Thickness(0, 0, COMBO_HEIGHT, 0),
+                                                  .Margin = New Thickness(0, 0, 22, 0),
                                                   .VerticalAlignment = VerticalAlignment.Center})
         legend.Children.Add(New Rectangle() With {.Width = 16, .Height = 10,
                                                   .Fill = New SolidColorBrush(Color.FromRgb(220, 220, 220)),

@@ -26,11 +26,11 @@ Partial Public Class MainWindow
             ' offset from HeaderTop by 14 px.
             Dim yRow As Double = HeaderTop + 14.0 + rowNum * 24.0
             Dim xMid As Double = (xLeft + xRight) / 2.0
-            ' The dimension line is drawn as two halves that stop COMBO_HEIGHT short of the
+            ' The dimension line is drawn as two halves that stop 22 px short of the
             ' midpoint on each side. This leaves a gap of twice that width where the label
             ' sits.
-            PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = yRow, .X2 = xMid - COMBO_HEIGHT, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
-            PlotCanvas.Children.Add(New Line() With {.X1 = xMid + COMBO_HEIGHT, .Y1 = yRow, .X2 = xRight, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
+            PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = yRow, .X2 = xMid - 22.0, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
+            PlotCanvas.Children.Add(New Line() With {.X1 = xMid + 22.0, .Y1 = yRow, .X2 = xRight, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
             ' The extension lines run from HeaderTop down to 3 px past the dimension row, so
             ' they visibly cross the dimension line.
             PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = HeaderTop, .X2 = xLeft, .Y2 = yRow + 3.0, .Stroke = Brushes.DimGray, .StrokeThickness = 0.6})
@@ -57,8 +57,8 @@ Partial Public Class MainWindow
             ' 14 px above BottomY.
             Dim yRow As Double = BottomY - 14.0 - rowNum * 24.0
             Dim xMid As Double = (xLeft + xRight) / 2.0
-            PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = yRow, .X2 = xMid - COMBO_HEIGHT, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
-            PlotCanvas.Children.Add(New Line() With {.X1 = xMid + COMBO_HEIGHT, .Y1 = yRow, .X2 = xRight, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
+            PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = yRow, .X2 = xMid - 22.0, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
+            PlotCanvas.Children.Add(New Line() With {.X1 = xMid + 22.0, .Y1 = yRow, .X2 = xRight, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
             PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = BottomY, .X2 = xLeft, .Y2 = yRow - 3.0, .Stroke = Brushes.DimGray, .StrokeThickness = 0.6})
             PlotCanvas.Children.Add(New Line() With {.X1 = xRight, .Y1 = BottomY, .X2 = xRight, .Y2 = yRow - 3.0, .Stroke = Brushes.DimGray, .StrokeThickness = 0.6})
             Dim label As New TextBlock() With {.Text = text, .FontSize = 12.0, .Foreground = Brushes.DimGray, .Background = Brushes.White}
@@ -80,8 +80,8 @@ Partial Public Class MainWindow
             Dim rowOffset As Double = 22 + rowNum * 36
             Dim yRow As Double = BottomY - rowOffset
             Dim xMid As Double = (xLeft + xRight) / 2.0
-            PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = yRow, .X2 = xMid - COMBO_HEIGHT, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
-            PlotCanvas.Children.Add(New Line() With {.X1 = xMid + COMBO_HEIGHT, .Y1 = yRow, .X2 = xRight, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
+            PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = yRow, .X2 = xMid - 22.0, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
+            PlotCanvas.Children.Add(New Line() With {.X1 = xMid + 22.0, .Y1 = yRow, .X2 = xRight, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
             PlotCanvas.Children.Add(New Line() With {.X1 = xRight, .Y1 = BottomY, .X2 = xRight, .Y2 = yRow - 3.0, .Stroke = Brushes.DimGray, .StrokeThickness = 0.6})
             Dim label As New TextBlock() With {.Text = text, .FontSize = 12.0, .Foreground = Brushes.DimGray, .Background = Brushes.White}
             Canvas.SetLeft(label, xMid - 20.0)
@@ -174,8 +174,8 @@ Partial Public Class MainWindow
             Dim xRight As Double = XMap.Invoke(rOut)
             Dim yRow As Double = OriginY + 14.0 + rowNum * 24.0
             Dim xMid As Double = (xLeft + xRight) / 2.0
-            PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = yRow, .X2 = xMid - COMBO_HEIGHT, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
-            PlotCanvas.Children.Add(New Line() With {.X1 = xMid + COMBO_HEIGHT, .Y1 = yRow, .X2 = xRight, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
+            PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = yRow, .X2 = xMid - 22.0, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
+            PlotCanvas.Children.Add(New Line() With {.X1 = xMid + 22.0, .Y1 = yRow, .X2 = xRight, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
             PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = OriginY, .X2 = xLeft, .Y2 = yRow + 3.0, .Stroke = Brushes.DimGray, .StrokeThickness = 0.6})
             PlotCanvas.Children.Add(New Line() With {.X1 = xRight, .Y1 = OriginY, .X2 = xRight, .Y2 = yRow + 3.0, .Stroke = Brushes.DimGray, .StrokeThickness = 0.6})
             Dim label As New TextBlock() With {.Text = text, .FontSize = 12.0, .Foreground = Brushes.DimGray, .Background = Brushes.White}
@@ -206,8 +206,8 @@ Partial Public Class MainWindow
             Dim offsetY As Double = rowOffset
             Dim yRow As Double = BottomY - offsetY
             Dim xMid As Double = (xLeft + xRight) / 2.0
-            PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = yRow, .X2 = xMid - COMBO_HEIGHT, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
-            PlotCanvas.Children.Add(New Line() With {.X1 = xMid + COMBO_HEIGHT, .Y1 = yRow, .X2 = xRight, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
+            PlotCanvas.Children.Add(New Line() With {.X1 = xLeft, .Y1 = yRow, .X2 = xMid - 22.0, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
+            PlotCanvas.Children.Add(New Line() With {.X1 = xMid + 22.0, .Y1 = yRow, .X2 = xRight, .Y2 = yRow, .Stroke = Brushes.DimGray, .StrokeThickness = 0.8})
             ' As in DrawCenterLabel, only the right end gets an extension line.
             PlotCanvas.Children.Add(New Line() With {.X1 = xRight, .Y1 = BottomY, .X2 = xRight, .Y2 = yRow - 3.0, .Stroke = Brushes.DimGray, .StrokeThickness = 0.6})
             Dim label As New TextBlock() With {.Text = text, .FontSize = 12.0, .Foreground = Brushes.DimGray, .Background = Brushes.White}

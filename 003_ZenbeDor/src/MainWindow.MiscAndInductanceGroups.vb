@@ -366,7 +366,7 @@ Partial Public Class MainWindow
 
     ''' <summary>
     ''' Add an Inductance Control structure.
-    ''' Outer Grid: Column[0]=checkbox(COMBO_HEIGHT w), Column[1]=name(1*).
+    ''' Outer Grid: Column[0]=checkbox(22 w), Column[1]=name(1*).
     ''' Inner Grid: Column[0]=input1(COMBO_WIDTH_NARROW w), Column[1]=sub1Label, Column[2]=input2(COMBO_WIDTH_NARROW w), Column[3]=sub2Label.
     ''' Both directly in stack so all rows across structures align in a shared column grid.
     ''' </summary>
@@ -385,9 +385,9 @@ Partial Public Class MainWindow
         Dim outerGrid As New Grid()
         outerGrid.Margin = New Thickness(0, 3, 0, 1)
         With outerGrid.ColumnDefinitions
-            ' The checkbox column reuses COMBO_HEIGHT as its width, giving a square cell; the name
+            ' The checkbox column is 22 wide, giving a square cell; the name
             ' takes the remaining width.
-            .Add(New ColumnDefinition With {.Width = New GridLength(COMBO_HEIGHT)})
+            .Add(New ColumnDefinition With {.Width = New GridLength(22)})
             .Add(New ColumnDefinition With {.Width = New GridLength(1, GridUnitType.Star)})
         End With
 

@@ -422,11 +422,11 @@ Partial Public Class MainWindow
         System.Windows.Controls.Grid.SetColumn(textBlock, 0)
         grid.Children.Add(textBlock)
 
-        ' The button is 22 wide (COMBO_HEIGHT) by 20 high. No Click handler is attached here, and
+        ' The button is 22 wide by 20 high. No Click handler is attached here, and
         ' the button is reachable only through the returned border's Grid child.
         Dim btn As New System.Windows.Controls.Button With {
             .Content = buttonText,
-            .Width = COMBO_HEIGHT,
+            .Width = 22,
             .Height = 20,
             .FontSize = 10,
             .Margin = New System.Windows.Thickness(0, 2, 5, 2)
