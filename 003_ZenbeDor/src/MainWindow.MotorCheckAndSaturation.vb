@@ -655,7 +655,7 @@ Partial Public Class MainWindow
         If fillRect Is Nothing Then Return
         ' The percentage is clamped to 0..125 and then scaled to 120 px. So 100 gives 96 px, 150
         ' gives the full 120 px, and a negative value gives 0.
-        Dim newFillW As Double = Math.Min(COMBO_WIDTH_WIDE, Math.Max(0, percentage)) / COMBO_WIDTH_WIDE * COMBO_WIDTH
+        Dim newFillW As Double = Math.Min(125.0, Math.Max(0, percentage)) / 125.0 * COMBO_WIDTH
         ' The fill is clipped, not resized, so its layout size and position never change. Only the
         ' visible part changes. The clip height is fixed at 12.
         fillRect.Clip = New RectangleGeometry(New Rect(0, 0, newFillW, 12))
@@ -725,7 +725,7 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' The percentage is divided by COMBO_WIDTH_WIDE, so the colour scale ends at the same 125 at
+    ''' The percentage is divided by 125, so the colour scale ends at the same 125 at
     ''' which the bar becomes full.
     ''' </summary>
     Private Function SaturationColor(percent As Double) As SolidColorBrush
@@ -740,7 +740,7 @@ Partial Public Class MainWindow
         Dim rgbB As Integer() = {40, 68, 12, 36, 81, 4}
 
         ' Clamp ratio to [0, 1]
-        Dim ratio As Double = Math.Max(0, Math.Min(1, percent / COMBO_WIDTH_WIDE))
+        Dim ratio As Double = Math.Max(0, Math.Min(1, percent / 125.0))
 
         ' Find surrounding stops
         Dim seg As Integer = 0

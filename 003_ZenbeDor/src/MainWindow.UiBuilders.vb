@@ -317,15 +317,15 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' Creates a standalone saturation progress bar (no label).
     ''' Color gradient: green (0%) → yellow (60%) → red (100%).
-    ''' Maximum set to COMBO_WIDTH_WIDE.
+    ''' Maximum set to 125.
     ''' </summary>
     Private Sub AddSaturationBar(parent As StackPanel, designData As DesignTabData, controlName As String)
-        ' Maximum is COMBO_WIDTH_WIDE (125) rather than 100, so Value is a share of 125; the
+        ' Maximum is 125 rather than 100, so Value is a share of 125; the
         ' starting Value of 50 fills 40 percent of the bar.
         Dim sat As New ProgressBar()
         sat.Height = 10
         sat.Margin = New Thickness(0, 0, 0, 1)
-        sat.Maximum = COMBO_WIDTH_WIDE
+        sat.Maximum = 125
         sat.Value = 50
 
         Dim grad As New LinearGradientBrush()
