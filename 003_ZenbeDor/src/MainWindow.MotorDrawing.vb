@@ -78,7 +78,7 @@ Partial Public Class MainWindow
         ' ---- Scale & margins ----
         Dim margL As Double = 45.0
         Dim margR As Double = 90.0
-        Dim margT As Double = CALC_PANEL_HEIGHT
+        Dim margT As Double = 116
         Dim margB As Double = 106
         Dim availW As Double = drawCanvas.Width - margL - margR
         Dim availH As Double = drawCanvas.Height - margT - margB
