@@ -29,7 +29,7 @@ Partial Public Class MainWindow
         ' arrays and YLo/YHi bounds, all of which are used below.
         Dim sys As NLCSystem = BuildNLCSystem(designData, susp)
 
-        ' ── 9.2c: explicit empty states (distinct from widget hidden;
+        ' ── Explicit empty states (distinct from widget hidden;
         '          plot canvases could not safely carry the generic
         '          explanatory overlay). ──
         SetWidgetEmptyState(
@@ -165,9 +165,9 @@ Partial Public Class MainWindow
         g.RowDefinitions.Add(New RowDefinition With {.Height = New GridLength(1, GridUnitType.Star)})
         g.RowDefinitions.Add(New RowDefinition With {.Height = GridLength.Auto})
 
-        ' 9.2l: the window title IS the parameter label (formatted, e.g.
+        ' The window title IS the parameter label (formatted, e.g.
         ' "fs(x) — resonance frequency"). Window headers normalize to
-        ' HEADER_FONT_SIZE (9.2m).
+        ' HEADER_FONT_SIZE.
         Dim header As New TextBlock With {.Text = title, .FontSize = HEADER_FONT_SIZE,
                                           .FontWeight = FontWeights.Bold,
                                           .HorizontalAlignment = HorizontalAlignment.Center,
