@@ -134,19 +134,26 @@ Namespace Calculations
         Public Shared Function GetConductor(name As String) As ConductorMaterial
             If String.IsNullOrEmpty(name) Then Return Nothing
             Dim wanted As String = name.Trim()
-            For Each c As ConductorMaterial In Conductors
-                ' An exact match, ignoring case and surrounding spaces, wins before any loose
-                ' rule, so a row named "Copper OF" is not folded into Copper ETP.
-                If String.Equals(c.Name, wanted, StringComparison.OrdinalIgnoreCase) Then Return c
-            Next
+            ' An exact match, ignoring case and surrounding spaces, wins before any loose rule, so
+            ' a row named "Copper OF" is not folded into Copper ETP.
+            Dim exact As ConductorMaterial = FindExact(wanted)
+            If exact IsNot Nothing Then Return exact
             ' Fuzzy guess from a sloppy / DB-provided string.
             Dim s As String = wanted.ToLowerInvariant()
             ' The loose rules apply in order: anything containing "copper" or exactly "cu" maps to
             ' Copper ETP, "alum" to Aluminium 1350 and "ccaw" to CCAW 15% (USA); e.g. " CU " trims
             ' to "cu" and resolves to Copper ETP.
-            If s.Contains("copper") OrElse s = "cu" Then Return Conductors.FirstOrDefault(Function(c) String.Equals(c.Name, "Copper ETP", StringComparison.OrdinalIgnoreCase))
-            If s.Contains("alum") Then Return Conductors.FirstOrDefault(Function(c) String.Equals(c.Name, "Aluminium 1350", StringComparison.OrdinalIgnoreCase))
-            If s.Contains("ccaw") Then Return Conductors.FirstOrDefault(Function(c) String.Equals(c.Name, "CCAW 15% (USA)", StringComparison.OrdinalIgnoreCase))
+            If s.Contains("copper") OrElse s = "cu" Then Return FindExact("Copper ETP")
+            If s.Contains("alum") Then Return FindExact("Aluminium 1350")
+            If s.Contains("ccaw") Then Return FindExact("CCAW 15% (USA)")
+            Return Nothing
+        End Function
+
+        ''' <summary>The conductor with this name, ignoring case; Nothing when the list has none.</summary>
+        Private Shared Function FindExact(name As String) As ConductorMaterial
+            For Each c As ConductorMaterial In Conductors
+                If String.Equals(c.Name, name, StringComparison.OrdinalIgnoreCase) Then Return c
+            Next
             Return Nothing
         End Function
 
