@@ -83,12 +83,12 @@ Partial Public Class MainWindow
                             ' Pick best match: by gauge for Metric, by AWG number for Imperial
                             Dim selectedWire As WireType
                             ' The first row's unit system decides the sort key for the whole list.
-                            ' The design's WireAWGOrSize is not compared; the entry with the
-                            ' lowest Gauge or AWG_Number is taken.
+                            ' The entry closest to the design's WireAWGOrSize is taken: its
+                            ' diameter in mm for Metric, its AWG number (SizeIndex) otherwise.
                             If wires(0).UnitSystem = "Metric" Then
-                                selectedWire = wires.OrderBy(Function(w) w.Diameter).First()
+                                selectedWire = wires.OrderBy(Function(w) Math.Abs(w.Diameter - singleCpm.WireAWGOrSize)).First()
                             Else
-                                selectedWire = wires.OrderBy(Function(w) w.SizeIndex).First()
+                                selectedWire = wires.OrderBy(Function(w) Math.Abs(w.SizeIndex - singleCpm.WireAWGOrSize)).First()
                             End If
                             ' A database entry with no outer diameter gives 0 here, which later
                             ' makes the wire grid show the unresolved row even though resistance
