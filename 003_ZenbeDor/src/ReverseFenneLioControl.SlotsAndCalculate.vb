@@ -359,7 +359,7 @@ Partial Public Class ReverseFenneLioControl
     Private Sub NewDesign()
         ' Prompt-or-discard any unsaved changes in the current tab so the
         ' design isn't silently lost when the controls revert to defaults.
-        CheckForUnsavedChanges()
+        If Not CheckForUnsavedChanges() Then Return
 
         ' Reset the controls to fresh defaults.
         _isLoading = True

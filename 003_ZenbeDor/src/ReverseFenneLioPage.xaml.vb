@@ -528,19 +528,23 @@ Partial Public Class ReverseFenneLioControl
 #Region "File Menu"
     ''' <summary>
     ''' Only the current slot is checked, and the prompt appears only when it holds information that
-    ''' is not saved. Yes saves through the normal Save path; No and Cancel both return without
-    ''' saving.
+    ''' is not saved. Yes saves through the normal Save path; No goes on without saving. Cancel, or a
+    ''' save that was cancelled or failed, returns False so the caller stops.
     ''' </summary>
-    Private Sub CheckForUnsavedChanges()
+    Private Function CheckForUnsavedChanges() As Boolean
         Dim s = _slots(_currentSlot)
         If s.HasInformation AndAlso Not s.IsSaved Then
-            If MessageBox.Show("The current design has unsaved changes. Save before continuing?",
+            Select Case MessageBox.Show("The current design has unsaved changes. Save before continuing?",
                                "Reverse FenneLio",
-                                MessageBoxButton.YesNoCancel, MessageBoxImage.Question) = MessageBoxResult.Yes Then
-                SaveDesignClick()
-            End If
+                                MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
+                Case MessageBoxResult.Cancel : Return False
+                Case MessageBoxResult.Yes
+                    SaveDesignClick()
+                    Return _slots(_currentSlot).IsSaved
+            End Select
         End If
-    End Sub
+        Return True
+    End Function
 
     ''' <summary>
     ''' CurrentToSlotData is called before the slot is read, so whatever it stores is part of what
