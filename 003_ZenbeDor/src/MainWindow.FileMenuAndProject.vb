@@ -317,16 +317,18 @@ Partial Public Class MainWindow
             actual_stems_design.Add(designFileName)
             Dim rs As ReverseFenneLioControl = TryGetReverseFenneLioControl(i)
             If rs IsNot Nothing Then
-                ' If serialising or writing a set fails, it is skipped and not listed. The cleanup
-                ' below then deletes any older set file for that design.
+                ' If serialising or writing a set fails, a warning is shown and the set stays
+                ' listed, so the cleanup below keeps any older set file for that design.
+                Dim setFileName As String = safeStem & ".ReverseFenneLioSet"
+                actual_stems_reverse_fennelio.Add(setFileName)
                 Try
                     Dim setJson As String = rs.SerializeSet()
-                    Dim setFileName As String = safeStem & ".ReverseFenneLioSet"
                     Dim setFilePath As String = Path.Combine(driversFolder, setFileName)
                     File.WriteAllText(setFilePath, setJson)
-                    actual_stems_reverse_fennelio.Add(setFileName)
                 Catch ex As Exception
-
+                    MessageBox.Show(
+                        $"'{i.DesignName}' saved, but the Reverse FenneLio data could not be written:{Environment.NewLine}{ex.Message}",
+                        "FenneLio", MessageBoxButton.OK, MessageBoxImage.Warning)
                 End Try
             End If
         Next
