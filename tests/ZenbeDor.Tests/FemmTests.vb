@@ -107,6 +107,10 @@ Public Class FemmTests
         Dim err = FringeProfileBuilder.RunSingleProfile("Pancake", 8.0, 0.3, 0.0, 0.0, 0.3, steel, fringeRepo)
         Assert.Equal("", err)
         Assert.Equal(1, fringeRepo.CountProfiles("Pancake"))
+        ' The Br search of a saturation pass solves the swept T-pole, not the plain pole.
+        Dim bKnee = steel.BHPoints.Max(Function(p) p.B)
+        Assert.NotEqual(FringeProfileBuilder.TargetBrForSaturation(8.0, 0.3, 0.375, 80.0, steel, bKnee, _f.Repo),
+                        FringeProfileBuilder.TargetBrForSaturation(8.0, 0.3, 0.375, 80.0, steel, bKnee, _f.Repo, shaftODRatio:=0.75))
     End Sub
 
     <Fact>

@@ -705,7 +705,8 @@ Public Class FringeProfileBuilder
                                                  steelMat As SteelBHMaterial,
                                                  bKnee As Double,
                                                  repo As MaterialBHRepository,
-                                                 Optional fringeRepo As FringeProfileRepository = Nothing) As Double
+                                                 Optional fringeRepo As FringeProfileRepository = Nothing,
+                                                 Optional shaftODRatio As Double = 1.0) As Double
         ' The base pass uses a fixed Br, which is also the Br the prior below assumes.
         If satLevel_Pct <= 0 Then Return 0.3
 
@@ -722,10 +723,10 @@ Public Class FringeProfileBuilder
             Dim baseIntGapB As Double = 0.0
             Dim baseFpSat As Double = 0.0
             Dim basePoleSat As Double = 0.0
-            ' Always reads the Pancake base profile with shaft ratio 1.0, whatever topology or
-            ' shaft ratio the caller is sweeping. Stored percentages of 0.1 or less are not used.
+            ' Always reads the Pancake base profile at the caller's shaft ratio, whatever topology
+            ' the caller is sweeping. Stored percentages of 0.1 or less are not used.
             If fringeRepo.GetProfileMeta("Pancake", fpth_mm, gapRatio, ppexRatio, 0.0,
-                                         baseIntGapB, baseFpSat, basePoleSat, 1.0) AndAlso baseFpSat > 0.1 Then
+                                         baseIntGapB, baseFpSat, basePoleSat, shaftODRatio) AndAlso baseFpSat > 0.1 Then
                 Dim baseFpB As Double = baseFpSat / 100.0 * bKnee
                 ' Assumes frontplate B scales linearly with Br from the 0.3 T base. For example,
                 ' base 40% and target 100% give 0.3 × 2.5 = 0.75 T, bracketed as 0.5625–0.9375 T.
@@ -749,7 +750,7 @@ Public Class FringeProfileBuilder
         For iter As Integer = 1 To If(havePrior, 5, 14)
             Dim mid As Double = (lo + hi) / 2.0
             ' A failed solve returns 0. That reads as under the target, so the bracket moves up.
-            Dim fpSat As Double = MeasureFPSaturation(fpth_mm, gapRatio, ppexRatio, mid, steelMat)
+            Dim fpSat As Double = MeasureFPSaturation(fpth_mm, gapRatio, ppexRatio, mid, steelMat, shaftODRatio)
 
             ' Stops early once within 2% of knee B.
             If Math.Abs(fpSat - targetFpSat) < fpSatTol Then
@@ -780,9 +781,11 @@ Public Class FringeProfileBuilder
                                                 gapRatio As Double,
                                                 ppexRatio As Double,
                                                 br As Double,
-                                                steelMat As SteelBHMaterial) As Double
+                                                steelMat As SteelBHMaterial,
+                                                shaftODRatio As Double) As Double
         Try
-            Dim design As SpeakerDesign = BuildCanonicalDesign(fpth_mm, gapRatio, ppexRatio)
+            Dim design As SpeakerDesign = BuildCanonicalDesign(fpth_mm, gapRatio, ppexRatio,
+                                                              shaftODRatio:=shaftODRatio)
             Dim magPts As List(Of BHPoint) = BuildSyntheticMagnetPoints(br)
             Dim fc As Double = br / (4 * Math.PI * 1.0E-07 * 1.05)
 
@@ -1262,7 +1265,7 @@ Public Class FringeProfileBuilder
                                                        $"FPTH={fpth}mm  GR={gr:F2}  PPEX_R={pr:F2}  Sat={satLevel:F0}%{odDesc}",
                                                        (DateTime.UtcNow - startTime).TotalSeconds, avgRate)
                                         Dim profSw As DateTime = DateTime.UtcNow
-                                        Dim targetBr As Double = TargetBrForSaturation(fpth, gr, pr, satLevel, steelMat, bKnee, repo, fringeRepo)
+                                        Dim targetBr As Double = TargetBrForSaturation(fpth, gr, pr, satLevel, steelMat, bKnee, repo, fringeRepo, shOd)
                                         Dim err As String = RunSingleProfile(topology, fpth, gr, pr, satLevel, targetBr, steelMat, fringeRepo, shOd)
                                         If err <> "" Then errors.Add($"Sat{satLevel} {fpth}/{gr}/{pr}/ShOD={shOd:F2}: {err}")
                                         Dim elapsedMs As Double = (DateTime.UtcNow - profSw).TotalSeconds
