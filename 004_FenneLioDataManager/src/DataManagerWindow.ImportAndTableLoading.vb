@@ -112,7 +112,7 @@ Partial Public Class DataManagerWindow
         ' comparison, ".WIR" would fall through to Case Else.
         Select Case ext
             ' Wire, plate, magnet part, cone and spider imports also pass _currentSupplierId. The
-            ' VCID, magnet material, former and cone size stores take only the category.
+            ' VCID, magnet material, former, collar and cone size stores take only the category.
             Case ".wir"
                 Return _wireRepo.ImportFromLegacyFile(filePath, _currentSupplierId, categoryName)
             Case ".vci"
@@ -121,6 +121,8 @@ Partial Public Class DataManagerWindow
                 Return _magnetMatRepo.ImportFromLegacyFile(filePath, categoryName)
             Case ".frm"
                 Return _formerRepo.ImportFromLegacyFile(filePath, categoryName)
+            Case ".clr"
+                Return _collarRepo.ImportFromLegacyFile(filePath, categoryName)
             Case ".bp"
                 Return _backPlateRepo.ImportFromLegacyFile(filePath, _currentSupplierId, categoryName)
             Case ".fp"

@@ -212,6 +212,11 @@ Public Class DataManagerJobTests
                 File.WriteAllLines(csdFile, {"""Metric""", "1,""6.5in"",0.0133"})
                 Assert.Equal(1, New ConeSizeRepository(c).ImportFromLegacyFile(csdFile, Path.GetFileNameWithoutExtension(csdFile)))
                 Assert.Single(GridRows(c, "ConeSizes", sid, "Woofers"))
+                ' The collar filter's .clr files import as well, in the former files' layout.
+                Dim clrFile = Path.Combine(folder, "Collars.clr")
+                File.WriteAllLines(clrFile, {"""Metric""", "1,""AL-01"",0.05,71,Aluminium", "2,""K-02"",0.1,140"})
+                Assert.Equal(2, New CollarMaterialRepository(c).ImportFromLegacyFile(clrFile, Path.GetFileNameWithoutExtension(clrFile)))
+                Assert.Equal(2, GridRows(c, "CollarMaterials", sid, "Collars").Count)
             Finally
                 Directory.Delete(folder, True)
             End Try

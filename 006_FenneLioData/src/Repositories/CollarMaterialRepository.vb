@@ -249,6 +249,43 @@ Namespace Repositories
         End Function
 
         ''' <summary>
+        ''' Imports collar materials from a legacy .clr file, laid out as the former materials' legacy
+        ''' file: a unit-system line, then SizeIndex, PartNumber, Thickness, Density and optionally
+        ''' MaterialType and ThermalClass per line. Short or malformed lines, and lines the
+        ''' database refuses, are skipped; the result is the number of rows inserted.
+        ''' </summary>
+        Public Function ImportFromLegacyFile(filePath As String, categoryName As String) As Integer
+            Dim imported As Integer = 0
+            Dim lines = IO.File.ReadAllLines(filePath)
+            If lines.Length = 0 Then Return 0
+            Dim unitSystem As String = lines(0).Trim().Trim(""""c)
+            If String.IsNullOrEmpty(unitSystem) Then unitSystem = "Metric"
+            For i As Integer = 1 To lines.Length - 1
+                Dim parts = lines(i).Split(","c).Select(Function(p) p.Trim().Trim(""""c)).ToArray()
+                If parts.Length < 4 Then Continue For
+                Try
+                    Dim sizeIndex As Integer = Integer.Parse(parts(0))
+                    Insert(New CollarMaterial With {
+                        .CategoryName = categoryName,
+                        .UnitSystem = unitSystem,
+                        .SortOrder = i,
+                        .SizeIndex = If(sizeIndex = 0, i, sizeIndex),
+                        .PartNumber = parts(1),
+                        .Thickness = Double.Parse(parts(2), Globalization.CultureInfo.InvariantCulture),
+                        .Density = Double.Parse(parts(3), Globalization.CultureInfo.InvariantCulture),
+                        .MaterialType = If(parts.Length >= 5 AndAlso parts(4) <> "", parts(4), Nothing),
+                        .ThermalClass = If(parts.Length >= 6 AndAlso parts(5) <> "", parts(5), Nothing),
+                        .IsActive = True
+                    })
+                    imported += 1
+                Catch
+                    ' Skip malformed lines
+                End Try
+            Next
+            Return imported
+        End Function
+
+        ''' <summary>
         ''' Columns are read by name, so the column order of SELECT * does not matter. Id,
         ''' SortOrder, SizeIndex, Thickness and Density use the strict typed getters, which throw on
         ''' NULL. The material-property columns go through GetDoubleOrZero and ShowInGui through
