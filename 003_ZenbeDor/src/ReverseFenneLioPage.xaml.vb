@@ -683,7 +683,10 @@ Partial Public Class ReverseFenneLioControl
             Select Case MessageBox.Show("Some open designs have unsaved changes. Save them as a set before loading another?",
                                         "Reverse FenneLio", MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
                 Case MessageBoxResult.Cancel : Return
-                Case MessageBoxResult.Yes : btnSaveSet_Click(sender, e)
+                Case MessageBoxResult.Yes
+                    ' A cancelled or failed set save leaves designs unsaved, and the load stops.
+                    btnSaveSet_Click(sender, e)
+                    If HasUnsavedChanges() Then Return
             End Select
         End If
         Dim dlg As New OpenFolderDialog With {
