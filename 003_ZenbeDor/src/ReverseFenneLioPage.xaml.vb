@@ -540,7 +540,7 @@ Partial Public Class ReverseFenneLioControl
                 Case MessageBoxResult.Cancel : Return False
                 Case MessageBoxResult.Yes
                     SaveDesignClick()
-                    Return _slots(_currentSlot).IsSaved
+                    Return s.IsSaved
             End Select
         End If
         Return True
